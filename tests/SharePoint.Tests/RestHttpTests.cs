@@ -69,10 +69,10 @@ namespace SharePoint.Tests
         private HttpRequest Request(string path)
         {
             BuilderState item = new BuilderState();
-            item.AI("url", url + path);
-            item.AI("user", "alice");
-            item.AI("password", "secret");
-            item.AI("authscheme", "BASIC");
+            item.PutValue("url", url + path);
+            item.PutValue("user", "alice");
+            item.PutValue("password", "secret");
+            item.PutValue("authscheme", "BASIC");
             return new HttpRequest(item);
         }
 

@@ -92,7 +92,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Sets the value under the name (in place of any there); a name ending in # adds it as the next value under the name.</summary>
-		public void AI(string name, string value)
+		public void PutValue(string name, string value)
 		{
 			if (name.Length > 1 && name.EndsWith("#"))
 			{
@@ -201,7 +201,7 @@ namespace ODataProvider
 		public void SetValue(string name, string value)
 		{
 			if (name.EndsWith("#")) this.AddValue(name.Substring(0, name.Length - 1), value);
-			else this.AI(name, value);
+			else this.PutValue(name, value);
 		}
 
 		/// <summary>The item's values as a PropertyBag (the same values: what one sets, the other reads).</summary>

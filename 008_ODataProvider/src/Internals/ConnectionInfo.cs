@@ -75,7 +75,7 @@ namespace ODataProvider
 			for (int i = 0; i < entry.Count; i++)
 			{
 				string column = i < table.Columns.Length ? table.Columns[i].GetColumnName() : i.ToString();
-				row.AI(column, entry[i] == null ? null : entry[i].ToString());
+				row.PutValue(column, entry[i] == null ? null : entry[i].ToString());
 			}
 			table.Rows.Add(row);
 		}

@@ -38,7 +38,7 @@ namespace ODataProvider
 			BuilderState row = new BuilderState();
 			for (int i = 0; i < columns.Length && i < values.Length; i++)
 			{
-				row.AI(columns[i], values[i]);
+				row.PutValue(columns[i], values[i]);
 			}
 			this.rows.Add(row);
 		}

@@ -96,7 +96,7 @@ namespace ODataProvider
 		public CommandArguments c(QueryRequest request, ScriptSource owner)
 		{
 			BuilderState inputs = new BuilderState();
-			foreach (System.Collections.Generic.KeyValuePair<string, object> input in request.Inputs) inputs.AI(input.Key, input.Value as string);
+			foreach (System.Collections.Generic.KeyValuePair<string, object> input in request.Inputs) inputs.PutValue(input.Key, input.Value as string);
 			return new CommandArguments(inputs);
 		}
 

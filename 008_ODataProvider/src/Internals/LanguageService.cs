@@ -25,7 +25,7 @@ namespace ODataProvider
 				foreach (string property in connection.ListConnectionPropertyNames())
 				{
 					string value = connection.GetConnectionProperty(property);
-					if (value != null) item.AI(property, value);
+					if (value != null) item.PutValue(property, value);
 				}
 				return item;
 			}
@@ -40,7 +40,7 @@ namespace ODataProvider
 		{
 			foreach (string name in connection.GetNames())
 			{
-				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && IsNullOrEmpty(settings.GetValue(name))) settings.AI(name, connection.GetValue(name));
+				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && IsNullOrEmpty(settings.GetValue(name))) settings.PutValue(name, connection.GetValue(name));
 			}
 		}
 	}

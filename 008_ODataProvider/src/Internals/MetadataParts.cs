@@ -223,7 +223,7 @@ namespace ODataProvider
 		public PropertyBag(string name, bool first, bool second) : this()
 		{
 			this["name"] = name;
-			this.Item.AI("name", name);
+			this.Item.PutValue("name", name);
 		}
 
 		/// <summary>The (first) value under the name, or null.</summary>
@@ -232,7 +232,7 @@ namespace ODataProvider
 		public string Get(string name) { return this.Item.GetValue(name); }
 
 		/// <summary>Sets the value under the name.</summary>
-		public void AU(string name, string value) { this.Item.AI(name, value); }
+		public void AU(string name, string value) { this.Item.PutValue(name, value); }
 
 		/// <summary>The values, as an item.</summary>
 		public BuilderState GetProperties() { return this.Item; }
@@ -292,7 +292,7 @@ namespace ODataProvider
 				{
 					int index = Convert.ToInt32(column.Value, CultureInfo.InvariantCulture);
 					object value = index < options.Values.Count ? options.Values[index] : null;
-					AI(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
+					PutValue(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
 				}
 			}
 			SetReadOnly(readOnly);

@@ -12,7 +12,7 @@ namespace ODataProvider
 		public static bool Contains(string text, string part) { return text != null && part != null && text.Contains(part); }
 
 		/// <summary>Sets the item's value under the name; a value not given (null) leaves what stands there.</summary>
-		public static void SetProperty(BuilderState item, string name, string value) { if (value != null) item.AI(name, value); }
+		public static void SetProperty(BuilderState item, string name, string value) { if (value != null) item.PutValue(name, value); }
 
 		/// <summary>The item's values whose names fit the pattern (prefix*), under the rest of their names (UZ).</summary>
 		public static NameValueStore FilterByPattern(BuilderState item, string pattern) { return UZ(item, pattern); }

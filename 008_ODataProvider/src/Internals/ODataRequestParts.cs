@@ -130,7 +130,7 @@ namespace ODataProvider
 		public void lW(ByteStream file) { this.ResponseFile = file; }
 
 		/// <summary>How form fields are sent (URL, MULTIPARTFORMDATA, QUERYSTRING).</summary>
-		public void lt(string formEncoding) { this.item.AI("formencoding", formEncoding); }
+		public void lt(string formEncoding) { this.item.PutValue("formencoding", formEncoding); }
 	}
 
 	internal partial class CommandArguments

@@ -136,7 +136,7 @@ namespace ODataProvider
 			foreach (SqlColumn column in columns)
 			{
 				if (column is SqlFormulaColumn && string.Equals(column.GetColumnName(), "COUNT", StringComparison.OrdinalIgnoreCase))
-					result.AI(StringHelper.IsNullOrEmpty(column.GetAlias()) ? column.GetColumnName() : column.GetAlias(), count);
+					result.PutValue(StringHelper.IsNullOrEmpty(column.GetAlias()) ? column.GetColumnName() : column.GetAlias(), count);
 			}
 		}
 	}

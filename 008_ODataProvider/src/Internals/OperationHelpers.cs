@@ -89,12 +89,12 @@ namespace ODataProvider
 		/// <summary>The connection's request settings an operation takes: its timeout and proxy.</summary>
 		public static void c(BuilderState properties, SharePointConnection2 connection)
 		{
-			properties.AI("timeout", connection.GetIntProperty("Timeout", 60) + "");
+			properties.PutValue("timeout", connection.GetIntProperty("Timeout", 60) + "");
 			string[] proxy = { "ProxyServer", "proxy_server", "ProxyPort", "proxy_port", "ProxyUser", "proxy_user", "ProxyPassword", "proxy_password", "ProxyAuthScheme", "proxy_authscheme" };
 			for (int i = 0; i < proxy.Length; i += 2)
 			{
 				string value = connection.GetConnectionProperty(proxy[i]);
-				if (!StringHelper.IsNullOrEmpty(value)) properties.AI(proxy[i + 1], value);
+				if (!StringHelper.IsNullOrEmpty(value)) properties.PutValue(proxy[i + 1], value);
 			}
 		}
 	}

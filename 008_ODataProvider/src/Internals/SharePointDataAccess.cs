@@ -286,7 +286,7 @@ namespace ODataProvider
 					for (int i = 0; i < statement.GetColumns().Size(); i++)
 					{
 						object value = Evaluate(values.Get(i), null, parameters);
-						input.AI(statement.GetColumns().Get(i).GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+						input.PutValue(statement.GetColumns().Get(i).GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 					}
 					RunViewOperation("spsAddView", input, parsed, parameters);
 					added++;
@@ -308,7 +308,7 @@ namespace ODataProvider
 					foreach (SqlColumn set in statement.GetColumns())
 					{
 						object value = Evaluate(set.GetValueExpr(), row, parameters);
-						input.AI(set.GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+						input.PutValue(set.GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 					}
 				}
 				RunViewOperation(parsed.GetUpdate() != null ? "spsUpdateView" : "spsDeleteView", input, parsed, parameters);
@@ -358,12 +358,12 @@ namespace ODataProvider
 		private BuilderState OperationInputs(string listName)
 		{
 			BuilderState input = new BuilderState();
-			input.AI("list", listName);
-			input.AI("siteurl", connection.GetConnectionProperty("URL"));
-			input.AI("user", connection.GetConnectionProperty("User") ?? "");
-			input.AI("password", connection.GetConnectionProperty("Password") ?? "");
-			input.AI("edition", (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant());
-			input.AI("authscheme", connection.GetConnectionProperty("AuthScheme") ?? "NTLM");
+			input.PutValue("list", listName);
+			input.PutValue("siteurl", connection.GetConnectionProperty("URL"));
+			input.PutValue("user", connection.GetConnectionProperty("User") ?? "");
+			input.PutValue("password", connection.GetConnectionProperty("Password") ?? "");
+			input.PutValue("edition", (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant());
+			input.PutValue("authscheme", connection.GetConnectionProperty("AuthScheme") ?? "NTLM");
 			ColumnProvider.c(input, connection);
 			return input;
 		}
@@ -560,14 +560,14 @@ namespace ODataProvider
 			foreach (string[] list in ReadLists())
 			{
 				BuilderState row = new BuilderState();
-				row.AI("ID", list[0]);
-				row.AI("Title", list[1]);
-				row.AI("Description", list[2]);
-				row.AI("BaseTemplate", list[3]);
-				row.AI("Url", list[4]);
-				row.AI("ItemCount", list[5]);
-				row.AI("Created", list[6]);
-				row.AI("Item_Modified", list[7]);
+				row.PutValue("ID", list[0]);
+				row.PutValue("Title", list[1]);
+				row.PutValue("Description", list[2]);
+				row.PutValue("BaseTemplate", list[3]);
+				row.PutValue("Url", list[4]);
+				row.PutValue("ItemCount", list[5]);
+				row.PutValue("Created", list[6]);
+				row.PutValue("Item_Modified", list[7]);
 				rows.Add(row);
 			}
 			return rows;
@@ -621,7 +621,7 @@ namespace ODataProvider
 			for (int i = 2; i < view.Length; i++)
 			{
 				SqlExpression given = criteria == null ? null : ColumnInfoProvider.G(criteria, view[i], false);
-				if (given != null) input.AI(view[i], Convert.ToString(Evaluate(given, null, parameters), System.Globalization.CultureInfo.InvariantCulture));
+				if (given != null) input.PutValue(view[i], Convert.ToString(Evaluate(given, null, parameters), System.Globalization.CultureInfo.InvariantCulture));
 			}
 			CommandArguments args = new CommandArguments(input);
 			if (view[0] == "Users") new ListUsers().Execute(args);
@@ -653,10 +653,10 @@ namespace ODataProvider
 			List<BuilderState> rows = new List<BuilderState>();
 			foreach (BuilderState row in args.GetRows())
 			{
-				for (int i = 2; i < view.Length; i++) if (input.GetValue(view[i]) != null) row.AI(view[i], input.GetValue(view[i]));
+				for (int i = 2; i < view.Length; i++) if (input.GetValue(view[i]) != null) row.PutValue(view[i], input.GetValue(view[i]));
 				string url = row.GetValue("Url");
-				if (url != null) row.AI("Name", url.Substring(url.LastIndexOf('/') + 1));
-				if (view[0] == "FileVersions") row.AI("ID", row.GetValue("version"));
+				if (url != null) row.PutValue("Name", url.Substring(url.LastIndexOf('/') + 1));
+				if (view[0] == "FileVersions") row.PutValue("ID", row.GetValue("version"));
 				rows.Add(row);
 			}
 			return rows;
@@ -746,7 +746,7 @@ namespace ODataProvider
 					foreach (ColumnInfo info in infos)
 					{
 						string value = client.FindMatchingValue(i, "ows_" + info.GetExtraInfo("internalcolumnname"));
-						row.AI(info.GetColumnName(), StringHelper.IsNullOrEmpty(value) ? null : value);
+						row.PutValue(info.GetColumnName(), StringHelper.IsNullOrEmpty(value) ? null : value);
 					}
 					rows.Add(row);
 				}

@@ -319,7 +319,7 @@ namespace ODataProvider
 
 		public virtual BuilderState GetWorkItem() { return this.output; }
 
-		public virtual void SetProperty(string name, string value) { this.output.AI(name, value); }
+		public virtual void SetProperty(string name, string value) { this.output.PutValue(name, value); }
 
 		public virtual void PushResult()
 		{
@@ -330,8 +330,8 @@ namespace ODataProvider
 		/// <summary>Pushes the output item with its feed title and description.</summary>
 		public virtual void PushFeed(string title, string description)
 		{
-			this.output.AI("rss:title", title);
-			this.output.AI("rss:description", description);
+			this.output.PutValue("rss:title", title);
+			this.output.PutValue("rss:description", description);
 			this.PushResult();
 		}
 

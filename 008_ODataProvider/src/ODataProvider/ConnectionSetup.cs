@@ -17,21 +17,21 @@ namespace ODataProvider {
       bool hasAccessToken = false;
       string authScheme = "";
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("url"))) {
-        properties.AI("siteurl", conn.GetConnectionProperty("url"));
+        properties.PutValue("siteurl", conn.GetConnectionProperty("url"));
       }
       // stsurl and user are copied only if the request does not already hold them, so values
       // supplied with the request win over connection settings.
       if (StringHelper.IsNullOrEmpty(properties.GetValue("stsurl")) && !StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("stsurl"))) {
-        properties.AI("stsurl", conn.GetConnectionProperty("stsurl"));
+        properties.PutValue("stsurl", conn.GetConnectionProperty("stsurl"));
       }
       if (StringHelper.IsNullOrEmpty(properties.GetValue("user")) && !StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("user"))) {
-        properties.AI("user", conn.GetConnectionProperty("user"));
+        properties.PutValue("user", conn.GetConnectionProperty("user"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("ssodomain"))) {
-        properties.AI("ssodomain", conn.GetConnectionProperty("ssodomain"));
+        properties.PutValue("ssodomain", conn.GetConnectionProperty("ssodomain"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("usesso"))) {
-        properties.AI("usesso", conn.GetConnectionProperty("usesso"));
+        properties.PutValue("usesso", conn.GetConnectionProperty("usesso"));
         useSso = StringHelper.ToBool(conn.GetConnectionProperty("usesso"), false);
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("authscheme"))) {
@@ -41,7 +41,7 @@ namespace ODataProvider {
 	    if (authScheme.Equals("KERBEROSDELEGATION")) {
 		  authScheme = "PROPRIETARY";
 	    }
-        properties.AI("authscheme", authScheme);
+        properties.PutValue("authscheme", authScheme);
         // SSO works only with NTLM or NEGOTIATE. The check runs only when an authscheme is given,
         // so SSO with no scheme passes here.
         if (useSso && (!authScheme.Equals("NTLM") && !authScheme.Equals("NEGOTIATE"))) {
@@ -54,7 +54,7 @@ namespace ODataProvider {
         hasPassword = true;
       } else {
         if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("password"))) {
-          properties.AI("password", conn.GetConnectionProperty("password"));
+          properties.PutValue("password", conn.GetConnectionProperty("password"));
           hasPassword = true;
         }
       }
@@ -62,66 +62,66 @@ namespace ODataProvider {
         // An auth cookie or access token forces the scheme to NONE and overrides any scheme set
         // above. The online-edition branch below can still replace it with BASIC when no scheme
         // property was given.
-        properties.AI("authscheme", "NONE");
-		    properties.AI("cookies", conn.GetConnectionProperty("authcookie"));
+        properties.PutValue("authscheme", "NONE");
+		    properties.PutValue("cookies", conn.GetConnectionProperty("authcookie"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("accesstoken"))) {
-        properties.AI("authscheme", "NONE");
-		    properties.AI("accesstoken", conn.GetConnectionProperty("accesstoken"));
+        properties.PutValue("authscheme", "NONE");
+		    properties.PutValue("accesstoken", conn.GetConnectionProperty("accesstoken"));
         hasAccessToken = true;
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("kerberostoken"))) {
-        properties.AI("kerberostoken", conn.GetConnectionProperty("kerberostoken"));
+        properties.PutValue("kerberostoken", conn.GetConnectionProperty("kerberostoken"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("kerberosspn"))) {
-        properties.AI("kerberosspn", conn.GetConnectionProperty("kerberosspn"));
+        properties.PutValue("kerberosspn", conn.GetConnectionProperty("kerberosspn"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("accesstoken"))) {
-        properties.AI("accesstoken", conn.GetConnectionProperty("accesstoken"));
+        properties.PutValue("accesstoken", conn.GetConnectionProperty("accesstoken"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("oauthclientid"))) {
-        properties.AI("client_id", conn.GetConnectionProperty("oauthclientid"));
+        properties.PutValue("client_id", conn.GetConnectionProperty("oauthclientid"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("oauthclientsecret"))) {
-        properties.AI("client_secret", conn.GetConnectionProperty("oauthclientsecret"));
+        properties.PutValue("client_secret", conn.GetConnectionProperty("oauthclientsecret"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("callbackurl"))) {
-        properties.AI("callbackurl", conn.GetConnectionProperty("callbackurl"));
+        properties.PutValue("callbackurl", conn.GetConnectionProperty("callbackurl"));
       }
       // An empty folder option defaults to RecursiveAll.
       if (StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("folderoption"))) {
-        properties.AI("folderoption", "RecursiveAll");
+        properties.PutValue("folderoption", "RecursiveAll");
       } else {
-        properties.AI("folderoption", conn.GetConnectionProperty("folderoption"));
+        properties.PutValue("folderoption", conn.GetConnectionProperty("folderoption"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("usesystemsspi"))) {
-        properties.AI("usesystemsspi", conn.GetConnectionProperty("usesystemsspi"));
+        properties.PutValue("usesystemsspi", conn.GetConnectionProperty("usesystemsspi"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("usedisplaynames"))) {
-        properties.AI("usedisplaynames", conn.GetConnectionProperty("usedisplaynames"));
+        properties.PutValue("usedisplaynames", conn.GetConnectionProperty("usedisplaynames"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("createmultilookupidcolumns"))) {
-        properties.AI("createmultilookupidcolumns", conn.GetConnectionProperty("createmultilookupidcolumns"));
+        properties.PutValue("createmultilookupidcolumns", conn.GetConnectionProperty("createmultilookupidcolumns"));
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("_subsite"))) {
-        properties.AI("_subsite", conn.GetConnectionProperty("_subsite"));
+        properties.PutValue("_subsite", conn.GetConnectionProperty("_subsite"));
       }
       ColumnProvider.c(properties, conn);
       string userConnection = conn.GetConnectionProperty("_userconnection");
       if (!StringHelper.IsNullOrEmpty(userConnection)) {
-        properties.AI("ConnectionId", userConnection);
+        properties.PutValue("ConnectionId", userConnection);
       }
       if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("sharepointedition"))) {
         // Lower-casing and removing spaces lets "SharePoint Online", "sharepointonline" and
         // "online" all match below.
         string edition = conn.GetConnectionProperty("sharepointedition").ToLower();
         edition = edition.Replace(" ", "");
-        properties.AI("edition", edition);
+        properties.PutValue("edition", edition);
         if (edition.Equals("sharepointonline") || edition.Equals("online")) {
           // This tests the raw property value, not the upper-cased authScheme computed above. An
           // unset scheme falls back to BASIC here.
           if (StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("authscheme")) || conn.GetConnectionProperty("authscheme").Equals("NTLM")) {
-            properties.AI("authscheme", "BASIC");
+            properties.PutValue("authscheme", "BASIC");
           }
           // An explicit access token or auth cookie skips both the credential check and the cookie
           // sign-in.
@@ -137,7 +137,7 @@ namespace ODataProvider {
               SessionCookieSetter cookieSetter = new SessionCookieSetter();
               cookieSetter.ApplySession(args, properties);
               try {
-                properties.AI("cookies", cookieSetter.CookieValue);
+                properties.PutValue("cookies", cookieSetter.CookieValue);
                 // The cookie and its expiry are also written back to the connection under
                 // "_persist_" names, so later calls through GetCookieExpiryState can find and
                 // reuse them.
@@ -150,7 +150,7 @@ namespace ODataProvider {
                 });
               }
               try {
-                properties.AI("expires", cookieSetter.Expires);
+                properties.PutValue("expires", cookieSetter.Expires);
                 conn.SetConnectionProperty("_persist_expires", cookieSetter.Expires);
               } catch (Exception) {
                 throw ErrorMessages.CreateError("SharePoint Exception", "Connection set property error, Property: {0} , Value: {1}", new object[]
@@ -160,7 +160,7 @@ namespace ODataProvider {
                 });
               }
             } else {
-              properties.AI("cookies", conn.GetConnectionProperty("_persist_authcookie"));
+              properties.PutValue("cookies", conn.GetConnectionProperty("_persist_authcookie"));
             }
           }
         }
@@ -244,17 +244,17 @@ namespace ODataProvider {
       this.returnId = StringHelper.ToBool(args.GetVariable("ReturnID"),false);
       int metadataCount = args.GetVariableIndex("MetadataName");
       if (this.returnId) {
-        request.AI("ReturnID", "True");
+        request.PutValue("ReturnID", "True");
       }
       string newLibrary = args.GetVariable("NewLibrary");
       string documentName = args.GetVariable("DocumentName");
-      request.AI("Library", library);
-      request.AI("list", library);
-      request.AI("DocumentName", documentName);
-      request.AI("NewDocumentName", args.GetVariable("NewDocumentName"));
-      request.AI("NewLibrary", newLibrary);
-      request.AI("NewList", newLibrary);
-      request.AI("operationname", "spsCopyDocument");
+      request.PutValue("Library", library);
+      request.PutValue("list", library);
+      request.PutValue("DocumentName", documentName);
+      request.PutValue("NewDocumentName", args.GetVariable("NewDocumentName"));
+      request.PutValue("NewLibrary", newLibrary);
+      request.PutValue("NewList", newLibrary);
+      request.PutValue("operationname", "spsCopyDocument");
       ((BusItemCaller)args).CallWithCallback((ConnectionCommandBase)new OperationExecutor(), request, (ScriptSource)this);
       // Must be set after the copy call and before GetMetadataValues, so that HandleResult stores
       // query rows instead of pushing them as results.
@@ -295,8 +295,8 @@ namespace ODataProvider {
       try {
         BuilderState request = SessionFactory.CreateSession();
         string tableName = BatchOperation.GetLeafName(library);
-        request.AI("operationname", "spsListItems");
-        request.AI("table", tableName);
+        request.PutValue("operationname", "spsListItems");
+        request.PutValue("table", tableName);
         SqlBuilder sqlBuilder = SqlBuilder.CreateBuilder("Sqlite");
         sqlBuilder.SetStatement(new SqlSelectStatement(null));
         SqlTable sqlTable = new SqlTable(tableName);
@@ -339,7 +339,7 @@ namespace ODataProvider {
       this.QueryParameters = (EvdeFen.Sql.QueryParameterCollection)args.GetContextProperty("parameters");
       this.StateStore = new CamlQueryBuilder();
 	    ConnectionSetup.ApplyConnectionProperties(args, this.RequestData, this.Connection);
-	    this.RequestData.AI("preauthenticate", "true");
+	    this.RequestData.PutValue("preauthenticate", "true");
     }
 
     /// <summary>
@@ -355,21 +355,21 @@ namespace ODataProvider {
         // continueonerror is taken from the handler's request, so the handler must be the
         // operation type matching operationName, or the cast throws.
         if (!StringHelper.IsNullOrEmpty(((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"))) {
-          this.RequestData.AI("continueonerror", ((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"));
+          this.RequestData.PutValue("continueonerror", ((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"));
         }
         sqlQueryStatement = this.Query.GetUpdate().GetSelect();
       } else {
         if (operationName.Equals("spsDelete")) {
           operation = "delete";
           if (!StringHelper.IsNullOrEmpty(((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
-            this.RequestData.AI("continueonerror", ((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"));
+            this.RequestData.PutValue("continueonerror", ((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"));
           }
           sqlQueryStatement = this.Query.GetDelete().GetSelect();
         } else {
           if (operationName.Equals("spsInsert")) {
             operation = "insert";
             if (!StringHelper.IsNullOrEmpty(((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
-              this.RequestData.AI("continueonerror", ((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"));
+              this.RequestData.PutValue("continueonerror", ((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"));
             }
             sqlQueryStatement = this.Query.GetInsert().GetSelect();
           }
@@ -405,8 +405,8 @@ namespace ODataProvider {
         } catch (Exception ex) {
           throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
         }
-        this.RequestData.AI("List", listName);
-        this.RequestData.AI("ItemCount",string.Concat(columnsAndTypes.Length));
+        this.RequestData.PutValue("List", listName);
+        this.RequestData.PutValue("ItemCount",string.Concat(columnsAndTypes.Length));
         EventQueue fieldNames = new EventQueue();
         for (int i = 0; i < columnsAndTypes.Length; i++) {
           BuilderState row = columnsAndTypes[i];
@@ -436,11 +436,11 @@ namespace ODataProvider {
           if (operation.Equals("update")) {
             // The update and delete calls require an itemid property. The value itself is a
             // placeholder, because item IDs come from the batched rows.
-            this.RequestData.AI("itemid", "placeholder");
+            this.RequestData.PutValue("itemid", "placeholder");
             ((BusItemCaller)this.Context).CallWithCallback((ConnectionCommandBase)new UpdateListItem(), this.RequestData, handler);
           } else {
             if (operation.Equals("delete")) {
-              this.RequestData.AI("itemid", "placeholder");
+              this.RequestData.PutValue("itemid", "placeholder");
               ((BusItemCaller)this.Context).CallWithCallback((ConnectionCommandBase)new DeleteItemCall(), this.RequestData, handler);
             }
           }
@@ -610,17 +610,17 @@ namespace ODataProvider {
       try {
         BuilderState request = SessionFactory.CreateSession();
         string tableName = BatchOperation.GetLeafName(library);
-        request.AI("operationname", "spsUpdate");
-        request.AI("ID", itemId);
-        request.AI("library", library);
-        request.AI("table", tableName);
+        request.PutValue("operationname", "spsUpdate");
+        request.PutValue("ID", itemId);
+        request.PutValue("library", library);
+        request.PutValue("table", tableName);
         SqlBuilder sqlBuilder = SqlBuilder.CreateBuilder("Sqlite");
         sqlBuilder.SetStatement(new SqlUpdateStatement(null));
         SqlTable sqlTable = new SqlTable(tableName);
         SqlCollection<SqlColumn> sqlCollection = new SqlCollection<SqlColumn>();
         for (KeyEnumerator keys = values.b(); keys.Dn(); ) {
           string name = (string)keys.DS();
-          request.AI(name, values.e(name));
+          request.PutValue(name, values.e(name));
           sqlCollection.Add(new SqlGeneralColumn(name, new SqlValueExpression(new SqlValue(SqlValueType.STRING, values.e(name)))));
         }
         sqlBuilder.SetTable(sqlTable);
@@ -720,7 +720,7 @@ namespace ODataProvider {
 	    SharePointConnection2 connection = (SharePointConnection2)args.GetContextProperty("connection");
 	    ConnectionSetup.ApplyConnectionProperties(args, request, connection);
 	    string tableName = args.GetVariable("table");
-	    request.AI("list", tableName);
+	    request.PutValue("list", tableName);
 	    this.columns = new EventQueue();
 	    ((BusItemCaller)args).CallWithCallback((ConnectionCommandBase)new ListColumnsAction(), request, (ScriptSource)this);
       string description = this.context.GetVariable("TableDescription");

@@ -17,7 +17,7 @@ namespace ODataProvider {
         /// the builder.
         /// </summary>
         public void RunDelete(CommandArguments args) {
-            this.RequestData.AI("useidurl", this.UseIdUrl.ToString());
+            this.RequestData.PutValue("useidurl", this.UseIdUrl.ToString());
             SqlParser parser = (SqlParser)args.GetContextProperty("query");
             TableInfo table = ColumnProvider.Y(args, parser.GetStatement().GetTableName(), true);
             // A DELETE with a nested SELECT takes the batch path; a plain DELETE sends a single
@@ -28,7 +28,7 @@ namespace ODataProvider {
                 keyUrl = this.BuildKeyPredicate((StringDictionary<string, ColumnMetadata>)(null), table, this.GetODataVersionNumber(), false, this.RequestData, "");
                 // An explicit EntityId wins over the key predicate built from the table's key
                 // columns.
-                this.RequestData.AI("id", StringHelper.IsNullOrEmpty(this.EntityId) ? keyUrl : this.EntityId);
+                this.RequestData.PutValue("id", StringHelper.IsNullOrEmpty(this.EntityId) ? keyUrl : this.EntityId);
                 this.AddODataVersionHeader(this.RequestData);
                 this.AddFormatHeader(this.RequestData, table);
                 try {
@@ -160,11 +160,11 @@ namespace ODataProvider {
 
                 body.vQ("--changeset_" + changesetId + "--\r\n\r\n");
                 body.vQ("--batch_" + batchId + "--\r\n");
-                this.RequestData.AI("batchid", batchId);
-                this.RequestData.AI("postdata", body.ToString());
-                this.RequestData.AI("continueonerror", this.Connection.GetConnectionProperty("ContinueOnError"));
+                this.RequestData.PutValue("batchid", batchId);
+                this.RequestData.PutValue("postdata", body.ToString());
+                this.RequestData.PutValue("continueonerror", this.Connection.GetConnectionProperty("ContinueOnError"));
                 this.AddODataVersionHeader(this.RequestData);
-                this.RequestData.AI("parentType", "Singleton");
+                this.RequestData.PutValue("parentType", "Singleton");
                 BuilderState[] results = args.CallForItems(new ResetOperation(), this.RequestData);
                 EvdeFen.Sql.ColumnInfo[] resultColumns = null;
                 string[] resultFields = null;
@@ -205,15 +205,15 @@ namespace ODataProvider {
                     BuilderState row = results[resultIndex];
                     BuilderState resultRow = this.Context.CreateItem();
                     string errorMessage = row.GetValue("error_message");
-                    resultRow.AI("ErrorMessage", errorMessage);
+                    resultRow.PutValue("ErrorMessage", errorMessage);
                     // A row counts as successful only when its response carries no error message.
-                    resultRow.AI("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
+                    resultRow.PutValue("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
 
                     index = 0;
                     while (index < resultFields.Length) {
                         flag = StringHelper.IsNullOrEmpty(resultFields[index]);
                         if (!flag) {
-                            resultRow.AI(resultFields[index], (string)values.r(resultFields[index]));
+                            resultRow.PutValue(resultFields[index], (string)values.r(resultFields[index]));
                         }
 
                         index++;

@@ -7,7 +7,7 @@ namespace ODataProvider {
             SsoAuthenticator.ConfigureSsoCookie(this.Connection, args, this.RequestData);
             // Points the request at the service's "_api" endpoint with the SSO cookie set before
             // the shared delete logic runs.
-            this.RequestData.AI("url", this.ServiceUrl + "_api");
+            this.RequestData.PutValue("url", this.ServiceUrl + "_api");
             this.RunDelete(args);
         }
     }

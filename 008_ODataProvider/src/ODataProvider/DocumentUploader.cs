@@ -47,7 +47,7 @@ namespace ODataProvider
             bool s = !returnId;
             if (!s)
             {
-                d.AI("ReturnID", "True");
+                d.PutValue("ReturnID", "True");
             }
             i = a.GetVariable("File");
             j = a.GetVariable("FileContent");
@@ -56,12 +56,12 @@ namespace ODataProvider
             {
                 throw new CompileException("500", "One of File or FileContent must be specified.");
             }
-            d.AI("File", i);
-            d.AI("FileContent", j);
-            d.AI("Library", b);
-            d.AI("list", b);
-            d.AI("Name", a.GetVariable("Name"));
-            d.AI("operationname", "spsUploadDocument");
+            d.PutValue("File", i);
+            d.PutValue("FileContent", j);
+            d.PutValue("Library", b);
+            d.PutValue("list", b);
+            d.PutValue("Name", a.GetVariable("Name"));
+            d.PutValue("operationname", "spsUploadDocument");
             ((BusItemCaller)(object)a).CallWithCallback(new OperationExecutor(), d, this);
             s = !StringHelper.IsNullOrEmpty(itemId) && e != 0;
             if (s)

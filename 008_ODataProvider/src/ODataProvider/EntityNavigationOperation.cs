@@ -28,9 +28,9 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
       Connection.GetBoolProperty("convertdatetimetogmt", false) : 
       Connection.GetBoolProperty("ConvertToGMT", false);
     double version = GetODataVersionNumber();
-    RequestData.AI("odataversion", (version + "").Replace(',', '.'));
-    RequestData.AI("sourceid", tableUrl + "(" + ODataFormatter.FormatLiteralOptions(keyType, args.GetVariable("fromid"), version, "", convertToGmt, this.GetDateFormat(), GetDateTimeFormat(), this.GetDateTimeOffsetFormat(), "", true) + ")/");
-    RequestData.AI("destinationentityset", args.GetVariable("navigationproperty"));
+    RequestData.PutValue("odataversion", (version + "").Replace(',', '.'));
+    RequestData.PutValue("sourceid", tableUrl + "(" + ODataFormatter.FormatLiteralOptions(keyType, args.GetVariable("fromid"), version, "", convertToGmt, this.GetDateFormat(), GetDateTimeFormat(), this.GetDateTimeOffsetFormat(), "", true) + ")/");
+    RequestData.PutValue("destinationentityset", args.GetVariable("navigationproperty"));
     args.CallWithCallback(new EntityLinkOperation(), RequestData, this);
   }
 

@@ -17,7 +17,7 @@ namespace ODataProvider {
       // The SSO cookie must be configured before the URL is rewritten, because ConfigureSsoCookie
       // reads "url" as the site URL and throws when it is empty.
       SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
-      RequestData.AI("url", ServiceUrl + "_api");
+      RequestData.PutValue("url", ServiceUrl + "_api");
 
       try {
         string tablenameStr = args.GetVariable("tablename");

@@ -19,7 +19,7 @@ namespace ODataProvider
                 return ;
             }
 
-            this.RequestData.AI("getfunctions","true");
+            this.RequestData.PutValue("getfunctions","true");
             SessionOperation operation = new SessionOperation();
             args.CallWithInput(operation,this.RequestData);
             QueryNode node = operation.GetSession();

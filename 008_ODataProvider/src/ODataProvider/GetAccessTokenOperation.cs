@@ -21,7 +21,7 @@ namespace ODataProvider
             OAuthSettingsCopier.CopySettings(args, settings);
             if (StringHelper.IsNullOrEmpty(settings.GetValue("granttype")))
             {
-                settings.AI("granttype", "CODE");
+                settings.PutValue("granttype", "CODE");
             }
             OAuthFlow.LoadOAuthSettings(settings);
             if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAccessTokenUrl")))

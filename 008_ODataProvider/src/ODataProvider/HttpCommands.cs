@@ -311,7 +311,7 @@ internal sealed class HttpSchema {
 		if(settings.GetIndex("connectionpoolkey")<=0)
 		{
 		settings=args.CreateItem();
-		settings.AI("connectionpoolkey","HttpOps");
+		settings.PutValue("connectionpoolkey","HttpOps");
 		settings.CopyFrom(args.GetVariables());
 		}
 		HttpRequest connection=new HttpRequest(settings);

@@ -12,7 +12,7 @@ namespace ODataProvider {
             this.RunInsert(args);
         }
         public void RunInsert(CommandArguments args) {
-            this.RequestData.AI("useidurl", this.UseIdUrl.ToString());
+            this.RequestData.PutValue("useidurl", this.UseIdUrl.ToString());
             SqlParser parser = (SqlParser)args.GetContextProperty("query");
             bool flag = parser.GetInsert() != null && parser.GetInsert().GetSelect() != null;
             if (!flag) {
@@ -95,11 +95,11 @@ namespace ODataProvider {
 
             body.vQ("--changeset_" + changesetId + "--\r\n\r\n");
             body.vQ("--batch_" + batchId + "--\r\n");
-            this.RequestData.AI("batchid", batchId);
-            this.RequestData.AI("postdata", body.ToString());
-            this.RequestData.AI("continueonerror", this.Connection.GetConnectionProperty("ContinueOnError"));
+            this.RequestData.PutValue("batchid", batchId);
+            this.RequestData.PutValue("postdata", body.ToString());
+            this.RequestData.PutValue("continueonerror", this.Connection.GetConnectionProperty("ContinueOnError"));
             this.AddODataVersionHeader(this.RequestData);
-            this.RequestData.AI("parentType", "Singleton");
+            this.RequestData.PutValue("parentType", "Singleton");
             BuilderState[] results = args.CallForItems(new ResetOperation(), this.RequestData);
             EvdeFen.Sql.ColumnInfo[] resultColumns = null;
             string[] resultFields = null;
@@ -137,14 +137,14 @@ namespace ODataProvider {
                 BuilderState result = results[resultIndex];
                 BuilderState resultRow = this.Context.CreateItem();
                 string errorMessage = result.GetValue("error_message");
-                resultRow.AI("ErrorMessage", errorMessage);
-                resultRow.AI("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
+                resultRow.PutValue("ErrorMessage", errorMessage);
+                resultRow.PutValue("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
 
                 int index = 0;
                 while (index < resultFields.Length) {
                     flag = StringHelper.IsNullOrEmpty(resultFields[index]);
                     if (!flag) {
-                        resultRow.AI(resultColumns[index].GetColumnName(), result.GetValue(resultFields[index]));
+                        resultRow.PutValue(resultColumns[index].GetColumnName(), result.GetValue(resultFields[index]));
                     }
 
                     index++;

@@ -9,7 +9,7 @@ namespace ODataProvider {
             this.UseETags = false;
             this.AppendSlash = false;
             SsoAuthenticator.ConfigureSsoCookie(this.Connection, args, this.RequestData);
-            this.RequestData.AI("url", this.ServiceUrl + "_api");
+            this.RequestData.PutValue("url", this.ServiceUrl + "_api");
             this.RunInsert(args);
         }
     }

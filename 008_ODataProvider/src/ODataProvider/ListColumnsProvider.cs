@@ -9,7 +9,7 @@ namespace ODataProvider
             Initialize(c);
             string d = "";
             string e = c.GetVariable("List");
-            RequestData.AI("List", c.GetVariable("List"));
+            RequestData.PutValue("List", c.GetVariable("List"));
             string i = "";
             TableInfoList j;
             string l;
@@ -22,8 +22,8 @@ namespace ODataProvider
                 v = !j.e(e);
                 if (!v)
                 {
-                    RequestData.AI("list", j.GetExtraInfo6(e, "internaltablename"));
-                    RequestData.AI("query:table", j.GetExtraInfo6(e, "internaltablename"));
+                    RequestData.PutValue("list", j.GetExtraInfo6(e, "internaltablename"));
+                    RequestData.PutValue("query:table", j.GetExtraInfo6(e, "internaltablename"));
                     i = j.GetExtraInfo6(e, "basetemplate");
                     isVersionView = StringHelper.ToBool(j.GetExtraInfo6(e, "isversionview"), false);
                     v = !isVersionView;
@@ -40,14 +40,14 @@ namespace ODataProvider
             v = !StringHelper.IsNullOrEmpty(RequestData.GetValue("list"));
             if (!v)
             {
-                RequestData.AI("list", e);
-                RequestData.AI("query:table", e);
+                RequestData.PutValue("list", e);
+                RequestData.PutValue("query:table", e);
             }
             PendingErrors.Clear();
             v = !isVersionView || StringHelper.IsNullOrEmpty(d);
             if (!v)
             {
-                RequestData.AI("list", d);
+                RequestData.PutValue("list", d);
                 ((BusItemCaller)(object)c).CallWithCallback(new ListFieldsActivity(), RequestData, this);
                 l = RequestData.GetValue("edition");
                 p = l.Equals("sharepointonline") || l.Equals("online");
@@ -55,24 +55,24 @@ namespace ODataProvider
                 if (!v)
                 {
                     r = SessionFactory.CreateSession();
-                    r.AI("hidden", "false");
-                    r.AI("iskey", "false");
-                    r.AI("isreadonly", "true");
-                    r.AI("name", "VersionID");
-                    r.AI("displayname", "Version ID");
-                    r.AI("description", "The version id of current item.");
-                    r.AI("type", "integer");
-                    r.AI("IsNullable", "true");
+                    r.PutValue("hidden", "false");
+                    r.PutValue("iskey", "false");
+                    r.PutValue("isreadonly", "true");
+                    r.PutValue("name", "VersionID");
+                    r.PutValue("displayname", "Version ID");
+                    r.PutValue("description", "The version id of current item.");
+                    r.PutValue("type", "integer");
+                    r.PutValue("IsNullable", "true");
                     PendingErrors.Add(r);
                     t = SessionFactory.CreateSession();
-                    t.AI("hidden", "false");
-                    t.AI("iskey", "false");
-                    t.AI("isreadonly", "true");
-                    t.AI("name", "VersionLabel");
-                    t.AI("displayname", "Version Label");
-                    t.AI("description", "The version label of current item.");
-                    t.AI("type", "text");
-                    t.AI("IsNullable", "true");
+                    t.PutValue("hidden", "false");
+                    t.PutValue("iskey", "false");
+                    t.PutValue("isreadonly", "true");
+                    t.PutValue("name", "VersionLabel");
+                    t.PutValue("displayname", "Version Label");
+                    t.PutValue("description", "The version label of current item.");
+                    t.PutValue("type", "text");
+                    t.PutValue("IsNullable", "true");
                     PendingErrors.Add(t);
                 }
             }
@@ -165,86 +165,86 @@ namespace ODataProvider
                     av = al.Equals("user") || al.Equals("lookup") ? p : true;
                     if (av)
                     {
-                        am.AI("hidden", StringHelper.FormatBool(af));
-                        am.AI("other:frombasetype", StringHelper.FormatBool(ag));
-                        am.AI("other:datasourcedatatype", ad.GetValue("type"));
-                        am.AI("other:displayname", aj);
+                        am.PutValue("hidden", StringHelper.FormatBool(af));
+                        am.PutValue("other:frombasetype", StringHelper.FormatBool(ag));
+                        am.PutValue("other:datasourcedatatype", ad.GetValue("type"));
+                        am.PutValue("other:displayname", aj);
                         av = d.Equals("DocumentLibrary") && aj.ToLower().Equals("fileref");
                         if (!av)
                         {
-                            am.AI("iskey", StringHelper.FormatBool(ae));
+                            am.PutValue("iskey", StringHelper.FormatBool(ae));
                         }
                         else
                         {
-                            am.AI("iskey", "true");
+                            am.PutValue("iskey", "true");
                         }
-                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.GetValue("readonly"), false)));
-                        am.AI("internalcolumnname", ak);
-                        am.AI("columnname", aj);
-                        am.AI("description", aj + " of type " + ad.GetValue("type"));
+                        am.PutValue("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.GetValue("readonly"), false)));
+                        am.PutValue("internalcolumnname", ak);
+                        am.PutValue("columnname", aj);
+                        am.PutValue("description", aj + " of type " + ad.GetValue("type"));
                         av = !al.StartsWith("calculated") || ab.Equals("calculated");
                         if (!av)
                         {
-                            am.AI("DataTypeName", ab);
+                            am.PutValue("DataTypeName", ab);
                         }
                         else
                         {
                             av = !al.Equals("number") && !al.Equals("calculated(number)");
                             if (!av)
                             {
-                                am.AI("DataTypeName", "double");
+                                am.PutValue("DataTypeName", "double");
                             }
                             else
                             {
                                 av = !al.Equals("currency") && !al.Equals("calculated(currency)");
                                 if (!av)
                                 {
-                                    am.AI("DataTypeName", "decimal");
+                                    am.PutValue("DataTypeName", "decimal");
                                 }
                                 else
                                 {
                                     av = !al.Equals("integer") && !al.Equals("counter") || c.ToLower().Equals("calendar");
                                     if (!av)
                                     {
-                                        am.AI("DataTypeName", "int");
+                                        am.PutValue("DataTypeName", "int");
                                     }
                                     else
                                     {
                                         av = !al.Equals("boolean");
                                         if (!av)
                                         {
-                                            am.AI("DataTypeName", "boolean");
+                                            am.PutValue("DataTypeName", "boolean");
                                         }
                                         else
                                         {
                                             av = !al.Equals("datetime") && !al.Equals("calculated(datetime)");
                                             if (!av)
                                             {
-                                                am.AI("DataTypeName", "datetime");
+                                                am.PutValue("DataTypeName", "datetime");
                                             }
                                             else
                                             {
                                                 av = !al.Equals("note");
                                                 if (!av)
                                                 {
-                                                    am.AI("DataTypeName", "string");
-                                                    am.AI("columnsize", int.MaxValue.ToString());
+                                                    am.PutValue("DataTypeName", "string");
+                                                    am.PutValue("columnsize", int.MaxValue.ToString());
                                                 }
                                                 else
                                                 {
                                                     av = !al.Equals("text");
                                                     if (!av)
                                                     {
-                                                        am.AI("DataTypeName", "string");
-                                                        am.AI("columnsize", "255");
+                                                        am.PutValue("DataTypeName", "string");
+                                                        am.PutValue("columnsize", "255");
                                                     }
                                                     else
                                                     {
-                                                        am.AI("DataTypeName", "string");
+                                                        am.PutValue("DataTypeName", "string");
                                                         av = ah > 0;
                                                         if (av)
                                                         {
-                                                            am.AI("columnsize", StringHelper.Gj(ah));
+                                                            am.PutValue("columnsize", StringHelper.Gj(ah));
                                                         }
                                                     }
                                                 }
@@ -257,9 +257,9 @@ namespace ODataProvider
                         av = !c.ToLower().Equals("pages") || !StringHelper.bf(aj).ToLower().Equals("page_content") && !StringHelper.bf(aj).ToLower().Equals("publishingpagecontent");
                         if (!av)
                         {
-                            am.AI("columnsize", "10000");
+                            am.PutValue("columnsize", "10000");
                         }
-                        am.AI("IsNullable", StringHelper.FormatBool(!ae));
+                        am.PutValue("IsNullable", StringHelper.FormatBool(!ae));
                         e.Add(am);
                         av = i.e(aj) == null;
                         if (!av)
@@ -279,18 +279,18 @@ namespace ODataProvider
                     {
                         am = Context.CreateItem();
                         aj += "_ID";
-                        am.AI("hidden", StringHelper.FormatBool(af));
-                        am.AI("other:frombasetype", StringHelper.FormatBool(ag));
-                        am.AI("other:datasourcedatatype", ad.GetValue("type") + "_id");
-                        am.AI("other:displayname", aj);
-                        am.AI("Filterable", ad.GetValue("filterable"));
-                        am.AI("iskey", StringHelper.FormatBool(ae));
-                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.GetValue("readonly"), false)));
-                        am.AI("internalcolumnname", ak);
-                        am.AI("columnname", aj);
-                        am.AI("description", "The id value of " + ak + ".");
-                        am.AI("DataTypeName", "int");
-                        am.AI("IsNullable", StringHelper.FormatBool(!ae));
+                        am.PutValue("hidden", StringHelper.FormatBool(af));
+                        am.PutValue("other:frombasetype", StringHelper.FormatBool(ag));
+                        am.PutValue("other:datasourcedatatype", ad.GetValue("type") + "_id");
+                        am.PutValue("other:displayname", aj);
+                        am.PutValue("Filterable", ad.GetValue("filterable"));
+                        am.PutValue("iskey", StringHelper.FormatBool(ae));
+                        am.PutValue("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.GetValue("readonly"), false)));
+                        am.PutValue("internalcolumnname", ak);
+                        am.PutValue("columnname", aj);
+                        am.PutValue("description", "The id value of " + ak + ".");
+                        am.PutValue("DataTypeName", "int");
+                        am.PutValue("IsNullable", StringHelper.FormatBool(!ae));
                         e.Add(am);
                         av = i.e(aj) == null;
                         if (!av)
@@ -332,8 +332,8 @@ namespace ODataProvider
                                 at = at + (@as + 1);
                             }
                         }
-                        am.AI("other:displayname", at);
-                        am.AI("columnname", at);
+                        am.PutValue("other:displayname", at);
+                        am.PutValue("columnname", at);
                     }
                 }
             }

@@ -331,7 +331,7 @@ namespace ODataProvider {
 					if (StringHelper.e(propertyName, "RTK") || StringHelper.e(propertyName, "OAuthClientId") || StringHelper.e(propertyName, "OAuthClientSecret")) { continue; }
 					if (propertyNames.Contains(propertyName))
 					{
-						propertyTable.h(i).AI("Value", connection.GetConnectionProperty(propertyName));
+						propertyTable.h(i).PutValue("Value", connection.GetConnectionProperty(propertyName));
 					}
 				}
 				// Properties whose names start with _persist_ are added as extra session rows. Any
@@ -416,7 +416,7 @@ namespace ODataProvider {
 				foreach (EvdeFen.Sql.CatalogInfo catalogInfo in array)
 				{
 					BuilderState row = SessionFactory.CreateSession();
-					row.AI("CatalogName", catalogInfo.GetCatalogName());
+					row.PutValue("CatalogName", catalogInfo.GetCatalogName());
 					if (customizedCatalogColumns != null)
 					{
 						ItemEnumerator<ColumnOverride> enumerator = customizedCatalogColumns.b();
@@ -425,7 +425,7 @@ namespace ODataProvider {
 							while (enumerator.MoveNext())
 							{
 								ColumnOverride current = enumerator.Current;
-								row.AI(current.OutputName, catalogInfo.GetExtraInfo(current.SourceName));
+								row.PutValue(current.OutputName, catalogInfo.GetExtraInfo(current.SourceName));
 							}
 						}
 						finally
@@ -460,8 +460,8 @@ namespace ODataProvider {
 				foreach (EvdeFen.Sql.SchemaInfo schemaInfo in array)
 				{
 					BuilderState row = SessionFactory.CreateSession();
-					row.AI("CatalogName", schemaInfo.GetCatalogName());
-					row.AI("SchemaName", schemaInfo.GetSchemaName());
+					row.PutValue("CatalogName", schemaInfo.GetCatalogName());
+					row.PutValue("SchemaName", schemaInfo.GetSchemaName());
 					rows.Add(row);
 				}
 			}
@@ -510,11 +510,11 @@ namespace ODataProvider {
 			{
 				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.TableInfo tableInfo = tables.GetTableInfo(i);
-				row.AI("CatalogName", tableInfo.GetCatalogName());
-				row.AI("SchemaName", tableInfo.GetSchemaName());
-				row.AI("TableName", tableInfo.GetTableName());
-				row.AI("TableType", tableInfo.GetTableType());
-				row.AI("Description", tableInfo.GetRemark());
+				row.PutValue("CatalogName", tableInfo.GetCatalogName());
+				row.PutValue("SchemaName", tableInfo.GetSchemaName());
+				row.PutValue("TableName", tableInfo.GetTableName());
+				row.PutValue("TableType", tableInfo.GetTableType());
+				row.PutValue("Description", tableInfo.GetRemark());
 				if (customizedTableColumns != null)
 				{
 					ItemEnumerator<ColumnOverride> enumerator = customizedTableColumns.b();
@@ -523,7 +523,7 @@ namespace ODataProvider {
 						while (enumerator.MoveNext())
 						{
 							ColumnOverride current = enumerator.Current;
-							row.AI(current.OutputName, tableInfo.GetExtraInfo(current.SourceName));
+							row.PutValue(current.OutputName, tableInfo.GetExtraInfo(current.SourceName));
 						}
 					}
 					finally
@@ -583,9 +583,9 @@ namespace ODataProvider {
 						{
 							BuilderState result = enumerator.Current;
 							BuilderState row = SessionFactory.CreateSession();
-							row.AI("Id", result.GetValue((StringHelper.IsNullOrEmpty(lastRowID)) ? "Id" : lastRowID));
-							row.AI("Batch", batch);
-							row.AI("Operation", operation);
+							row.PutValue("Id", result.GetValue((StringHelper.IsNullOrEmpty(lastRowID)) ? "Id" : lastRowID));
+							row.PutValue("Batch", batch);
+							row.PutValue("Operation", operation);
 							// A row that is not marked successful gets a message only when it has
 							// error text. The text is prefixed with the status code and a colon
 							// when a code exists, for example "404:Not found". The literal FAILED
@@ -597,7 +597,7 @@ namespace ODataProvider {
 								if (!StringHelper.IsNullOrEmpty(errorMessage))
 								{
 									string message = (!StringHelper.IsNullOrEmpty(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
-									row.AI("Message", message);
+									row.PutValue("Message", message);
 								}
 							}
 							rows.Add(row);
@@ -641,10 +641,10 @@ namespace ODataProvider {
 							BuilderState row = SessionFactory.CreateSession();
 							if (num > -1)
 							{
-								row.AI("Id", (string)iResultSet.GetValue(num, 16));
+								row.PutValue("Id", (string)iResultSet.GetValue(num, 16));
 							}
-							row.AI("Batch", batch);
-							row.AI("Operation", operation);
+							row.PutValue("Batch", batch);
+							row.PutValue("Operation", operation);
 							if (!(bool)iResultSet.GetValue(index, 3))
 							{
 								string errorMessage = (string)iResultSet.GetValue(index3, 16);
@@ -652,7 +652,7 @@ namespace ODataProvider {
 								if (!StringHelper.IsNullOrEmpty(errorMessage))
 								{
 									string message = (!StringHelper.IsNullOrEmpty(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
-									row.AI("Message", message);
+									row.PutValue("Message", message);
 								}
 							}
 							rows.Add(row);
@@ -692,16 +692,16 @@ namespace ODataProvider {
 			{
 				EvdeFen.Sql.IndexInfo indexInfo = indexes.V(i);
 				BuilderState row = SessionFactory.CreateSession();
-				row.AI("CatalogName", indexInfo.GetCatalogName());
-				row.AI("SchemaName", indexInfo.GetSchemaName());
-				row.AI("TableName", indexInfo.GetTableName());
-				row.AI("IndexName", indexInfo.GetIndexName());
-				row.AI("ColumnName", indexInfo.GetColumnName());
-				row.AI("IsUnique", indexInfo.GetIsUnique() + "");
-				row.AI("IsPrimary", indexInfo.GetIsprimary() + "");
-				row.AI("Type", indexInfo.GetType() + "");
-				row.AI("SortOrder", indexInfo.GetSortOrder());
-				row.AI("Ordinal_Position", indexInfo.GetOrdinal() + "");
+				row.PutValue("CatalogName", indexInfo.GetCatalogName());
+				row.PutValue("SchemaName", indexInfo.GetSchemaName());
+				row.PutValue("TableName", indexInfo.GetTableName());
+				row.PutValue("IndexName", indexInfo.GetIndexName());
+				row.PutValue("ColumnName", indexInfo.GetColumnName());
+				row.PutValue("IsUnique", indexInfo.GetIsUnique() + "");
+				row.PutValue("IsPrimary", indexInfo.GetIsprimary() + "");
+				row.PutValue("Type", indexInfo.GetType() + "");
+				row.PutValue("SortOrder", indexInfo.GetSortOrder());
+				row.PutValue("Ordinal_Position", indexInfo.GetOrdinal() + "");
 				rows.Add(row);
 			}
 			return rows;
@@ -723,12 +723,12 @@ namespace ODataProvider {
 			{
 				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.TableInfo tableInfo = views.GetTableInfo(i);
-				row.AI("CatalogName", tableInfo.GetCatalogName());
-				row.AI("SchemaName", tableInfo.GetSchemaName());
-				row.AI("TableName", tableInfo.GetTableName());
-				row.AI("TableType", tableInfo.GetTableType());
-				row.AI("Description", tableInfo.GetRemark());
-				row.AI("IsUpdateable", GetIsUpdateable(tableInfo, "VIEW"));
+				row.PutValue("CatalogName", tableInfo.GetCatalogName());
+				row.PutValue("SchemaName", tableInfo.GetSchemaName());
+				row.PutValue("TableName", tableInfo.GetTableName());
+				row.PutValue("TableType", tableInfo.GetTableType());
+				row.PutValue("Description", tableInfo.GetRemark());
+				row.PutValue("IsUpdateable", GetIsUpdateable(tableInfo, "VIEW"));
 				if (customizedViewColumns != null)
 				{
 					ItemEnumerator<ColumnOverride> enumerator = customizedViewColumns.b();
@@ -737,7 +737,7 @@ namespace ODataProvider {
 						while (enumerator.MoveNext())
 						{
 							ColumnOverride current = enumerator.Current;
-							row.AI(current.OutputName, tableInfo.GetExtraInfo(current.SourceName));
+							row.PutValue(current.OutputName, tableInfo.GetExtraInfo(current.SourceName));
 						}
 					}
 					finally
@@ -935,12 +935,12 @@ namespace ODataProvider {
 				{ 
 					continue;
 				}
-				row.AI("CatalogName", columnInfo.GetCatalogName());
-				row.AI("SchemaName", columnInfo.GetSchemaName());
-				row.AI("TableName", columnInfo.GetTableName());
-				row.AI("ColumnName", columnInfo.GetColumnName());
+				row.PutValue("CatalogName", columnInfo.GetCatalogName());
+				row.PutValue("SchemaName", columnInfo.GetSchemaName());
+				row.PutValue("TableName", columnInfo.GetTableName());
+				row.PutValue("ColumnName", columnInfo.GetColumnName());
 				int dataType = columnInfo.GetDataType();
-				row.AI("DataType", dataType + "");
+				row.PutValue("DataType", dataType + "");
 				string dataTypeName = null;
 				if (dataTypeExtension != null)
 				{
@@ -952,35 +952,35 @@ namespace ODataProvider {
 				{
 					dataTypeName = TypeNameMapper.P(dataType);
 				}
-				row.AI("DataTypeName", dataTypeName);
+				row.PutValue("DataTypeName", dataTypeName);
 				// Size, scale and precision are written only when they are -1 or greater, so a
 				// value of -1 or less leaves the cell unset.
 				if (columnInfo.GetColumnSize() > -1)
 				{
-					row.AI("Length", columnInfo.GetColumnSize() + "");
+					row.PutValue("Length", columnInfo.GetColumnSize() + "");
 				}
 				if (columnInfo.GetScale() > -1)
 				{
-					row.AI("NumericScale", columnInfo.GetScale() + "");
+					row.PutValue("NumericScale", columnInfo.GetScale() + "");
 				}
-				row.AI("IsNullable", columnInfo.GetIsNullable() + "");
-				row.AI("Description", columnInfo.GetDescription());
-				row.AI("Ordinal", columnInfo.GetOrdinal() + "");
-				row.AI("IsAutoIncrement", columnInfo.GetIsAutoIncrement() + "");
-				row.AI("IsGeneratedColumn", columnInfo.GetIsDbGenerated() + "");
-				row.AI("IsOwnedByDb", columnInfo.GetIsOwnedByDB() + "");
-				row.AI("IsReadOnly", columnInfo.GetIsReadonly() + "");
-				row.AI("IsKey", columnInfo.GetIsKey() + "");
+				row.PutValue("IsNullable", columnInfo.GetIsNullable() + "");
+				row.PutValue("Description", columnInfo.GetDescription());
+				row.PutValue("Ordinal", columnInfo.GetOrdinal() + "");
+				row.PutValue("IsAutoIncrement", columnInfo.GetIsAutoIncrement() + "");
+				row.PutValue("IsGeneratedColumn", columnInfo.GetIsDbGenerated() + "");
+				row.PutValue("IsOwnedByDb", columnInfo.GetIsOwnedByDB() + "");
+				row.PutValue("IsReadOnly", columnInfo.GetIsReadonly() + "");
+				row.PutValue("IsKey", columnInfo.GetIsKey() + "");
 				if (columnInfo.GetIsKey())
 				{
-					row.AI("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
+					row.PutValue("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
 				}
 				bool isArray = StringHelper.ToBool(columnInfo.GetExtraInfo("IsArray"), false);
-				row.AI("IsArray", isArray ? "true" : "false");
-				row.AI("IsPseudoColumn", isPseudoColumn ? "true" : "false");
+				row.PutValue("IsArray", isArray ? "true" : "false");
+				row.PutValue("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 				if (columnInfo.GetPrecision() > -1)
 				{
-					row.AI("NumericPrecision", columnInfo.GetPrecision() + "");
+					row.PutValue("NumericPrecision", columnInfo.GetPrecision() + "");
 				}
 				if (customizedColumns != null)
 				{
@@ -990,7 +990,7 @@ namespace ODataProvider {
 						while (enumerator.MoveNext())
 						{
 							ColumnOverride current = enumerator.Current;
-							row.AI(current.OutputName, columnInfo.GetExtraInfo(current.SourceName));
+							row.PutValue(current.OutputName, columnInfo.GetExtraInfo(current.SourceName));
 						}
 					}
 					finally
@@ -1001,13 +1001,13 @@ namespace ODataProvider {
 						}
 					}
 				}
-				row.AI("IsHidden", columnInfo.GetIsHidden() + "");
+				row.PutValue("IsHidden", columnInfo.GetIsHidden() + "");
 				// Rows from the key listing always report IsKey true and IsForeignKey false, and
 				// this overwrites the IsKey value written above.
 				if (type == 3)
 				{
-					row.AI("IsKey", "true");
-					row.AI("IsForeignKey", "false");
+					row.PutValue("IsKey", "true");
+					row.PutValue("IsForeignKey", "false");
 				}
 				rows.Add(row);
 			}
@@ -1096,11 +1096,11 @@ namespace ODataProvider {
 			{
 				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.SpInfo spInfo = procedures.GetProcedure(i);
-				row.AI("CatalogName", spInfo.GetCatalogName());
-				row.AI("SchemaName", spInfo.GetSchemaName());
-				row.AI("ProcedureName", spInfo.GetProcedureName());
-				row.AI("Description", spInfo.GetDescription());
-				row.AI("ProcedureType", spInfo.GetProcedureType());
+				row.PutValue("CatalogName", spInfo.GetCatalogName());
+				row.PutValue("SchemaName", spInfo.GetSchemaName());
+				row.PutValue("ProcedureName", spInfo.GetProcedureName());
+				row.PutValue("Description", spInfo.GetDescription());
+				row.PutValue("ProcedureType", spInfo.GetProcedureType());
 				rows.Add(row);
 			}
 			return rows;
@@ -1132,22 +1132,22 @@ namespace ODataProvider {
 			{
 				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.SpParameterInfo spParameterInfo = spColumns.GetParameter(i);
-				row.AI("CatalogName", spParameterInfo.GetCatalogName());
-				row.AI("SchemaName", spParameterInfo.GetSchemaName());
-				row.AI("ProcedureName", spParameterInfo.GetProcedureName());
-				row.AI("ColumnName", spParameterInfo.GetParameterName());
-				row.AI("Direction", spParameterInfo.GetParamType() + "");
-				row.AI("DataType", spParameterInfo.GetDataType() + "");
-				row.AI("DataTypeName", spParameterInfo.GetDataTypeName());
-				row.AI("NumericPrecision", spParameterInfo.GetPrecision() + "");
-				row.AI("Length", spParameterInfo.GetColumnSize() + "");
-				row.AI("NumbericScale", spParameterInfo.GetScale() + "");
-				row.AI("IsNullable", spParameterInfo.GetIsNullable() + "");
-				row.AI("IsRequired", spParameterInfo.GetIsRequired() + "");
+				row.PutValue("CatalogName", spParameterInfo.GetCatalogName());
+				row.PutValue("SchemaName", spParameterInfo.GetSchemaName());
+				row.PutValue("ProcedureName", spParameterInfo.GetProcedureName());
+				row.PutValue("ColumnName", spParameterInfo.GetParameterName());
+				row.PutValue("Direction", spParameterInfo.GetParamType() + "");
+				row.PutValue("DataType", spParameterInfo.GetDataType() + "");
+				row.PutValue("DataTypeName", spParameterInfo.GetDataTypeName());
+				row.PutValue("NumericPrecision", spParameterInfo.GetPrecision() + "");
+				row.PutValue("Length", spParameterInfo.GetColumnSize() + "");
+				row.PutValue("NumbericScale", spParameterInfo.GetScale() + "");
+				row.PutValue("IsNullable", spParameterInfo.GetIsNullable() + "");
+				row.PutValue("IsRequired", spParameterInfo.GetIsRequired() + "");
 				bool isArray = StringHelper.ToBool(spParameterInfo.GetExtraInfo("IsArray"), false);
-				row.AI("IsArray", isArray ? "true" : "false");
-				row.AI("Description", spParameterInfo.GetDescription());
-				row.AI("Ordinal", spParameterInfo.GetOrdinal() + "");
+				row.PutValue("IsArray", isArray ? "true" : "false");
+				row.PutValue("Description", spParameterInfo.GetDescription());
+				row.PutValue("Ordinal", spParameterInfo.GetOrdinal() + "");
 				rows.Add(row);
 			}
 			return rows;
@@ -1184,27 +1184,27 @@ namespace ODataProvider {
 			while (status.W())
 			{
 				BuilderState row = SessionFactory.CreateSession();
-				row.AI("ReplicateId", status.e());
-				row.AI("Query", status.m());
-				row.AI("Source", status.r());
-				row.AI("Destination", status.j());
-				row.AI("Other", status.G());
+				row.PutValue("ReplicateId", status.e());
+				row.PutValue("Query", status.m());
+				row.PutValue("Source", status.r());
+				row.PutValue("Destination", status.j());
+				row.PutValue("Other", status.G());
 				if (status.s() != null)
 				{
-					row.AI("LastModTime", status.s().Z("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.PutValue("LastModTime", status.s().Z("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				if (status.Y() != null)
 				{
-					row.AI("LastRunTime", status.Y().Z("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.PutValue("LastRunTime", status.Y().Z("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
-				row.AI("AffectedRows", status.h() + "");
+				row.PutValue("AffectedRows", status.h() + "");
 				if (status.c() != null)
 				{
-					row.AI("Info", status.c());
+					row.PutValue("Info", status.c());
 				}
 				if (status.N() != null)
 				{
-					row.AI("Status", status.N());
+					row.PutValue("Status", status.N());
 				}
 				rows.Add(row);
 			}
@@ -1214,12 +1214,12 @@ namespace ODataProvider {
 		private static BuilderState CreateQueryStatsRow(RunningQuery qry)
 		{
 			BuilderState row = SessionFactory.CreateSession();
-			row.AI("Id", qry.E);
-			row.AI("ConnectionId", qry.n);
-			row.AI("Sql", qry.M);
-			row.AI("IsRunning", qry.bid ? "true" : "false");
-			row.AI("StartTime", (qry.g == null) ? null : qry.g.Z("yyyy-MM-dd HH:mm:ss"));
-			row.AI("AffectedRows", qry.bie + "");
+			row.PutValue("Id", qry.E);
+			row.PutValue("ConnectionId", qry.n);
+			row.PutValue("Sql", qry.M);
+			row.PutValue("IsRunning", qry.bid ? "true" : "false");
+			row.PutValue("StartTime", (qry.g == null) ? null : qry.g.Z("yyyy-MM-dd HH:mm:ss"));
+			row.PutValue("AffectedRows", qry.bie + "");
 			return row;
 		}
 
@@ -1832,23 +1832,23 @@ namespace ODataProvider {
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKeyInfo in array)
 			{
 				BuilderState row = SessionFactory.CreateSession();
-				row.AI("CatalogName", foreignKeyInfo.GetFkCatalogName());
-				row.AI("SchemaName", foreignKeyInfo.GetFkSchemaName());
-				row.AI("TableName", foreignKeyInfo.GetFkTableName());
-				row.AI("ColumnName", foreignKeyInfo.GetFkColumnName());
-				row.AI("IsKey", "false");
-				row.AI("IsForeignKey", "true");
-				row.AI("PrimaryKeyName", foreignKeyInfo.GetPkName());
-				row.AI("ForeignKeyName", foreignKeyInfo.GetFkName());
+				row.PutValue("CatalogName", foreignKeyInfo.GetFkCatalogName());
+				row.PutValue("SchemaName", foreignKeyInfo.GetFkSchemaName());
+				row.PutValue("TableName", foreignKeyInfo.GetFkTableName());
+				row.PutValue("ColumnName", foreignKeyInfo.GetFkColumnName());
+				row.PutValue("IsKey", "false");
+				row.PutValue("IsForeignKey", "true");
+				row.PutValue("PrimaryKeyName", foreignKeyInfo.GetPkName());
+				row.PutValue("ForeignKeyName", foreignKeyInfo.GetFkName());
 				string pkCatalogName = foreignKeyInfo.GetPkCatalogName();
 				// When the referenced catalog or schema is null, the connection's own catalog or
 				// schema name is used instead.
-				row.AI("ReferencedCatalogName", (pkCatalogName != null) ? pkCatalogName : connection.GetCatalogName());
+				row.PutValue("ReferencedCatalogName", (pkCatalogName != null) ? pkCatalogName : connection.GetCatalogName());
 				string pkSchemaName = foreignKeyInfo.GetPkSchemaName();
-				row.AI("ReferencedSchemaName", (pkSchemaName != null) ? pkSchemaName : connection.GetSchemaName());
-				row.AI("ReferencedTableName", foreignKeyInfo.GetPkTableName());
-				row.AI("ReferencedColumnName", foreignKeyInfo.GetPkColumnName());
-				row.AI("ForeignKeyType", foreignKeyType);
+				row.PutValue("ReferencedSchemaName", (pkSchemaName != null) ? pkSchemaName : connection.GetSchemaName());
+				row.PutValue("ReferencedTableName", foreignKeyInfo.GetPkTableName());
+				row.PutValue("ReferencedColumnName", foreignKeyInfo.GetPkColumnName());
+				row.PutValue("ForeignKeyType", foreignKeyType);
 				rows.Add(row);
 			}
 			return rows;
@@ -1861,16 +1861,16 @@ namespace ODataProvider {
 			foreach (EvdeFen.Sql.ColumnInfo columnInfo in array)
 			{
 				BuilderState row = SessionFactory.CreateSession();
-				row.AI("CatalogName", columnInfo.GetCatalogName());
-				row.AI("SchemaName", columnInfo.GetSchemaName());
-				row.AI("TableName", columnInfo.GetTableName());
-				row.AI("ColumnName", columnInfo.GetColumnName());
-				row.AI("IsKey", "true");
-				row.AI("IsForeignKey", "false");
+				row.PutValue("CatalogName", columnInfo.GetCatalogName());
+				row.PutValue("SchemaName", columnInfo.GetSchemaName());
+				row.PutValue("TableName", columnInfo.GetTableName());
+				row.PutValue("ColumnName", columnInfo.GetColumnName());
+				row.PutValue("IsKey", "true");
+				row.PutValue("IsForeignKey", "false");
 				string extraInfo = columnInfo.GetExtraInfo("PrimaryKeyName");
 				if (!StringHelper.IsNullOrEmpty(extraInfo))
 				{
-					row.AI("PrimaryKeyName", extraInfo);
+					row.PutValue("PrimaryKeyName", extraInfo);
 				}
 				rows.Add(row);
 			}
@@ -1973,16 +1973,16 @@ namespace ODataProvider {
 		{
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			BuilderState row = SessionFactory.CreateSession();
-			row.AI("Product", ConnectionProperties.GetConnectionProperty("Product"));
-			row.AI("Version", ConnectionProperties.GetConnectionProperty("Version"));
-			row.AI("Datasource", ConnectionProperties.GetConnectionProperty("Datasource"));
-			row.AI("NodeId", ConnectionProperties.GetConnectionProperty("NodeId"));
-			row.AI("HelpURL", ConnectionProperties.GetConnectionProperty("HelpURL"));
-			row.AI("License", ConnectionProperties.GetConnectionProperty("License"));
-			row.AI("Location", ConnectionProperties.GetConnectionProperty("Location"));
-			row.AI("Environment", ConnectionProperties.GetConnectionProperty("Environment"));
-			row.AI("DataSyncVersion", ConnectionProperties.GetConnectionProperty("DataSyncVersion"));
-			row.AI("DataSyncCategory", ConnectionProperties.GetConnectionProperty("DataSyncCategory"));
+			row.PutValue("Product", ConnectionProperties.GetConnectionProperty("Product"));
+			row.PutValue("Version", ConnectionProperties.GetConnectionProperty("Version"));
+			row.PutValue("Datasource", ConnectionProperties.GetConnectionProperty("Datasource"));
+			row.PutValue("NodeId", ConnectionProperties.GetConnectionProperty("NodeId"));
+			row.PutValue("HelpURL", ConnectionProperties.GetConnectionProperty("HelpURL"));
+			row.PutValue("License", ConnectionProperties.GetConnectionProperty("License"));
+			row.PutValue("Location", ConnectionProperties.GetConnectionProperty("Location"));
+			row.PutValue("Environment", ConnectionProperties.GetConnectionProperty("Environment"));
+			row.PutValue("DataSyncVersion", ConnectionProperties.GetConnectionProperty("DataSyncVersion"));
+			row.PutValue("DataSyncCategory", ConnectionProperties.GetConnectionProperty("DataSyncCategory"));
 			rows.Add(row);
 			return rows;
 		}
@@ -2187,16 +2187,16 @@ namespace ODataProvider {
 		private static BuilderState CreateSqlInfoRow(string name, string value)
 		{
 			BuilderState row = SessionFactory.CreateSession();
-			row.AI("NAME", name);
-			row.AI("VALUE", value);
+			row.PutValue("NAME", name);
+			row.PutValue("VALUE", value);
 			return row;
 		}
 
 		private static BuilderState CreateOptionRow(string name, string value)
 		{
 			BuilderState row = SessionFactory.CreateSession();
-			row.AI("Name", name);
-			row.AI("Value", value);
+			row.PutValue("Name", name);
+			row.PutValue("Value", value);
 			return row;
 		}
 

@@ -67,80 +67,80 @@ namespace ODataProvider{
 			bool useSapBiPlatform = false;
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Url")) && StringHelper.IsNullOrEmpty(state.GetValue("url"))) {
 				url = connection.GetConnectionProperty("Url");
-				state.AI("url", url);
-				state.AI("baseurl", url);
+				state.PutValue("url", url);
+				state.PutValue("baseurl", url);
 				url = url.ToLower();
 			}
 
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Password"))) {
-				state.AI("password", connection.GetConnectionProperty("Password"));
+				state.PutValue("password", connection.GetConnectionProperty("Password"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("User"))) {
-				state.AI("user", connection.GetConnectionProperty("User"));
+				state.PutValue("user", connection.GetConnectionProperty("User"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("authscheme"))) {
 				string authScheme = connection.GetConnectionProperty("authscheme");
 				if (TextHelper.EqualsIgnoreCase(authScheme, "SHAREPOINTONLINE")) {
-					state.AI("authscheme", "NONE");
+					state.PutValue("authscheme", "NONE");
 					useSharePointOnline = true;
 				}
 				else if (TextHelper.EqualsIgnoreCase(authScheme, "SAPBUSINESSONE")) {
-					state.AI("authscheme", "NONE");
+					state.PutValue("authscheme", "NONE");
 					useSapBusinessOne = true;
 				}
 				else if (TextHelper.EqualsIgnoreCase(authScheme, "SAPBIPLATFORM")) {
-					state.AI("authscheme", "NONE");
+					state.PutValue("authscheme", "NONE");
 					useSapBiPlatform = true;
 				}
 				else {
-					state.AI("authscheme", authScheme);
+					state.PutValue("authscheme", authScheme);
 				}
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseIdUrl"))) {
-				state.AI("useprimarykeys", "" + !StringHelper.ToBool(connection.GetConnectionProperty("UseIdUrl"), false));
+				state.PutValue("useprimarykeys", "" + !StringHelper.ToBool(connection.GetConnectionProperty("UseIdUrl"), false));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("KerbosSPN"))) {
-				state.AI("kerberosspn", connection.GetConnectionProperty("KerbosSPN"));
+				state.PutValue("kerberosspn", connection.GetConnectionProperty("KerbosSPN"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Charset"))) {
-				state.AI("charset", connection.GetConnectionProperty("Charset"));
+				state.PutValue("charset", connection.GetConnectionProperty("Charset"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("DataFormat"))) {
-				state.AI("format", connection.GetConnectionProperty("DataFormat"));
+				state.PutValue("format", connection.GetConnectionProperty("DataFormat"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("ODataVersion")) && !connection.GetConnectionProperty("ODataVersion").ToUpper().Equals("AUTO")) {
-				state.AI("odataversion", connection.GetConnectionProperty("ODataVersion"));
-				state.AI("_persist_detectedodataversion", connection.GetConnectionProperty("ODataVersion"));
+				state.PutValue("odataversion", connection.GetConnectionProperty("ODataVersion"));
+				state.PutValue("_persist_detectedodataversion", connection.GetConnectionProperty("ODataVersion"));
 			}
 			else if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_detectedodataversion"))) {
-				state.AI("odataversion", connection.GetConnectionProperty("_persist_detectedodataversion"));
+				state.PutValue("odataversion", connection.GetConnectionProperty("_persist_detectedodataversion"));
 			}
 			else {
-				state.AI("odataversion", "auto");
+				state.PutValue("odataversion", "auto");
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessToken"))) {
-				state.AI("OAuthAccessToken", connection.GetConnectionProperty("OAuthAccessToken"));
+				state.PutValue("OAuthAccessToken", connection.GetConnectionProperty("OAuthAccessToken"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessTokenSecret"))) {
-				state.AI("OAuthAccessTokenSecret", connection.GetConnectionProperty("OAuthAccessTokenSecret"));
+				state.PutValue("OAuthAccessTokenSecret", connection.GetConnectionProperty("OAuthAccessTokenSecret"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthClientId"))) {
-				state.AI("OAuthClientID", connection.GetConnectionProperty("OAuthClientId"));
+				state.PutValue("OAuthClientID", connection.GetConnectionProperty("OAuthClientId"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthClientSecret"))) {
-				state.AI("OAuthClientSecret", connection.GetConnectionProperty("OAuthClientSecret"));
+				state.PutValue("OAuthClientSecret", connection.GetConnectionProperty("OAuthClientSecret"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthVersion"))) {
-				state.AI("version", connection.GetConnectionProperty("OAuthVersion"));
+				state.PutValue("version", connection.GetConnectionProperty("OAuthVersion"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAuthorizationUrl"))) {
-				state.AI("OAuthAuthorizationUrl", connection.GetConnectionProperty("OAuthAuthorizationUrl"));
+				state.PutValue("OAuthAuthorizationUrl", connection.GetConnectionProperty("OAuthAuthorizationUrl"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessTokenUrl"))) {
-				state.AI("OAuthAccessTokenUrl", connection.GetConnectionProperty("OAuthAccessTokenUrl"));
+				state.PutValue("OAuthAccessTokenUrl", connection.GetConnectionProperty("OAuthAccessTokenUrl"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthRequestTokenUrl"))) {
-				state.AI("OAuthRequestTokenUrl", connection.GetConnectionProperty("OAuthRequestTokenUrl"));
+				state.PutValue("OAuthRequestTokenUrl", connection.GetConnectionProperty("OAuthRequestTokenUrl"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthParams"))) {
 				string[] oauthParams = StringHelper.sZ(connection.GetConnectionProperty("OAuthParams"), ",");
@@ -151,41 +151,41 @@ namespace ODataProvider{
 					string param = oauthParams[i];
 					string pname = TextHelper.Substring(param, 0, oauthParams[i].IndexOf("="));
 					string pvalue = TextHelper.Substring(param, oauthParams[i].IndexOf("=") + 1, oauthParams[i].Length);
-					state.AI("OAuthParam:" + pname, pvalue);
+					state.PutValue("OAuthParam:" + pname, pvalue);
 				}
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"))) {
-				state.AI("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
+				state.PutValue("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthGrantType"))) {
-				state.AI("GrantType", connection.GetConnectionProperty("OAuthGrantType").ToUpper());
+				state.PutValue("GrantType", connection.GetConnectionProperty("OAuthGrantType").ToUpper());
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("CallbackUrl"))) {
-				state.AI("CallbackUrl", connection.GetConnectionProperty("CallbackUrl"));
+				state.PutValue("CallbackUrl", connection.GetConnectionProperty("CallbackUrl"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SortColumns"))) {
-				state.AI("sortcolumns", connection.GetConnectionProperty("SortColumns"));
+				state.PutValue("sortcolumns", connection.GetConnectionProperty("SortColumns"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseEtags"))) {
-				state.AI("useetags", connection.GetConnectionProperty("UseEtags"));
+				state.PutValue("useetags", connection.GetConnectionProperty("UseEtags"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_sapcookie"))) {
 				ColumnProvider.m(connection.GetConnectionProperty("_sapcookie"), state);
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("CollectionFormat"))) {
-				state.AI("collectionformat", connection.GetConnectionProperty("CollectionFormat"));
+				state.PutValue("collectionformat", connection.GetConnectionProperty("CollectionFormat"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_odataserviceurl"))) {
-				state.AI("_odataserviceurl", connection.GetConnectionProperty("_odataserviceurl"));
+				state.PutValue("_odataserviceurl", connection.GetConnectionProperty("_odataserviceurl"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_odatatablefeeddata"))) {
-				state.AI("_odatatablefeeddata", connection.GetConnectionProperty("_odatatablefeeddata"));
+				state.PutValue("_odatatablefeeddata", connection.GetConnectionProperty("_odatatablefeeddata"));
 			}
 			if (useSharePointOnline) {
 				string cookie = GetSharePointOnlineCookie(connection.GetConnectionProperty("User") == null ? "" : connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password") == null ? "" : connection.GetConnectionProperty("Password"), url, connection, state);
 				if (!StringHelper.IsNullOrEmpty(cookie) && cookie.IndexOf('=') > -1) {
 					ColumnProvider.m(state, TextHelper.Substring(cookie, 0, cookie.IndexOf('=')), TextHelper.Substring(cookie, cookie.IndexOf('=') + 1));
-					state.AI("usesponlineauth", "true");
+					state.PutValue("usesponlineauth", "true");
 				}
 			}
 			else if (useSapBusinessOne) {
@@ -195,13 +195,13 @@ namespace ODataProvider{
 				ApplySapBiPlatformAuth(args, connection, state);
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SupportsExpand"))) {
-				state.AI("supportsexpand", connection.GetConnectionProperty("SupportsExpand"));
+				state.PutValue("supportsexpand", connection.GetConnectionProperty("SupportsExpand"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseLowercaseForBearerToken"))) {
-				state.AI("UseLowerCaseForBearerToken", connection.GetConnectionProperty("UseLowercaseForBearerToken"));
+				state.PutValue("UseLowerCaseForBearerToken", connection.GetConnectionProperty("UseLowercaseForBearerToken"));
 			}
 			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseDotNETSpaceEscape"))) {
-				state.AI("UseDotNETSpaceEscape", connection.GetConnectionProperty("UseDotNETSpaceEscape"));
+				state.PutValue("UseDotNETSpaceEscape", connection.GetConnectionProperty("UseDotNETSpaceEscape"));
 			}
 		}
 
@@ -242,7 +242,7 @@ namespace ODataProvider{
 					throw new CompileException("500", StringHelper.GetMessage(ex));
 				}
 
-				state.AI("url", logonUrl);
+				state.PutValue("url", logonUrl);
 				BuilderState[] results = args.CallForItems(new HttpGetCommand(), state);
 				String authType = null;
 				String content = null;
@@ -260,7 +260,7 @@ namespace ODataProvider{
 
 					String postData = StringHelper.Format(template, values);
 
-					state.AI("postdata", postData);
+					state.PutValue("postdata", postData);
 					results = args.CallForItems(new HttpPostCommand(), state);
 					if (results != null && results.Length > 0) {
 						content = results[0].GetValue("content");
@@ -304,7 +304,7 @@ namespace ODataProvider{
 					if (connection.GetConnectionProperty("_persist_cookie") != null) {
 						args.CallForItems(new LogoutOperation(), state);
 					}
-					state.AI("companydb", companyDb);
+					state.PutValue("companydb", companyDb);
 					BuilderState[] results = args.CallForItems(new SessionLoginHandler(), state);
 					if (results.Length > 0 && results[0].GetValue("cookies") != null)
 						cookie = results[0].GetValue("cookies");
@@ -473,18 +473,18 @@ namespace ODataProvider{
 			Connection.GetBoolProperty("convertdatetimetogmt", false) ? Connection.GetBoolProperty("convertdatetimetogmt", false) : Connection.GetBoolProperty("ConvertToGMT", false);
 
 			double version = GetODataVersionNumber();
-			RequestData.AI("odataversion", ("" + GetODataVersionNumber()).Replace(',', '.'));
+			RequestData.PutValue("odataversion", ("" + GetODataVersionNumber()).Replace(',', '.'));
 
 
 			AddFormatHeader(RequestData, ColumnProvider.Y(args, fromTable, ResolveSegments));
-			RequestData.AI("sourceid", sourceUrl + "(" + ODataFormatter.FormatLiteralOptions(fromKeyType, args.GetVariable("fromid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
-			RequestData.AI("destinationentityset", navProperty);
-			RequestData.AI("destinationid", destinationUrl + "(" + ODataFormatter.FormatLiteralOptions(toKeyType, args.GetVariable("toid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
+			RequestData.PutValue("sourceid", sourceUrl + "(" + ODataFormatter.FormatLiteralOptions(fromKeyType, args.GetVariable("fromid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
+			RequestData.PutValue("destinationentityset", navProperty);
+			RequestData.PutValue("destinationid", destinationUrl + "(" + ODataFormatter.FormatLiteralOptions(toKeyType, args.GetVariable("toid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
 			if (!StringHelper.IsNullOrEmpty(args.GetVariable(""))) {
-				RequestData.AI("method", args.GetVariable("").ToUpper());
+				RequestData.PutValue("method", args.GetVariable("").ToUpper());
 			}
 			else if (!isCollection) {
-				RequestData.AI("method", "PUT");
+				RequestData.PutValue("method", "PUT");
 			}
 			args.CallWithCallback(new CopyEntityOperation(), RequestData, this);
 		}

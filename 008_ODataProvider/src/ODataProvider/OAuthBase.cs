@@ -22,17 +22,17 @@ internal class OAuthBase : ODataRequestBuilder {
   }
 
   protected internal void GetDateTimeFormat() {
-    RequestData.AI("version", OAuthVersion);
-    RequestData.AI("OAuthAuthorizationUrl", AuthorizationUrl);
-    RequestData.AI("OAuthAccessTokenUrl", AccessTokenUrl);
+    RequestData.PutValue("version", OAuthVersion);
+    RequestData.PutValue("OAuthAuthorizationUrl", AuthorizationUrl);
+    RequestData.PutValue("OAuthAccessTokenUrl", AccessTokenUrl);
     if(!StringHelper.IsNullOrEmpty(AzureResource)) {
-      RequestData.AI("oauthparam:resource", AzureResource);
+      RequestData.PutValue("oauthparam:resource", AzureResource);
       if(!StringHelper.IsNullOrEmpty(AzureTenant)) {
-        RequestData.AI("version", AzureTenant);
+        RequestData.PutValue("version", AzureTenant);
       }
     }
-    RequestData.AI("callbackurl", CallbackUrl);
-    RequestData.AI("oauthversion", OAuthVersion);
+    RequestData.PutValue("callbackurl", CallbackUrl);
+    RequestData.PutValue("oauthversion", OAuthVersion);
   }
 
   protected internal void RequestAccessToken(CommandArguments args) {
@@ -42,7 +42,7 @@ internal class OAuthBase : ODataRequestBuilder {
       GrantType = args.GetVariable("granttype");
     }
 
-    RequestData.AI("granttype", GrantType);
+    RequestData.PutValue("granttype", GrantType);
     if(!StringHelper.IsNullOrEmpty(OAuthVersion)) {
       if(OAuthVersion.Equals("1.0") && StringHelper.IsNullOrEmpty(RequestTokenUrl)) {
         throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
@@ -54,7 +54,7 @@ internal class OAuthBase : ODataRequestBuilder {
     }
 
     if("REFRESH".Equals(GrantType) && !StringHelper.IsNullOrEmpty(RefreshTokenUrl)) {
-      RequestData.AI("OAuthAccessTokenUrl", RefreshTokenUrl);
+      RequestData.PutValue("OAuthAccessTokenUrl", RefreshTokenUrl);
     }
 
     if(!StringHelper.EqualsIgnoreCase(GrantType, "PASSWORD") && (StringHelper.IsNullOrEmpty(ClientId) || StringHelper.IsNullOrEmpty(ClientSecret))) {
@@ -64,23 +64,23 @@ internal class OAuthBase : ODataRequestBuilder {
     if(!StringHelper.IsNullOrEmpty(args.GetVariable("authmode"))) {
       string authMode = args.GetVariable("authmode");
       if(authMode.ToLower().Equals("web")) {
-        RequestData.AI("authmode", "Web");
+        RequestData.PutValue("authmode", "Web");
       }
       else {
-        RequestData.AI("authmode", "App");
+        RequestData.PutValue("authmode", "App");
       }
     }
 
     if(!StringHelper.IsNullOrEmpty(Context.GetVariable("AuthToken"))) {
-      RequestData.AI("AuthToken", Context.GetVariable("AuthToken"));
+      RequestData.PutValue("AuthToken", Context.GetVariable("AuthToken"));
     }
 
     if(!StringHelper.IsNullOrEmpty(Context.GetVariable("AuthSecret"))) {
-      RequestData.AI("AuthSecret", Context.GetVariable("AuthSecret"));
+      RequestData.PutValue("AuthSecret", Context.GetVariable("AuthSecret"));
     }
 
     if(!StringHelper.IsNullOrEmpty(Context.GetVariable("CallbackUrl"))) {
-      RequestData.AI("CallbackUrl", Context.GetVariable("CallbackUrl"));
+      RequestData.PutValue("CallbackUrl", Context.GetVariable("CallbackUrl"));
     }
 
     RunOperation();

@@ -56,7 +56,7 @@ internal class OAuthClient
         bool noSettings = settings == null;
         if (!noSettings)
         {
-            settings.AI(name, value);
+            settings.PutValue(name, value);
         }
     }
     public string ClientId()
@@ -318,7 +318,7 @@ internal class OAuthClient
         {
             try
             {
-                settings.AI("logfile", path);
+                settings.PutValue("logfile", path);
             }
             catch (System.Exception )
             {
@@ -334,7 +334,7 @@ internal class OAuthClient
         {
             try
             {
-                settings.AI("verbosity", verbosity);
+                settings.PutValue("verbosity", verbosity);
             }
             catch (System.Exception )
             {
@@ -350,7 +350,7 @@ internal class OAuthClient
         {
             try
             {
-                settings.AI("hiderequestfromlogfile", hide ? "true" : "false");
+                settings.PutValue("hiderequestfromlogfile", hide ? "true" : "false");
             }
             catch (System.Exception )
             {
@@ -1561,8 +1561,8 @@ internal class OAuthClient
     /// </summary>
     public void RequestTokenByPassword(string url, string user, string password, string scope, NameValueStore extraParameters, bool useBasicAuth)
     {
-        settings.AI("password", null);
-        settings.AI("user", null);
+        settings.PutValue("password", null);
+        settings.PutValue("user", null);
         HttpRequest request = CreateRequest(settings);
         HttpRequestHandler handler = new HttpRequestHandler(request);
         CamlStringBuilder body = new CamlStringBuilder();
@@ -1645,7 +1645,7 @@ internal class OAuthClient
         hasState = state.GetIndex("connectionpoolkey") > 0;
         if (!hasState)
         {
-            state.AI("connectionpoolkey", "OAuthOputils");
+            state.PutValue("connectionpoolkey", "OAuthOputils");
         }
 
         HttpRequest request = new HttpRequest(state);

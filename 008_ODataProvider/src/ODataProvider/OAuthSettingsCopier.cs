@@ -14,65 +14,65 @@ namespace ODataProvider
 		
 			if (connection != null)
 			{
-				settings.AI("connectionobject", connection.GetValue("connectionobject"));
+				settings.PutValue("connectionobject", connection.GetValue("connectionobject"));
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthVersion")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthVersion"))))
 				{
-					settings.AI("OAuthVersion", connection.GetValue("OAuthVersion"));
+					settings.PutValue("OAuthVersion", connection.GetValue("OAuthVersion"));
 				}
 				else if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthVersion")))
 				{
-					settings.AI("OAuthVersion", "1.0");
+					settings.PutValue("OAuthVersion", "1.0");
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAccessToken")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthAccessToken"))))
 				{
-					settings.AI("OAuthAccessToken", connection.GetValue("OAuthAccessToken"));
+					settings.PutValue("OAuthAccessToken", connection.GetValue("OAuthAccessToken"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthRefreshToken")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthRefreshToken"))))
 				{
-					settings.AI("OAuthRefreshToken", connection.GetValue("OAuthRefreshToken"));
+					settings.PutValue("OAuthRefreshToken", connection.GetValue("OAuthRefreshToken"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAccessTokenSecret")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthAccessTokenSecret"))))
 				{
-					settings.AI("OAuthAccessTokenSecret", connection.GetValue("OAuthAccessTokenSecret"));
+					settings.PutValue("OAuthAccessTokenSecret", connection.GetValue("OAuthAccessTokenSecret"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthClientId")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthClientId"))))
 				{
-					settings.AI("OAuthClientId", connection.GetValue("OAuthClientId"));
+					settings.PutValue("OAuthClientId", connection.GetValue("OAuthClientId"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthClientSecret")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthClientSecret"))))
 				{
-					settings.AI("OAuthClientSecret", connection.GetValue("OAuthClientSecret"));
+					settings.PutValue("OAuthClientSecret", connection.GetValue("OAuthClientSecret"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("CallbackUrl")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("CallbackUrl"))))
 				{
-					settings.AI("CallbackUrl", connection.GetValue("CallbackUrl"));
+					settings.PutValue("CallbackUrl", connection.GetValue("CallbackUrl"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAuthorizationUrl")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthAuthorizationUrl"))))
 				{
-					settings.AI("OAuthAuthorizationUrl", connection.GetValue("OAuthAuthorizationUrl"));
+					settings.PutValue("OAuthAuthorizationUrl", connection.GetValue("OAuthAuthorizationUrl"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAccessTokenUrl")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthAccessTokenUrl"))))
 				{
-					settings.AI("OAuthAccessTokenUrl", connection.GetValue("OAuthAccessTokenUrl"));
+					settings.PutValue("OAuthAccessTokenUrl", connection.GetValue("OAuthAccessTokenUrl"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthRefreshTokenUrl")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthRefreshTokenUrl"))))
 				{
-					settings.AI("OAuthRefreshTokenUrl", connection.GetValue("OAuthRefreshTokenUrl"));
+					settings.PutValue("OAuthRefreshTokenUrl", connection.GetValue("OAuthRefreshTokenUrl"));
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthRequestTokenUrl")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthRequestTokenUrl"))))
 				{
-					settings.AI("OAuthRequestTokenUrl", connection.GetValue("OAuthRequestTokenUrl"));
+					settings.PutValue("OAuthRequestTokenUrl", connection.GetValue("OAuthRequestTokenUrl"));
 				}
 
 				if (!(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthParams"))))
@@ -92,7 +92,7 @@ namespace ODataProvider
 						string value = TextHelper.Substring(pair, pairs[index].IndexOf("=") + 1, pairs[index].Length);
 						if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthParam:" + name)))
 						{
-							settings.AI("OAuthParam:" + name, value);
+							settings.PutValue("OAuthParam:" + name, value);
 						}
 
 						index++;
@@ -103,25 +103,25 @@ namespace ODataProvider
 				if (StringHelper.IsNullOrEmpty(grantType) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthGrantType"))))
 				{
 					grantType = connection.GetValue("OAuthGrantType").ToUpper();
-					settings.AI("GrantType", grantType);
+					settings.PutValue("GrantType", grantType);
 				}
 
 				if (!(StringHelper.IsNullOrEmpty(grantType)) && TextHelper.EqualsIgnoreCase(grantType, "PASSWORD"))
 				{
 					if (StringHelper.IsNullOrEmpty(settings.GetValue("user")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("User"))))
 					{
-						settings.AI("user", connection.GetValue("User"));
+						settings.PutValue("user", connection.GetValue("User"));
 					}
 
 					if (StringHelper.IsNullOrEmpty(settings.GetValue("password")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("Password"))))
 					{
-						settings.AI("password", connection.GetValue("Password"));
+						settings.PutValue("password", connection.GetValue("Password"));
 					}
 				}
 
 				if (StringHelper.IsNullOrEmpty(settings.GetValue("otheroptions")) && !(StringHelper.IsNullOrEmpty(connection.GetValue("OAuthOptions"))))
 				{
-					settings.AI("otheroptions", connection.GetValue("OAuthOptions"));
+					settings.PutValue("otheroptions", connection.GetValue("OAuthOptions"));
 				}
 
 				StringHelper.ew(settings, connection);

@@ -20,7 +20,7 @@ namespace ODataProvider {
     /// </summary>
     public void ConfigureConnection(CommandArguments args) {
       allowResourceUrl = Connection.GetBoolProperty("AllowResourceUrl", allowResourceUrl);
-      RequestData.AI("allowresourceurl", allowResourceUrl.ToString());
+      RequestData.PutValue("allowresourceurl", allowResourceUrl.ToString());
       useSimpleNames = Connection.GetBoolProperty("UseSimpleNames", false);
 
       entityBaseUrl = RequestData.GetValue("url");
@@ -28,7 +28,7 @@ namespace ODataProvider {
         entityBaseUrl += "/";
       }
 
-      RequestData.AI("addHeadersToOutput", "true");
+      RequestData.PutValue("addHeadersToOutput", "true");
 
       // Asks the server for a CSRF token only when one is required and none is stored on the
       // connection yet.
@@ -69,9 +69,9 @@ namespace ODataProvider {
       // list records names, so this check only catches titles that equal a stored name.
       if (!seenNames.Contains(title) && !StringHelper.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
         if (useSimpleNames) {
-          row.AI("TableName", ODataRequestBuilder.TruncateToMaxLength(StringHelper.bf(title)));
+          row.PutValue("TableName", ODataRequestBuilder.TruncateToMaxLength(StringHelper.bf(title)));
         } else {
-          row.AI("TableName", ODataRequestBuilder.TruncateToMaxLength(title));
+          row.PutValue("TableName", ODataRequestBuilder.TruncateToMaxLength(title));
         }
         Context.SetProperty("other:TableRealName", name);
 

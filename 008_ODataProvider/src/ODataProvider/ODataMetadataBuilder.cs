@@ -19,7 +19,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		// IncludeLinkedColumns is read from the connection only while it is still true, so the
 		// property can turn it off but never on.
 		if(EntitySetName.Equals(""))EntitySetName=TableName;ResultRows.Clear();allowResourceUrl=Connection.GetBoolProperty("AllowResourceUrl",false);if(IncludeLinkedColumns)IncludeLinkedColumns=Connection.GetBoolProperty("IncludeLinkedColumns",IncludeLinkedColumns);
-		RequestData.AI("allowresourceurl",allowResourceUrl?"true":"false");table=null;
+		RequestData.PutValue("allowresourceurl",allowResourceUrl?"true":"false");table=null;
 		// The second property name is consulted only when the first left views disabled.
 		NavigationAsViews=Connection.GetBoolProperty("NavigationPropertiesAsViews",NavigationAsViews);SupportsExpand=Connection.GetBoolProperty("SupportsExpand",SupportsExpand);if(!NavigationAsViews)NavigationAsViews=Connection.GetBoolProperty("NavigationProperitesAsViews",false);
 		// The table is looked up only when a name is given and either views or resource URLs are
@@ -30,8 +30,8 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 			// "x/Orders/Items" first becomes "x/Orders" and then "Orders".
 			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.Substring(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.Substring(parentName,parentName.LastIndexOf('/')+1);args.CallWithInput(operation,RequestData);
 		} else {
-			if(TableName!=null&&!TableName.Equals(EntitySetName))RequestData.AI("entityset",EntitySetName);
-			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Remove("_odatatablefeeddata");}
+			if(TableName!=null&&!TableName.Equals(EntitySetName))RequestData.PutValue("entityset",EntitySetName);
+			if(allowResourceUrl) {RequestData.PutValue("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.PutValue("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Remove("_odatatablefeeddata");}
 			args.CallWithInput(operation,RequestData);
 		}
 		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.IsNullOrEmpty(TableName))LoadTableRenames();

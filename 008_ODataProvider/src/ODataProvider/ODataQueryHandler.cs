@@ -74,9 +74,9 @@ namespace ODataProvider {
       string entitySet = null;
 
       if ( StringHelper.IsNullOrEmpty( this.BaseUrl ) ) {
-        RequestData.AI( "entityset", entitySet = table.GetTableName() );
+        RequestData.PutValue( "entityset", entitySet = table.GetTableName() );
       } else {
-        RequestData.AI( "entityset", entitySet = this.BaseUrl );
+        RequestData.PutValue( "entityset", entitySet = this.BaseUrl );
       }
       EvdeFen.Sql.ColumnInfo[] columns = ColumnProvider.W( args, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName() );
 
@@ -90,21 +90,21 @@ namespace ODataProvider {
       Options.SetODataVersion( "" + GetODataVersionNumber() );
       Options.SetGroupingEnabled( ConnectionAuthHelper.ShouldApplyFilters( Connection, ServiceUrl ) );
       Options.SetIncludeFormulas( ConnectionAuthHelper.ShouldApplySorts( Connection, ServiceUrl ) );
-      RequestData.AI( "useidurl", "" + UseIdUrl );
+      RequestData.PutValue( "useidurl", "" + UseIdUrl );
 
       string kind = "Collection";
       bool parentIsSingle = false;
       if ( !isNavigation ) {
         kind = StringHelper.IsNullOrEmpty( table.GetExtraInfo( "other:TableKind" ) ) || "EntitySet".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "EntitySet" : "Singleton";
-        RequestData.AI( "parentType", kind );
+        RequestData.PutValue( "parentType", kind );
       }
 
       bool urlResolved = false;
       bool resolvedFromParent = false;
-      RequestData.AI( "urltype", "search" );
+      RequestData.PutValue( "urltype", "search" );
       if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "id" ) ) && UseIdUrl ) {
-        RequestData.AI( "url", args.GetVariable( "id" ) );
-        RequestData.AI( "urltype", "id" );
+        RequestData.PutValue( "url", args.GetVariable( "id" ) );
+        RequestData.PutValue( "urltype", "id" );
         urlResolved = true;
         UseClientSidePaging = false;
         ApplyOrderBy = ApplySkip = ApplyTop = false;
@@ -113,12 +113,12 @@ namespace ODataProvider {
           Options.SetUseCollectionProjection( true );
           Options.SetNavigationSetName( table.GetExtraInfo( "other:TableKind" ) );
           kind = "navigation_set".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "Collection" : "Entity";
-          RequestData.AI( "navigationType", kind );
+          RequestData.PutValue( "navigationType", kind );
           parentIsSingle = StringHelper.ToBool( table.GetExtraInfo( "other:ParentIsSingle" ), false );
           if ( !parentIsSingle ) {
-            RequestData.AI( "parentType", "EntitySet" );
+            RequestData.PutValue( "parentType", "EntitySet" );
           } else {
-            RequestData.AI( "parentType", kind.Equals( "Collection" ) ? "EntitySet" : "Singleton" );
+            RequestData.PutValue( "parentType", kind.Equals( "Collection" ) ? "EntitySet" : "Singleton" );
           }
           urlResolved = resolvedFromParent = this.ResolveNavigationUrl( args, RequestData, table, columns, parser.GetSelect() );
           if ( !resolvedFromParent && !parentIsSingle ) {
@@ -206,11 +206,11 @@ namespace ODataProvider {
       }
 
       if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "directurl" ) ) ) {
-        RequestData.AI( "directurl", args.GetVariable( "directurl" ) );
-        RequestData.AI( "url", args.GetVariable( "directurl" ) );
-        RequestData.AI( "urltype", "direct" );
+        RequestData.PutValue( "directurl", args.GetVariable( "directurl" ) );
+        RequestData.PutValue( "url", args.GetVariable( "directurl" ) );
+        RequestData.PutValue( "urltype", "direct" );
         if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "urltype" ) ) ) {
-          RequestData.AI( "urltype", args.GetVariable( "urltype" ) );
+          RequestData.PutValue( "urltype", args.GetVariable( "urltype" ) );
         }
 
         urlResolved = true;
@@ -270,9 +270,9 @@ namespace ODataProvider {
           }
         }
 
-        RequestData.AI( "useidurl", "false" );
-        RequestData.AI( "keynames", "" + keyNames );
-        RequestData.AI( "keytypes", "" + keyTypes );
+        RequestData.PutValue( "useidurl", "false" );
+        RequestData.PutValue( "keynames", "" + keyNames );
+        RequestData.PutValue( "keytypes", "" + keyTypes );
       }
 
       // Query options are built only when no direct URL has been set, since a direct URL already
@@ -283,7 +283,7 @@ namespace ODataProvider {
           if ( ApplyTop ) {
             // Top is capped by MaxTopValue when that is positive, e.g. limit 5000 with max 1000
             // sends top=1000.
-            RequestData.AI( "top", "" + ( rowLimit > MaxTopValue && MaxTopValue > 0 ? MaxTopValue : rowLimit ) );
+            RequestData.PutValue( "top", "" + ( rowLimit > MaxTopValue && MaxTopValue > 0 ? MaxTopValue : rowLimit ) );
             UseBatch = true;
           }
         }
@@ -291,14 +291,14 @@ namespace ODataProvider {
         // Under client-side paging the page size overrides any top set from the row limit just
         // above.
         if ( pageSize > -1 && ApplyTop ) {
-          RequestData.AI( "top", "" + pageSize );
+          RequestData.PutValue( "top", "" + pageSize );
         }
 
         if ( this.SkipCount > -1 && ApplySkip ) {
-          RequestData.AI( "skip", "" + this.SkipCount );
+          RequestData.PutValue( "skip", "" + this.SkipCount );
         } else {
           if ( ApplySkip && Options.IsFilterComplete() ) {
-            RequestData.AI( "skip", "" + ( parser.GetSelect().GetOffset() > -1 ? "" + parser.GetSelect().GetOffset() : "" ) );
+            RequestData.PutValue( "skip", "" + ( parser.GetSelect().GetOffset() > -1 ? "" + parser.GetSelect().GetOffset() : "" ) );
           }
         }
 
@@ -324,8 +324,8 @@ namespace ODataProvider {
         }
 
         if ( useExpandUrl ) {
-          RequestData.AI( "urltype", "id" );
-          RequestData.AI( "url", expandClause );
+          RequestData.PutValue( "urltype", "id" );
+          RequestData.PutValue( "url", expandClause );
           ApplyFilter = false;
           // The expand URL is a single request, so top, skip and client-side paging are dropped
           // for it.
@@ -336,49 +336,49 @@ namespace ODataProvider {
           }
         }
 
-        RequestData.AI( "select", ( IncludeSelect ? selectList : "" ) );
-        RequestData.AI( "filter", ( ApplyFilter ? Options.GetFilterClause() : "" ) );
-        RequestData.AI( "apply", computeClause );
+        RequestData.PutValue( "select", ( IncludeSelect ? selectList : "" ) );
+        RequestData.PutValue( "filter", ( ApplyFilter ? Options.GetFilterClause() : "" ) );
+        RequestData.PutValue( "apply", computeClause );
         // Order is still sent with an $apply clause even when ordering is otherwise off.
-        RequestData.AI( "orderby", ( ApplyOrderBy || !StringHelper.IsNullOrEmpty( computeClause ) ? Options.GetSelectClause() : "" ) );
+        RequestData.PutValue( "orderby", ( ApplyOrderBy || !StringHelper.IsNullOrEmpty( computeClause ) ? Options.GetSelectClause() : "" ) );
         if ( countOption.Equals( "CountOnly" ) ) {
           UseClientSidePaging = false;
         }
 
-        RequestData.AI( "count", countOption );
+        RequestData.PutValue( "count", countOption );
       }
 
       if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "QueryOptions" ) ) ) {
-        RequestData.AI( "customqueryoptions", args.GetVariable( "QueryOptions" ) );
+        RequestData.PutValue( "customqueryoptions", args.GetVariable( "QueryOptions" ) );
       }
 
       // A configured table href is used only when no other step has resolved the URL.
       if ( !( urlResolved || StringHelper.IsNullOrEmpty( this.TableHref ) ) ) {
-        RequestData.AI( "tablehref", this.TableHref );
-        RequestData.AI( "url", TableHrefBase );
-        RequestData.AI( "urltype", UrlTypeOverride );
+        RequestData.PutValue( "tablehref", this.TableHref );
+        RequestData.PutValue( "url", TableHrefBase );
+        RequestData.PutValue( "urltype", UrlTypeOverride );
       } else {
         string tableHref = table.GetExtraInfo( "other:TableHref" );
 
         if ( isNavigation ) {
           if ( StringHelper.IsNullOrEmpty( RequestData.GetValue( "apply" ) ) ) {
             if ( StringHelper.EqualsIgnoreCase( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) ) {
-              RequestData.AI( "kind", "EntitySet" );
+              RequestData.PutValue( "kind", "EntitySet" );
             } else {
-              RequestData.AI( "kind", "Singleton" );
+              RequestData.PutValue( "kind", "Singleton" );
             }
 
             // For a navigation under a collection parent, the last path segment is the navigation
             // name and is cut off so the request goes to the parent set.
             if ( !parentIsSingle ) {
               if ( !resolvedFromParent ) {
-                RequestData.AI( "expand", Options.GetResourcePath() );
+                RequestData.PutValue( "expand", Options.GetResourcePath() );
                 if ( !urlResolved || RequestData.GetValue( "url" ).Contains( "$expand=" ) ) {
                   this.PushedNavigationName = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
-                  RequestData.AI( "pushonnavigation", this.PushedNavigationName );
+                  RequestData.PutValue( "pushonnavigation", this.PushedNavigationName );
                 }
               } else {
-                RequestData.AI( "parentType", "navigation_set".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "EntitySet" : "Singleton" );
+                RequestData.PutValue( "parentType", "navigation_set".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "EntitySet" : "Singleton" );
               }
 
               // Cuts tableHref back to the parent path, e.g. "svc/Orders/Items" becomes
@@ -392,7 +392,7 @@ namespace ODataProvider {
             }
           }
         } else {
-          RequestData.AI( "kind", table.GetExtraInfo( "other:TableKind" ) );
+          RequestData.PutValue( "kind", table.GetExtraInfo( "other:TableKind" ) );
         }
 
         if ( StringHelper.IsNullOrEmpty( tableHref ) ) {
@@ -406,9 +406,9 @@ namespace ODataProvider {
 
         if ( !resolvedFromParent ) {
           if ( RequestData.GetValue( "urltype" ).Equals( "search" ) ) {
-            RequestData.AI( "url", tableHref );
-            RequestData.AI( "urltype", "entityhref" );
-            RequestData.AI( "tablename", parser.GetSelect().GetTableName() );
+            RequestData.PutValue( "url", tableHref );
+            RequestData.PutValue( "urltype", "entityhref" );
+            RequestData.PutValue( "tablename", parser.GetSelect().GetTableName() );
 
             if ( !StringHelper.IsNullOrEmpty( relativeUrl ) ) {
               if ( !relativeUrl.ToLower().StartsWith( "http://" ) && !relativeUrl.ToLower().StartsWith( "https://" ) ) {
@@ -423,18 +423,18 @@ namespace ODataProvider {
                 relativeUrl = TextHelper.Substring( tableHref, 0, slashIndex ) + "/" + relativeUrl;
               }
 
-              RequestData.AI( "url", relativeUrl );
+              RequestData.PutValue( "url", relativeUrl );
             }
           }
 
-          RequestData.AI( "tablehref", tableHref );
+          RequestData.PutValue( "tablehref", tableHref );
         }
       }
 
       LoadDateTimeColumns( table );
 
       if ( !StringHelper.IsNullOrEmpty( ParentType ) ) {
-        RequestData.AI( "parenttype", ParentType );
+        RequestData.PutValue( "parenttype", ParentType );
       }
 
       AddODataVersionHeader( RequestData );
@@ -442,7 +442,7 @@ namespace ODataProvider {
       CollectReflectedValues( columns, "other:reflectvalue", args, parser.GetSelect().GetCriteria(), ColumnMap );
       columnAliases = MapColumnAliases( columns, isNavigation );
 
-      RequestData.AI( "useidurl", "" + UseIdUrl );
+      RequestData.PutValue( "useidurl", "" + UseIdUrl );
 
       GetUrlPrefix();
 
@@ -543,9 +543,9 @@ namespace ODataProvider {
         this.PushedNavigationName = "";
       }
 
-      RequestData.AI( "url", url );
-      RequestData.AI( "directurl", url );
-      RequestData.AI( "urltype", "direct" );
+      RequestData.PutValue( "url", url );
+      RequestData.PutValue( "directurl", url );
+      RequestData.PutValue( "urltype", "direct" );
       return url;
     }
 
@@ -578,7 +578,7 @@ namespace ODataProvider {
           state.AddValue( "rename", column.GetColumnName().ToLower() );
         }
       }
-      state.AI( "collections", "" + collections );
+      state.PutValue( "collections", "" + collections );
     }
 
     /// <summary>
@@ -610,10 +610,10 @@ namespace ODataProvider {
           CollectKeyValues( columns, this.ColumnMap, args.GetVariables() );
 
           UseIdUrl = useIdUrl;
-          RequestData.AI( "url", url );
-          RequestData.AI( "tablehref", url );
-          RequestData.AI( "entityset", entitySet );
-          RequestData.AI( "urltype", "search" );
+          RequestData.PutValue( "url", url );
+          RequestData.PutValue( "tablehref", url );
+          RequestData.PutValue( "entityset", entitySet );
+          RequestData.PutValue( "urltype", "search" );
           return true;
         }
       }
@@ -628,7 +628,7 @@ namespace ODataProvider {
     static void AddParentIds( EvdeFen.Sql.ColumnInfo[] columns, BuilderState state ) {
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
         if ( ODataRequestBuilder.IsRootEntity( column ) ) {
-          state.AI( "parentid:" + column.GetExtraInfo( "other:internalcolumnname" ), column.GetColumnName() );
+          state.PutValue( "parentid:" + column.GetExtraInfo( "other:internalcolumnname" ), column.GetColumnName() );
         }
       }
     }

@@ -47,9 +47,9 @@ namespace ODataProvider {
 				this.OnlyBindOnNavigations = this.Connection.GetBoolProperty("OnlyBindOnNavigations", false);
 			}
 			this.SupportsBinds = this.Connection.GetBoolProperty("SupportsBinds", this.SupportsBinds);
-			this.RequestData.AI("datetimeoffsetformat", this.GetDateTimeOffsetFormat());
-			this.RequestData.AI("datetimeformat", this.GetDateTimeFormat());
-			this.RequestData.AI("dateformat", this.GetDateFormat());
+			this.RequestData.PutValue("datetimeoffsetformat", this.GetDateTimeOffsetFormat());
+			this.RequestData.PutValue("datetimeformat", this.GetDateTimeFormat());
+			this.RequestData.PutValue("dateformat", this.GetDateFormat());
 			flag = !StringHelper.IsNullOrEmpty(this.ServiceUrl);
 			if ( !flag )
 			{
@@ -98,25 +98,25 @@ namespace ODataProvider {
 		public void SetDateTimeOffsetFormat(string format)
 		{
 			this.dateTimeOffsetFormat = format;
-			this.RequestData.AI("datetimeoffsetformat", format);
+			this.RequestData.PutValue("datetimeoffsetformat", format);
 		}
 		
 		public void SetDateTimeFormat(string format)
 		{
 			this.dateTimeFormat = format;
-			this.RequestData.AI("datetimeformat", format);
+			this.RequestData.PutValue("datetimeformat", format);
 		}
 		
 		public void SetDateFormat(string format)
 		{
 			this.dateFormat = format;
-			this.RequestData.AI("dateformat", format);
+			this.RequestData.PutValue("dateformat", format);
 		}
 		
 		public void SetTimezone(string timezone)
 		{
 			this.ConvertToTimezone = timezone;
-			this.RequestData.AI("convertToTimezone", timezone);
+			this.RequestData.PutValue("convertToTimezone", timezone);
 		}
 
 		public static void AppendUniqueItem(string item, CamlStringBuilder builder, ValueList<string> seen)
@@ -140,7 +140,7 @@ namespace ODataProvider {
 		
 		protected internal void AddODataVersionHeader(BuilderState state)
 		{
-			state.AI("odataversion", this.GetODataVersion() ?? "");
+			state.PutValue("odataversion", this.GetODataVersion() ?? "");
 		}
 		
 		protected internal void AddFormatHeader(BuilderState state, TableInfo table)
@@ -148,14 +148,14 @@ namespace ODataProvider {
 			bool flag = StringHelper.IsNullOrEmpty(this.ContentType);
 			if ( !flag )
 			{
-				state.AI("format", this.ContentType);
+				state.PutValue("format", this.ContentType);
 			}
 			else
 			{
 				flag = StringHelper.IsNullOrEmpty(table.GetExtraInfo("other:ContentType"));
 				if ( !flag )
 				{
-					state.AI("format", table.GetExtraInfo("other:ContentType"));
+					state.PutValue("format", table.GetExtraInfo("other:ContentType"));
 				}
 			}
 		}
@@ -640,7 +640,7 @@ namespace ODataProvider {
 					if ( !flag )
 					{
 						DateTimeParser parsed = DateTimeParser.xy(text, this.ConvertToTimezone);
-						row.AI(name, parsed.Z(""));
+						row.PutValue(name, parsed.Z(""));
 					}
 				}
 				else
@@ -819,7 +819,7 @@ namespace ODataProvider {
 						{
 							column.Caption = this.FormatNavigationId(column, column.TableName, this.GetODataVersionNumber(), column.Caption);
 						}
-						idRow.AI("id", column.Caption);
+						idRow.PutValue("id", column.Caption);
 					}
 					else
 					{
@@ -848,7 +848,7 @@ namespace ODataProvider {
 										if ( !flag )
 										{
 											rows[0] = this.Context.CreateItem();
-											rows[0].AI(targetColumns.i(columnIndex), column.Caption);
+											rows[0].PutValue(targetColumns.i(columnIndex), column.Caption);
 											break;
 										}
 									}
@@ -982,7 +982,7 @@ namespace ODataProvider {
 					}
 				}
 				reference.vQ(")");
-				rows[0].AI("odata_bind", reference.ToString());
+				rows[0].PutValue("odata_bind", reference.ToString());
 				result = rows;
 			}
 			else
@@ -1350,16 +1350,16 @@ namespace ODataProvider {
 			SqlParser parser = (SqlParser) args.GetContextProperty("query");
 			TableInfo table = ColumnProvider.Y(args, parser.GetStatement().GetTableName(), true);
 			ColumnResolver columns = ColumnProvider.Y((IDataConnection) this.Connection, table.GetCatalogName(), table.GetSchemaName(), parser.GetStatement().GetTableName());
-			this.RequestData.AI("entityname", columns.UC(0, "other:entityname"));
-			this.RequestData.AI("schemanamespace", columns.UC(0, "other:schemanamespace"));
-			this.RequestData.AI("parentType", "Singleton");
+			this.RequestData.PutValue("entityname", columns.UC(0, "other:entityname"));
+			this.RequestData.PutValue("schemanamespace", columns.UC(0, "other:schemanamespace"));
+			this.RequestData.PutValue("parentType", "Singleton");
 			this.AddLinkBindings(parser, columns, table, indent, properties);
 			string href = table.GetExtraInfo("other:TableHref");
 			string entitySet = "";
 			bool flag = StringHelper.IsNullOrEmpty(url);
 			if ( !flag )
 			{
-				this.RequestData.AI("url", url);
+				this.RequestData.PutValue("url", url);
 			}
 			else
 			{
@@ -1371,7 +1371,7 @@ namespace ODataProvider {
 					{
 						href = TextHelper.Substring(href, 0, href.Length - 1);
 					}
-					this.RequestData.AI("url", TextHelper.Substring(href, 0, href.LastIndexOf("/")));
+					this.RequestData.PutValue("url", TextHelper.Substring(href, 0, href.LastIndexOf("/")));
 					entitySet = TextHelper.Substring(href, href.LastIndexOf("/") + 1);
 				}
 			}
@@ -1380,18 +1380,18 @@ namespace ODataProvider {
 			{
 				entitySet = !StringHelper.IsNullOrEmpty(entitySetName) ? entitySetName : table.GetTableName();
 			}
-			this.RequestData.AI("entityset", entitySet);
-			this.RequestData.AI("id", !id.Equals("") ? id : this.FormatEntityId(null, table.GetTableName(), this.GetODataVersionNumber(), false, this.RequestData, ""));
+			this.RequestData.PutValue("entityset", entitySet);
+			this.RequestData.PutValue("id", !id.Equals("") ? id : this.FormatEntityId(null, table.GetTableName(), this.GetODataVersionNumber(), false, this.RequestData, ""));
 			flag = !this.UseETags || StringHelper.IsNullOrEmpty(args.GetVariable("etag"));
 			if ( !flag )
 			{
-				this.RequestData.AI("etag", this.EncodeEtag(args.GetVariable("etag")));
+				this.RequestData.PutValue("etag", this.EncodeEtag(args.GetVariable("etag")));
 			}
 			this.AddODataVersionHeader(this.RequestData);
 			this.AddFormatHeader(this.RequestData, table);
-			this.RequestData.AI("excludetype", string.Concat(this.ExcludeType));
-			this.RequestData.AI("useidurl", string.Concat(this.UseIdUrl));
-			this.RequestData.AI("odataversion", string.Concat(this.GetODataVersionNumber()));
+			this.RequestData.PutValue("excludetype", string.Concat(this.ExcludeType));
+			this.RequestData.PutValue("useidurl", string.Concat(this.UseIdUrl));
+			this.RequestData.PutValue("odataversion", string.Concat(this.GetODataVersionNumber()));
 			BuilderState[] results = this.ExecuteQueryWithRetry(command);
 			string newId = "";
 			flag = results.Length <= 0;
@@ -1450,7 +1450,7 @@ namespace ODataProvider {
 				}
 			}
 			string links = this.SerializeEntries(this.CollectNavigationColumns(columns, parser), this.GetContentType(table), "  ", indent);
-			this.RequestData.AI("link", links);
+			this.RequestData.PutValue("link", links);
 		}
 		
 		protected internal string GetColumnValueString(SqlColumn column, SqlValue value)
@@ -1521,9 +1521,9 @@ namespace ODataProvider {
 				flag = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:navigationentityset"));
 				if ( !flag )
 				{
-					this.RequestData.AI("propertyname#", internalName);
-					this.RequestData.AI("propertyvalue#", value);
-					this.RequestData.AI("propertytype#", dataType);
+					this.RequestData.PutValue("propertyname#", internalName);
+					this.RequestData.PutValue("propertyvalue#", value);
+					this.RequestData.PutValue("propertytype#", dataType);
 				}
 			}
 		}

@@ -18,9 +18,9 @@ namespace ODataProvider {
         ( ( ExpandAllQueryPolicy )Options ).SetTableInfo( ColumnProvider.t( Connection, null, null, parser.GetStatement().GetTableName(), true, false ) );
       }
 
-      RequestData.AI( "url", ServiceUrl + "_api" );
+      RequestData.PutValue( "url", ServiceUrl + "_api" );
       // The select-length limit for the root request is 1500.
-      RequestData.AI( "maxselectlength", "1500" );
+      RequestData.PutValue( "maxselectlength", "1500" );
 
       BuildQuery( args );
     }

@@ -146,7 +146,7 @@ namespace ODataProvider {
 				// Count-only output is one "count" column built from the reply bytes, then the row
 				// is emitted and the method returns without running the normal reader.
 				Context.GetWorkItem().SetReadOnly(true);
-				Context.GetWorkItem().AI("count", StringHelper.jP(b, skipCount, b.Length - skipCount));
+				Context.GetWorkItem().PutValue("count", StringHelper.jP(b, skipCount, b.Length - skipCount));
 				//Build the response columns.			
 				Context.PushResult();
 				return;

@@ -21,10 +21,10 @@ namespace ODataProvider {
         try {
           condition = StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("UpdateHTTPMethod"));
           if (!condition) {
-            RequestData.AI("httpmethod", Connection.GetConnectionProperty("UpdateHTTPMethod"));
+            RequestData.PutValue("httpmethod", Connection.GetConnectionProperty("UpdateHTTPMethod"));
           } else {
             condition = StringHelper.IsNullOrEmpty(HttpMethod);
-            if (!condition) { RequestData.AI("", HttpMethod); }
+            if (!condition) { RequestData.PutValue("", HttpMethod); }
           }
           ExecuteInsert(args, ColumnMap, new DeleteOperation(), EntitySetName, "", EntityKind, "update");
         } catch (CompileException ex) {
@@ -41,7 +41,7 @@ namespace ODataProvider {
 
     private void ExecuteBatchUpdate(CommandArguments args) {
 
-      RequestData.AI("useidurl", UseIdUrl.ToString());
+      RequestData.PutValue("useidurl", UseIdUrl.ToString());
       EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.GetContextProperty("query");
       //the option needed to override batch IDs for reproducable tests
       Boolean useFixedIds = !StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("HTTPTestFile"));
@@ -148,11 +148,11 @@ namespace ODataProvider {
       batch.vQ("--batch_" + batchId + "--\r\n");
 
       //Send the batch request
-      RequestData.AI("", batchId);
-      RequestData.AI("postdata", batch.ToString());
-      RequestData.AI("continueonerror", Connection.GetConnectionProperty("ContinueOnError"));
+      RequestData.PutValue("", batchId);
+      RequestData.PutValue("postdata", batch.ToString());
+      RequestData.PutValue("continueonerror", Connection.GetConnectionProperty("ContinueOnError"));
       AddODataVersionHeader(RequestData);
-      RequestData.AI("parentType", "Singleton");
+      RequestData.PutValue("parentType", "Singleton");
       BuilderState[] results = args.CallForItems(new ResetOperation(), RequestData);
       EvdeFen.Sql.ColumnInfo[] identColumns = null;
       string[] identcolumnnames = null;
@@ -185,11 +185,11 @@ namespace ODataProvider {
         BuilderState resultRow = Context.CreateItem();
         BuilderState response = results[i];
         String errorMessage = response.GetValue("error_message");
-        resultRow.AI("ErrorMessage", errorMessage);
-        resultRow.AI("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
+        resultRow.PutValue("ErrorMessage", errorMessage);
+        resultRow.PutValue("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
         for (int index = 0; index < identcolumnnames.Length; index++) {
           if (!StringHelper.IsNullOrEmpty(identcolumnnames[index])) {
-            resultRow.AI(identcolumnnames[index], (string)idents.r(identcolumnnames[index]));
+            resultRow.PutValue(identcolumnnames[index], (string)idents.r(identcolumnnames[index]));
           }
         }
         try {

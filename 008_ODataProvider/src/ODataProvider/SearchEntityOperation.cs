@@ -15,7 +15,7 @@ internal class SearchEntityOperation : ODataRequestBuilder, ConnectionCommandBas
     if(name.Equals("odataSearch")) operation = new UrlTypeOperation();
     string sourceTable = Context.GetVariable("sourcetable");
     if(!StringHelper.IsNullOrEmpty(sourceTable)) {
-      RequestData.AI("id", FormatEntityId(null, sourceTable, GetODataVersionNumber(), false, RequestData, ""));
+      RequestData.PutValue("id", FormatEntityId(null, sourceTable, GetODataVersionNumber(), false, RequestData, ""));
     }
     args.CallWithCallback(operation, RequestData, this);
   }

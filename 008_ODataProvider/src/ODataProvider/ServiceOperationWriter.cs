@@ -18,7 +18,7 @@ namespace ODataProvider
                 return;
             }
 
-            this.RequestData.AI("getfunctions", "true");
+            this.RequestData.PutValue("getfunctions", "true");
             ODataProvider.SessionOperation operation = new ODataProvider.SessionOperation();
             args.CallWithInput(operation, this.RequestData);
             ODataProvider.QueryNode node = operation.GetSession();

@@ -9,7 +9,7 @@ namespace ODataProvider {
       UseIdUrl = false;
       SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
 
-      RequestData.AI("url", ServiceUrl + "_api");
+      RequestData.PutValue("url", ServiceUrl + "_api");
       this.ExecuteUpdate(args);
     }
   }

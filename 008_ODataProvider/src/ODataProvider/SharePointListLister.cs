@@ -10,11 +10,11 @@ namespace ODataProvider {
       Initialize(args);
       UseIdUrl = false;
       SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
-      RequestData.AI("url", ServiceUrl + "_api");
+      RequestData.PutValue("url", ServiceUrl + "_api");
 
       lists = new ValueList<BuilderState>();
-      RequestData.AI("url", ServiceUrl + "_api/lists");
-      RequestData.AI("repeatElementXPath", "/feed/entry/");
+      RequestData.PutValue("url", ServiceUrl + "_api/lists");
+      RequestData.PutValue("repeatElementXPath", "/feed/entry/");
       // The request calls RegisterEntity for each entry, which fills the lists collection.
       Context.CallWithCallback(new HttpRequestExecutor(), RequestData, this);
 

@@ -42,7 +42,7 @@ namespace ODataProvider
 			}
 			rowsPushed = ((RowCounter)PushedRows).GetCount();
 			//Adds the list to datalist.
-			RequestData.AI("tablename", context.GetVariable("table"));
+			RequestData.PutValue("tablename", context.GetVariable("table"));
 			bool isExternalList = false;
 			String tableName;
 			TableInfoList tables;
@@ -53,8 +53,8 @@ namespace ODataProvider
 				tables = Connection.ListTables(table.GetCatalog(), table.GetSchema(), tableName);
 				if ((tables.e(tableName)))
 				{
-					RequestData.AI("list", ((String)(tables.GetExtraInfo6(context.GetVariable("table"), "internaltablename"))));
-					RequestData.AI("query:table", ((String)(tables.GetExtraInfo6(context.GetVariable("table"), "internaltablename"))));
+					RequestData.PutValue("list", ((String)(tables.GetExtraInfo6(context.GetVariable("table"), "internaltablename"))));
+					RequestData.PutValue("query:table", ((String)(tables.GetExtraInfo6(context.GetVariable("table"), "internaltablename"))));
 					baseTemplate = tables.GetExtraInfo6(context.GetVariable("table"), "basetemplate");
 					///
 					///If calendar --> need to deal with Recurring events
@@ -62,7 +62,7 @@ namespace ODataProvider
 					///
 					if (baseTemplate.Equals("Events"))
 					{
-						RequestData.AI("expandrecurrence", "True");
+						RequestData.PutValue("expandrecurrence", "True");
 						this.ExpandRecurrence = true;
 					}
 					else
@@ -88,12 +88,12 @@ namespace ODataProvider
 			
 			if ((StringHelper.IsNullOrEmpty(RequestData.GetValue("list"))))
 			{
-				RequestData.AI("list", context.GetVariable("Table"));
-				RequestData.AI("query:table", context.GetVariable("Table"));
+				RequestData.PutValue("list", context.GetVariable("Table"));
+				RequestData.PutValue("query:table", context.GetVariable("Table"));
 			}
 			if ((!StringHelper.IsNullOrEmpty(context.GetVariable("id"))))
 			{
-				RequestData.AI("rec:id", context.GetVariable("id"));
+				RequestData.PutValue("rec:id", context.GetVariable("id"));
 			}
 			/// Max Rows
 			if (((this.Query != null) && (this.Query.GetSelect().GetLimitExpr() != null)))
@@ -103,11 +103,11 @@ namespace ODataProvider
 			if ((!StringHelper.IsNullOrEmpty(RequestData.GetValue("rows@next"))))
 			{
 				/// Nextpage token
-				RequestData.AI("itemmarker", RequestData.GetValue("rows@next"));
+				RequestData.PutValue("itemmarker", RequestData.GetValue("rows@next"));
 			}
 			else if (isExternalList)
 			{
-				RequestData.AI("itemmarker", "Paged=TRUE");
+				RequestData.PutValue("itemmarker", "Paged=TRUE");
 			}
 			/// If we have a maxrows and we've hit it we are done.
 			if (((this.maxRows > -1) && (rowsPushed >= maxRows))) 
@@ -159,19 +159,19 @@ namespace ODataProvider
 					}
 					if ((!StringHelper.IsNullOrEmpty(context.GetVariable("CAMLQuery"))))
 					{
-						RequestData.AI("filter", context.GetVariable("CAMLQuery"));
+						RequestData.PutValue("filter", context.GetVariable("CAMLQuery"));
 					}
 					else
 					{
-						RequestData.AI("filter", this.StateStore.G("CAMLQuery", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
+						RequestData.PutValue("filter", this.StateStore.G("CAMLQuery", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
 					}
 					if ((!StringHelper.IsNullOrEmpty(context.GetVariable("SPSelectColumns"))))
 					{
-						RequestData.AI("fields", context.GetVariable("SPSelectColumns"));
+						RequestData.PutValue("fields", context.GetVariable("SPSelectColumns"));
 					}
 					else
 					{
-						RequestData.AI("fields", this.StateStore.G("SPSelectColumns", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
+						RequestData.PutValue("fields", this.StateStore.G("SPSelectColumns", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
 					}
 				}
 				catch (Exception ex)
@@ -181,7 +181,7 @@ namespace ODataProvider
 				/// # Additional query options.
 				if ((!StringHelper.IsNullOrEmpty(context.GetVariable("QueryOptions"))))
 				{
-					RequestData.AI("queryoptions", context.GetVariable("QueryOptions"));
+					RequestData.PutValue("queryoptions", context.GetVariable("QueryOptions"));
 				}
 				/// set pagesize for the query.
 				if ((!StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("pagesize"))))
@@ -192,7 +192,7 @@ namespace ODataProvider
 					{
 						pageSize = (int) (maxRows - rowsPushed);
 					}
-					RequestData.AI("maxresults", pageSize + "");
+					RequestData.PutValue("maxresults", pageSize + "");
 				}
 				this.PendingErrors.Clear();
 				((BusItemCaller)context).CallWithCallback(new ListItemsActivity(), RequestData, this);
@@ -550,7 +550,7 @@ namespace ODataProvider
 				{
 					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
-				RequestData.AI("list", internalTableName);
+				RequestData.PutValue("list", internalTableName);
 				/// Get Column Names.
 				String columnList = this.StateStore.a(this.Query.GetStatement()).ToLower();
 				///Get all of the columns from the query.
@@ -596,7 +596,7 @@ namespace ODataProvider
 				{
 					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
-				RequestData.AI("itemid", itemId);
+				RequestData.PutValue("itemid", itemId);
 				((BusItemCaller)context).CallWithInput(new UpdateListItem(), RequestData);
 			}
 			else
@@ -729,7 +729,7 @@ namespace ODataProvider
 			  base.Initialize(context);
 			string operationName = context.GetVariable("operationname");
 			//Adds the list to datalist.
-			RequestData.AI("nextpage", RequestData.GetValue("rows@next"));
+			RequestData.PutValue("nextpage", RequestData.GetValue("rows@next"));
 			if ((!StringHelper.IsNullOrEmpty(context.GetVariable("id"))))
 			{
 				string[] idParts = StringHelper.sZ(context.GetVariable("id"), "|");
@@ -737,8 +737,8 @@ namespace ODataProvider
 				{
 					throw (ErrorMessages.CreateError("SharePoint Exception", "Invalid Id.", new object[0]));
 				}
-				RequestData.AI("list", idParts[0]);
-				RequestData.AI("viewid", idParts[1]);
+				RequestData.PutValue("list", idParts[0]);
+				RequestData.PutValue("viewid", idParts[1]);
 			}
 			PendingErrors.Clear();
 			((BusItemCaller)context).CallWithCallback(CreateOperation(operationName), RequestData, this);
@@ -895,14 +895,14 @@ namespace ODataProvider
 			if ((!StringHelper.IsNullOrEmpty(termStoreId) && !StringHelper.IsNullOrEmpty(termSetId)))
 			{
 				///Add the list to datalist.
-				RequestData.AI("termstoreid", termStoreId);
-				RequestData.AI("termsetid", termSetId);
+				RequestData.PutValue("termstoreid", termStoreId);
+				RequestData.PutValue("termsetid", termSetId);
 
 				if ((anchorId.IndexOf("0000") == -1 && anchorId.IndexOf("0-0") == -1))
 				{
-					RequestData.AI("termid", anchorId);
+					RequestData.PutValue("termid", anchorId);
 				}
-				RequestData.AI("lcid", context.GetVariable("localeid"));
+				RequestData.PutValue("lcid", context.GetVariable("localeid"));
 				PendingErrors.Clear();
 				((BusItemCaller)context).CallWithCallback(new GetTermSetsActivity(), RequestData, this);
 				this.RemoveEmptyTerms();
@@ -980,7 +980,7 @@ namespace ODataProvider
             {
                 throw (ErrorMessages.CreateError("SharePoint Exception", "The ObjectName must be specified.", new object[0]));
             }
-            RequestData.AI("listName", objectName);
+            RequestData.PutValue("listName", objectName);
             //List all users or groups with unique role assignments
             ((BusItemCaller)context).CallWithCallback(new ListPermissionsActivity(), RequestData, assignments);
 
@@ -993,13 +993,13 @@ namespace ODataProvider
                 RoleMemberReader reader = new RoleMemberReader();
                 if (!StringHelper.IsNullOrEmpty(assignment.GetValue("MemberDeferred")))
                 {
-                    RequestData.AI("MemberDeferred", assignment.GetValue("MemberDeferred"));
+                    RequestData.PutValue("MemberDeferred", assignment.GetValue("MemberDeferred"));
                     ((BusItemCaller)context).CallWithCallback(new GetRoleAssignmentMemberActivity(), RequestData, reader);
                     reader.RequireSingleMember();
                     ///
                     /// Get role list of the member.
                     ///
-                    RequestData.AI("roledefinitionbindingsdeferred", assignment.GetValue("roledefinitionbindingsdeferred"));
+                    RequestData.PutValue("roledefinitionbindingsdeferred", assignment.GetValue("roledefinitionbindingsdeferred"));
                     ((BusItemCaller)context).CallWithCallback(new GetRoleDefinitionBindings(), RequestData, reader);
                     reader.CollectMembers();
                 }

@@ -7,7 +7,7 @@ namespace ODataProvider {
     public void Execute(CommandArguments args) {
       Initialize(args);
       SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
-      RequestData.AI("url", ServiceUrl + "_api");
+      RequestData.PutValue("url", ServiceUrl + "_api");
       AddTable(args, "Groups", ServiceUrl + "_api/web/SiteGroups", "EntitySet", "Groups1");
       AddTable(args, "Users", ServiceUrl + "_api/web/SiteUsers", "EntitySet", "Users1");
       AddTable(args, "Roles", ServiceUrl + "_api/web/RoleDefinitions", "EntitySet", "RoleDefinitions");

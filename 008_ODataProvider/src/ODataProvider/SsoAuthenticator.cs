@@ -46,19 +46,19 @@ namespace ODataProvider {
       }
 
       if (StringHelper.ToBool(connection.GetConnectionProperty("UseSSO"), false)) {
-        requestData.AI("UseSSO", "true");
+        requestData.PutValue("UseSSO", "true");
         // When no cookie is cached, a new session is created and its cookie is saved on the
         // connection so later requests reuse it.
         if (StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_ssoCookie"))) {
           if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SSODomain"))) {
-            requestData.AI("SSODomain", connection.GetConnectionProperty("SSODomain"));
+            requestData.PutValue("SSODomain", connection.GetConnectionProperty("SSODomain"));
           }
-          requestData.AI("siteurl", requestData.GetValue("url"));
+          requestData.PutValue("siteurl", requestData.GetValue("url"));
 
           SessionCookieSetter cookieSetter = new SessionCookieSetter();
           cookieSetter.ApplySession(args, requestData);
-          requestData.AI("header:name", "Cookie");
-          requestData.AI("header:value", cookieSetter.CookieValue);
+          requestData.PutValue("header:name", "Cookie");
+          requestData.PutValue("header:value", cookieSetter.CookieValue);
           try {
             // A failure to store the cookie surfaces as a 500 error.
             connection.SetConnectionProperty("_ssoCookie", cookieSetter.CookieValue);
@@ -66,13 +66,13 @@ namespace ODataProvider {
             throw new CompileException("500", StringHelper.GetMessage(ex));
           }
         } else {
-          requestData.AI("header:name", "Cookie");
-          requestData.AI("header:value", connection.GetConnectionProperty("_ssoCookie"));
+          requestData.PutValue("header:name", "Cookie");
+          requestData.PutValue("header:value", connection.GetConnectionProperty("_ssoCookie"));
         }
       } else {
         // Without SSO, requests use no authentication scheme and protocol version 2.0.
-        requestData.AI("authscheme", "NONE");
-        requestData.AI("version", "2.0");
+        requestData.PutValue("authscheme", "NONE");
+        requestData.PutValue("version", "2.0");
       }
     }
   }

@@ -313,9 +313,9 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
               string outputType = output.GetExtraInfo("other:odataparamtype");
               bool isCollectionResult = StringHelper.ToBool(output.GetExtraInfo("other:iscollection"), false);
               if (isCollectionResult || (outputType.StartsWith("Collection(") && !outputType.StartsWith("Collection(Edm."))) {
-                RequestData.AI("parenttype", "EntitySet");
+                RequestData.PutValue("parenttype", "EntitySet");
               } else {
-                  RequestData.AI("parenttype", "Singleton");
+                  RequestData.PutValue("parenttype", "Singleton");
               }
               if (outputType.StartsWith("Collection(Edm.")) {
                 hasPrimitiveCollection = true;
@@ -328,15 +328,15 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
           }
         }
         else {
-          RequestData.AI("parenttype", "NavigationEntity");
-          RequestData.AI("pushonnavigation", procedure.GetExtraInfo("other:returnsname"));
+          RequestData.PutValue("parenttype", "NavigationEntity");
+          RequestData.PutValue("pushonnavigation", procedure.GetExtraInfo("other:returnsname"));
         }
         if (hasPrimitiveCollection && outputCount == 1) {
-          RequestData.AI("xpathentityname", "/" + resultPath.Replace(".", "/"));
+          RequestData.PutValue("xpathentityname", "/" + resultPath.Replace(".", "/"));
         }
-        RequestData.AI("url", url.ToString());
-        RequestData.AI("httpmethod", httpMethod);
-        RequestData.AI("postdata", postData);
+        RequestData.PutValue("url", url.ToString());
+        RequestData.PutValue("httpmethod", httpMethod);
+        RequestData.PutValue("postdata", postData);
         args.CallWithInput(new UrlOperation(), RequestData);
       }
     }

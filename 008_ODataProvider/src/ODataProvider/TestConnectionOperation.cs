@@ -13,8 +13,8 @@ namespace ODataProvider{
 		public void ExecuteTestRequest(CommandArguments j)
 		{
 			bool flag = Connection.GetBoolProperty("AllowResourceUrl", false);
-			RequestData.AI("allowresourceurl", string.Concat(flag));
-			RequestData.AI("addHeadersToOutput", "true");
+			RequestData.PutValue("allowresourceurl", string.Concat(flag));
+			RequestData.PutValue("addHeadersToOutput", "true");
 			bool flag3 = UseCsrfToken && StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("_sapcsrftoken"));
 			if (flag3)
 			{
@@ -57,7 +57,7 @@ namespace ODataProvider{
 		{
 			Initialize(j);
 			SsoAuthenticator.ConfigureSsoCookie(Connection, j, RequestData);
-			RequestData.AI("url", ServiceUrl + "_api/");
+			RequestData.PutValue("url", ServiceUrl + "_api/");
 			ExecuteTestRequest(j);
 		}
 

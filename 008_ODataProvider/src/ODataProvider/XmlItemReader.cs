@@ -693,7 +693,7 @@ namespace ODataProvider {
 						if (cells.vS(index) is EventQueue) {
 							values.SetValues(column, (EventQueue) cells.vS(index));
 						} else {
-							values.AI(column, (string) cells.vS(index));
+							values.PutValue(column, (string) cells.vS(index));
 						}
 					}
 					item.CopyFrom(values);
@@ -776,7 +776,7 @@ namespace ODataProvider {
 						if (cells.vS(index) is EventQueue) {
 							item.SetValues(column, (EventQueue) cells.vS(index));
 						} else {
-							item.AI(column, (string) cells.vS(index));
+							item.PutValue(column, (string) cells.vS(index));
 						}
 					}
 				}
