@@ -42,24 +42,24 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteServiceHeader(string pDefaultName)	
         {
-            F.Append("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
-            F.Append("<service xml:base=\"");
+            OutputText.Append("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
+            OutputText.Append("<service xml:base=\"");
             if (pDefaultName == null)
             {
                 pDefaultName = "Default";
             }
-            F.Append(this.BaseUri);
-            F.Append("\" ");
-            F.Append("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
-            F.Append("xmlns:app=\"http://www.w3.org/2007/app\" ");
+            OutputText.Append(this.BaseUri);
+            OutputText.Append("\" ");
+            OutputText.Append("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
+            OutputText.Append("xmlns:app=\"http://www.w3.org/2007/app\" ");
             if (this.ODataVersion >= Version4)
             {
-                F.Append("xmlns:metadata=\"").Append("http://docs.oasis-open.org/odata/ns/metadata").Append("\" ");
-                F.Append("metadata:context=\"$metadata\" ");
+                OutputText.Append("xmlns:metadata=\"").Append("http://docs.oasis-open.org/odata/ns/metadata").Append("\" ");
+                OutputText.Append("metadata:context=\"$metadata\" ");
             }
-            F.Append("xmlns=\"http://www.w3.org/2007/app\">\r\n");
-            F.Append(SingleIndent + "<workspace>\r\n");
-            F.Append(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
+            OutputText.Append("xmlns=\"http://www.w3.org/2007/app\">\r\n");
+            OutputText.Append(SingleIndent + "<workspace>\r\n");
+            OutputText.Append(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
         }
 
         protected internal virtual void WriteCollectionEntry(string pCollection)
@@ -69,18 +69,18 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteWorkspaceItem(string pType, string pCollection)
 		{
-            F.Append(DoubleIndent+"<"+pType+" href=\"");
-            F.Append(Helpers.EscapeXml(pCollection));
-            F.Append("\">\r\n");
-            F.Append(TripleIndent + "<atom:title>");
-            F.Append(Helpers.EscapeXml(pCollection));
-            F.Append("</atom:title>\r\n");
-            F.Append(DoubleIndent + "</" + pType + ">\r\n");
+            OutputText.Append(DoubleIndent+"<"+pType+" href=\"");
+            OutputText.Append(Helpers.EscapeXml(pCollection));
+            OutputText.Append("\">\r\n");
+            OutputText.Append(TripleIndent + "<atom:title>");
+            OutputText.Append(Helpers.EscapeXml(pCollection));
+            OutputText.Append("</atom:title>\r\n");
+            OutputText.Append(DoubleIndent + "</" + pType + ">\r\n");
 		}
 
         protected internal virtual void WriteWorkspaceEnd()
 		{
-			F.Append(SingleIndent+"</workspace>\r\n</service>\r\n");
+			OutputText.Append(SingleIndent+"</workspace>\r\n</service>\r\n");
 		}
 
         protected internal void InitializeService(ExecutionContext pResult)

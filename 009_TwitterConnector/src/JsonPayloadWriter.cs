@@ -53,20 +53,20 @@ namespace Twitter.Connector
 			String callback = GetCallback();
 			if (!Helpers.IsNullOrEmpty(callback))
 			{
-				F.Append(callback).Append("(");
+				OutputText.Append(callback).Append("(");
 			}
 
 			if (this.ODataVersion >= ODataFeedWriter.Version3)
 			{
 				if (this.ODataVersion >= ODataFeedWriter.Version4)
 				{
-					F.Append("{\"@odata.context\":\"");
+					OutputText.Append("{\"@odata.context\":\"");
 				}
 				else
 				{
-					F.Append("{\"odata.metadata\":\"");
+					OutputText.Append("{\"odata.metadata\":\"");
 				}
-				F.Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("\",");
+				OutputText.Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("\",");
 				
 				string inlinecount = "";
 				string count = RequestInput.GetAttribute("odata:return_count", true);
@@ -87,24 +87,24 @@ namespace Twitter.Connector
 				}
 				if (!StringHelper.IsNullOrEmpty(inlinecount))
 				{
-					F.Append(inlinecount);
+					OutputText.Append(inlinecount);
 				}
-				F.Append("\"value\":[");
+				OutputText.Append("\"value\":[");
 			}
             else
             {
                 if (this.ODataVersion == ODataFeedWriter.Version1)
                 {
-                    F.Append("{\r\n");
-                    F.Append("");
+                    OutputText.Append("{\r\n");
+                    OutputText.Append("");
                 }
                 else
                 {
-                    F.Append("{\r\n");
-                    F.Append("");
-                    F.Append("\"results\": ");
+                    OutputText.Append("{\r\n");
+                    OutputText.Append("");
+                    OutputText.Append("\"results\": ");
                 }
-                F.Append("[");
+                OutputText.Append("[");
             }
 
 		}
@@ -122,14 +122,14 @@ namespace Twitter.Connector
                 String callback = GetCallback();
                 if (!Helpers.IsNullOrEmpty(callback))
                 {
-                    F.Append(callback).Append("(");
+                    OutputText.Append(callback).Append("(");
                 }
             }
             if (this.rowCount > 0)
             {
-                F.Append(", ");
+                OutputText.Append(", ");
             }
-            F.Append("{");
+            OutputText.Append("{");
 
             if (SingleEntry)
             {
@@ -137,17 +137,17 @@ namespace Twitter.Connector
                 {
                     if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
-                        F.Append("\"@odata.context\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/$entity\"");
+                        OutputText.Append("\"@odata.context\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/$entity\"");
                     }
                     else
                     {
-                        F.Append("\"odata.metadata\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/@Element\"");
+                        OutputText.Append("\"odata.metadata\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/@Element\"");
                     }
                     this.WriteSeparator();
                 }
                 else
                 {
-                    F.Append("");
+                    OutputText.Append("");
                 }
             }
 
@@ -191,7 +191,7 @@ namespace Twitter.Connector
                     this.WriteSeparator();
                 }
 
-                F.Append("\"").Append(relname).Append("\": ");
+                OutputText.Append("\"").Append(relname).Append("\": ");
                 bool canbeempty = true;
                 TextBuilder bm = new TextBuilder();
                 // Loop through one or many
@@ -270,22 +270,22 @@ namespace Twitter.Connector
                 {
                     if (StringHelper.ToInt(reltype) == 0)
                     {
-                        F.Append("[" ).Append(bm).Append("]");
+                        OutputText.Append("[" ).Append(bm).Append("]");
                     }
                     else
                     {
-                        F.Append(bm);
+                        OutputText.Append(bm);
                     }
                 }
                 else
 				{
                     if (StringHelper.ToInt(reltype) == 0)
                     {
-                        F.Append("[]" );
+                        OutputText.Append("[]" );
                     }
                     else 
                     {
-                        F.Append("null");
+                        OutputText.Append("null");
                     }
 				}
 				if (this.ODataVersion > ODataFeedWriter.Version2)
@@ -334,14 +334,14 @@ namespace Twitter.Connector
 
 			if (!foundOne)
 			{
-				RemoveTrailingComma(F); // clear out the last comma 
+				RemoveTrailingComma(OutputText); // clear out the last comma 
 			}
 
 			if (SingleEntry && this.ODataVersion <= ODataFeedWriter.Version2)
 			{
-				F.Append("}");
+				OutputText.Append("}");
 			}
-			F.Append("}");
+			OutputText.Append("}");
 
             // Check to see if we need to flush
             this.RowsSinceFlush++;
@@ -367,28 +367,28 @@ namespace Twitter.Connector
 					string nexturl = U(pResultset);
 					if (Helpers.IsNullOrEmpty(nexturl))
 					{
-						F.Append("]}");
+						OutputText.Append("]}");
 					}
 					else
 					{
-						F.Append("],\r\n");
+						OutputText.Append("],\r\n");
 						if (this.ODataVersion >= ODataFeedWriter.Version4)
 						{
-							F.Append("\"@odata.nextLink\":\"");
+							OutputText.Append("\"@odata.nextLink\":\"");
 						}
 						else
 						{
-							F.Append("\"odata.nextLink\":\"");
+							OutputText.Append("\"odata.nextLink\":\"");
 						}
-						F.Append(nexturl).Append("\"\r\n}");
+						OutputText.Append(nexturl).Append("\"\r\n}");
 					}
 				}
 				else
 				{
-					F.Append("\r\n]");
+					OutputText.Append("\r\n]");
 					if (this.ODataVersion == ODataFeedWriter.Version1)
 					{
-						F.Append("}");
+						OutputText.Append("}");
 					}
 					else
 					{
@@ -399,7 +399,7 @@ namespace Twitter.Connector
 						}
 						if (!Helpers.IsNullOrEmpty(nexturl))
 						{
-							F.Append(",\r\n\"__next\": \"").Append(nexturl).Append("\"");
+							OutputText.Append(",\r\n\"__next\": \"").Append(nexturl).Append("\"");
 						}
 
 						string count = RequestInput.GetAttribute("odata:count", true);
@@ -410,11 +410,11 @@ namespace Twitter.Connector
 
 						if (!Helpers.IsNullOrEmpty(count))
 						{
-							F.Append(",\r\n\"__count\": \"").Append(count).Append("\"");
+							OutputText.Append(",\r\n\"__count\": \"").Append(count).Append("\"");
 						}
 
-						F.Append("\r\n}\r\n");
-						F.Append("}");
+						OutputText.Append("\r\n}\r\n");
+						OutputText.Append("}");
 					}
 				}
 
@@ -423,7 +423,7 @@ namespace Twitter.Connector
 			String callback = GetCallback();
 			if (!Helpers.IsNullOrEmpty(callback))
 			{
-				F.Append(");");
+				OutputText.Append(");");
 			}
 
             WriteText(pResultset);
@@ -448,7 +448,7 @@ namespace Twitter.Connector
 
 		private void WriteMetadata(string name, string type, string uri)
 		{
-			WriteMetadata(name, type, uri, this.F);
+			WriteMetadata(name, type, uri, this.OutputText);
 		}
 
 		private void WriteMetadata(String name, String type, String uri, TextBuilder output)

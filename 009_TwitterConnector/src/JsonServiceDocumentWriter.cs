@@ -24,20 +24,20 @@ namespace Twitter.Connector
 				// output comma 
 				if (entryCount > 0)
 				{
-					F.Append(",");
+					OutputText.Append(",");
 				}
 
 				if (this.ODataVersion > Version3)
 				{
-					F.Append("{\"name\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
+					OutputText.Append("{\"name\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
 				}
 				else if (this.ODataVersion > Version2)
 				{
-					F.Append("{\"name\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
+					OutputText.Append("{\"name\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
 				}
 				else
 				{
-					F.Append("\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"");
+					OutputText.Append("\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"");
 				}
 				entryCount++;
 
@@ -63,17 +63,17 @@ namespace Twitter.Connector
 		{
 			if (this.ODataVersion >= ServiceDocumentWriter.Version4)
 			{
-				F.Append("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
+				OutputText.Append("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
 			}
 			else if (this.ODataVersion > ServiceDocumentWriter.Version2)
 			{
-				F.Append("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
+				OutputText.Append("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
 			}
 			else
 			{
-				F.Append("{\r\n");
-				F.Append("");
-				F.Append("\"EntitySets\" : [\r\n");
+				OutputText.Append("{\r\n");
+				OutputText.Append("");
+				OutputText.Append("\"EntitySets\" : [\r\n");
 			}
 		}
 
@@ -81,13 +81,13 @@ namespace Twitter.Connector
 		{
 			if (this.ODataVersion > ServiceDocumentWriter.Version2)
 			{
-				F.Append("]}");
+				OutputText.Append("]}");
 			}
 			else
 			{
-				F.Append("\r\n]");
-				F.Append("\r\n}");
-				F.Append("\r\n}");
+				OutputText.Append("\r\n]");
+				OutputText.Append("\r\n}");
+				OutputText.Append("\r\n}");
 			}
 		}
 	}

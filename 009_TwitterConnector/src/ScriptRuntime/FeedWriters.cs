@@ -165,7 +165,7 @@ namespace Twitter.Connector
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
             BeginEntry(context, error);
-            F.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.Escape(ErrorFormatter.GetExceptionMessage(error))).Append("\"}}");
+            OutputText.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.Escape(ErrorFormatter.GetExceptionMessage(error))).Append("\"}}");
             WriteText(context);
         }
 
@@ -210,7 +210,7 @@ namespace Twitter.Connector
 
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
-            F.Append(ErrorFormatter.GetExceptionMessage(error));
+            OutputText.Append(ErrorFormatter.GetExceptionMessage(error));
             WriteText(context);
         }
 

@@ -1,7 +1,7 @@
 // Stand-in for the script server runtime that isn't in the first commit: the step handler a
 // script context hands each output item to, and the OData output writer bases the part's
 // writers (JsonPayloadWriter, AtomServiceDocumentWriter, ...) derive from. The writers keep
-// their text in F and write it to the context's response (WriteText).
+// their text in OutputText and write it to the context's response (WriteText).
 using System;
 
 namespace Twitter.Connector
@@ -28,7 +28,7 @@ namespace Twitter.Connector
         internal static string DoubleIndent = "    ";
         internal static string TripleIndent = "      ";
 
-        internal TextBuilder F = new TextBuilder();
+        internal TextBuilder OutputText = new TextBuilder();
         /// <summary>The OData version of the request.</summary>
         internal int ODataVersion = Version2;
 
@@ -43,35 +43,35 @@ namespace Twitter.Connector
         /// <summary>Writes the text held so far to the response and empties it.</summary>
         protected internal void WriteText(ExecutionContext context)
         {
-            if (F.Length() == 0)
+            if (OutputText.Length() == 0)
                 return;
             if (context.Response != null)
             {
-                context.Response.Write(ByteEncoder.GetBytes(F.ToString()));
+                context.Response.Write(ByteEncoder.GetBytes(OutputText.ToString()));
                 context.Response.Flush();
             }
             else
             {
                 byte[] previous = context.Options.Response ?? new byte[0];
-                byte[] text = ByteEncoder.GetBytes(F.ToString());
+                byte[] text = ByteEncoder.GetBytes(OutputText.ToString());
                 byte[] all = new byte[previous.Length + text.Length];
                 Buffer.BlockCopy(previous, 0, all, 0, previous.Length);
                 Buffer.BlockCopy(text, 0, all, previous.Length, text.Length);
                 context.Options.Response = all;
             }
-            F.SetLength(0);
+            OutputText.SetLength(0);
         }
 
         /// <summary>Writes the separator between two values.</summary>
         protected internal void WriteSeparator()
         {
-            AppendSeparator(F);
+            AppendSeparator(OutputText);
         }
 
         /// <summary>Writes one property into the feed.</summary>
         protected internal void WriteProperty(string name, string type, string value)
         {
-            WriteProperty(name, type, value, F);
+            WriteProperty(name, type, value, OutputText);
         }
 
         /// <summary>Writes one property "name": value, quoted unless it is a number or a boolean.</summary>
