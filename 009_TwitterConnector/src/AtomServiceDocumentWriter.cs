@@ -12,7 +12,7 @@ namespace Twitter.Connector
 		/// </summary>
 		public override void WriteServiceDocument(ExecutionContext pResult)
 		{
-            if (!bms)
+            if (!HeaderWritten)
                 InitializeService(pResult);
             WriteWorkspaceEnd();
             WriteText(pResult);
@@ -24,7 +24,7 @@ namespace Twitter.Connector
 		/// </summary>
 		public override void WriteResourceEntry(ExecutionContext pResult, Item pRow)
 		{
-			if (!bms)
+			if (!HeaderWritten)
 				InitializeService(pResult);
 
             if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.GetValue("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.GetValue("odata:name")) && pRow.GetValue("odata:kind").ToLower().Equals("entityset"))
@@ -85,7 +85,7 @@ namespace Twitter.Connector
 
         protected internal void InitializeService(ExecutionContext pResult)
         {
-            bms = true;
+            HeaderWritten = true;
             Item data = pResult.PeekOutput();
             this.BaseUri = data.GetValue("rss:link");
             if (data != null && data.GetValue("odata:link") != null)
@@ -108,7 +108,7 @@ namespace Twitter.Connector
 				}
             }
 
-            WriteServiceHeader(bmv);
+            WriteServiceHeader(ServiceName);
             WriteText(pResult);
         }
 

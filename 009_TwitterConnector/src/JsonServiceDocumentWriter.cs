@@ -14,7 +14,7 @@ namespace Twitter.Connector
 		/// </summary>
 		public override void WriteResourceEntry(ExecutionContext pResult, Item pRow)
 		{
-			if (!bms)
+			if (!HeaderWritten)
 				InitializeService(pResult);
 
 			bool continueOn = pRow == null || StringHelper.IsNullOrEmpty(pRow.GetValue("odata:name"))

@@ -179,9 +179,9 @@ namespace Twitter.Connector
     internal class ServiceDocumentWriter : BaseHandler, IStepHandler
     {
         /// <summary>The service's name.</summary>
-        internal string bmv = "Default";
+        internal string ServiceName = "Default";
         /// <summary>The document's header is written.</summary>
-        internal bool bms = false;
+        internal bool HeaderWritten = false;
 
         public virtual void WriteServiceDocument(ExecutionContext context)
         {
@@ -198,7 +198,7 @@ namespace Twitter.Connector
 
         public void HandleItem(ExecutionContext context, Item item)
         {
-            if (!bms)
+            if (!HeaderWritten)
                 ReadVersion(context);
             WriteResourceEntry(context, item);
         }
