@@ -158,16 +158,16 @@ namespace Twitter.Connector
 				while (cursor.MoveNext())
 				{
 					ItemDefinition child = (ItemDefinition)cursor.GetCurrent();
-					skip = !(child.e is ItemWrapper);
+					skip = !(child.Element is ItemWrapper);
 					if (!skip)
 					{
-						ItemWrapper wrapper = (ItemWrapper)child.e;
+						ItemWrapper wrapper = (ItemWrapper)child.Element;
 						wrapper.g = true;
 						text.Append(ItemWrapper.o(wrapper, null));
 					}
 				}
 				text.Append("</").Append(GetName()).Append(">");
-				this.operation = new ServiceOperation(GetName(), Helpers.ScriptName(this.definition.i.cdl));
+				this.operation = new ServiceOperation(GetName(), Helpers.ScriptName(this.definition.Script.Path));
 				this.operation.Load(text.ToString());
 			}
 			catch (ConnectorException ex)
@@ -177,7 +177,7 @@ namespace Twitter.Connector
 		}
 		public void Render(ExecutionContext context)
 		{
-			context.SetPhase(definition.P);
+			context.SetPhase(definition.Phase);
 			context.Enter(this);
 			context.Leave(this);
 		}

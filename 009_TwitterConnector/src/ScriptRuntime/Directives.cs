@@ -93,26 +93,26 @@ namespace Twitter.Connector
     /// <summary>The script a definition was read from (cdl: its path).</summary>
     internal sealed class ScriptSource
     {
-        internal string cdl;
+        internal string Path;
 
         public ScriptSource(string path)
         {
-            cdl = path;
+            Path = path;
         }
     }
 
     /// <summary>
     /// A keyword as read from a script: its name, attributes, child definitions, the
-    /// element it wraps (e), the script it is in (i) and the phase it runs in (P).
+    /// element it wraps (Element), the script it is in (Script) and the phase it runs in (Phase).
     /// </summary>
     internal sealed class ItemDefinition
     {
         internal string Name;
         internal ItemList Attributes = new ItemList();
         internal ItemList Children = new ItemList();
-        internal object e;
-        internal ScriptSource i = new ScriptSource(null);
-        internal int P;
+        internal object Element;
+        internal ScriptSource Script = new ScriptSource(null);
+        internal int Phase;
 
         public ItemList GetChildren()
         {
