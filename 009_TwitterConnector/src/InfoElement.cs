@@ -200,7 +200,7 @@ namespace Twitter.Connector
 			}
 			else
 			{
-				writer.U(GetName());
+				writer.WriteName(GetName());
 			}
 		}
 		private void Describe(ExecutionWriter writer)
@@ -208,9 +208,9 @@ namespace Twitter.Connector
 			bool skip = definition == null;
 			if (!skip)
 			{
-				writer.S(definition).C();
+				writer.WriteDefinition(definition).EndLine();
 			}
-			writer.J("There is nothing to be done when Info Executes").C();
+			writer.WriteText("There is nothing to be done when Info Executes").EndLine();
 		}
 		internal static DirectiveDescriptor Descriptor = new DirectiveDescriptor("info", "mirorel:info", "api:info", "arc:info", new string[0]);
 	}

@@ -260,12 +260,12 @@ namespace Twitter.Connector
         internal ItemBag OtherAttributes = new ItemBag();
     }
 
-    /// <summary>Where a keyword writes its name (U).</summary>
+    /// <summary>Where a keyword writes its name (WriteName).</summary>
     internal class OutputWriter
     {
         protected readonly TextBuilder text = new TextBuilder();
 
-        public void U(string name)
+        public void WriteName(string name)
         {
             text.Append(name);
         }
@@ -276,10 +276,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Where a keyword describes what it does when it runs: its definition (S), lines (J), line ends (C).</summary>
+    /// <summary>Where a keyword describes what it does when it runs: its definition (WriteDefinition), lines (WriteText), line ends (EndLine).</summary>
     internal class ExecutionWriter : OutputWriter
     {
-        public ExecutionWriter S(ItemDefinition definition)
+        public ExecutionWriter WriteDefinition(ItemDefinition definition)
         {
             text.Append("<").Append(definition.Name ?? "");
             for (int n = 0; n < definition.Attributes.Count(); n++)
@@ -291,13 +291,13 @@ namespace Twitter.Connector
             return this;
         }
 
-        public ExecutionWriter J(string line)
+        public ExecutionWriter WriteText(string line)
         {
             text.Append(line);
             return this;
         }
 
-        public ExecutionWriter C()
+        public ExecutionWriter EndLine()
         {
             text.Append("\n");
             return this;
