@@ -6,11 +6,11 @@ namespace Twitter.Connector
   internal abstract class CounterBase : ConnectorException
   {
     /// <summary>
-    /// Returns the inherited field v unchanged.
+    /// Returns the inherited field Count unchanged.
     /// </summary>
     public int GetCount()
     {
-			int v = this.v;
+			int v = this.Count;
 			return v;
     }
   }

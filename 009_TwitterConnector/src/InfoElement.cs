@@ -172,7 +172,7 @@ namespace Twitter.Connector
 			}
 			catch (ConnectorException ex)
 			{
-				throw new DirectiveException(GetName(), ex.M(), this.definition);
+				throw new DirectiveException(GetName(), ex.GetMessage(), this.definition);
 			}
 		}
 		public void Render(ExecutionContext context)

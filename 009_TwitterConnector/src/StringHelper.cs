@@ -184,7 +184,7 @@ namespace Twitter.Connector
     {
         private readonly string code;
         /// <summary>The count a subclass reports (CounterBase.GetCount).</summary>
-        protected internal int v;
+        protected internal int Count;
 
         protected ConnectorException()
         {
@@ -206,7 +206,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The message.</summary>
-        public string M()
+        public string GetMessage()
         {
             return Message;
         }
