@@ -24,25 +24,25 @@ namespace Twitter.Connector
         }
 
         /// <summary>The columns, as an array.</summary>
-        public ColumnInfo[] r()
+        public ColumnInfo[] ToArray()
         {
             return (ColumnInfo[])columns.Clone();
         }
 
         /// <summary>The index of the column named so, or -1.</summary>
-        public int q(string name, string table)
+        public int IndexOfColumn(string name, string table)
         {
             return GetColumnIndex(name);
         }
 
         /// <summary>The number of columns, the column at an index, whether it is a key, its name.</summary>
-        public int i() { return columns.Length; }
-        public ColumnInfo N(int index) { return columns[index]; }
-        public bool Li(int index) { return columns[index].GetIsKey(); }
-        public string B(int index) { return columns[index].GetColumnName(); }
+        public int GetCount() { return columns.Length; }
+        public ColumnInfo GetAt(int index) { return columns[index]; }
+        public bool IsKeyAt(int index) { return columns[index].GetIsKey(); }
+        public string GetColumnName(int index) { return columns[index].GetColumnName(); }
 
         /// <summary>Adds a column.</summary>
-        public void K(ColumnInfo column)
+        public void Add(ColumnInfo column)
         {
             List<ColumnInfo> list = new List<ColumnInfo>(columns);
             list.Add(column);
@@ -53,7 +53,7 @@ namespace Twitter.Connector
         /// Keeps the columns whose field (SchemaName, TableName, ColumnName) matches: match type 5
         /// a LIKE pattern, any other equal without regard to case.
         /// </summary>
-        public void J(int matchType, string pattern, string field)
+        public void Filter(int matchType, string pattern, string field)
         {
             List<ColumnInfo> kept = new List<ColumnInfo>();
             foreach (ColumnInfo c in columns)

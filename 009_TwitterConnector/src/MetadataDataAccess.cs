@@ -158,7 +158,7 @@ namespace Twitter.Connector {
             } else {
                 throw new ConnectorException("", MessageFormatter2.V("The table [{0}] does not exist.", new object[] { table }));
             }
-            ret = metadataFormatter.r();
+            ret = metadataFormatter.ToArray();
 
             return ret;
         }
@@ -563,11 +563,11 @@ namespace Twitter.Connector {
                         return ret;
                     }
                     try {
-                        int success = meta.q("Success", null);
-                        int errorCode = meta.q("ErrorStatusCode", null);
-                        int errorMessage = meta.q("ErrorMessage", null);
+                        int success = meta.IndexOfColumn("Success", null);
+                        int errorCode = meta.IndexOfColumn("ErrorStatusCode", null);
+                        int errorMessage = meta.IndexOfColumn("ErrorMessage", null);
                         // -1 marks a missing key column, and in that case no Id is written.
-                        int id = StringHelper.IsNullOrEmpty(key) ? -1 : meta.q(key, null);
+                        int id = StringHelper.IsNullOrEmpty(key) ? -1 : meta.IndexOfColumn(key, null);
                         while (reader.Next()) {
                             ExecutionContext2 col = MetadataRows.NewRow();
                             if (id > -1) {
@@ -788,13 +788,13 @@ namespace Twitter.Connector {
                 }
             }
             if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                cols.J(5, this.schemaNamePattern, "SchemaName");
+                cols.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.HasWildcards(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                cols.J(5, this.tableNamePattern, "TableName");
+                cols.Filter(5, this.tableNamePattern, "TableName");
             }
             if (StringHelper.HasWildcards(this.columnNamePattern, null) && this.columnNamePattern != null) {
-                cols.J(5, this.columnNamePattern, "ColumnName");
+                cols.Filter(5, this.columnNamePattern, "ColumnName");
             }
 
             // The PseudoColumns connection property lists, per table, which pseudo columns appear
@@ -803,9 +803,9 @@ namespace Twitter.Connector {
             var pseudoColumns = ColumnFactory.PseudoColumnPairs(pseudoStr, tbname);
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
-            for (int index = 0; index < cols.i(); index++) {
+            for (int index = 0; index < cols.GetCount(); index++) {
                 ExecutionContext2 col = MetadataRows.NewRow();
-                ColumnInfo col2 = cols.N(index);
+                ColumnInfo col2 = cols.GetAt(index);
 
                 // filter check, columns
                 var isPsuedoColumn = StringHelper.ParseBoolean(col2.GetExtraInfo("IsPseudoColumn"), false);
@@ -822,10 +822,10 @@ namespace Twitter.Connector {
                 }
                 // keyType 3 keeps only key columns. An exact column name, when one was resolved,
                 // narrows the result further.
-                if (keyType == 3 && !cols.Li(index)) {
+                if (keyType == 3 && !cols.IsKeyAt(index)) {
                     continue;
                 }
-                if (colname != null && !StringHelper.EqualsIgnoreCase(colname, cols.B(index))) {
+                if (colname != null && !StringHelper.EqualsIgnoreCase(colname, cols.GetColumnName(index))) {
                     continue;
                 }
                 col.SetValue("CatalogName", col2.GetCatalogName());
@@ -915,15 +915,15 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetPrimaryKeyRows(string catalog, string scname, string tbname) {
             ColumnSource cols = this.connection.TableColumns(catalog, scname, tbname);
             ColumnSource pkcols = new ColumnSource();
-            var colDescs = cols.r();
+            var colDescs = cols.ToArray();
             for (int i = 0; i < colDescs.Length; i++) {
                 var col = colDescs[i];
                 if (col.GetIsKey()) {
-                    pkcols.K(col);
+                    pkcols.Add(col);
                 }
             }
 
-            IResultSink<ExecutionContext2> ret = BuildPrimaryKeyRows(pkcols.r());
+            IResultSink<ExecutionContext2> ret = BuildPrimaryKeyRows(pkcols.ToArray());
             return ret;
         }
 

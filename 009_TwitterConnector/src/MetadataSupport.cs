@@ -503,7 +503,7 @@ namespace Twitter.Connector
                     if (c is SqlWildcardColumn)
                         all = true;
             if (all)
-                chosen.AddRange(columns.r());
+                chosen.AddRange(columns.ToArray());
             else
                 foreach (SqlColumn c in select.GetColumns())
                     chosen.Add(ColumnResolver.GetColumn(c.GetColumnName(), columns));
