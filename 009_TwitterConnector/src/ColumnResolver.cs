@@ -113,7 +113,7 @@ namespace Twitter.Connector
         };
 
         /// <summary>Copies the connection's HTTP settings onto a request.</summary>
-        public static void B(ExecutionContext2 request, IDataConnection connection)
+        public static void CopyRequestSettings(ExecutionContext2 request, IDataConnection connection)
         {
             foreach (string[] s in RequestSettings)
             {
@@ -124,7 +124,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The columns of a table, from the connection.</summary>
-        public static ColumnInfo[] k(ConnectionInfo connection, string catalog, string schema, string table)
+        public static ColumnInfo[] GetColumns(ConnectionInfo connection, string catalog, string schema, string table)
         {
             return connection.GetColumns(catalog, schema, table);
         }
@@ -138,7 +138,7 @@ namespace Twitter.Connector
         /// The values the criteria give a column: the right side of each comparison of the column,
         /// under AND and OR; null for no criteria.
         /// </summary>
-        public static SqlExpression[] U(SqlExpression criteria, string column)
+        public static SqlExpression[] GetColumnValues(SqlExpression criteria, string column)
         {
             if (criteria == null)
                 return null;
@@ -151,7 +151,7 @@ namespace Twitter.Connector
         /// The value the criteria give a column: the right side of the first comparison of the
         /// column (of the first LIKE when pattern is set), or null.
         /// </summary>
-        public static SqlExpression w(SqlExpression criteria, string column, bool pattern)
+        public static SqlExpression GetColumnValue(SqlExpression criteria, string column, bool pattern)
         {
             if (criteria == null)
                 return null;
@@ -181,7 +181,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The parameter of that name ('@' left out on either side), or null.</summary>
-        public static QueryParameter M(QueryParameterCollection parameters, string name)
+        public static QueryParameter FindParameter(QueryParameterCollection parameters, string name)
         {
             if (parameters == null || name == null)
                 return null;

@@ -8,7 +8,7 @@ namespace Twitter.Connector
 		public static void ApplyConnectionSettings(IOperationContext operationContext, ExecutionContext2 executionContext)
 		{
 			IDataConnection connection = (IDataConnection)operationContext.GetObject("connection");
-			ColumnResolver.B(executionContext, connection);
+			ColumnResolver.CopyRequestSettings(executionContext, connection);
 			bool flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("MaxRateLimitDelay"));
 			if (flag)
 			{

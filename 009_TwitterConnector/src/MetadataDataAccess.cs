@@ -2028,7 +2028,7 @@ namespace Twitter.Connector {
         /// </summary>
         private string[] GetCriteriaValues(SqlQueryStatement select, string columnName, QueryParameterCollection parameters) {
 
-            var expressions = ColumnResolver.U(select.GetCriteria(), columnName);
+            var expressions = ColumnResolver.GetColumnValues(select.GetCriteria(), columnName);
 
             if (expressions == null || expressions.Length == 0) {
                 return null;
@@ -2037,7 +2037,7 @@ namespace Twitter.Connector {
             var values = new string[expressions.Length];
             for (int j = 0; j < expressions.Length; j++) {
                 if (ParameterExpressions.IsParameter(expressions[j])) {
-                    QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
+                    QueryParameter queryParameter = ColumnResolver.FindParameter(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
                     if (queryParameter == null) {
                         throw MetadataErrors.Create(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
                     }
@@ -2089,13 +2089,13 @@ namespace Twitter.Connector {
         /// absent.
         /// </summary>
         private string EvaluateCriteriaValue(SqlQueryStatement select, string columnName, QueryParameterCollection parameters, bool IsRemoteQuery) {
-            var expr = ColumnResolver.w(select.GetCriteria(), columnName, IsRemoteQuery);
+            var expr = ColumnResolver.GetColumnValue(select.GetCriteria(), columnName, IsRemoteQuery);
             if (expr == null) {
                 return null;
             }
 
             if (ParameterExpressions.IsParameter(expr)) {
-                QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expr).GetParameterName());
+                QueryParameter queryParameter = ColumnResolver.FindParameter(parameters, ((SqlValueExpression)expr).GetParameterName());
                 if (queryParameter == null) {
                     throw MetadataErrors.Create(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
                 }

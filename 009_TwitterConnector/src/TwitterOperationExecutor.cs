@@ -64,7 +64,7 @@ namespace Twitter.Connector{
       else {
         statement = Query.GetStatement();
         table = statement.GetTable();
-        columns = ColumnResolver.k(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
+        columns = ColumnResolver.GetColumns(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
         // Must follow the column lookup and precede ApplyIdFilters, which writes the returned
         // operation name as a request key.
         operationName = ResolveOperation(context, accessToken, accessTokenSecret, operationName);
