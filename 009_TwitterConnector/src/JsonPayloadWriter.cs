@@ -115,7 +115,7 @@ namespace Twitter.Connector
 		protected internal override void WriteEntry(ExecutionContext pResultset, Item pRow)
 		{
 			RowsWritten++;
-            M(pRow);
+            SetEntryKey(pRow);
 
             if (SingleEntry)
             {
@@ -300,7 +300,7 @@ namespace Twitter.Connector
 			while (i.MoveNext())
 			{
 				string key = (string)i.GetCurrent();
-				ODataFeedWriter.FeedColumn kv = p(key);
+				ODataFeedWriter.FeedColumn kv = GetColumn(key);
 
 				string tableName = StringHelper.ToLower(kv.Name);
 				if (base.ExpandedTables.Count() > 0 && !base.ExpandedTables.ContainsKey("*") && !base.ExpandedTables.ContainsKey(tableName))
@@ -364,7 +364,7 @@ namespace Twitter.Connector
 			{
 				if (this.ODataVersion >= ODataFeedWriter.Version3)
 				{
-					string nexturl = U(pResultset);
+					string nexturl = GetNextLink(pResultset);
 					if (Helpers.IsNullOrEmpty(nexturl))
 					{
 						OutputText.Append("]}");
@@ -395,7 +395,7 @@ namespace Twitter.Connector
 						string nexturl = pResultset.PeekOutput().GetValue("odata:nexturl");
 						if (Helpers.IsNullOrEmpty(nexturl))
 						{
-							nexturl = U(pResultset);
+							nexturl = GetNextLink(pResultset);
 						}
 						if (!Helpers.IsNullOrEmpty(nexturl))
 						{

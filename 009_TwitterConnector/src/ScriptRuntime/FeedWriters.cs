@@ -120,7 +120,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Takes note of the entry's key (odata:key) for its address.</summary>
-        protected internal void M(Item row)
+        protected internal void SetEntryKey(Item row)
         {
             EntryKey = new TextBuilder();
             string key = row.GetValue("odata:key");
@@ -129,13 +129,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>The column of a name: its FeedColumn, or the name itself as a string.</summary>
-        protected internal FeedColumn p(string name)
+        protected internal FeedColumn GetColumn(string name)
         {
             return (FeedColumn)Columns.Get(name) ?? new FeedColumn(name, "string");
         }
 
         /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>
-        protected internal string U(ExecutionContext context)
+        protected internal string GetNextLink(ExecutionContext context)
         {
             string token = context.PeekOutput().GetValue("odata:skiptoken");
             return Helpers.IsNullOrEmpty(token) ? null : BaseAddress + SetPath + "?$skiptoken=" + Uri.EscapeDataString(token);
