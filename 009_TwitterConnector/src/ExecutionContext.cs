@@ -992,11 +992,11 @@ namespace Twitter.Connector
 																																						if (!skip)
 																																						{
 																																							KeyValue declaration = new KeyValue();
-																																							declaration.V("xml" + StringHelper2.Substring(name, 1) + "=" + value);
-																																							skip = declaration.j == null;
+																																							declaration.Parse("xml" + StringHelper2.Substring(name, 1) + "=" + value);
+																																							skip = declaration.Name == null;
 																																							if (!skip)
 																																							{
-																																								input.DeclareNamespace(declaration.j, declaration.f);
+																																								input.DeclareNamespace(declaration.Name, declaration.Value);
 																																							}
 																																						}
 																																						else
@@ -1005,11 +1005,11 @@ namespace Twitter.Connector
 																																							if (!skip)
 																																							{
 																																								KeyValue declaration = new KeyValue();
-																																								declaration.V(StringHelper2.Substring(name, 1) + "=" + value);
-																																								skip = declaration.j == null;
+																																								declaration.Parse(StringHelper2.Substring(name, 1) + "=" + value);
+																																								skip = declaration.Name == null;
 																																								if (!skip)
 																																								{
-																																									input.DeclareNamespace(declaration.j, declaration.f);
+																																									input.DeclareNamespace(declaration.Name, declaration.Value);
 																																								}
 																																							}
 																																							else

@@ -938,18 +938,18 @@ namespace Twitter.Connector
 					string value = node.GetValue();
 					if(key.StartsWith("pref"))
 					{
-						ns.j = value;
+						ns.Name = value;
 					}
 					else if(key.StartsWith("name"))
 					{
-						ns.f = value;
+						ns.Value = value;
 					}
 				}
-				ns.M(ns.j, ns.f);
-				if(ns.j != null)
+				ns.Set(ns.Name, ns.Value);
+				if(ns.Name != null)
 				{
-					NamespacePrefixes.Add(ns.j);
-					NamespaceUris.Add(ns.f);
+					NamespacePrefixes.Add(ns.Name);
+					NamespaceUris.Add(ns.Value);
 				}
 			}
 			else if(element.Equals("output"))

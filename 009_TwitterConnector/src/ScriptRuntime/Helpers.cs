@@ -214,26 +214,26 @@ namespace Twitter.Connector
         internal bool IsPattern;
     }
 
-    /// <summary>A name=value pair read from its text (V): j the name, f the value; j stays null without '='.</summary>
+    /// <summary>A name=value pair read from its text (Parse): Name the name, Value the value; Name stays null without '='.</summary>
     internal sealed class KeyValue
     {
-        internal string j;
-        internal string f;
+        internal string Name;
+        internal string Value;
 
-        public void V(string text)
+        public void Parse(string text)
         {
             int eq = (text ?? "").IndexOf('=');
             if (eq <= 0)
                 return;
-            j = text.Substring(0, eq).Trim();
-            f = text.Substring(eq + 1).Trim();
+            Name = text.Substring(0, eq).Trim();
+            Value = text.Substring(eq + 1).Trim();
         }
 
         /// <summary>Sets the pair.</summary>
-        public void M(string name, string value)
+        public void Set(string name, string value)
         {
-            j = name == null ? null : name.Trim();
-            f = value;
+            Name = name == null ? null : name.Trim();
+            Value = value;
         }
     }
 
