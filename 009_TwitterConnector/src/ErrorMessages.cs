@@ -37,12 +37,12 @@ namespace Twitter.Connector {
 
         }
         /// <summary>
-        /// Returns the translation only when lookUp equals ErrorFactory.B and an entry exists;
+        /// Returns the translation only when lookUp equals ErrorFactory.CatalogLanguage and an entry exists;
         /// otherwise the default English text.
         /// </summary>
         public string LocalizeMessage(string lookUp, string defaultMessage) {
             string message = defaultMessage;
-            if (lookUp.Equals(ErrorFactory.B)) {
+            if (lookUp.Equals(ErrorFactory.CatalogLanguage)) {
                 string translated = this.messages.Get(defaultMessage);
                 // A missing or empty translation falls back to the English message.
                 if (!StringHelper.IsNullOrEmpty(translated)) {
@@ -52,11 +52,11 @@ namespace Twitter.Connector {
             return message;
         }
         /// <summary>
-        /// str is passed as the first argument to ErrorFactory.f along with the default message and
+        /// str is passed as the first argument to ErrorFactory.Create along with the default message and
         /// format arguments.
         /// </summary>
         public static ConnectorException CreateException(string str, string defaultMessage, params object[] args) {
-            ConnectorException exception = ErrorFactory.f(Default, str, defaultMessage, args);
+            ConnectorException exception = ErrorFactory.Create(Default, str, defaultMessage, args);
             return exception;
         }
     }

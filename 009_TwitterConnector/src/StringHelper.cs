@@ -235,13 +235,13 @@ namespace Twitter.Connector
 
     /// <summary>
     /// Builds exceptions from a message catalog: the message is translated when the user
-    /// interface language is the catalog's language (B), then formatted with the arguments.
+    /// interface language is the catalog's language (CatalogLanguage), then formatted with the arguments.
     /// </summary>
     internal static class ErrorFactory
     {
-        public static readonly string B = "ja";
+        public static readonly string CatalogLanguage = "ja";
 
-        public static ConnectorException f(ErrorMessages catalog, string code, string defaultMessage, object[] args)
+        public static ConnectorException Create(ErrorMessages catalog, string code, string defaultMessage, object[] args)
         {
             string lookUp = CultureInfo.CurrentUICulture.TwoLetterISOLanguageName;
             string message = catalog.LocalizeMessage(lookUp, defaultMessage);
