@@ -9,7 +9,7 @@ namespace Twitter.Connector
 		public InfoElement(ItemDefinition definition)
 		{
 			this.definition = definition;
-			this.name = Descriptor.J(definition);
+			this.name = Descriptor.GetQualifiedName(definition);
 			string description = "";
 			string keywords = "";
 			string title = "";
@@ -22,7 +22,7 @@ namespace Twitter.Connector
 			string restrictUser = "";
 			string restrictRole = "";
 			IndexTable<string, string> others = new IndexTable<string, string>();
-			ItemLoader.G(this.definition.GetAttributes());
+			ItemLoader.CheckAttributes(this.definition.GetAttributes());
 			Cursor cursor = this.definition.Attributes.GetCursor();
 			while (cursor.MoveNext())
 			{
@@ -162,8 +162,8 @@ namespace Twitter.Connector
 					if (!skip)
 					{
 						ItemWrapper wrapper = (ItemWrapper)child.Element;
-						wrapper.g = true;
-						text.Append(ItemWrapper.o(wrapper, null));
+						wrapper.InInfoBlock = true;
+						text.Append(ItemWrapper.ToMarkup(wrapper, null));
 					}
 				}
 				text.Append("</").Append(GetName()).Append(">");

@@ -6,7 +6,7 @@ namespace Twitter.Connector
 	{
 		public ServiceOperation(string protocol, string name)
 		{
-			serviceName = InfoCheck.K(protocol);
+			serviceName = InfoCheck.GetNameUnder(protocol);
 			Inputs = new ItemList();
 			Outputs = new ItemList();
 			Attributes = new ItemList();
@@ -317,8 +317,8 @@ namespace Twitter.Connector
 				try
 				{
 					parser = new InfoParser(this, this);
-					parser.h(true);
-					parser.l(script);
+					parser.SetMetaOnly(true);
+					parser.Parse(script);
 				}
 				catch(Exception)
 				{
@@ -335,7 +335,7 @@ namespace Twitter.Connector
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("wsdl"))
 			{
-				string wsdl = new WsdlGenerator().i(this, context.GetInput());
+				string wsdl = new WsdlGenerator().Generate(this, context.GetInput());
 				context.Options.Response = ByteEncoder.GetBytes(wsdl);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("googlegadgetinfo"))
@@ -665,7 +665,7 @@ namespace Twitter.Connector
 
 		public void ReadMetaElements(string prefix, string element, string text, bool closed)
 		{
-			ItemDefinition definition = parser.cda;
+			ItemDefinition definition = parser.Current;
 			if(element.Equals("info"))
 			{
 				for(int i = 0; i < definition.Attributes.Count(); i++)
@@ -1855,7 +1855,7 @@ namespace Twitter.Connector
 
 		public string BuildCompactXml()
 		{
-			string xml = "<" + DirectiveDescriptor.o(serviceName, "info") + " ";
+			string xml = "<" + DirectiveDescriptor.Qualify(serviceName, "info") + " ";
 			if(!Helpers.IsNullOrEmpty(Title))
 			{
 				xml = xml + "title=\"" + Title + "\" ";
@@ -2075,7 +2075,7 @@ namespace Twitter.Connector
 				}
 				xml = xml + "description=\"" + argument.Description + "\"/>\n";
 			}
-			xml = xml + "</" + DirectiveDescriptor.o(serviceName, "info") + ">";
+			xml = xml + "</" + DirectiveDescriptor.Qualify(serviceName, "info") + ">";
 			return xml;
 		}
 

@@ -28,19 +28,19 @@ namespace Twitter.Connector
         }
 
         /// <summary>The keyword's name as the definition writes it (with its prefix).</summary>
-        public string J(ItemDefinition definition)
+        public string GetQualifiedName(ItemDefinition definition)
         {
             return definition.Name ?? qualified[0];
         }
 
         /// <summary>The keyword's name under the prefix of the given name (mirorel without one).</summary>
-        public string K(string protocol)
+        public string GetNameUnder(string protocol)
         {
-            return o(protocol, name);
+            return Qualify(protocol, name);
         }
 
         /// <summary>A keyword's name under the prefix of another qualified name.</summary>
-        public static string o(string qualifiedName, string keyword)
+        public static string Qualify(string qualifiedName, string keyword)
         {
             int colon = (qualifiedName ?? "").IndexOf(':');
             string prefix = colon > 0 ? qualifiedName.Substring(0, colon) : "mirorel";
@@ -129,7 +129,7 @@ namespace Twitter.Connector
     /// <summary>Checks a keyword's attributes: each is a named attribute.</summary>
     internal static class ItemLoader
     {
-        public static void G(ItemList attributes)
+        public static void CheckAttributes(ItemList attributes)
         {
             for (int n = 0; n < attributes.Count(); n++)
             {
@@ -140,15 +140,15 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>A markup element inside a keyword (an info block's input or attr); o writes it back as markup.</summary>
+    /// <summary>A markup element inside a keyword (an info block's input or attr); ToMarkup writes it back as markup.</summary>
     internal sealed class ItemWrapper
     {
         internal string Name;
         internal ItemList Attributes = new ItemList();
         /// <summary>Written as part of an info block.</summary>
-        internal bool g;
+        internal bool InInfoBlock;
 
-        public static string o(ItemWrapper wrapper, ExecutionContext context)
+        public static string ToMarkup(ItemWrapper wrapper, ExecutionContext context)
         {
             StringBuilder text = new StringBuilder();
             text.Append('<').Append(wrapper.Name);
@@ -173,9 +173,9 @@ namespace Twitter.Connector
 
     /// <summary>
     /// Reads an info block's markup (&lt;api:info ...&gt;&lt;input .../&gt;&lt;attr .../&gt;&lt;/api:info&gt;):
-    /// each element becomes the current definition (cda) with its attributes, and is handed to the
+    /// each element becomes the current definition (Current) with its attributes, and is handed to the
     /// handler by its local name. Other keywords are passed over when only the info block is read
-    /// (h), else refused: running them is the script server's.
+    /// (SetMetaOnly), else refused: running them is the script server's.
     /// </summary>
     internal sealed class InfoParser
     {
@@ -186,7 +186,7 @@ namespace Twitter.Connector
         private readonly ServiceBase listener;
         private bool metaOnly;
         /// <summary>The definition of the element being read.</summary>
-        internal ItemDefinition cda;
+        internal ItemDefinition Current;
 
         public InfoParser(ServiceBase handler, ServiceBase listener)
         {
@@ -195,12 +195,12 @@ namespace Twitter.Connector
         }
 
         /// <summary>Reads only the info block's elements (the script's other keywords are passed over).</summary>
-        public void h(bool metaOnly)
+        public void SetMetaOnly(bool metaOnly)
         {
             this.metaOnly = metaOnly;
         }
 
-        public void l(string script)
+        public void Parse(string script)
         {
             foreach (Match m in Tag.Matches(script))
             {
@@ -210,14 +210,14 @@ namespace Twitter.Connector
                 int colon = qualified.IndexOf(':');
                 string prefix = colon > 0 ? qualified.Substring(0, colon) : "";
                 string local = colon > 0 ? qualified.Substring(colon + 1) : qualified;
-                cda = new ItemDefinition();
-                cda.Name = qualified;
+                Current = new ItemDefinition();
+                Current.Name = qualified;
                 foreach (Match a in Attribute.Matches(m.Groups[3].Value))
                 {
                     string name = a.Groups[1].Value;
                     int c = name.IndexOf(':');
                     string value = System.Net.WebUtility.HtmlDecode(a.Groups[2].Success ? a.Groups[2].Value : a.Groups[3].Value);
-                    cda.Attributes.Add(new AttributeNode(c > 0 ? name.Substring(0, c) : "", c > 0 ? name.Substring(c + 1) : name, value));
+                    Current.Attributes.Add(new AttributeNode(c > 0 ? name.Substring(0, c) : "", c > 0 ? name.Substring(c + 1) : name, value));
                 }
                 if (Array.IndexOf(MetaElements, local) >= 0)
                     handler.ReadMetaElements(prefix, local, "", m.Groups[4].Value == "/");
@@ -307,7 +307,7 @@ namespace Twitter.Connector
     /// <summary>The WSDL of an operation: the script server's WSDL generator is not in the first commit.</summary>
     internal sealed class WsdlGenerator
     {
-        public string i(ServiceOperation operation, Item input)
+        public string Generate(ServiceOperation operation, Item input)
         {
             throw new NotSupportedException("The WSDL of an operation is written by the script server's WSDL generator, which is not part of this provider.");
         }
