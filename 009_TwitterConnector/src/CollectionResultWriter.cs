@@ -19,9 +19,9 @@ namespace Twitter.Connector
             if (Operation != null)
             {
                 Columns.Clear();
-                for (int o = 0; o < Operation.bqx.Count(); o++)
+                for (int o = 0; o < Operation.Outputs.Count(); o++)
                 {
-                    OperationArgument MT = (OperationArgument)Operation.bqx.Get(o);
+                    OperationArgument MT = (OperationArgument)Operation.Outputs.Get(o);
                     string param = MT.Name;
                     string paramValue = MT.Alias;
                     if (StringHelper.IsNullOrEmpty(paramValue))
@@ -37,7 +37,7 @@ namespace Twitter.Connector
 
         public override void WriteResponseBody(ExecutionContext pResultset)
         {
-            if (!this.ErrorWritten && Operation != null && (Operation.bqx == null || Operation.bqx.Count() == 0) && this.RowsWritten <= 0)
+            if (!this.ErrorWritten && Operation != null && (Operation.Outputs == null || Operation.Outputs.Count() == 0) && this.RowsWritten <= 0)
             {
                 Item output = pResultset.GetItem("_response");
                 if (output != null)

@@ -312,13 +312,4 @@ namespace Twitter.Connector
             throw new NotSupportedException("The WSDL of an operation is written by the script server's WSDL generator, which is not part of this provider.");
         }
     }
-
-    internal sealed partial class ServiceOperation
-    {
-        /// <summary>The operation's outputs, as the feed writers read them.</summary>
-        internal ItemList bqx
-        {
-            get { return Outputs; }
-        }
-    }
 }
