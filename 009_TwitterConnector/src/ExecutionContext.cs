@@ -36,9 +36,9 @@ namespace Twitter.Connector
 			this.engine = engine;
 			this.dataSource = dataSource;
 			this.mode = mode;
-			Provider = engine.C();
-			Compiler = engine.E();
-			Pipeline = engine.r();
+			Provider = engine.GetProvider();
+			Compiler = engine.GetCompiler();
+			Pipeline = engine.GetCaller();
 			Services = new ServiceRegistry();
 			SetHandlerBlob(handler);
 			Response = response;
@@ -68,7 +68,7 @@ namespace Twitter.Connector
 				skip = !(request == null);
 				if (!skip)
 				{
-					Prefixes.Push(engine.G());
+					Prefixes.Push(engine.GetPrefix());
 				}
 				else
 				{
@@ -165,7 +165,7 @@ namespace Twitter.Connector
 				{
 					this.Options.OperationName = name;
 				}
-				action.yj(this, true);
+				action.Run(this, true);
 			}
 			finally
 			{
@@ -193,7 +193,7 @@ namespace Twitter.Connector
 		}
 		public void Call(string name, Item input, IRowReceiver receiver, Item output, Item meta)
 		{
-			Pipeline.m(name, input, receiver, output, meta, this.dataSource);
+			Pipeline.Call(name, input, receiver, output, meta, this.dataSource);
 		}
 		public Item NewItem()
 		{
@@ -268,7 +268,7 @@ namespace Twitter.Connector
 			bool skip = this.dataSource == null;
 			if (!skip)
 			{
-				value = this.dataSource.yv(name);
+				value = this.dataSource.GetValue(name);
 				skip = !(value is byte[]);
 				if (!skip)
 				{
@@ -360,12 +360,12 @@ namespace Twitter.Connector
 		}
 		public CompiledObject GetService(string name)
 		{
-			CompiledObject service = Services.N(name, this);
+			CompiledObject service = Services.GetService(name, this);
 			return service;
 		}
 		public TemplateObject GetTemplate(string name)
 		{
-			TemplateObject template = Services.r(name, this);
+			TemplateObject template = Services.GetTemplate(name, this);
 			return template;
 		}
 		public object CallFunction(string source, string function, string[] args)
@@ -379,7 +379,7 @@ namespace Twitter.Connector
 			object result;
 			try
 			{
-				method = Services.i(source, function, args, this);
+				method = Services.GetFunction(source, function, args, this);
 				parameters = method.GetParameters();
 				arguments = new object[parameters.Length];
 				offset = 0;
@@ -450,7 +450,7 @@ namespace Twitter.Connector
 		}
 		public ProviderHandler ResolveHandler(string name)
 		{
-			ProviderHandler handler = Services.q(name, this);
+			ProviderHandler handler = Services.GetHandler(name, this);
 			return handler;
 		}
 		public Item FindItem(string name)
@@ -477,12 +477,12 @@ namespace Twitter.Connector
 		}
 		public ICommand GetSource(string name)
 		{
-			ICommand command = Services.l(name, this);
+			ICommand command = Services.GetOperation(name, this);
 			return command;
 		}
 		public DefinitionObject GetDefinition(string name)
 		{
-			DefinitionObject definition = Services.J(name, this);
+			DefinitionObject definition = Services.GetDefinition(name, this);
 			return definition;
 		}
 		public BinaryBlob GetHandlerBlob()

@@ -117,12 +117,12 @@ namespace Twitter.Connector
         internal string I;
     }
 
-    /// <summary>Named values a script reads (yv): the connection and state store its operations run on, ...</summary>
+    /// <summary>Named values a script reads (GetValue): the connection and state store its operations run on, ...</summary>
     internal class DataSource
     {
         private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
-        public object yv(string name)
+        public object GetValue(string name)
         {
             object value;
             return values.TryGetValue(name, out value) ? value : null;
@@ -174,24 +174,24 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Calls an operation by name (m), as a schema script's mirorel:call does (BaseDataAccess):
+    /// Calls an operation by name (Call), as a schema script's mirorel:call does (BaseDataAccess):
     /// the operation registered under the name runs on the input and the data source's objects
     /// (connection, state store, ...), its rows go to the receiver.
     /// </summary>
     internal class OperationCaller
     {
-        public void m(string name, Item input, IRowReceiver receiver, Item output, Item meta, DataSource source)
+        public void Call(string name, Item input, IRowReceiver receiver, Item output, Item meta, DataSource source)
         {
             ICommand command = BaseDataAccess.Operation(name);
             ContextWrapper call = new ContextWrapper(ContextWrapper.ToRecord(input), receiver);
             foreach (string objectName in ContextWrapper.ObjectNames)
-                if (source != null && source.yv(objectName) != null)
-                    call.SetObject(objectName, source.yv(objectName));
+                if (source != null && source.GetValue(objectName) != null)
+                    call.SetObject(objectName, source.GetValue(objectName));
             command.Execute(call);
         }
     }
 
-    /// <summary>The script engine a context is made from: its provider (C), compiler (E), call pipeline (r) and default prefix (G).</summary>
+    /// <summary>The script engine a context is made from: its provider (GetProvider), compiler (GetCompiler), call pipeline (GetCaller) and default prefix (GetPrefix).</summary>
     internal class Engine
     {
         internal Provider Provider = new Provider();
@@ -199,22 +199,22 @@ namespace Twitter.Connector
         internal OperationCaller Calls = new OperationCaller();
         internal string Prefix = "";
 
-        public Provider C()
+        public Provider GetProvider()
         {
             return Provider;
         }
 
-        public Compiler E()
+        public Compiler GetCompiler()
         {
             return Compiler;
         }
 
-        public OperationCaller r()
+        public OperationCaller GetCaller()
         {
             return Calls;
         }
 
-        public string G()
+        public string GetPrefix()
         {
             return Prefix;
         }
@@ -236,10 +236,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>What a context runs under a name (yj).</summary>
+    /// <summary>What a context runs under a name (Run).</summary>
     internal abstract class ItemAction
     {
-        public abstract void yj(ExecutionContext context, bool first);
+        public abstract void Run(ExecutionContext context, bool first);
     }
 
     /// <summary>Runs one of the part's commands in a context: its rows go to the context's callback.</summary>
@@ -252,7 +252,7 @@ namespace Twitter.Connector
             this.command = command;
         }
 
-        public override void yj(ExecutionContext context, bool first)
+        public override void Run(ExecutionContext context, bool first)
         {
             command.Execute(new ContextWrapper(context));
         }
@@ -275,7 +275,7 @@ namespace Twitter.Connector
     {
     }
 
-    /// <summary>Finds compiled services, templates, functions, handlers and definitions by name (they come from the compiler), and the part's operations (l).</summary>
+    /// <summary>Finds compiled services, templates, functions, handlers and definitions by name (they come from the compiler), and the part's operations (GetOperation).</summary>
     internal sealed class ServiceRegistry
     {
         private static NotSupportedException Refuse(string what, string name)
@@ -283,33 +283,33 @@ namespace Twitter.Connector
             return new NotSupportedException("The " + what + " '" + name + "' is compiled by the script server, which is not part of this provider.");
         }
 
-        public CompiledObject N(string name, ExecutionContext context)
+        public CompiledObject GetService(string name, ExecutionContext context)
         {
             throw Refuse("service", name);
         }
 
-        public TemplateObject r(string name, ExecutionContext context)
+        public TemplateObject GetTemplate(string name, ExecutionContext context)
         {
             throw Refuse("template", name);
         }
 
-        public MethodInfo i(string source, string function, string[] args, ExecutionContext context)
+        public MethodInfo GetFunction(string source, string function, string[] args, ExecutionContext context)
         {
             throw Refuse("function", source + "." + function);
         }
 
-        public ProviderHandler q(string name, ExecutionContext context)
+        public ProviderHandler GetHandler(string name, ExecutionContext context)
         {
             throw Refuse("handler", name);
         }
 
         /// <summary>The operation registered under a name (as mirorel:call finds it).</summary>
-        public ICommand l(string name, ExecutionContext context)
+        public ICommand GetOperation(string name, ExecutionContext context)
         {
             return BaseDataAccess.Operation(name);
         }
 
-        public DefinitionObject J(string name, ExecutionContext context)
+        public DefinitionObject GetDefinition(string name, ExecutionContext context)
         {
             throw Refuse("definition", name);
         }
