@@ -210,23 +210,23 @@ namespace Twitter.Connector
 				bool skip = input == null;
 				if (!skip)
 				{
-					handler.H = true;
+					handler.HasInput = true;
 					PushInput(input);
 				}
 				else
 				{
-					handler.H = false;
+					handler.HasInput = false;
 				}
 				skip = !(parameters == null);
 				if (!skip)
 				{
-					handler.f(this);
+					handler.Run(this);
 				}
 				else
 				{
-					handler.N(this, parameters);
+					handler.RunWithParameters(this, parameters);
 				}
-				rows = handler.w();
+				rows = handler.GetRows();
 				skip = rows == null || rows.Count() <= 1;
 				if (!skip)
 				{
@@ -329,7 +329,7 @@ namespace Twitter.Connector
 			bool skip = Listener == null;
 			if (!skip)
 			{
-				Listener.Y(this, directive);
+				Listener.OnEnter(this, directive);
 			}
 		}
 		public void Leave(Directive directive)
@@ -337,7 +337,7 @@ namespace Twitter.Connector
 			bool skip = Listener == null;
 			if (!skip)
 			{
-				Listener.o(this, directive);
+				Listener.OnLeave(this, directive);
 			}
 		}
 		public void Fail(Directive directive, ConnectorException error)
@@ -345,7 +345,7 @@ namespace Twitter.Connector
 			bool skip = Listener == null;
 			if (!skip)
 			{
-				Listener.v(this, directive, error);
+				Listener.OnFail(this, directive, error);
 			}
 		}
 		public Item PeekOutput()

@@ -220,18 +220,18 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Told when a keyword starts (Y), ends (o) or fails (v).</summary>
+    /// <summary>Told when a keyword starts (OnEnter), ends (OnLeave) or fails (OnFail).</summary>
     internal class ProcessListener
     {
-        public virtual void Y(ExecutionContext context, Directive directive)
+        public virtual void OnEnter(ExecutionContext context, Directive directive)
         {
         }
 
-        public virtual void o(ExecutionContext context, Directive directive)
+        public virtual void OnLeave(ExecutionContext context, Directive directive)
         {
         }
 
-        public virtual void v(ExecutionContext context, Directive directive, ConnectorException error)
+        public virtual void OnFail(ExecutionContext context, Directive directive, ConnectorException error)
         {
         }
     }
@@ -315,18 +315,18 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>A query over a context: f runs it, N runs it with parameters, w gives its rows (the first is the output).</summary>
+    /// <summary>A query over a context: Run runs it, RunWithParameters runs it with parameters, GetRows gives its rows (the first is the output), HasInput tells whether it was given an input.</summary>
     internal abstract class QueryHandler
     {
         internal static int P = 1;
         internal int W;
-        internal bool H;
+        internal bool HasInput;
 
-        public abstract void f(ExecutionContext context);
+        public abstract void Run(ExecutionContext context);
 
-        public abstract void N(ExecutionContext context, Item parameters);
+        public abstract void RunWithParameters(ExecutionContext context, Item parameters);
 
-        public abstract ItemList w();
+        public abstract ItemList GetRows();
     }
 
     /// <summary>The web request being served: M its session, R a path resolved against the script's address.</summary>
