@@ -91,13 +91,13 @@ namespace Twitter.Connector
 				}
 			}
 			ServerItem server = new ServerItem(this);
-			this.GetItems().Add(ServerItem.c, server);
+			this.GetItems().Add(ServerItem.ItemName, server);
 			AboutItem about = new AboutItem(this);
 			this.GetItems().Add("_about", about);
 			ContextItem contextItem = new ContextItem(this);
 			this.GetItems().Add("_context", contextItem);
 			MirorelItem mirorel = new MirorelItem(this);
-			this.GetItems().Add(MirorelItem.N, mirorel);
+			this.GetItems().Add(MirorelItem.ItemName, mirorel);
 			SettingsItem settingsItem = new SettingsItem(this);
 			this.GetItems().Add("_mirorel", settingsItem);
 			skip = !this.IsScope(7);

@@ -1332,7 +1332,7 @@ namespace Twitter.Connector
 						if(resolverSource != null)
 						{
 							ValueResolver resolver = new ValueResolver(resolverSource);
-							resolved = resolver.Y(argument.Source);
+							resolved = resolver.Resolve(argument.Source);
 						}
 						if(resolved != null)
 						{

@@ -380,7 +380,7 @@ namespace Twitter.Connector
             this.source = source;
         }
 
-        public string Y(string name)
+        public string Resolve(string name)
         {
             throw new NotSupportedException("Reading '" + name + "' from the request's " + source + " needs the script server's web host, which is not part of this provider.");
         }
@@ -433,9 +433,9 @@ namespace Twitter.Connector
     /// <summary>The server's, the runtime's, the context's and the settings items.</summary>
     internal sealed class ServerItem : ContextBoundItem
     {
-        internal static string c = "_server";
+        internal static string ItemName = "_server";
 
-        public ServerItem(ExecutionContext context) : base(context, c) { }
+        public ServerItem(ExecutionContext context) : base(context, ItemName) { }
     }
 
     internal sealed class AboutItem : ContextBoundItem
@@ -450,9 +450,9 @@ namespace Twitter.Connector
 
     internal sealed class MirorelItem : ContextBoundItem
     {
-        internal static string N = "_runtime";
+        internal static string ItemName = "_runtime";
 
-        public MirorelItem(ExecutionContext context) : base(context, N) { }
+        public MirorelItem(ExecutionContext context) : base(context, ItemName) { }
     }
 
     internal sealed class SettingsItem : ContextBoundItem
