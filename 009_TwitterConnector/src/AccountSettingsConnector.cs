@@ -34,7 +34,7 @@ namespace Twitter.Connector
 			RunJsonQuery(response, "/json", builder.GetUrl());
 		}
 		
-		public string I() {
+		public string GetMirorelInfo() {
 			TextBuilder builder = new TextBuilder();
 			builder.Append("<mirorel:info desc='Shows general information about the currently authenticated user.'>");
 			builder.Append(AuthInputs);	
@@ -74,7 +74,7 @@ namespace Twitter.Connector
 			RunJsonQuery(response, "/json/data", builder.GetUrl());
 		}
 
-		public string I() {
+		public string GetMirorelInfo() {
 			string info = "";
 			return info;
 		}
@@ -121,7 +121,7 @@ namespace Twitter.Connector
 	    public void OnResponse(IResultSink<ExecutionContext2> sink) {
 	    }
 		
-		public string I() {
+		public string GetMirorelInfo() {
 			string info = "";
 			return info;
 		}
