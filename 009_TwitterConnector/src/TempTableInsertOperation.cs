@@ -35,7 +35,7 @@ namespace Twitter.Connector
                     lock (Context.SyncRoot()) {
                         // Always recreates the staging table, so rows left behind by an earlier
                         // failed run are not carried into this batch.
-                        temporaryTable = E(temporaryTable, resultSet.GetMetadata(), true);
+                        temporaryTable = CreateStagingTable(temporaryTable, resultSet.GetMetadata(), true);
                         dbCommand = BuildCommand(temporaryTable, resultSet.GetMetadata(), out System.Data.DataTable dataTable);
 
                         // Works on a copy of the request so clamping the value below does not
@@ -59,7 +59,7 @@ namespace Twitter.Connector
 
                         // Runs only after every row is staged; if any insert failed, the exception
                         // skips this and the target is left untouched.
-                        Y(temporaryTable, table, resultSet.GetMetadata(), request);
+                        MoveStagedRows(temporaryTable, table, resultSet.GetMetadata(), request);
 
                         if (Logger != null) {
                             Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the table {1}.",
@@ -112,7 +112,7 @@ namespace Twitter.Connector
         /// Drop failures are only logged, since the staging table may simply not exist yet;
         /// creation failures propagate.
         /// </summary>
-        private SqlTable E(SqlTable table, ColumnInfo[] columns, bool createAlways)
+        private SqlTable CreateStagingTable(SqlTable table, ColumnInfo[] columns, bool createAlways)
         {
             SqlTable result;
             if (createAlways) {
@@ -139,7 +139,7 @@ namespace Twitter.Connector
         /// Moves staged rows into the target. If the target exists and is kept, rows are copied in;
         /// otherwise the staging table is renamed to the target name.
         /// </summary>
-        private void Y(SqlTable sqlTable, SqlTable sqlTable2, ColumnInfo[] columnInfoArray, OperationRequest request)
+        private void MoveStagedRows(SqlTable sqlTable, SqlTable sqlTable2, ColumnInfo[] columnInfoArray, OperationRequest request)
         {
             if (request.SingleTransaction) {
                 Context.BeginTransaction();
