@@ -7,7 +7,7 @@ namespace Twitter.Connector
 class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IStreamEvents, IResumable
 {
     private ConnectorException savedException;
-    private JsonReader gOA;
+    private JsonReader gJsonReader;
     private string logFile;
     private string connectionId;
     private RequestBuilder gDataRequest;
@@ -66,13 +66,13 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
     gDataRequest.AddListener(this);
   
 #line 82 "StreamInput.10"
-    gOA = new JsonReader(ainput);
-    gOA.SetNeedFlush(false);
-    gOA.SetStreamingMode(false);
-    gOA.SetStreamPageSize(StringHelper.ToInt(ainput.Get("streampagesize"), 50));
-    gOA.SetSource(JsonReader.XML);
-    gOA.SetAggregationList(sendAggregation);
-    gOA.SetElementMap(sendMapInfo, repeatingElement, true);
+    gJsonReader = new JsonReader(ainput);
+    gJsonReader.SetNeedFlush(false);
+    gJsonReader.SetStreamingMode(false);
+    gJsonReader.SetStreamPageSize(StringHelper.ToInt(ainput.Get("streampagesize"), 50));
+    gJsonReader.SetSource(JsonReader.XML);
+    gJsonReader.SetAggregationList(sendAggregation);
+    gJsonReader.SetElementMap(sendMapInfo, repeatingElement, true);
   
 #line 93 "StreamInput.10"
     try 
@@ -91,7 +91,7 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
     { 
       
 #line 102 "StreamInput.10"
-      gOA.CloseConnection(); 
+      gJsonReader.CloseConnection(); 
     }
   }
 
@@ -228,7 +228,7 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
   {
 #line 178 "StreamInput.10"
     if (savedException == null && aerrno == 1)
-      try { this.gOA.CloseConnection(); }
+      try { this.gJsonReader.CloseConnection(); }
       catch (ConnectorException e) { savedException = e; }
 
 #line 183 "StreamInput.10"
@@ -244,7 +244,7 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
   public void OnHeader(String aheader, String avalue)
   {
     if (StringHelper.SameText(aheader, "Content-type"))
-       gOA.SetContentType(avalue);
+       gJsonReader.SetContentType(avalue);
   }
 
 #line 188 "StreamInput.10"
@@ -383,7 +383,7 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
     
 #line 290 "StreamInput.10"
         concat.SetLength(0);
-        gOA.SendResult(content);
+        gJsonReader.SendResult(content);
         recordCount++;
   
 #line 293 "StreamInput.10"
