@@ -317,7 +317,7 @@ namespace Twitter.Connector
 				if (!skip)
 				{
 					this.GetItems().Remove(key);
-					item.r = "";
+					item.ContextName = "";
 				}
 			}
 			catch (ConnectorException)
@@ -429,7 +429,7 @@ namespace Twitter.Connector
 				}
 				item = new Item();
 				this.GetItems().Add(key, item);
-				item.r = key;
+				item.ContextName = key;
 			}
 			result = item;
 			return result;
@@ -443,7 +443,7 @@ namespace Twitter.Connector
 			{
 				item = new Item();
 				this.GetItems().Add(name, item);
-				item.r = name;
+				item.ContextName = name;
 			}
 			result = item;
 			return result;

@@ -72,7 +72,7 @@ namespace Twitter.Connector
             string value = hash > 0 && int.TryParse(name.Substring(hash + 1), out n) && n > 0
                 ? Find(name.Substring(0, hash), n - 1)
                 : Find(name, 0);
-            return value ?? (r == null ? "" : null);
+            return value ?? (ContextName == null ? "" : null);
         }
 
         /// <summary>Adds every given value, replacing values of the same names.</summary>

@@ -1,6 +1,6 @@
 // Stand-in for the script server runtime that isn't in the first commit: the members its
 // context and writers call on the part's own record and list classes (Item, ItemList, ItemBag,
-// TextBuilder, StringCollection). A script item is the part's Item under a name (r).
+// TextBuilder, StringCollection). A script item is the part's Item under a name (ContextName).
 using System;
 using System.Collections.Generic;
 
@@ -9,7 +9,7 @@ namespace Twitter.Connector
     internal partial class Item
     {
         /// <summary>The item's name in its context.</summary>
-        internal string r;
+        internal string ContextName;
         /// <summary>The item it was made from (the output item from the input item).</summary>
         internal Item linked;
         /// <summary>Its names are read without regard to case (always so here) and it is marked as request data.</summary>
@@ -19,7 +19,7 @@ namespace Twitter.Connector
 
         public Item(string name)
         {
-            r = name;
+            ContextName = name;
         }
 
         /// <summary>Sets one value under name, replacing the values held.</summary>
