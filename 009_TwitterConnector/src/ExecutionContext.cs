@@ -110,14 +110,14 @@ namespace Twitter.Connector
 		}
 		public void AddBinding(Binding binding)
 		{
-			Bindings.Add(Helpers.BindingKey(binding.I), binding);
+			Bindings.Add(Helpers.BindingKey(binding.Name), binding);
 		}
 		public void RemoveBinding(Binding binding)
 		{
-			bool missing = Bindings.Get(Helpers.BindingKey(binding.I)) == null;
+			bool missing = Bindings.Get(Helpers.BindingKey(binding.Name)) == null;
 			if (!missing)
 			{
-				Bindings.Remove(Helpers.BindingKey(binding.I));
+				Bindings.Remove(Helpers.BindingKey(binding.Name));
 			}
 		}
 		public bool IsScope(int scope)
@@ -418,7 +418,7 @@ namespace Twitter.Connector
 			bool missing = item == null;
 			if (missing)
 			{
-				bool reserved = RequestOptions.T(0);
+				bool reserved = RequestOptions.IsFlagSet(0);
 				if (reserved)
 				{
 					reserved = key[0] == '_';

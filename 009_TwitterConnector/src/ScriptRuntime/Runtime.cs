@@ -105,16 +105,16 @@ namespace Twitter.Connector
         internal Pipeline Pipeline;
         internal readonly HashSet<string> Set = new HashSet<string>();
 
-        public static bool T(int flag)
+        public static bool IsFlagSet(int flag)
         {
             return flag < Flags.Length && Flags[flag];
         }
     }
 
-    /// <summary>A binding of a context, kept under its name (I).</summary>
+    /// <summary>A binding of a context, kept under its name (Name).</summary>
     internal class Binding
     {
-        internal string I;
+        internal string Name;
     }
 
     /// <summary>Named values a script reads (GetValue): the connection and state store its operations run on, ...</summary>
