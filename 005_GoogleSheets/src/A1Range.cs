@@ -184,11 +184,11 @@ namespace GoogleSheets {
             TextBuilder w = new TextBuilder(this.GetStartColumnLetters());
             // A row of 0 means no row was given and is left out, so whole-column ranges print as
             // "B:D".
-            if (GetStartRowIndex() > 0) w.bH(GetStartRowIndex());
+            if (GetStartRowIndex() > 0) w.Append(GetStartRowIndex());
             if (this.GetEndColumnLetters() != null || GetEndRowIndex() > 0) {
-                w.bH(":");
-                w.bH(this.GetEndColumnLetters());
-                if (GetEndRowIndex() > 0) w.bH(GetEndRowIndex());
+                w.Append(":");
+                w.Append(this.GetEndColumnLetters());
+                if (GetEndRowIndex() > 0) w.Append(GetEndRowIndex());
             }
             return w.ToString();
         }

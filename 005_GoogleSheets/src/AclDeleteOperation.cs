@@ -60,16 +60,16 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			var sbXml = new TextBuilder();
-			sbXml.bH("<mirorel:info desc='Delete an entry from the ACL of Google Docs.'>");
-			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
-			sbXml.bH(GoogleServiceBase.EmailInputXml);
-			sbXml.bH(GoogleServiceBase.PasswordInputXml);
-			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			sbXml.bH("<input name='aclid'       desc='The id of the ACL entry.' required='true' />");
-			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-			sbXml.bH("<output name=success      desc='Indication that the operation was successfully completed.'  />");
-			sbXml.bH("</mirorel:info>");
+			sbXml.Append("<mirorel:info desc='Delete an entry from the ACL of Google Docs.'>");
+			sbXml.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.Append(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.Append(GoogleServiceBase.EmailInputXml);
+			sbXml.Append(GoogleServiceBase.PasswordInputXml);
+			sbXml.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.Append("<input name='aclid'       desc='The id of the ACL entry.' required='true' />");
+			sbXml.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.Append("<output name=success      desc='Indication that the operation was successfully completed.'  />");
+			sbXml.Append("</mirorel:info>");
 			string sXml = sbXml.ToString();
 			return sXml;
 		}

@@ -79,21 +79,21 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			var sbXml = new TextBuilder();
-			sbXml.bH("<mirorel:info desc='Get all ACL entries of the ACL for a document, file, or collection.'>");
-			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
-			sbXml.bH(GoogleServiceBase.EmailInputXml);
-			sbXml.bH(GoogleServiceBase.PasswordInputXml);
-			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			sbXml.bH("<input name='id'          desc='The id of the documents, folder.' required='true' />");
-			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-			sbXml.bH("<output name=aclid        desc='The id of the ACL entry.' />");
-			sbXml.bH("<output name=updated      desc='The updated time of the ACL entry.' />");
-			sbXml.bH("<output name=title        desc='The title of the ACL entry.' />");
-			sbXml.bH("<output name=role         desc='The role of the ACL entry.' />");
-			sbXml.bH("<output name=scope        desc='The scope of the ACL entry.' />");
-			sbXml.bH("<output name=type         desc='The scope type of the ACL entry.' />");
-			sbXml.bH("</mirorel:info>");
+			sbXml.Append("<mirorel:info desc='Get all ACL entries of the ACL for a document, file, or collection.'>");
+			sbXml.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.Append(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.Append(GoogleServiceBase.EmailInputXml);
+			sbXml.Append(GoogleServiceBase.PasswordInputXml);
+			sbXml.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.Append("<input name='id'          desc='The id of the documents, folder.' required='true' />");
+			sbXml.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.Append("<output name=aclid        desc='The id of the ACL entry.' />");
+			sbXml.Append("<output name=updated      desc='The updated time of the ACL entry.' />");
+			sbXml.Append("<output name=title        desc='The title of the ACL entry.' />");
+			sbXml.Append("<output name=role         desc='The role of the ACL entry.' />");
+			sbXml.Append("<output name=scope        desc='The scope of the ACL entry.' />");
+			sbXml.Append("<output name=type         desc='The scope type of the ACL entry.' />");
+			sbXml.Append("</mirorel:info>");
 			string sXml = sbXml.ToString();
 			return sXml;
 		}

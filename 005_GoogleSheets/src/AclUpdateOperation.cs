@@ -131,22 +131,22 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			var sbXml = new TextBuilder();
-			sbXml.bH("<mirorel:info desc='Update the ACL of Google Docs.'>");
-			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
-			sbXml.bH(GoogleServiceBase.EmailInputXml);
-			sbXml.bH(GoogleServiceBase.PasswordInputXml);
-			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			sbXml.bH("<input name='aclid'       desc='The id of the ACL entry.' required='true' />");
-			sbXml.bH("<input name='role'        desc='The role of the ACL entry.' values='owner,writer,reader' def='reader' />");
-			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-			sbXml.bH("<output name=acl          desc='The id of the ACL entry.' />");
-			sbXml.bH("<output name=updated      desc='The updated time of the ACL entry.' />");
-			sbXml.bH("<output name=title        desc='The title of the ACL entry.' />");
-			sbXml.bH("<output name=role         desc='The role of the ACL entry.' />");
-			sbXml.bH("<output name=scope        desc='The scope of the ACL entry.' />");
-			sbXml.bH("<output name=success      desc='Indication that the operation was successfully completed.'  />");
-			sbXml.bH("</mirorel:info>");
+			sbXml.Append("<mirorel:info desc='Update the ACL of Google Docs.'>");
+			sbXml.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.Append(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.Append(GoogleServiceBase.EmailInputXml);
+			sbXml.Append(GoogleServiceBase.PasswordInputXml);
+			sbXml.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.Append("<input name='aclid'       desc='The id of the ACL entry.' required='true' />");
+			sbXml.Append("<input name='role'        desc='The role of the ACL entry.' values='owner,writer,reader' def='reader' />");
+			sbXml.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.Append("<output name=acl          desc='The id of the ACL entry.' />");
+			sbXml.Append("<output name=updated      desc='The updated time of the ACL entry.' />");
+			sbXml.Append("<output name=title        desc='The title of the ACL entry.' />");
+			sbXml.Append("<output name=role         desc='The role of the ACL entry.' />");
+			sbXml.Append("<output name=scope        desc='The scope of the ACL entry.' />");
+			sbXml.Append("<output name=success      desc='Indication that the operation was successfully completed.'  />");
+			sbXml.Append("</mirorel:info>");
 			string sXml = sbXml.ToString();
 			return sXml;
 		}

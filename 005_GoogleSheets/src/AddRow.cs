@@ -66,21 +66,21 @@ else throw new ParameterMissingException(response);
 
 public string GetManifest(){
 TextBuilder builder  = new TextBuilder();
-builder.bH("<mirorel:info desc='Add a new row to a Google worksheet. Note that this only works with worksheets containing column headers.'>");
-builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
-builder.bH(GoogleServiceBase.AuthTokenInputXml);
-builder.bH(GoogleServiceBase.EmailInputXml);
-builder.bH(GoogleServiceBase.PasswordInputXml);
-builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-builder.bH("<input name=name         desc='The spreadsheet name. Required if id and listfeed are not specified.' />");
-builder.bH("<input name=sheetname    desc='The worksheet name. Required if id and listfeed are not specified.' default='sheet1' />");
-builder.bH("<input name=id           desc='The ID of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the ID, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or listfeed are required.'/>");
-builder.bH("<input name=listfeed     desc='The listfeed of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the listfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
-builder.bH("<input name=map:*        desc='The column values to add.' required=true />");
-builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-builder.bH("<output name=rowlink     desc='The link for the new row. This can be used for updating/deleting the row.'/>");
-builder.bH("<output name=success     desc='Indicates the success of the operation.' />");
-builder.bH("</mirorel:info>");
+builder.Append("<mirorel:info desc='Add a new row to a Google worksheet. Note that this only works with worksheets containing column headers.'>");
+builder.Append( GoogleServiceBase.NamespaceDeclarationXml);
+builder.Append(GoogleServiceBase.AuthTokenInputXml);
+builder.Append(GoogleServiceBase.EmailInputXml);
+builder.Append(GoogleServiceBase.PasswordInputXml);
+builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.Append("<input name=name         desc='The spreadsheet name. Required if id and listfeed are not specified.' />");
+builder.Append("<input name=sheetname    desc='The worksheet name. Required if id and listfeed are not specified.' default='sheet1' />");
+builder.Append("<input name=id           desc='The ID of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the ID, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or listfeed are required.'/>");
+builder.Append("<input name=listfeed     desc='The listfeed of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the listfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
+builder.Append("<input name=map:*        desc='The column values to add.' required=true />");
+builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.Append("<output name=rowlink     desc='The link for the new row. This can be used for updating/deleting the row.'/>");
+builder.Append("<output name=success     desc='Indicates the success of the operation.' />");
+builder.Append("</mirorel:info>");
 string manifest = builder.ToString();
 return manifest;
 }

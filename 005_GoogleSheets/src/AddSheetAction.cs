@@ -77,28 +77,28 @@ namespace GoogleSheets {
          }
 
          TextBuilder sb = new TextBuilder();
-         sb.bH("{\"requests\":[{\"addSheet\":{\"properties\":{");
-         sb.bH(SheetsFormatter.BuildJsonPair("title", sTitle, true));
-         sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
-         sb.bH(SheetsFormatter.BuildJsonPair("index", sIndex, false));
-         sb.bH(SheetsFormatter.BuildJsonPair("sheetType", sSheetType, true));
-         sb.bH(SheetsFormatter.BuildJsonPair("rightToLeft", sRDirection, true));
-         sb.bH(SheetsFormatter.BuildJsonPair("hidden", sHidden, true));
-         sb.bH("\"gridProperties\": {");
-         sb.bH(SheetsFormatter.BuildJsonPair("rowCount", sRowCount, false));
-         sb.bH(SheetsFormatter.BuildJsonPair("columnCount", sColumnCount, false));
-         sb.bH(SheetsFormatter.BuildJsonPair("frozenRowCount", sFrozenRowCount, false));
-         sb.bH(SheetsFormatter.BuildJsonPair("frozenColumnCount", sFrozenColumnCount, false));
+         sb.Append("{\"requests\":[{\"addSheet\":{\"properties\":{");
+         sb.Append(SheetsFormatter.BuildJsonPair("title", sTitle, true));
+         sb.Append(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
+         sb.Append(SheetsFormatter.BuildJsonPair("index", sIndex, false));
+         sb.Append(SheetsFormatter.BuildJsonPair("sheetType", sSheetType, true));
+         sb.Append(SheetsFormatter.BuildJsonPair("rightToLeft", sRDirection, true));
+         sb.Append(SheetsFormatter.BuildJsonPair("hidden", sHidden, true));
+         sb.Append("\"gridProperties\": {");
+         sb.Append(SheetsFormatter.BuildJsonPair("rowCount", sRowCount, false));
+         sb.Append(SheetsFormatter.BuildJsonPair("columnCount", sColumnCount, false));
+         sb.Append(SheetsFormatter.BuildJsonPair("frozenRowCount", sFrozenRowCount, false));
+         sb.Append(SheetsFormatter.BuildJsonPair("frozenColumnCount", sFrozenColumnCount, false));
          // hideGridlines is never empty, so gridProperties always has at least one pair ending in
          // a comma for the next line to strip.
-         sb.bH(SheetsFormatter.BuildJsonPair("hideGridlines", sHideGridlines, false));
+         sb.Append(SheetsFormatter.BuildJsonPair("hideGridlines", sHideGridlines, false));
          // BuildJsonPair ends every pair with a comma; dropping the last character removes the
          // final one so the object stays valid JSON.
          sb.t(sb.K() - 1); //removes the extra comma
-         sb.bH("}");
+         sb.Append("}");
          // Closes properties, addSheet, the request element, the requests array and the root
          // object.
-         sb.bH("}}}]}");
+         sb.Append("}}}]}");
 
          string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetId);
          ojDcxt.AddEntry("url", sEndpoint);

@@ -4,20 +4,20 @@ namespace GoogleSheets{
 internal class AddWorksheet: GoogleSheetsBase, IApiMethod{
 public string GetManifest(){
 	TextBuilder builder = new TextBuilder();
-builder.bH("<mirorel:info desc='Add a worksheet to an exisitng Google spreadsheet.'>");
-builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-builder.bH(GoogleServiceBase.AuthTokenInputXml);
-builder.bH(GoogleServiceBase.EmailInputXml);
-builder.bH(GoogleServiceBase.PasswordInputXml);
-builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-builder.bH("<input  name=name       desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
-builder.bH("<input  name=feedlink   desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
-builder.bH("<input  name=id         desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
-builder.bH("<input  name=numColumns desc='Indicates the number of columns to be created in the worksheet.' default='10'/>");
-builder.bH("<input  name=numRows    desc='Indicates the number of rows to be created in the worksheet. default='10'/>");
-builder.bH("<input  name=worksheet  desc='The name for the newly created worksheet.'/>");
-builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-builder.bH("<output name=success    desc='Whether the operation was successful or not.' />");
+builder.Append("<mirorel:info desc='Add a worksheet to an exisitng Google spreadsheet.'>");
+builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+builder.Append(GoogleServiceBase.AuthTokenInputXml);
+builder.Append(GoogleServiceBase.EmailInputXml);
+builder.Append(GoogleServiceBase.PasswordInputXml);
+builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.Append("<input  name=name       desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
+builder.Append("<input  name=feedlink   desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
+builder.Append("<input  name=id         desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
+builder.Append("<input  name=numColumns desc='Indicates the number of columns to be created in the worksheet.' default='10'/>");
+builder.Append("<input  name=numRows    desc='Indicates the number of rows to be created in the worksheet. default='10'/>");
+builder.Append("<input  name=worksheet  desc='The name for the newly created worksheet.'/>");
+builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.Append("<output name=success    desc='Whether the operation was successful or not.' />");
 string manifest = builder.ToString();
 return  manifest;
 }

@@ -460,41 +460,41 @@ namespace GoogleSheets {
         /// </summary>
         public string GetDescription() {
             TextBuilder k = new TextBuilder();
-            k.bH("<mirorel:info desc='Creates a google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
-            k.bH("<input name=fullname                     desc='The fullname of the contact.'  req=true/>");
-            k.bH("<input name=nickname                     desc='The nickname of the contact.' />");
-            k.bH("<input name=orgname                      desc='The name of the orgnization which the contact belongs to.' />");
-            k.bH("<input name=orgtitle                     desc='The title the contact has in the orgnization' />");
-            k.bH("<input name=billinginfo                  desc='The billing information of the contact.' />");
-            k.bH("<input name=birthday                     desc='The birthday of the contact.(yyyy-MM-dd)' />");
-            k.bH("<input name=gender                       desc='The gender of the person represented by the contact.' values='Female,Male' />");
-            k.bH("<input name=notes                        desc='The notes for the contact. ' />");
-            k.bH("<input name=eventtype#                   desc='The type of the event to create for the contact. Common values: ANNIVERSARY'  def='ANNIVERSARY' />");
-            k.bH("<input name=when#                        desc='The time of the event to create.(yyyy-MM-dd)'  />");
-            k.bH("<input name=emailaddresstype#            desc='The type of email for the contact. Common values: HOME, WORK' def='HOME' />");
-            k.bH("<input name=emailaddress#                desc='The email address of the contact.' />");
-            k.bH("<input name=phonenumbertype#             desc='The type of phone number for the contact. Common values: MOBILE, HOME, GOOGLEVOICE, WORKFAX, HOMEFAX, WORK, PAGER' def='HOME' />");
-            k.bH("<input name=phonenumber#                 desc='The phone number of the contact.'  />");
-            k.bH("<input name=addresstype#                 desc='The type of address for the contact. Common values: HOME, WORK'  def='HOME' />");
-            k.bH("<input name=address#                     desc='The address of the contact.' />");
-            k.bH("<input name=relationtype#                desc='The person's relationship to the contact. Common values: ASSISTANT, BROTHER, CHILD, DOMESTIC-PARTNER, FATHER, FRIEND, MANAGER, MOTHER, PARENT, PARTNER, REFERRED-BY, RELATIVE, SISTER, SPOUSE'  def='SPOUSE' />");
-            k.bH("<input name=person#                      desc='The person who is related to the contact.' />");
-            k.bH("<input name=websitetype#                 desc='The type of website for the contact. Common values: HOMEPAGE, BLOG, PROFILE, HOME, WORK, FTP'  def='HOMEPAGE'  />");
-            k.bH("<input name=website#                     desc='The website of the contact.' />");
-            k.bH("<input name=imtype#                      desc='The instant messaging protocol for the contact. Common values: GOOGLETALK, AIM, YAHOO, SKYPE, MSN, ICQ, JABBER, QQ'  def='GOOGLETALK' />");
-            k.bH("<input name=im#                          desc='The instant messaging number or screen name of the contact.' />");
-            k.bH("<input name=group#                       desc='Assigns the contact to a group. You can use ContactGroupList to find the ID for the specified group.' />");
-            k.bH("<input name=userdefinedname#             desc='Adds custom field name for the contact.' />");
-            k.bH("<input name=userdefinedvalue#            desc='Adds custom field value for the contact.' />");
-            k.bH("<input name=extendedpropertytype#        desc='The type of the extended property to associate with the contact.'  values='KEYVALUEPAIR, XMLBLOB'  def='KEYVALUEPAIR' />");
-            k.bH("<input name=extendedpropertyname#        desc='The name of the extended property to associate with the contact. Each contact may have at most ten (10) extended properties associated.' />");
-            k.bH("<input name=extendedpropertyvalue#       desc='The value of the extended property to associate with the contact. Each contact may have at most ten (10) extended properties associated.' />");
-            k.bH("<input name=domain                       desc='If specified, determines whether or not to list domain contacts. Ex: example.com' />");
-            k.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            k.bH("<output name=success               desc='True if the contact is created successfully.' />");
-            k.bH("<output name=selflink              desc='The selflink of the contact.'/>");
-            k.bH("<output name=editlink              desc='The editlink of the contact.'/>");
-            k.bH("</mirorel:info>");
+            k.Append("<mirorel:info desc='Creates a google contact.'>"); k.Append(GoogleServiceBase.NamespaceDeclarationXml); k.Append(GoogleServiceBase.AuthTokenInputXml); k.Append(GoogleServiceBase.EmailInputXml); k.Append(GoogleServiceBase.PasswordInputXml);
+            k.Append("<input name=fullname                     desc='The fullname of the contact.'  req=true/>");
+            k.Append("<input name=nickname                     desc='The nickname of the contact.' />");
+            k.Append("<input name=orgname                      desc='The name of the orgnization which the contact belongs to.' />");
+            k.Append("<input name=orgtitle                     desc='The title the contact has in the orgnization' />");
+            k.Append("<input name=billinginfo                  desc='The billing information of the contact.' />");
+            k.Append("<input name=birthday                     desc='The birthday of the contact.(yyyy-MM-dd)' />");
+            k.Append("<input name=gender                       desc='The gender of the person represented by the contact.' values='Female,Male' />");
+            k.Append("<input name=notes                        desc='The notes for the contact. ' />");
+            k.Append("<input name=eventtype#                   desc='The type of the event to create for the contact. Common values: ANNIVERSARY'  def='ANNIVERSARY' />");
+            k.Append("<input name=when#                        desc='The time of the event to create.(yyyy-MM-dd)'  />");
+            k.Append("<input name=emailaddresstype#            desc='The type of email for the contact. Common values: HOME, WORK' def='HOME' />");
+            k.Append("<input name=emailaddress#                desc='The email address of the contact.' />");
+            k.Append("<input name=phonenumbertype#             desc='The type of phone number for the contact. Common values: MOBILE, HOME, GOOGLEVOICE, WORKFAX, HOMEFAX, WORK, PAGER' def='HOME' />");
+            k.Append("<input name=phonenumber#                 desc='The phone number of the contact.'  />");
+            k.Append("<input name=addresstype#                 desc='The type of address for the contact. Common values: HOME, WORK'  def='HOME' />");
+            k.Append("<input name=address#                     desc='The address of the contact.' />");
+            k.Append("<input name=relationtype#                desc='The person's relationship to the contact. Common values: ASSISTANT, BROTHER, CHILD, DOMESTIC-PARTNER, FATHER, FRIEND, MANAGER, MOTHER, PARENT, PARTNER, REFERRED-BY, RELATIVE, SISTER, SPOUSE'  def='SPOUSE' />");
+            k.Append("<input name=person#                      desc='The person who is related to the contact.' />");
+            k.Append("<input name=websitetype#                 desc='The type of website for the contact. Common values: HOMEPAGE, BLOG, PROFILE, HOME, WORK, FTP'  def='HOMEPAGE'  />");
+            k.Append("<input name=website#                     desc='The website of the contact.' />");
+            k.Append("<input name=imtype#                      desc='The instant messaging protocol for the contact. Common values: GOOGLETALK, AIM, YAHOO, SKYPE, MSN, ICQ, JABBER, QQ'  def='GOOGLETALK' />");
+            k.Append("<input name=im#                          desc='The instant messaging number or screen name of the contact.' />");
+            k.Append("<input name=group#                       desc='Assigns the contact to a group. You can use ContactGroupList to find the ID for the specified group.' />");
+            k.Append("<input name=userdefinedname#             desc='Adds custom field name for the contact.' />");
+            k.Append("<input name=userdefinedvalue#            desc='Adds custom field value for the contact.' />");
+            k.Append("<input name=extendedpropertytype#        desc='The type of the extended property to associate with the contact.'  values='KEYVALUEPAIR, XMLBLOB'  def='KEYVALUEPAIR' />");
+            k.Append("<input name=extendedpropertyname#        desc='The name of the extended property to associate with the contact. Each contact may have at most ten (10) extended properties associated.' />");
+            k.Append("<input name=extendedpropertyvalue#       desc='The value of the extended property to associate with the contact. Each contact may have at most ten (10) extended properties associated.' />");
+            k.Append("<input name=domain                       desc='If specified, determines whether or not to list domain contacts. Ex: example.com' />");
+            k.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            k.Append("<output name=success               desc='True if the contact is created successfully.' />");
+            k.Append("<output name=selflink              desc='The selflink of the contact.'/>");
+            k.Append("<output name=editlink              desc='The editlink of the contact.'/>");
+            k.Append("</mirorel:info>");
             string l = k.ToString();
             return l;
         }
@@ -507,12 +507,12 @@ namespace GoogleSheets {
 
         public string GetDescription() {
             TextBuilder k = new TextBuilder();
-            k.bH("<mirorel:info desc='Deletes a Google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
-            k.bH("<input  name=editlink              desc='The editlink of the contact/contact group.'   req='true'/>");
-            k.bH("<input  name=etag                  desc='Before deleting the item checks if the item has been changed.' />");
-            k.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            k.bH("<output name=success               desc='True if the contact is deleted.' />");
-            k.bH("</mirorel:info>");
+            k.Append("<mirorel:info desc='Deletes a Google contact.'>"); k.Append(GoogleServiceBase.NamespaceDeclarationXml); k.Append(GoogleServiceBase.AuthTokenInputXml); k.Append(GoogleServiceBase.EmailInputXml); k.Append(GoogleServiceBase.PasswordInputXml);
+            k.Append("<input  name=editlink              desc='The editlink of the contact/contact group.'   req='true'/>");
+            k.Append("<input  name=etag                  desc='Before deleting the item checks if the item has been changed.' />");
+            k.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            k.Append("<output name=success               desc='True if the contact is deleted.' />");
+            k.Append("</mirorel:info>");
             string l = k.ToString();
             return l;
         }
@@ -534,13 +534,13 @@ namespace GoogleSheets {
 
         public string GetDescription() {
             TextBuilder k = new TextBuilder();
-            k.bH("<mirorel:info desc='Gets a Google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
-            k.bH("<input name=selflink                     desc='The self link of the contact to get.'  req=true/>");
-            k.bH("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");
-            k.bH("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL' />");
-            k.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            k.bH(ContactsFeedClient.OutputSchema);
-            k.bH("</mirorel:info>");
+            k.Append("<mirorel:info desc='Gets a Google contact.'>"); k.Append(GoogleServiceBase.NamespaceDeclarationXml); k.Append(GoogleServiceBase.AuthTokenInputXml); k.Append(GoogleServiceBase.EmailInputXml); k.Append(GoogleServiceBase.PasswordInputXml);
+            k.Append("<input name=selflink                     desc='The self link of the contact to get.'  req=true/>");
+            k.Append("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");
+            k.Append("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL' />");
+            k.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            k.Append(ContactsFeedClient.OutputSchema);
+            k.Append("</mirorel:info>");
             string l = k.ToString();
             return l;
         }

@@ -31,7 +31,7 @@ namespace GoogleSheets {
 
             TextBuilder sb = new TextBuilder();
             // The destination id is concatenated into the body as it stands, with no escaping.
-            sb.bH("{\r\n\"destinationSpreadsheetId\": \"" + destSpreadsheetId + "\"\r\n}");
+            sb.Append("{\r\n\"destinationSpreadsheetId\": \"" + destSpreadsheetId + "\"\r\n}");
 
 
             string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}/sheets/{1}:copyTo", sSpreadSheetId, sSheetId);

@@ -79,30 +79,30 @@ namespace GoogleSheets
     public   string DescribeOperation()
     {
         TextBuilder builder=new TextBuilder();
-      builder.bH("<mirorel:info desc='Creates a Google contact group.'>");
+      builder.Append("<mirorel:info desc='Creates a Google contact group.'>");
 
-      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
 
-      builder.bH(GoogleServiceBase.AuthTokenInputXml);
-      builder.bH(GoogleServiceBase.EmailInputXml);
-      builder.bH(GoogleServiceBase.PasswordInputXml);
+      builder.Append(GoogleServiceBase.AuthTokenInputXml);
+      builder.Append(GoogleServiceBase.EmailInputXml);
+      builder.Append(GoogleServiceBase.PasswordInputXml);
 
-      builder.bH("<input name=group                  desc='The name of the group.'  req=true/>");
-      builder.bH("<input name=extendedpropertytype"+
+      builder.Append("<input name=group                  desc='The name of the group.'  req=true/>");
+      builder.Append("<input name=extendedpropertytype"+
               "#  desc='The type of the extended property to associate with the group.'  values='KEYVALUEPAIR, XMLBLOB'  def='KEYVALUEPAIR' />");
-      builder.bH("<input name=extendedpropertyname#  desc='The name of the extended property to associate with the group. "+
+      builder.Append("<input name=extendedpropertyname#  desc='The name of the extended property to associate with the group. "+
               "Each group may have at most ten (10) extended properties associated.' />");
-      builder.bH("<input name=extendedpropertyvalue#"+
+      builder.Append("<input name=extendedpropertyvalue#"+
               " desc='The value of the extended property to associate with the group. "+
               "Each group may have at most ten (10) extended properties associated.' />");
 
-      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
 
-      builder.bH("<output name=success               desc='True if the contact is created successfully.' />");
-      builder.bH("<output name=selflink              desc='The selflink of the contact.'/>");
-      builder.bH("<output name=editlink              desc='The editlink of the contact.'/>");
+      builder.Append("<output name=success               desc='True if the contact is created successfully.' />");
+      builder.Append("<output name=selflink              desc='The selflink of the contact.'/>");
+      builder.Append("<output name=editlink              desc='The editlink of the contact.'/>");
       
-      builder.bH("</mirorel:info>");
+      builder.Append("</mirorel:info>");
       string description=builder.ToString();
       return description;
     }

@@ -271,7 +271,7 @@ namespace GoogleSheets
 						this.delimiterPos = 1;
 						return;
 					}
-					this.buffer.bH(c);
+					this.buffer.Append(c);
 					if (!this.IsWhiteSpace(c))
 					{
 						this.contentLength = this.buffer.K();
@@ -310,7 +310,7 @@ namespace GoogleSheets
 					}
 					// A partial match is put back as text: with delimiter "||", a|b gives the
 					// single field a|b.
-					this.buffer.bH(this.Delimiter.Substring(0, this.delimiterPos));
+					this.buffer.Append(this.Delimiter.Substring(0, this.delimiterPos));
 					this.state = 2;
 					this.Process(c);
 					break;
@@ -326,7 +326,7 @@ namespace GoogleSheets
 						}
 						if (c != this.quoteChar)
 						{
-							this.buffer.bH(c);
+							this.buffer.Append(c);
 							return;
 						}
 						this.quoted = true;
@@ -341,13 +341,13 @@ namespace GoogleSheets
 							this.state = 6;
 							return;
 						}
-						this.buffer.bH(c);
+						this.buffer.Append(c);
 					}
 					break;
 				case 6:
 					if (c == this.quoteChar)
 					{
-						this.buffer.bH(c);
+						this.buffer.Append(c);
 						this.state = 5;
 						return;
 					}
@@ -367,9 +367,9 @@ namespace GoogleSheets
 				case 8:
 					if (c != this.quoteChar)
 					{
-						this.buffer.bH(this.escapeChar);
+						this.buffer.Append(this.escapeChar);
 					}
-					this.buffer.bH(c);
+					this.buffer.Append(c);
 					this.state = 5;
 					break;
 				}

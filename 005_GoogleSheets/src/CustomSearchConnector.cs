@@ -308,10 +308,10 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH("<mirorel:info                     desc='Executes a request against Googlesearch.'>");
-			builder.bH("<input name='*'               desc='Inputs may vary depending on the request being executed.' />");
-			builder.bH("<output name='*'              desc='Outputs may vary depending on the request being executed.' />");
-			builder.bH("</mirorel:info>");
+			builder.Append("<mirorel:info                     desc='Executes a request against Googlesearch.'>");
+			builder.Append("<input name='*'               desc='Inputs may vary depending on the request being executed.' />");
+			builder.Append("<output name='*'              desc='Outputs may vary depending on the request being executed.' />");
+			builder.Append("</mirorel:info>");
 			string description = builder.ToString();
 			return description;
 		}

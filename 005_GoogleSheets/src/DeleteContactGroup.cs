@@ -17,22 +17,22 @@ namespace GoogleSheets
     public   string DescribeOperation()
     {
         TextBuilder builder=new TextBuilder();
-      builder.bH("<mirorel:info desc='Deletes a Google contact group.'>");
+      builder.Append("<mirorel:info desc='Deletes a Google contact group.'>");
 
-      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
 
-      builder.bH(GoogleServiceBase.AuthTokenInputXml);
-      builder.bH(GoogleServiceBase.EmailInputXml);
-      builder.bH(GoogleServiceBase.PasswordInputXml);
+      builder.Append(GoogleServiceBase.AuthTokenInputXml);
+      builder.Append(GoogleServiceBase.EmailInputXml);
+      builder.Append(GoogleServiceBase.PasswordInputXml);
 
-      builder.bH("<input  name=editlink              desc='The editlink of the contact/contact group.'   req='true'/>");
-      builder.bH("<input  name=etag                  desc='Before deleting the item checks if the item has been changed.' />");
+      builder.Append("<input  name=editlink              desc='The editlink of the contact/contact group.'   req='true'/>");
+      builder.Append("<input  name=etag                  desc='Before deleting the item checks if the item has been changed.' />");
 
-      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
 
-      builder.bH("<output name=success               desc='True if the contact group is deleted.' />");
+      builder.Append("<output name=success               desc='True if the contact group is deleted.' />");
 
-      builder.bH("</mirorel:info>");
+      builder.Append("</mirorel:info>");
       string description=builder.ToString();
       return description;
     }

@@ -50,21 +50,21 @@ context.Log("Row deleted.", null);
 	
 	public string GetManifest() {
 TextBuilder builder = new TextBuilder();
-builder.bH("<mirorel:info desc='Delete a row from a Google worksheet. Note that this only works with worksheets containing column headers.'>");
-builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
-builder.bH(GoogleServiceBase.AuthTokenInputXml);
-builder.bH(GoogleServiceBase.EmailInputXml);
-builder.bH(GoogleServiceBase.PasswordInputXml);
-builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-builder.bH("<input name=name       desc='The spreadsheet name. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;.' />");
-builder.bH("<input name=sheetname  desc='The worksheet name. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;.' default='sheet1' />");
-builder.bH("<input name=id         desc='The ID of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;. Otherwise, if you know the ID, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; are required.'/>");
-builder.bH("<input name=rowlink    desc='The link for the row to be deleted. The can be obtained from the googleSheetQuery operation. If you know rowlink enter it to avoid extra requests to the server. If left empty the &apos;name&apos;, &apos;sheetname&apos; (or &apos;id&apos;) and &apos;row&apos;  are required. '/>");
-builder.bH("<input name=etag       desc='The ETag value for the row to be deleted. If provided, this will ensure that the row has not been subsequently updated. This can be obtained from the googleSheetQuery operation.' />");
-builder.bH("<input name=row        desc='The row # to be deleted. The column headers cannot be deleted so the first row of data is row 1.' />");
-builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-builder.bH("<output name=success   desc='Indicates the success of the operation.' />");
-builder.bH("</mirorel:info>");
+builder.Append("<mirorel:info desc='Delete a row from a Google worksheet. Note that this only works with worksheets containing column headers.'>");
+builder.Append( GoogleServiceBase.NamespaceDeclarationXml);
+builder.Append(GoogleServiceBase.AuthTokenInputXml);
+builder.Append(GoogleServiceBase.EmailInputXml);
+builder.Append(GoogleServiceBase.PasswordInputXml);
+builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.Append("<input name=name       desc='The spreadsheet name. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;.' />");
+builder.Append("<input name=sheetname  desc='The worksheet name. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;.' default='sheet1' />");
+builder.Append("<input name=id         desc='The ID of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;. Otherwise, if you know the ID, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; are required.'/>");
+builder.Append("<input name=rowlink    desc='The link for the row to be deleted. The can be obtained from the googleSheetQuery operation. If you know rowlink enter it to avoid extra requests to the server. If left empty the &apos;name&apos;, &apos;sheetname&apos; (or &apos;id&apos;) and &apos;row&apos;  are required. '/>");
+builder.Append("<input name=etag       desc='The ETag value for the row to be deleted. If provided, this will ensure that the row has not been subsequently updated. This can be obtained from the googleSheetQuery operation.' />");
+builder.Append("<input name=row        desc='The row # to be deleted. The column headers cannot be deleted so the first row of data is row 1.' />");
+builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.Append("<output name=success   desc='Indicates the success of the operation.' />");
+builder.Append("</mirorel:info>");
 string manifest = builder.ToString();
 return manifest;
 	}

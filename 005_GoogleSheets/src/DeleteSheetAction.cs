@@ -33,10 +33,10 @@ namespace GoogleSheets {
 
              //ok - build the request 
             TextBuilder sb = new TextBuilder();
-            sb.bH("{\"requests\": [{\"deleteSheet\": {");
+            sb.Append("{\"requests\": [{\"deleteSheet\": {");
             // Passed unquoted so the id goes into the JSON as a number.
-            sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
-            sb.bH("}}]}");
+            sb.Append(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
+            sb.Append("}}]}");
 
 
             string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);

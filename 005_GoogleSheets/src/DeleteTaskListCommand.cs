@@ -49,17 +49,17 @@ namespace GoogleSheets
       {
          TextBuilder builder = new TextBuilder();
 
-         builder.bH("<mirorel:info desc='Delete a task list in a Google account.'>");
-         builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-         builder.bH(GoogleServiceBase.AuthTokenInputXml);
-         builder.bH(GoogleServiceBase.EmailInputXml);
-         builder.bH(GoogleServiceBase.PasswordInputXml);
-         builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-         builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-         builder.bH(GoogleServiceBase.ApiKeyInputXml);
-         builder.bH("<input name=id              desc='The task list identifier.' required='true'/>");
-         builder.bH("<output name=success        desc='Delete task list success or not.'/>");
-         builder.bH("</mirorel:info>");
+         builder.Append("<mirorel:info desc='Delete a task list in a Google account.'>");
+         builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+         builder.Append(GoogleServiceBase.AuthTokenInputXml);
+         builder.Append(GoogleServiceBase.EmailInputXml);
+         builder.Append(GoogleServiceBase.PasswordInputXml);
+         builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+         builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+         builder.Append(GoogleServiceBase.ApiKeyInputXml);
+         builder.Append("<input name=id              desc='The task list identifier.' required='true'/>");
+         builder.Append("<output name=success        desc='Delete task list success or not.'/>");
+         builder.Append("</mirorel:info>");
          
          String description = builder.ToString();
          return description;

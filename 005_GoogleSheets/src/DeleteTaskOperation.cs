@@ -69,22 +69,22 @@ namespace GoogleSheets
         {
             TextBuilder builder = new TextBuilder();
 
-            builder.bH("<mirorel:info desc='Delete a task in a Google account.'>");
+            builder.Append("<mirorel:info desc='Delete a task in a Google account.'>");
             
-            builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-            builder.bH(GoogleServiceBase.AuthTokenInputXml);
-            builder.bH(GoogleServiceBase.EmailInputXml);
-            builder.bH(GoogleServiceBase.PasswordInputXml);
-            builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-            builder.bH(GoogleServiceBase.ApiKeyInputXml);
+            builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+            builder.Append(GoogleServiceBase.AuthTokenInputXml);
+            builder.Append(GoogleServiceBase.EmailInputXml);
+            builder.Append(GoogleServiceBase.PasswordInputXml);
+            builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+            builder.Append(GoogleServiceBase.ApiKeyInputXml);
 
-            builder.bH("<input name=taskid          desc='The task identifier.' required='true'/>");
-            builder.bH("<input name=tasklistid      desc='The task list identifier.' required='true'/>");
+            builder.Append("<input name=taskid          desc='The task identifier.' required='true'/>");
+            builder.Append("<input name=tasklistid      desc='The task list identifier.' required='true'/>");
                         
-            builder.bH("<output name=success        desc='Delete task success or not.'/>");
+            builder.Append("<output name=success        desc='Delete task success or not.'/>");
 
-            builder.bH("</mirorel:info>");
+            builder.Append("</mirorel:info>");
             
             string getDescriptionXMLRetVal = builder.ToString();
              

@@ -6,18 +6,18 @@ internal class DeleteWorksheet: GoogleSheetsBase, IApiMethod{
 public string GetManifest(){
 
 	TextBuilder builder  = new TextBuilder();
-builder.bH("<mirorel:info desc='Delete an existing worksheet in a Google spreadsheet.'>");
-builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-builder.bH(GoogleServiceBase.AuthTokenInputXml);
-builder.bH(GoogleServiceBase.EmailInputXml);
-builder.bH(GoogleServiceBase.PasswordInputXml);
-builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-builder.bH("<input  name=name       desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
-builder.bH("<input  name=feedlink   desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
-builder.bH("<input  name=id         desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
-builder.bH("<input  name=worksheet  desc='The name of the worksheet to be deleted.'/>");
-builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-builder.bH("<output name=success    desc='Whether the operation was successful or not.' />");
+builder.Append("<mirorel:info desc='Delete an existing worksheet in a Google spreadsheet.'>");
+builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+builder.Append(GoogleServiceBase.AuthTokenInputXml);
+builder.Append(GoogleServiceBase.EmailInputXml);
+builder.Append(GoogleServiceBase.PasswordInputXml);
+builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.Append("<input  name=name       desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
+builder.Append("<input  name=feedlink   desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
+builder.Append("<input  name=id         desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
+builder.Append("<input  name=worksheet  desc='The name of the worksheet to be deleted.'/>");
+builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.Append("<output name=success    desc='Whether the operation was successful or not.' />");
 
 string manifest = builder.ToString();
 return  manifest;

@@ -111,26 +111,26 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			var sbXml = new TextBuilder();
-			sbXml.bH("<mirorel:info desc='Create a document to Google Docs.'>");
-			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
-			sbXml.bH(GoogleServiceBase.EmailInputXml);
-			sbXml.bH(GoogleServiceBase.PasswordInputXml);
-			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			sbXml.bH("<input name='name'          desc='Name assigned to the new document on Google.' required='true' />");
-			sbXml.bH("<input name='type'          desc='The type of document (document, spreadsheet, presentation...). Possible values are: Document,Presentation,Spreadsheet,Drawing,Folder' default='Document' />");
-			sbXml.bH("<input name='folderid'      desc='The ID of the folder where the document is to be located. This can be obtained by a call to googleDocsListDocs with showfolders true. This should appear as folder:XXXXXXX and not the entire http:// url. You may also have to replace %3A with a : ' />");
-			sbXml.bH("<input name='foldername'    desc='Name of the folder where the document is to be located.' />");
-			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-			sbXml.bH("<output name=acllink        desc='Link to the document&apos;s ACL feed.' />");
-			sbXml.bH("<output name=id             desc='The ID assigned to the document.' />");
-			sbXml.bH("<output name=kind           desc='The type of document (document, spreadsheet, presentation, pdf).' />");
-			sbXml.bH("<output name=label#         desc='Label associated with the document (i.e. starred, etc.).' />");
-			sbXml.bH("<output name=pdflink        desc='Link to the PDF version of the file.' />");
-			sbXml.bH("<output name=success        desc='Indication that the operation was successfully completed.'  />");
-			sbXml.bH("<output name=title          desc='The title for the document.' />");
-			sbXml.bH("<output name=weblink        desc='The URL that represents a web link to this document.' />");
-			sbXml.bH("</mirorel:info>");
+			sbXml.Append("<mirorel:info desc='Create a document to Google Docs.'>");
+			sbXml.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.Append(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.Append(GoogleServiceBase.EmailInputXml);
+			sbXml.Append(GoogleServiceBase.PasswordInputXml);
+			sbXml.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.Append("<input name='name'          desc='Name assigned to the new document on Google.' required='true' />");
+			sbXml.Append("<input name='type'          desc='The type of document (document, spreadsheet, presentation...). Possible values are: Document,Presentation,Spreadsheet,Drawing,Folder' default='Document' />");
+			sbXml.Append("<input name='folderid'      desc='The ID of the folder where the document is to be located. This can be obtained by a call to googleDocsListDocs with showfolders true. This should appear as folder:XXXXXXX and not the entire http:// url. You may also have to replace %3A with a : ' />");
+			sbXml.Append("<input name='foldername'    desc='Name of the folder where the document is to be located.' />");
+			sbXml.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.Append("<output name=acllink        desc='Link to the document&apos;s ACL feed.' />");
+			sbXml.Append("<output name=id             desc='The ID assigned to the document.' />");
+			sbXml.Append("<output name=kind           desc='The type of document (document, spreadsheet, presentation, pdf).' />");
+			sbXml.Append("<output name=label#         desc='Label associated with the document (i.e. starred, etc.).' />");
+			sbXml.Append("<output name=pdflink        desc='Link to the PDF version of the file.' />");
+			sbXml.Append("<output name=success        desc='Indication that the operation was successfully completed.'  />");
+			sbXml.Append("<output name=title          desc='The title for the document.' />");
+			sbXml.Append("<output name=weblink        desc='The URL that represents a web link to this document.' />");
+			sbXml.Append("</mirorel:info>");
 			string sXml = sbXml.ToString();
 			return sXml;
 		}

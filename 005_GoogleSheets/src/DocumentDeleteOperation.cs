@@ -86,21 +86,21 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			var sbXml = new TextBuilder();
-			sbXml.bH("<mirorel:info desc='Deletes the specified document from Google Docs.'>");
-			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
-			sbXml.bH(GoogleServiceBase.EmailInputXml);
-			sbXml.bH(GoogleServiceBase.PasswordInputXml);
-			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			sbXml.bH("<input name='name'          desc='Name of the document to be deleted. Required if &apos;id&apos; is not specified.' />");
-			sbXml.bH("<input name='id'            desc='The ID of the document to be deleted. Required if &apos;name&apos; is not specified. Providing this reducing the traffic to the Google server.' />");
-			sbXml.bH("<input name='etag'          desc='The etag value for the document. This prevents deleting a documented updated since the etag value was retreived.' />");
-			sbXml.bH("<input name='isfolder'      desc='Set if delete a folder.' value='FALSE,TRUE' def='FALSE' />");
-			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-			sbXml.bH("<output name=id             desc='The ID of the deleted document. Based on operation input.' />");
-			sbXml.bH("<output name=name           desc='The name of the deleted document. Based on operation input.' />");
-			sbXml.bH("<output name=success        desc='Indication that the operation was successfully completed.'  />");
-			sbXml.bH("</mirorel:info>");
+			sbXml.Append("<mirorel:info desc='Deletes the specified document from Google Docs.'>");
+			sbXml.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.Append(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.Append(GoogleServiceBase.EmailInputXml);
+			sbXml.Append(GoogleServiceBase.PasswordInputXml);
+			sbXml.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.Append("<input name='name'          desc='Name of the document to be deleted. Required if &apos;id&apos; is not specified.' />");
+			sbXml.Append("<input name='id'            desc='The ID of the document to be deleted. Required if &apos;name&apos; is not specified. Providing this reducing the traffic to the Google server.' />");
+			sbXml.Append("<input name='etag'          desc='The etag value for the document. This prevents deleting a documented updated since the etag value was retreived.' />");
+			sbXml.Append("<input name='isfolder'      desc='Set if delete a folder.' value='FALSE,TRUE' def='FALSE' />");
+			sbXml.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.Append("<output name=id             desc='The ID of the deleted document. Based on operation input.' />");
+			sbXml.Append("<output name=name           desc='The name of the deleted document. Based on operation input.' />");
+			sbXml.Append("<output name=success        desc='Indication that the operation was successfully completed.'  />");
+			sbXml.Append("</mirorel:info>");
 			string sXml = sbXml.ToString();
 			return sXml;
 		}

@@ -182,24 +182,24 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			var sbXml = new TextBuilder();
-			sbXml.bH("<mirorel:info desc='Export a document in a specific format.'>");
-			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
-			sbXml.bH(GoogleServiceBase.EmailInputXml);
-			sbXml.bH(GoogleServiceBase.PasswordInputXml);
-			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			sbXml.bH("<input name='name'          desc='The name of the document. Required if &apos;id&apos; is not specified.' />");
-			sbXml.bH("<input name='id'            desc='The ID of the document to be exported. This value is returned from call to &apos;googleDocsListDocs&apos; and &apos;googleDocsUpload&apos;. Providing this instead of &apos;name&apos; saves on traffic to the Google server.' />");
-			sbXml.bH("<input name='localfile'     desc='The path where the downloaded file will be stored.' required='true' />");
-			sbXml.bH("<input name='format'        desc='The export format of the downloaded file.' required='true' />");
-			sbXml.bH("<input name='sheet'         desc='The # of the sheet to be exported. This is required when exporting a spreadsheet in &apos;HTML&apos;, &apos;PDF&apos;, &apos;CSV&apos; or &apos;TSV&apos; format. This is a 0-based index.' default='0' />");
-			sbXml.bH("<input name='pdflink'       desc='Link to download a PDF version of the document.' />");
-			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-			sbXml.bH("<output name='format'       desc='The format of the downloaded file.' />");
-			sbXml.bH("<output name='localfile'    desc='The path where the downloaded file is stored.' />");
-			sbXml.bH("<output name='size'         desc='The size of the downloaded document.' />");
-			sbXml.bH("<output name='success'      desc='Indication that the operation was successfully completed.'  />");
-			sbXml.bH("</mirorel:info>");
+			sbXml.Append("<mirorel:info desc='Export a document in a specific format.'>");
+			sbXml.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.Append(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.Append(GoogleServiceBase.EmailInputXml);
+			sbXml.Append(GoogleServiceBase.PasswordInputXml);
+			sbXml.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.Append("<input name='name'          desc='The name of the document. Required if &apos;id&apos; is not specified.' />");
+			sbXml.Append("<input name='id'            desc='The ID of the document to be exported. This value is returned from call to &apos;googleDocsListDocs&apos; and &apos;googleDocsUpload&apos;. Providing this instead of &apos;name&apos; saves on traffic to the Google server.' />");
+			sbXml.Append("<input name='localfile'     desc='The path where the downloaded file will be stored.' required='true' />");
+			sbXml.Append("<input name='format'        desc='The export format of the downloaded file.' required='true' />");
+			sbXml.Append("<input name='sheet'         desc='The # of the sheet to be exported. This is required when exporting a spreadsheet in &apos;HTML&apos;, &apos;PDF&apos;, &apos;CSV&apos; or &apos;TSV&apos; format. This is a 0-based index.' default='0' />");
+			sbXml.Append("<input name='pdflink'       desc='Link to download a PDF version of the document.' />");
+			sbXml.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.Append("<output name='format'       desc='The format of the downloaded file.' />");
+			sbXml.Append("<output name='localfile'    desc='The path where the downloaded file is stored.' />");
+			sbXml.Append("<output name='size'         desc='The size of the downloaded document.' />");
+			sbXml.Append("<output name='success'      desc='Indication that the operation was successfully completed.'  />");
+			sbXml.Append("</mirorel:info>");
 			string sXml = sbXml.ToString();
 			return sXml;
 		}

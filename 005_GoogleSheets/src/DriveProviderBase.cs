@@ -163,16 +163,16 @@ namespace GoogleSheets {
           );
 
         TextBuilder t = new TextBuilder();
-        t.bH("[Request]\r\n[HTTP Headers]\r\n");
-        t.bH(Connection.Config("SentHeaders"));
-        t.bH(Connection.Config("TransferredRequest"));
+        t.Append("[Request]\r\n[HTTP Headers]\r\n");
+        t.Append(Connection.Config("SentHeaders"));
+        t.Append(Connection.Config("TransferredRequest"));
         LogWriter.ForFile(logfile).WriteLine(3, t.ToString());
 
         t.F(0);
-        t.bH("[Response]\r\n[HTTP Headers]\r\n")
-         .bH(Connection.Config("StatusLine")).bH("\r\n");
-        t.bH(Connection.Config("TransferredHeaders"));
-        t.bH(Connection.Config("TransferredData"));
+        t.Append("[Response]\r\n[HTTP Headers]\r\n")
+         .Append(Connection.Config("StatusLine")).Append("\r\n");
+        t.Append(Connection.Config("TransferredHeaders"));
+        t.Append(Connection.Config("TransferredData"));
         LogWriter.ForFile(logfile).WriteLine(3, t.ToString());
       }
     }
@@ -213,8 +213,8 @@ namespace GoogleSheets {
           Connection.ListChildren(id);
 
           for(int i = 0; i < Connection.GetChildCount(); i++) {
-            child_ids.bH(i > 0 ? (";" + Connection.GetChildId(i)) : Connection.GetChildId(i));
-            child_links.bH(i > 0 ? (";" + Connection.GetChildLink(i)) : Connection.GetChildLink(i));
+            child_ids.Append(i > 0 ? (";" + Connection.GetChildId(i)) : Connection.GetChildId(i));
+            child_links.Append(i > 0 ? (";" + Connection.GetChildLink(i)) : Connection.GetChildLink(i));
           }
 
           string t = Connection.GetChildrenPageToken();
@@ -249,9 +249,9 @@ namespace GoogleSheets {
       TextBuilder capList = new TextBuilder();
       for(int i = cap.Length - 1; i >= 0; i--) {
         if(cap[i] == '1') {
-          capList.bH(ulabels[cap.Length - i - 1]);
+          capList.Append(ulabels[cap.Length - i - 1]);
           if(i != 0) {
-            capList.bH("\n");
+            capList.Append("\n");
           }
         }
       }
@@ -272,7 +272,7 @@ namespace GoogleSheets {
       }
 
       for(int n = i-1; n >= 0; n--) {
-        sb.bH(buf[n]);
+        sb.Append(buf[n]);
       }
       string ret = sb.ToString();
       return ret;
@@ -444,16 +444,16 @@ namespace GoogleSheets {
      ***************************************************/
     public String GetInputSchema() {
       var mf = new TextBuilder();
-      mf.bH("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
-      mf.bH(SettingsSchema);
-      mf.bH("<input  name=Name         desc='The name of the folder to be created. required='true' />");
-      mf.bH("<input  name=Description   desc='A short description of the file or folder.' />");
-      mf.bH("<input  name=Starred       desc='Whether or not the resource is starred.' default='FALSE' values='TRUE,FALSE' />");
-      mf.bH("<input  name=Restricted    desc='Whether or not the resource is restricted.' default='FALSE' values='TRUE,FALSE' />");
-      mf.bH("<input  name=Hidden        desc='Whether or not the resource is hidden.' default='FALSE' values='TRUE,FALSE' />");
-      mf.bH("<input  name=Parents#      desc='A list of the parent Ids for the newly created folder.' />");
-      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
-      mf.bH("<output name=Id            desc='The Id of the newly created folder.' />");
+      mf.Append("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
+      mf.Append(SettingsSchema);
+      mf.Append("<input  name=Name         desc='The name of the folder to be created. required='true' />");
+      mf.Append("<input  name=Description   desc='A short description of the file or folder.' />");
+      mf.Append("<input  name=Starred       desc='Whether or not the resource is starred.' default='FALSE' values='TRUE,FALSE' />");
+      mf.Append("<input  name=Restricted    desc='Whether or not the resource is restricted.' default='FALSE' values='TRUE,FALSE' />");
+      mf.Append("<input  name=Hidden        desc='Whether or not the resource is hidden.' default='FALSE' values='TRUE,FALSE' />");
+      mf.Append("<input  name=Parents#      desc='A list of the parent Ids for the newly created folder.' />");
+      mf.Append("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.Append("<output name=Id            desc='The Id of the newly created folder.' />");
 
       string md = mf.ToString();
       return md;
@@ -504,16 +504,16 @@ namespace GoogleSheets {
      ***************************************************/
     public String GetInputSchema() {
       var mf = new TextBuilder();
-      mf.bH("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
-      mf.bH(SettingsSchema);
-      mf.bH("<input  name=Title         desc='The name of the spreadsheet to be created. required='true' />");
-      mf.bH("<input  name=Description   desc='A short description of the spreadsheet.' />");
-      mf.bH("<input  name=Starred       desc='Whether or not the resource is starred.' default='FALSE' values='TRUE,FALSE' />");
-      mf.bH("<input  name=Restricted    desc='Whether or not the resource is restricted.' default='FALSE' values='TRUE,FALSE' />");
-      mf.bH("<input  name=Hidden        desc='Whether or not the resource is hidden.' default='FALSE' values='TRUE,FALSE' />");
-      mf.bH("<input  name=Parents       desc='The Ids of the parent folders for the created spreadsheet.' />");
-      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
-      mf.bH("<output name=Id            desc='The Id of the newly created folder.' />");
+      mf.Append("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
+      mf.Append(SettingsSchema);
+      mf.Append("<input  name=Title         desc='The name of the spreadsheet to be created. required='true' />");
+      mf.Append("<input  name=Description   desc='A short description of the spreadsheet.' />");
+      mf.Append("<input  name=Starred       desc='Whether or not the resource is starred.' default='FALSE' values='TRUE,FALSE' />");
+      mf.Append("<input  name=Restricted    desc='Whether or not the resource is restricted.' default='FALSE' values='TRUE,FALSE' />");
+      mf.Append("<input  name=Hidden        desc='Whether or not the resource is hidden.' default='FALSE' values='TRUE,FALSE' />");
+      mf.Append("<input  name=Parents       desc='The Ids of the parent folders for the created spreadsheet.' />");
+      mf.Append("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.Append("<output name=Id            desc='The Id of the newly created folder.' />");
 
       string md = mf.ToString();
       return md;
@@ -568,11 +568,11 @@ namespace GoogleSheets {
      ***************************************************/
     public String GetInputSchema() {
       var mf = new TextBuilder();
-      mf.bH("<mirorel:info desc='Permanently deletes a permission applied to a resource on the user&apos;s Google Drive.' >");
-      mf.bH(SettingsSchema);
-      mf.bH("<input  name=PermissionId  desc='The Id of the permission to be deleted. required='true' />");
-      mf.bH("<input  name=ResourceId    desc='The Id of the resource. required='true' />");
-      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.Append("<mirorel:info desc='Permanently deletes a permission applied to a resource on the user&apos;s Google Drive.' >");
+      mf.Append(SettingsSchema);
+      mf.Append("<input  name=PermissionId  desc='The Id of the permission to be deleted. required='true' />");
+      mf.Append("<input  name=ResourceId    desc='The Id of the resource. required='true' />");
+      mf.Append("<output name=Success       desc='Whether the operation was successful or not.' />");
 
       string md = mf.ToString();
       return md;
@@ -605,10 +605,10 @@ namespace GoogleSheets {
      ***************************************************/
     public String GetInputSchema() {
       var mf = new TextBuilder();
-      mf.bH("<mirorel:info desc='Permanently deletes a file or folder from the user&apos;s Google Drive. The resource is not moved to trash, and is perminately deleted.' >");
-      mf.bH(SettingsSchema);
-      mf.bH("<input  name=Id            desc='The Id of the resource to be deleted. required='true' />");
-      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.Append("<mirorel:info desc='Permanently deletes a file or folder from the user&apos;s Google Drive. The resource is not moved to trash, and is perminately deleted.' >");
+      mf.Append(SettingsSchema);
+      mf.Append("<input  name=Id            desc='The Id of the resource to be deleted. required='true' />");
+      mf.Append("<output name=Success       desc='Whether the operation was successful or not.' />");
 
       string md = mf.ToString();
       return md;
@@ -638,10 +638,10 @@ namespace GoogleSheets {
      ***************************************************/
     public String GetInputSchema() {
       var mf = new TextBuilder();
-      mf.bH("<mirorel:info desc='Permanently deletes a Team Drive.' >");
-      mf.bH(SettingsSchema);
-      mf.bH("<input  name=Id       desc='The Id of the Team Drive to be deleted. required='true' />");
-      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.Append("<mirorel:info desc='Permanently deletes a Team Drive.' >");
+      mf.Append(SettingsSchema);
+      mf.Append("<input  name=Id       desc='The Id of the Team Drive to be deleted. required='true' />");
+      mf.Append("<output name=Success       desc='Whether the operation was successful or not.' />");
 
       string md = mf.ToString();
       return md;

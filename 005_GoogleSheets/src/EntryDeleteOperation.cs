@@ -54,20 +54,20 @@ namespace GoogleSheets
 		public string GetInfo()
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH("<mirorel:info desc='Delete an existing entry.'>");
-			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			builder.bH(FeedEntryOperationBase.ServiceInput);
-			builder.bH(GoogleServiceBase.AuthTokenInputXml);
-			builder.bH(GoogleServiceBase.EmailInputXml);
-			builder.bH(GoogleServiceBase.PasswordInputXml);
-			builder.bH(FeedEntryOperationBase.IdOutput);
-			builder.bH(FeedEntryOperationBase.TitleOutput);
-			builder.bH(FeedEntryOperationBase.UpdatedOutput);
-			builder.bH(FeedEntryOperationBase.EditLinkOutput);
-			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			builder.bH("<input  name='editlink'     desc='The edit link of the entry to delete. This can be obtained by a call to the googleDataSearch operation.' required='true' />");
-			builder.bH("<output name='success'      desc='Boolean indication of successful delete.' />");
-			builder.bH("</mirorel:info>");
+			builder.Append("<mirorel:info desc='Delete an existing entry.'>");
+			builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			builder.Append(FeedEntryOperationBase.ServiceInput);
+			builder.Append(GoogleServiceBase.AuthTokenInputXml);
+			builder.Append(GoogleServiceBase.EmailInputXml);
+			builder.Append(GoogleServiceBase.PasswordInputXml);
+			builder.Append(FeedEntryOperationBase.IdOutput);
+			builder.Append(FeedEntryOperationBase.TitleOutput);
+			builder.Append(FeedEntryOperationBase.UpdatedOutput);
+			builder.Append(FeedEntryOperationBase.EditLinkOutput);
+			builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			builder.Append("<input  name='editlink'     desc='The edit link of the entry to delete. This can be obtained by a call to the googleDataSearch operation.' required='true' />");
+			builder.Append("<output name='success'      desc='Boolean indication of successful delete.' />");
+			builder.Append("</mirorel:info>");
 			return builder.ToString();
 		}
 	}

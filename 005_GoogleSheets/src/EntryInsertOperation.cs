@@ -55,70 +55,70 @@ namespace GoogleSheets
 			string contentType = context.GetInput("contenttype");
 			string authorName = context.GetInput("authorname");
 			string authorEmail = context.GetInput("authoremail");
-			builder.bH("<?xml version='1.0' encoding='utf-8'?>");
-			builder.bH("<entry xmlns='http://www.w3.org/2005/Atom'>");
+			builder.Append("<?xml version='1.0' encoding='utf-8'?>");
+			builder.Append("<entry xmlns='http://www.w3.org/2005/Atom'>");
 			if (!ErrorContext.fY(title))
 			{
-				builder.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
+				builder.Append("<title>" + ErrorContext.EscapeXml(title) + "</title>");
 			}
 			if (!ErrorContext.fY(subtitle))
 			{
-				builder.bH("<subtitle>" + ErrorContext.EscapeXml(subtitle) + "</subtitle>");
+				builder.Append("<subtitle>" + ErrorContext.EscapeXml(subtitle) + "</subtitle>");
 			}
 			// The author element is written when either a name or an e-mail is present.
 			if (!ErrorContext.fY(authorName) || !ErrorContext.fY(authorEmail))
 			{
-				builder.bH("<author>");
+				builder.Append("<author>");
 				if (!ErrorContext.fY(authorName))
 				{
-					builder.bH("<name>" + ErrorContext.EscapeXml(authorName) + "</name>");
+					builder.Append("<name>" + ErrorContext.EscapeXml(authorName) + "</name>");
 				}
 				if (!ErrorContext.fY(authorEmail))
 				{
-					builder.bH("<email>" + ErrorContext.EscapeXml(authorEmail) + "</email>");
+					builder.Append("<email>" + ErrorContext.EscapeXml(authorEmail) + "</email>");
 				}
-				builder.bH("</author>");
+				builder.Append("</author>");
 			}
 			if (!ErrorContext.fY(content))
 			{
 				// The content type is lower-cased for the type attribute, as TEXT becomes "text".
 				// contenttype must be present whenever content is, or ToLower fails on null.
-				builder.bH("<content type='" + ErrorContext.EscapeXml(contentType.ToLower()) + "'>" + ErrorContext.EscapeXml(content) + "</content>");
+				builder.Append("<content type='" + ErrorContext.EscapeXml(contentType.ToLower()) + "'>" + ErrorContext.EscapeXml(content) + "</content>");
 			}
-			builder.bH("</entry>");
+			builder.Append("</entry>");
 			return builder.ToString();
 		}
 
 		public string GetInfo()
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH("<mirorel:info desc='Insert a new entry.'>");
-			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			builder.bH(FeedEntryOperationBase.ServiceInput);
-			builder.bH(FeedEntryOperationBase.UrlInput);
-			builder.bH(GoogleServiceBase.AuthTokenInputXml);
-			builder.bH(GoogleServiceBase.EmailInputXml);
-			builder.bH(GoogleServiceBase.PasswordInputXml);
-			builder.bH(FeedEntryOperationBase.IdOutput);
-			builder.bH(FeedEntryOperationBase.TitleOutput);
-			builder.bH(FeedEntryOperationBase.UpdatedOutput);
-			builder.bH(FeedEntryOperationBase.EditLinkOutput);
-			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			builder.bH("<input  name=authorname     desc='The name of the author of the entry. Note that not all Google services support this.' />");
-			builder.bH("<input  name=authoremail    desc='The author&apos;s email address. Note that not all Google services support this.' />");
-			builder.bH("<input  name=title          desc='The title of the entry.' required='true' />");
-			builder.bH("<input  name=content        desc='The content of the entry.' required='true' />");
-			builder.bH("<input  name=contenttype    desc='The type of the content (TEXT, HTML, or XHTML).' values='TEXT,HTML,XHTML' default='TEXT' />");
-			builder.bH("<input  name=subtitle       desc='The subtitle of the entry.'  />");
-			builder.bH("<input  name=entry          desc='The atom entry to insert. If this is provided the other entry elements are ignored.' />");
-			builder.bH("<output name=author_name    desc='The entry author&apos;s name.' />");
-			builder.bH("<output name=author_email   desc='The entry author&apos;s email.' />");
-			builder.bH("<output name=content        desc='The content for this entry.' />");
-			builder.bH("<output name=title          desc='The title for this entry.' />");
-			builder.bH("<output name=success        desc='Boolean indication of successful insert.' />");
-			builder.bH("<output name=updated        desc='The date and time this entry was last updated.' />");
-			builder.bH("<output name=*              desc='Other output is determined by the service being accessed.' />");
-			builder.bH("</mirorel:info>");
+			builder.Append("<mirorel:info desc='Insert a new entry.'>");
+			builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			builder.Append(FeedEntryOperationBase.ServiceInput);
+			builder.Append(FeedEntryOperationBase.UrlInput);
+			builder.Append(GoogleServiceBase.AuthTokenInputXml);
+			builder.Append(GoogleServiceBase.EmailInputXml);
+			builder.Append(GoogleServiceBase.PasswordInputXml);
+			builder.Append(FeedEntryOperationBase.IdOutput);
+			builder.Append(FeedEntryOperationBase.TitleOutput);
+			builder.Append(FeedEntryOperationBase.UpdatedOutput);
+			builder.Append(FeedEntryOperationBase.EditLinkOutput);
+			builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			builder.Append("<input  name=authorname     desc='The name of the author of the entry. Note that not all Google services support this.' />");
+			builder.Append("<input  name=authoremail    desc='The author&apos;s email address. Note that not all Google services support this.' />");
+			builder.Append("<input  name=title          desc='The title of the entry.' required='true' />");
+			builder.Append("<input  name=content        desc='The content of the entry.' required='true' />");
+			builder.Append("<input  name=contenttype    desc='The type of the content (TEXT, HTML, or XHTML).' values='TEXT,HTML,XHTML' default='TEXT' />");
+			builder.Append("<input  name=subtitle       desc='The subtitle of the entry.'  />");
+			builder.Append("<input  name=entry          desc='The atom entry to insert. If this is provided the other entry elements are ignored.' />");
+			builder.Append("<output name=author_name    desc='The entry author&apos;s name.' />");
+			builder.Append("<output name=author_email   desc='The entry author&apos;s email.' />");
+			builder.Append("<output name=content        desc='The content for this entry.' />");
+			builder.Append("<output name=title          desc='The title for this entry.' />");
+			builder.Append("<output name=success        desc='Boolean indication of successful insert.' />");
+			builder.Append("<output name=updated        desc='The date and time this entry was last updated.' />");
+			builder.Append("<output name=*              desc='Other output is determined by the service being accessed.' />");
+			builder.Append("</mirorel:info>");
 			return builder.ToString();
 		}
 	}

@@ -36,28 +36,28 @@ namespace GoogleSheets
 		public string GetInfo()
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH("<mirorel:info desc='Search all the entries of a particular feed for a specific String.'>");
-			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			builder.bH(FeedEntryOperationBase.ServiceInput);
-			builder.bH(FeedEntryOperationBase.UrlInput);
-			builder.bH(GoogleServiceBase.AuthTokenInputXml);
-			builder.bH(GoogleServiceBase.EmailInputXml);
-			builder.bH(GoogleServiceBase.PasswordInputXml);
-			builder.bH(FeedEntryOperationBase.IdOutput);
-			builder.bH(FeedEntryOperationBase.TitleOutput);
-			builder.bH(FeedEntryOperationBase.UpdatedOutput);
-			builder.bH(FeedEntryOperationBase.EditLinkOutput);
-			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			builder.bH("<input name='query'         desc='A GData query string to search with (e.g. &apos;updated-min=2006-10-26T08:47:39&apos;, &apos;author=Liz&apos;).' />");
-			builder.bH("<input name='logfile'       desc='File used to log the request and response. May be useful for debugging.'/>");
-			builder.bH("<output name=id             desc='The ID assigned to this entry.' />");
-			builder.bH("<output name=author_name    desc='The entry author&apos;s name.' />");
-			builder.bH("<output name=author_email   desc='The entry author&apos;s email.' />");
-			builder.bH("<output name=content        desc='The content for this entry.' />");
-			builder.bH("<output name=title          desc='The title for this entry.' />");
-			builder.bH("<output name=updated        desc='The date and time this entry was last updated.' />");
-			builder.bH("<output name=*              desc='Other output is determined by the service being accessed.' />");
-			builder.bH("</mirorel:info>");
+			builder.Append("<mirorel:info desc='Search all the entries of a particular feed for a specific String.'>");
+			builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			builder.Append(FeedEntryOperationBase.ServiceInput);
+			builder.Append(FeedEntryOperationBase.UrlInput);
+			builder.Append(GoogleServiceBase.AuthTokenInputXml);
+			builder.Append(GoogleServiceBase.EmailInputXml);
+			builder.Append(GoogleServiceBase.PasswordInputXml);
+			builder.Append(FeedEntryOperationBase.IdOutput);
+			builder.Append(FeedEntryOperationBase.TitleOutput);
+			builder.Append(FeedEntryOperationBase.UpdatedOutput);
+			builder.Append(FeedEntryOperationBase.EditLinkOutput);
+			builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			builder.Append("<input name='query'         desc='A GData query string to search with (e.g. &apos;updated-min=2006-10-26T08:47:39&apos;, &apos;author=Liz&apos;).' />");
+			builder.Append("<input name='logfile'       desc='File used to log the request and response. May be useful for debugging.'/>");
+			builder.Append("<output name=id             desc='The ID assigned to this entry.' />");
+			builder.Append("<output name=author_name    desc='The entry author&apos;s name.' />");
+			builder.Append("<output name=author_email   desc='The entry author&apos;s email.' />");
+			builder.Append("<output name=content        desc='The content for this entry.' />");
+			builder.Append("<output name=title          desc='The title for this entry.' />");
+			builder.Append("<output name=updated        desc='The date and time this entry was last updated.' />");
+			builder.Append("<output name=*              desc='Other output is determined by the service being accessed.' />");
+			builder.Append("</mirorel:info>");
 			return builder.ToString();
 		}
 	}

@@ -58,12 +58,12 @@ namespace GoogleSheets
 			for (int i = 0; i < count; i++) {
 				string errorCode = errorCodes.K(i);
 				string message = errorMessages.K(i);
-				builder.bH("[" + errorCode + "] " + message + ((message.EndsWith(".")) ? " " : ". "));
+				builder.Append("[" + errorCode + "] " + message + ((message.EndsWith(".")) ? " " : ". "));
 			}
         }
 		else {
 			foreach (string message in this.errorMessages) {
-				builder.bH(message + ((message.EndsWith(".")) ? " " : ". "));
+				builder.Append(message + ((message.EndsWith(".")) ? " " : ". "));
 			}
 		}
         a = new ApiException(code, builder.ToString());

@@ -187,38 +187,38 @@ namespace GoogleSheets
         {
             TextBuilder info = new TextBuilder();
            
-            info.bH("<mirorel:info desc='Update an existing entry.'>"); 
-			info.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			info.bH(FeedEntryOperationBase.ServiceInput);
-			info.bH(GoogleServiceBase.AuthTokenInputXml);
-			info.bH(GoogleServiceBase.EmailInputXml);
-            info.bH(GoogleServiceBase.PasswordInputXml);
-            info.bH(GoogleServiceBase.ETagInputXml);
-            info.bH(FeedEntryOperationBase.IdOutput);
-            info.bH(FeedEntryOperationBase.TitleOutput);
-            info.bH(FeedEntryOperationBase.UpdatedOutput);
-			info.bH(FeedEntryOperationBase.EditLinkOutput);
-            info.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            info.bH("<input  name=authorname     desc='The name of the author of the entry. Note that not all Google services support this.' />");
-            info.bH("<input  name=authoremail    desc='The author&apos;s email address. Note that not all Google services support this.' />");
+            info.Append("<mirorel:info desc='Update an existing entry.'>"); 
+			info.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			info.Append(FeedEntryOperationBase.ServiceInput);
+			info.Append(GoogleServiceBase.AuthTokenInputXml);
+			info.Append(GoogleServiceBase.EmailInputXml);
+            info.Append(GoogleServiceBase.PasswordInputXml);
+            info.Append(GoogleServiceBase.ETagInputXml);
+            info.Append(FeedEntryOperationBase.IdOutput);
+            info.Append(FeedEntryOperationBase.TitleOutput);
+            info.Append(FeedEntryOperationBase.UpdatedOutput);
+			info.Append(FeedEntryOperationBase.EditLinkOutput);
+            info.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            info.Append("<input  name=authorname     desc='The name of the author of the entry. Note that not all Google services support this.' />");
+            info.Append("<input  name=authoremail    desc='The author&apos;s email address. Note that not all Google services support this.' />");
             // editlink is the only required input; it addresses both the fetch of the current
             // entry and the update.
-            info.bH("<input  name=editlink       desc='The edit link of the entry to update. This can be obtained from the googleDataSearch operation.' required='true' />");
-            info.bH("<input  name=title          desc='The title of the entry.' />");
-            info.bH("<input  name=content        desc='The content of the entry.' />");
-            info.bH("<input  name=contenttype    desc='The type of the content (TEXT, HTML, or XHTML).' values='TEXT,HTML,XHTML' default='TEXT' />");
-            info.bH("<input  name=subtitle       desc='The subtitle of the entry.'  />");
+            info.Append("<input  name=editlink       desc='The edit link of the entry to update. This can be obtained from the googleDataSearch operation.' required='true' />");
+            info.Append("<input  name=title          desc='The title of the entry.' />");
+            info.Append("<input  name=content        desc='The content of the entry.' />");
+            info.Append("<input  name=contenttype    desc='The type of the content (TEXT, HTML, or XHTML).' values='TEXT,HTML,XHTML' default='TEXT' />");
+            info.Append("<input  name=subtitle       desc='The subtitle of the entry.'  />");
             // Matches the rule in Execute: a non-empty entry replaces the title, content and
             // subtitle inputs entirely.
-            info.bH("<input  name=entry          desc='The atom entry to insert. If this is provided the other entry elements are ignored.' />");
-            info.bH("<output name=author_name    desc='The entry author&apos;s name.' />");
-            info.bH("<output name=author_email   desc='The entry author&apos;s email.' />");
-            info.bH("<output name=content        desc='The content for this entry.' />");
-            info.bH("<output name=title          desc='The title for this entry.' />");
-            info.bH("<output name=success        desc='Boolean indication of successful insert.' />");
-            info.bH("<output name=updated        desc='The date and time this entry was last updated.' />");
-            info.bH("<output name=*              desc='Other output is determined by the service being accessed.' />");
-			info.bH("</mirorel:info>");
+            info.Append("<input  name=entry          desc='The atom entry to insert. If this is provided the other entry elements are ignored.' />");
+            info.Append("<output name=author_name    desc='The entry author&apos;s name.' />");
+            info.Append("<output name=author_email   desc='The entry author&apos;s email.' />");
+            info.Append("<output name=content        desc='The content for this entry.' />");
+            info.Append("<output name=title          desc='The title for this entry.' />");
+            info.Append("<output name=success        desc='Boolean indication of successful insert.' />");
+            info.Append("<output name=updated        desc='The date and time this entry was last updated.' />");
+            info.Append("<output name=*              desc='Other output is determined by the service being accessed.' />");
+			info.Append("</mirorel:info>");
 
             string retBuff = info.ToString();
             return retBuff;
@@ -295,16 +295,16 @@ namespace GoogleSheets
             serviceUrl = new TextBuilder();
             // The request always asks for the XML response, since the results are read below by
             // XPath over DirectionsResponse.
-            serviceUrl.bH("http://maps.googleapis.com/maps/api/directions/xml?sensor=false");
+            serviceUrl.Append("http://maps.googleapis.com/maps/api/directions/xml?sensor=false");
 
 			//Required
 			condition = ErrorContext.fY(currentOperationState.GetInput("origin")) || ErrorContext.fY(currentOperationState.GetInput("destination"));
 			if (!condition)
 			{
-				serviceUrl.bH("&origin=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("origin")));
-				serviceUrl.bH("&destination=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("destination")));
+				serviceUrl.Append("&origin=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("origin")));
+				serviceUrl.Append("&destination=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("destination")));
 			}
 			else
 				throw ApiErrorFactory.Create("DirectionsException", "The origins and the destinations must be specified.", new object[0]);
@@ -314,10 +314,10 @@ namespace GoogleSheets
 			condition = ErrorContext.fY(mode);
 			if (!condition)
 			{
-				serviceUrl.bH("&mode=");
+				serviceUrl.Append("&mode=");
 				// The value sent is lower-cased, while the row's travel_mode keeps the value as
 				// given; when mode is empty, travel_mode reports DRIVING.
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("mode").ToLower()));
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("mode").ToLower()));
 			}
 			else
 				mode = "DRIVING";
@@ -325,7 +325,7 @@ namespace GoogleSheets
 			condition = ErrorContext.fY(currentOperationState.GetInput("waypoints"));
 			if(!condition)
 			{
-				serviceUrl.bH("&waypoints=");
+				serviceUrl.Append("&waypoints=");
 				// Only the exact lower-case string "true" turns optimisation on; "True" or "yes"
 				// leave the waypoints in the given order.
 				condition = ErrorContext.fY(currentOperationState.GetInput("waypoints_optimize")) || !currentOperationState.GetInput("waypoints_optimize").Equals("true");
@@ -333,46 +333,46 @@ namespace GoogleSheets
 				{
 					// The optimize prefix must come first in the waypoints value, before the
 					// pipe-separated locations.
-					serviceUrl.bH("optimize:true|");
+					serviceUrl.Append("optimize:true|");
 				}
 				// The waypoints list is lower-cased and then escaped, so the pipe separators are
 				// escaped along with the addresses.
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("waypoints").ToLower()));
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("waypoints").ToLower()));
 			}    
 			
             condition = ErrorContext.fY(currentOperationState.GetInput("alternatives"));
 			if (!condition)
 			{
-				serviceUrl.bH("&alternatives=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("alternatives").ToLower()));
+				serviceUrl.Append("&alternatives=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("alternatives").ToLower()));
 			}
 			
             condition = ErrorContext.fY(currentOperationState.GetInput("avoid"));
 			if (!condition)
 			{
-				serviceUrl.bH("&avoid=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("avoid").ToLower()));
+				serviceUrl.Append("&avoid=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("avoid").ToLower()));
 			}
            
 			condition = ErrorContext.fY(currentOperationState.GetInput("units"));
 			if (!condition)
 			{
-				serviceUrl.bH("&units=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("units").ToLower()));
+				serviceUrl.Append("&units=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("units").ToLower()));
 			}
             
 			condition = ErrorContext.fY(currentOperationState.GetInput("region"));
 			if (!condition)
 			{
-				serviceUrl.bH("&region=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("region").ToLower()));
+				serviceUrl.Append("&region=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("region").ToLower()));
 			}
 			
 			condition = ErrorContext.fY(currentOperationState.GetInput("language"));
 			if (!condition)
 			{
-				serviceUrl.bH("&language=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("language").ToLower()));
+				serviceUrl.Append("&language=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("language").ToLower()));
 			}
 
             response = new HttpClientSettings(currentOperationState.GetInputItem());
@@ -461,35 +461,35 @@ namespace GoogleSheets
         {
             TextBuilder info = new TextBuilder();
 
-            info.bH("<mirorel:info desc='Calculates directions between locations.'>");
-			info.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			info.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            info.bH("<input name=origin desc='The address or textual latitude/longitude value from which you wish to calculate directions.' required='true'/>");
-            info.bH("<input name=destination desc='The address or textual latitude/longitude value from which you wish to calculate directions.' required='true'/>");
-            info.bH("<input name=mode desc='specifies what mode of transport to use when calculating directions.' values='DRIVING,WALKING,BICYCLING'/>");
-            info.bH("<input name=waypoints desc='Waypoints alter a route by routing it through the specified location(s). A waypoint is specified as either a latitude/longitude coordinate or as an address which will be geocoded. e.g. Barossa Valley,SA|Clare,SA|Connawarra,SA|McLaren Vale' />");
-            info.bH("<input name=waypoints_optimize desc='If set to true, allow the Directions service to optimize the provided route by rearranging the waypoints in a more efficient order.' />");
-            info.bH("<input name=alternatives desc='If set to true, specifies that the Directions service may provide more than one route alternative in the response.' />");
-            info.bH("<input name=avoid desc='Indicates that the calculated route(s) should avoid the indicated features: tolls - indicates that the calculated route should avoid toll roads/bridges; highways - indicates that the calculated route should avoid highways.' values='TOLLS,HIGHWAYS'/>");
-            info.bH("<input name=units desc='Specifies what unit system to use when displaying results.' values='METRIC,IMPERIAL'/>");
-            info.bH("<input name=region desc='The region code, specified as a ccTLD (\"top-level domain\") two-character value.'/>");
-            info.bH("<input name=language desc='The language in which to return results.'/>");
+            info.Append("<mirorel:info desc='Calculates directions between locations.'>");
+			info.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			info.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            info.Append("<input name=origin desc='The address or textual latitude/longitude value from which you wish to calculate directions.' required='true'/>");
+            info.Append("<input name=destination desc='The address or textual latitude/longitude value from which you wish to calculate directions.' required='true'/>");
+            info.Append("<input name=mode desc='specifies what mode of transport to use when calculating directions.' values='DRIVING,WALKING,BICYCLING'/>");
+            info.Append("<input name=waypoints desc='Waypoints alter a route by routing it through the specified location(s). A waypoint is specified as either a latitude/longitude coordinate or as an address which will be geocoded. e.g. Barossa Valley,SA|Clare,SA|Connawarra,SA|McLaren Vale' />");
+            info.Append("<input name=waypoints_optimize desc='If set to true, allow the Directions service to optimize the provided route by rearranging the waypoints in a more efficient order.' />");
+            info.Append("<input name=alternatives desc='If set to true, specifies that the Directions service may provide more than one route alternative in the response.' />");
+            info.Append("<input name=avoid desc='Indicates that the calculated route(s) should avoid the indicated features: tolls - indicates that the calculated route should avoid toll roads/bridges; highways - indicates that the calculated route should avoid highways.' values='TOLLS,HIGHWAYS'/>");
+            info.Append("<input name=units desc='Specifies what unit system to use when displaying results.' values='METRIC,IMPERIAL'/>");
+            info.Append("<input name=region desc='The region code, specified as a ccTLD (\"top-level domain\") two-character value.'/>");
+            info.Append("<input name=language desc='The language in which to return results.'/>");
 
-            info.bH("<output name=Id desc='The Id of the current step.' />");
-            info.bH("<output name=duration desc='The total duration of this leg.' />");
-            info.bH("<output name=distance desc='The total distance covered by this leg.' />");
-            info.bH("<output name=start_location desc='Contains the latitude/longitude coordinates of the origin of this leg.' />");
-            info.bH("<output name=end_location desc='contains the latitude/longitude coordinates of the given destination of this leg.' />");
-            info.bH("<output name=start_address desc='Contains the human-readable address (typically a street address) reflecting the start_location of this leg.' />");
-            info.bH("<output name=end_address desc='Contains the human-readable address (typically a street address) reflecting the end_location of this leg.' />");
-            info.bH("<output name=travel_mode desc='Mode of transport to use when calculating directions..' />");
-            info.bH("<output name=step_html_instructions desc='Contains formatted instructions for this step, presented as an HTML text string.' />");
-            info.bH("<output name=step_distance desc='Contains the distance covered by this step until the next step.' />");
-            info.bH("<output name=step_duration desc='Contains the typical time required to perform the step, until the next step.' />");
-            info.bH("<output name=step_start_location desc='Contains the location of the starting point of this step, as a single set of lat and lng fields.' />");
-            info.bH("<output name=step_end_location desc='Contains the location of the starting point of this step, as a single set of lat and lng fields.' />");
+            info.Append("<output name=Id desc='The Id of the current step.' />");
+            info.Append("<output name=duration desc='The total duration of this leg.' />");
+            info.Append("<output name=distance desc='The total distance covered by this leg.' />");
+            info.Append("<output name=start_location desc='Contains the latitude/longitude coordinates of the origin of this leg.' />");
+            info.Append("<output name=end_location desc='contains the latitude/longitude coordinates of the given destination of this leg.' />");
+            info.Append("<output name=start_address desc='Contains the human-readable address (typically a street address) reflecting the start_location of this leg.' />");
+            info.Append("<output name=end_address desc='Contains the human-readable address (typically a street address) reflecting the end_location of this leg.' />");
+            info.Append("<output name=travel_mode desc='Mode of transport to use when calculating directions..' />");
+            info.Append("<output name=step_html_instructions desc='Contains formatted instructions for this step, presented as an HTML text string.' />");
+            info.Append("<output name=step_distance desc='Contains the distance covered by this step until the next step.' />");
+            info.Append("<output name=step_duration desc='Contains the typical time required to perform the step, until the next step.' />");
+            info.Append("<output name=step_start_location desc='Contains the location of the starting point of this step, as a single set of lat and lng fields.' />");
+            info.Append("<output name=step_end_location desc='Contains the location of the starting point of this step, as a single set of lat and lng fields.' />");
 	
-			info.bH("</mirorel:info>");
+			info.Append("</mirorel:info>");
 
             string retBuff = info.ToString();
 
@@ -586,16 +586,16 @@ namespace GoogleSheets
 
             serviceUrl = new TextBuilder();
             // As with directions, the XML form is requested because the result is read by XPath.
-            serviceUrl.bH("http://maps.googleapis.com/maps/api/distancematrix/xml?sensor=false");
+            serviceUrl.Append("http://maps.googleapis.com/maps/api/distancematrix/xml?sensor=false");
 			
 			//Required
 			condition = ErrorContext.fY(currentOperationState.GetInput("origins")) || ErrorContext.fY(currentOperationState.GetInput("destinations"));
 			if (!condition)
 			{
-				serviceUrl.bH("&origins=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("origins")));
-				serviceUrl.bH("&destinations=");
-				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("destinations")));
+				serviceUrl.Append("&origins=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("origins")));
+				serviceUrl.Append("&destinations=");
+				serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("destinations")));
 			}
 			else
 				throw ApiErrorFactory.Create("DistanceException", "The origins and the destinations must be specified.", new object[0]);
@@ -605,31 +605,31 @@ namespace GoogleSheets
 			condition = ErrorContext.fY(mode);
 			if (!condition)
 			{
-                serviceUrl.bH("&mode=");
+                serviceUrl.Append("&mode=");
                 // Unlike the avoid, units and language values below, mode is lower-cased before
                 // sending.
-                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("mode").ToLower()));
+                serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("mode").ToLower()));
 			}
             
             condition = ErrorContext.fY(currentOperationState.GetInput("avoid"));
 			if (!condition)
 			{
-                serviceUrl.bH("&avoid=");
-                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("avoid")));
+                serviceUrl.Append("&avoid=");
+                serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("avoid")));
 			}
 
             condition = ErrorContext.fY(currentOperationState.GetInput("units"));
 			if (!condition)
 			{
-                serviceUrl.bH("&units=");
-                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("units")));
+                serviceUrl.Append("&units=");
+                serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("units")));
 			}
             
 			condition = ErrorContext.fY(currentOperationState.GetInput("language"));
 			if (!condition)
 			{
-                serviceUrl.bH("&language=");
-                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("language")));
+                serviceUrl.Append("&language=");
+                serviceUrl.Append(ErrorContext.UrlEncode(currentOperationState.GetInput("language")));
 			}
             
             response.SetUrl(serviceUrl.ToString());
@@ -679,22 +679,22 @@ namespace GoogleSheets
         {
             TextBuilder info = new TextBuilder();
 
-            info.bH("<mirorel:info desc='Calculates distance between locations.'>");
-			info.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			info.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            info.bH("<input name=origins desc='One or more addresses and/or textual latitude/longitude values, separated with the pipe (|) character, from which to calculate distance and time.' required='true'/>");
-            info.bH("<input name=destinations desc='One or more addresses and/or textual latitude/longitude values, separated with the pipe (|) character, to which to calculate distance and time.' required='true'/>");
-            info.bH("<input name=mode desc='Specifies what mode of transport to use when calculating distance.' values='Driving,Walking,Bicycling'/>");
-            info.bH("<input name=avoid desc='Indicates that the calculated route(s) should avoid the indicated features: tolls - indicates that the calculated route should avoid toll roads/bridges; highways - indicates that the calculated route should avoid highways.' values='tolls,highways'/>");
-            info.bH("<input name=units desc='Specifies what unit system to use when displaying results.' values='metric,imperial'/>");
-            info.bH("<input name=language desc='The language in which to return results.'/>");
+            info.Append("<mirorel:info desc='Calculates distance between locations.'>");
+			info.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			info.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            info.Append("<input name=origins desc='One or more addresses and/or textual latitude/longitude values, separated with the pipe (|) character, from which to calculate distance and time.' required='true'/>");
+            info.Append("<input name=destinations desc='One or more addresses and/or textual latitude/longitude values, separated with the pipe (|) character, to which to calculate distance and time.' required='true'/>");
+            info.Append("<input name=mode desc='Specifies what mode of transport to use when calculating distance.' values='Driving,Walking,Bicycling'/>");
+            info.Append("<input name=avoid desc='Indicates that the calculated route(s) should avoid the indicated features: tolls - indicates that the calculated route should avoid toll roads/bridges; highways - indicates that the calculated route should avoid highways.' values='tolls,highways'/>");
+            info.Append("<input name=units desc='Specifies what unit system to use when displaying results.' values='metric,imperial'/>");
+            info.Append("<input name=language desc='The language in which to return results.'/>");
 	
-            info.bH("<output name=origin_address desc='The origin address.' />");
-            info.bH("<output name=destination_address desc='The destination address.' />");
-            info.bH("<output name=duration desc='The duration of this route.' />");
-            info.bH("<output name=distance desc='The total distance of this route.' />");
+            info.Append("<output name=origin_address desc='The origin address.' />");
+            info.Append("<output name=destination_address desc='The destination address.' />");
+            info.Append("<output name=duration desc='The duration of this route.' />");
+            info.Append("<output name=distance desc='The total distance of this route.' />");
 	
-			info.bH("</mirorel:info>");
+			info.Append("</mirorel:info>");
 
             string retBuff = info.ToString();
 
@@ -829,15 +829,15 @@ namespace GoogleSheets
         protected internal string BuildEntryXml(string kind, string title)
         {
             TextBuilder entry = new TextBuilder();
-            entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
-            entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' >");
+            entry.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
+            entry.Append("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' >");
             // kind is inserted as is, so it must already be a valid attribute value, such as the
             // document kind term.
-            entry.bH("<category scheme='" + KindSchemeUri + "' term='" + kind + "'></category>");
+            entry.Append("<category scheme='" + KindSchemeUri + "' term='" + kind + "'></category>");
             // Only the title is passed through the helper before it goes into the element text;
             // the kind is not.
-            entry.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
-            entry.bH("</entry>");
+            entry.Append("<title>" + ErrorContext.EscapeXml(title) + "</title>");
+            entry.Append("</entry>");
             return entry.ToString();
         }
 
@@ -847,11 +847,11 @@ namespace GoogleSheets
         protected internal string BuildEntryWithEtagXml(string etag, string title)
         {
             TextBuilder entry = new TextBuilder();
-            entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
+            entry.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
             // The etag is placed into the gd:etag attribute without escaping.
-            entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' xmlns:gd='" + GdNamespace + "' gd:etag='" + etag + "'>");
-            entry.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
-            entry.bH("</entry>");
+            entry.Append("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' xmlns:gd='" + GdNamespace + "' gd:etag='" + etag + "'>");
+            entry.Append("<title>" + ErrorContext.EscapeXml(title) + "</title>");
+            entry.Append("</entry>");
             return entry.ToString();
         }
 
@@ -861,21 +861,21 @@ namespace GoogleSheets
         protected internal string BuildAclEntryXml(string role, string scopeValue, string scopeType)
         {
             TextBuilder entry = new TextBuilder();
-            entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
-            entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:gAcl='" + GAclNamespace + "' >");
-            entry.bH("<category scheme='" + KindSchemeUri + "' term='" + AccessRuleSchemeUri + "'></category>");
-            entry.bH("<gAcl:role value='" + role + "'/>");
+            entry.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
+            entry.Append("<entry xmlns='" + AtomNamespace + "' xmlns:gAcl='" + GAclNamespace + "' >");
+            entry.Append("<category scheme='" + KindSchemeUri + "' term='" + AccessRuleSchemeUri + "'></category>");
+            entry.Append("<gAcl:role value='" + role + "'/>");
             // The default scope carries no value, so scopeValue is ignored for that type; any
             // other type writes both type and value.
             if (scopeType.Equals("default"))
             {
-                entry.bH("<gAcl:scope type='default'/>");
+                entry.Append("<gAcl:scope type='default'/>");
             }
             else
             {
-                entry.bH("<gAcl:scope type='" + scopeType + "' value='" + ErrorContext.EscapeXml(scopeValue) + "'/>");
+                entry.Append("<gAcl:scope type='" + scopeType + "' value='" + ErrorContext.EscapeXml(scopeValue) + "'/>");
             }
-            entry.bH("</entry>");
+            entry.Append("</entry>");
             return entry.ToString();
         }
     }

@@ -102,7 +102,7 @@ namespace GoogleSheets
                     // {4} suffix.
                     if (ErrorContext.fY(key.R))
                     {
-                        builder.bH("Select * From Dummy {4}");
+                        builder.Append("Select * From Dummy {4}");
                     }
                     else
                     {
@@ -113,28 +113,28 @@ namespace GoogleSheets
                             string value = this.w.GetConnectionProperty(key.X);
                             // The single value is escaped before quoting; for example O'Brien
                             // becomes 'O''Brien'.
-                            builder.bH("Select * From Dummy WHERE {0}.{1} IN ('").bH(EscapeLiteral(value).Replace("{", "{{").Replace("}", "}}")).bH("')");
+                            builder.Append("Select * From Dummy WHERE {0}.{1} IN ('").Append(EscapeLiteral(value).Replace("{", "{{").Replace("}", "}}")).Append("')");
                         }
                         else
                         {
                             if (key.r != null && key.r.Length > 0)
                             {
-                                builder.bH("Select * From Dummy WHERE {0}.{1} IN (");
+                                builder.Append("Select * From Dummy WHERE {0}.{1} IN (");
                                 int count = 0;
                                 for (int i = 0; i < key.r.Length; i++)
                                 {
                                     // Joins the fixed values as a quoted list, for example
                                     // {"a","b"} gives 'a','b'.
-                                    builder.bH(count == 0 ? "" : ",").bH("'" + EscapeLiteral(key.r[i]).Replace("{", "{{").Replace("}", "}}") + "'");
+                                    builder.Append(count == 0 ? "" : ",").Append("'" + EscapeLiteral(key.r[i]).Replace("{", "{{").Replace("}", "}}") + "'");
                                     count++;
                                 }
-                                builder.bH(")");
+                                builder.Append(")");
                             }
                             else
                             {
                                 // With no fixed value, the key must be in the related table's
                                 // column {3} of table {2}, with N as an optional suffix.
-                                builder.bH("Select * From Dummy WHERE {0}.{1} IN (SELECT {2}.{3} FROM {2} {4})");
+                                builder.Append("Select * From Dummy WHERE {0}.{1} IN (SELECT {2}.{3} FROM {2} {4})");
                             }
                         }
                     }

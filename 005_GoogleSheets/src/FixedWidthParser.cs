@@ -96,19 +96,19 @@ namespace GoogleSheets
 							this.EmitNull();
 							if (this.column < this.widths.Length)
 							{
-								this.buffer.bH(c);
+								this.buffer.Append(c);
 							}
 						}
 						else if (this.buffer.K() < this.widths[this.column])
 						{
-							this.buffer.bH(c);
+							this.buffer.Append(c);
 						}
 						else
 						{
 							this.EmitField();
 							if (this.column < this.widths.Length)
 							{
-								this.buffer.bH(c);
+								this.buffer.Append(c);
 							}
 						}
 					}

@@ -38,31 +38,31 @@ namespace GoogleSheets
     public   string DescribeOperation()
     {
         TextBuilder builder=new TextBuilder();
-      builder.bH("<mirorel:info desc='Gets a Google contact group.'>");
+      builder.Append("<mirorel:info desc='Gets a Google contact group.'>");
 
-      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
       
-      builder.bH(GoogleServiceBase.AuthTokenInputXml);
-      builder.bH(GoogleServiceBase.EmailInputXml);
+      builder.Append(GoogleServiceBase.AuthTokenInputXml);
+      builder.Append(GoogleServiceBase.EmailInputXml);
       
-      builder.bH(GoogleServiceBase.PasswordInputXml);
+      builder.Append(GoogleServiceBase.PasswordInputXml);
 
-      builder.bH("<input name=selflink                     desc='The self link of the contact group to get.'  req=true/>");
-      builder.bH("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL'/>");
+      builder.Append("<input name=selflink                     desc='The self link of the contact group to get.'  req=true/>");
+      builder.Append("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL'/>");
 
-      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
       
       // Callers must pass the etag back unchanged, quotes included, or the change check on update
       // or delete will not match.
-      builder.bH("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
-      builder.bH("<output name=id                          desc='The id of the contact group.' />");
-      builder.bH("<output name=updated                     desc='The last update time.' />");
-      builder.bH("<output name=group                       desc='The title of the contact group.' />");
-      builder.bH("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
-      builder.bH("<output name=selflink                    desc='The self link of the contact group.' />");
-      builder.bH("<output name=editlink                    desc='The self link of the contact group.' />");
+      builder.Append("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
+      builder.Append("<output name=id                          desc='The id of the contact group.' />");
+      builder.Append("<output name=updated                     desc='The last update time.' />");
+      builder.Append("<output name=group                       desc='The title of the contact group.' />");
+      builder.Append("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
+      builder.Append("<output name=selflink                    desc='The self link of the contact group.' />");
+      builder.Append("<output name=editlink                    desc='The self link of the contact group.' />");
       
-      builder.bH("</mirorel:info>");
+      builder.Append("</mirorel:info>");
       string description=builder.ToString();
       return description;
     }

@@ -124,16 +124,16 @@ return editLink;
 public string BuildRowEntryXml(ObjectMap values){
 
 TextBuilder builder = new TextBuilder();
-builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
-builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>");
+builder.Append("<?xml version='1.0' encoding='UTF-8'?>");
+builder.Append("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>");
 KeyEnumerator keys = values.F();
 while ( keys.HasMoreElements() ){
 	string key = (string)keys.NextElement();
 	// ErrorContext.EscapeXml is applied to both the element name and the value before they go into the
 	// XML.
-	builder.bH("<gsx:"+ ErrorContext.EscapeXml(key)+">"+ErrorContext.EscapeXml(values.O(key).ToString())+"</gsx:"+ErrorContext.EscapeXml(key)+">");
+	builder.Append("<gsx:"+ ErrorContext.EscapeXml(key)+">"+ErrorContext.EscapeXml(values.O(key).ToString())+"</gsx:"+ErrorContext.EscapeXml(key)+">");
 	}
-builder.bH("</entry>");
+builder.Append("</entry>");
 
 string xml = builder.ToString();
 
@@ -144,17 +144,17 @@ public string BuildCellEntryXml(string cellUrl,string column,string row, string 
 
 TextBuilder builder = new TextBuilder();
 
-builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
-builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gs='"+SpreadsheetsNamespace+"'>\n");
+builder.Append("<?xml version='1.0' encoding='UTF-8'?>");
+builder.Append("<entry  xmlns='"+AtomNamespace+"' xmlns:gs='"+SpreadsheetsNamespace+"'>\n");
 
-builder.bH("<id>");
-builder.bH(ErrorContext.EscapeXml(cellUrl));
-builder.bH("</id>\n");
+builder.Append("<id>");
+builder.Append(ErrorContext.EscapeXml(cellUrl));
+builder.Append("</id>\n");
 
-builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"" + ErrorContext.EscapeXml(cellUrl)+ "\"/>\n");
+builder.Append("<link rel=\"edit\" type=\"application/atom+xml\" href=\"" + ErrorContext.EscapeXml(cellUrl)+ "\"/>\n");
 
-builder.bH("<gs:cell row='" + ErrorContext.EscapeXml(row) + "' col='" + ErrorContext.EscapeXml(column) + "' inputValue='"+ ErrorContext.EscapeXml(inputValue) + "'/>\n");
-builder.bH("</entry>\n");
+builder.Append("<gs:cell row='" + ErrorContext.EscapeXml(row) + "' col='" + ErrorContext.EscapeXml(column) + "' inputValue='"+ ErrorContext.EscapeXml(inputValue) + "'/>\n");
+builder.Append("</entry>\n");
 
 
 string xml = builder.ToString();
@@ -165,14 +165,14 @@ return xml;
 public string BuildBatchFeedXml(string feedUrl,ObjectList cells){
 
 TextBuilder builder = new TextBuilder();
-builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
-builder.bH("<feed xmlns='"+AtomNamespace + "' xmlns:batch='"+BatchNamespace + "' xmlns:gs='"+SpreadsheetsNamespace + "'>");
-builder.bH("<id>");
-builder.bH(ErrorContext.EscapeXml(feedUrl));
+builder.Append("<?xml version='1.0' encoding='UTF-8'?>");
+builder.Append("<feed xmlns='"+AtomNamespace + "' xmlns:batch='"+BatchNamespace + "' xmlns:gs='"+SpreadsheetsNamespace + "'>");
+builder.Append("<id>");
+builder.Append(ErrorContext.EscapeXml(feedUrl));
 
 
 
-builder.bH("</id>");
+builder.Append("</id>");
 for(int index=0; index<cells.R();index++){
 	ObjectMap cell = (ObjectMap)cells.s(index);
 	string row = (string)cell.O("row");
@@ -182,24 +182,24 @@ for(int index=0; index<cells.R();index++){
 	// A cell URL takes the form feed/R{row}C{col}; row 3, column 2 gives ".../R3C2".
 	string cellUrl = feedUrl + "/R" + row + "C" + column;
 
-	builder.bH("<entry>");
+	builder.Append("<entry>");
 
 	// batch:id only has to be unique within the feed so that each result can be matched to its
 	// cell.
-	builder.bH("<batch:id>Row"+row + " Column" + column + "</batch:id>");
-	builder.bH("<batch:operation type=\"update\"/>");
-	builder.bH("<id>");
-	builder.bH(ErrorContext.EscapeXml(cellUrl));
-	builder.bH("</id>");
-	builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"");
-	builder.bH(ErrorContext.EscapeXml(cellUrl));
-	builder.bH("\"/>");
+	builder.Append("<batch:id>Row"+row + " Column" + column + "</batch:id>");
+	builder.Append("<batch:operation type=\"update\"/>");
+	builder.Append("<id>");
+	builder.Append(ErrorContext.EscapeXml(cellUrl));
+	builder.Append("</id>");
+	builder.Append("<link rel=\"edit\" type=\"application/atom+xml\" href=\"");
+	builder.Append(ErrorContext.EscapeXml(cellUrl));
+	builder.Append("\"/>");
 	// Unlike the cell URL and value, row and col are written here without passing through
 	// ErrorContext.EscapeXml.
-	builder.bH("<gs:cell row='" + row + "' col='" +  column + "' inputValue='"+ ErrorContext.EscapeXml(value) + "'/>\n");
-	builder.bH("</entry>");
+	builder.Append("<gs:cell row='" + row + "' col='" +  column + "' inputValue='"+ ErrorContext.EscapeXml(value) + "'/>\n");
+	builder.Append("</entry>");
 }
-builder.bH("</feed>");
+builder.Append("</feed>");
 string xml = builder.ToString();
 
 return xml;
@@ -208,14 +208,14 @@ return xml;
 public string BuildWorksheetXml(string title,string rowCount,string columnCount){
 
 TextBuilder builder = new TextBuilder();
-builder.bH("<entry xmlns=\"http://www.w3.org/2005/Atom\" xmlns:gs=\"http://schemas.google.com/spreadsheets/2006\">");
+builder.Append("<entry xmlns=\"http://www.w3.org/2005/Atom\" xmlns:gs=\"http://schemas.google.com/spreadsheets/2006\">");
 // The title element is left out when the title is blank.
 if( ! ErrorContext.fY(title))
-	builder.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
+	builder.Append("<title>" + ErrorContext.EscapeXml(title) + "</title>");
 
-builder.bH("<gs:rowCount>" + ErrorContext.EscapeXml(rowCount) + "</gs:rowCount>");
-builder.bH("<gs:colCount>" + ErrorContext.EscapeXml(columnCount) + "</gs:colCount>");
-builder.bH("</entry>");
+builder.Append("<gs:rowCount>" + ErrorContext.EscapeXml(rowCount) + "</gs:rowCount>");
+builder.Append("<gs:colCount>" + ErrorContext.EscapeXml(columnCount) + "</gs:colCount>");
+builder.Append("</entry>");
 string xml = builder.ToString();
 return xml;
 }

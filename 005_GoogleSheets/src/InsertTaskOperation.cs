@@ -145,39 +145,39 @@ namespace GoogleSheets
         {
             TextBuilder builder = new TextBuilder();
 
-            builder.bH("<mirorel:info desc='Insert a task in a Google account.'>");
+            builder.Append("<mirorel:info desc='Insert a task in a Google account.'>");
             
-            builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-            builder.bH(GoogleServiceBase.AuthTokenInputXml);
-            builder.bH(GoogleServiceBase.EmailInputXml);
-            builder.bH(GoogleServiceBase.PasswordInputXml);
-            builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-            builder.bH(GoogleServiceBase.ApiKeyInputXml);
+            builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+            builder.Append(GoogleServiceBase.AuthTokenInputXml);
+            builder.Append(GoogleServiceBase.EmailInputXml);
+            builder.Append(GoogleServiceBase.PasswordInputXml);
+            builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+            builder.Append(GoogleServiceBase.ApiKeyInputXml);
 
-            builder.bH("<input name=tasklistid      desc='The task list identifier.' required='true'/>");
-            builder.bH("<input name=title           desc='The task list title.' required='true'/>");
-            builder.bH("<input name=notes           desc='The notes describing the task.'/>");
-            builder.bH("<input name=due             desc='The due date of the task (as an RFC 3339 timestamp). For instance: 2010-10-15T11:03:47.681Z'/>");
-            builder.bH("<input name=parent          desc='The parent task identifier. If the task is created at the top level, this parameter is omitted.'/>");
-            builder.bH("<input name=previous        desc='The previous sibling task identifier. If the task is created at the first position among its siblings, this parameter is omitted.'/>");
+            builder.Append("<input name=tasklistid      desc='The task list identifier.' required='true'/>");
+            builder.Append("<input name=title           desc='The task list title.' required='true'/>");
+            builder.Append("<input name=notes           desc='The notes describing the task.'/>");
+            builder.Append("<input name=due             desc='The due date of the task (as an RFC 3339 timestamp). For instance: 2010-10-15T11:03:47.681Z'/>");
+            builder.Append("<input name=parent          desc='The parent task identifier. If the task is created at the top level, this parameter is omitted.'/>");
+            builder.Append("<input name=previous        desc='The previous sibling task identifier. If the task is created at the first position among its siblings, this parameter is omitted.'/>");
             
-            builder.bH("<output name=kind           desc='The type of the resource.'/>");
-            builder.bH("<output name=id             desc='The task identifier.'/>");
-            builder.bH("<output name=etag           desc='The ETag of the resource.'/>");
-            builder.bH("<output name=title          desc='The title of the task.'/>");
-            builder.bH("<output name=updated        desc='The last modification time of the task.'/>");
-            builder.bH("<output name=selflink       desc='The URL pointing to this task. Used to retrieve, update, or delete this task.'/>");
-            builder.bH("<output name=parent         desc='The parent task identifier. This field is omitted if it is a top-level task. This field is read-only.'/>");
-            builder.bH("<output name=position       desc='String indicating the position of the task among its sibling tasks under the same parent task or at the top level.'/>");
-            builder.bH("<output name=notes          desc='Notes describing the task.'/>");
-            builder.bH("<output name=status         desc='Status of the task. This is either needsAction or completed.'/>");
-            builder.bH("<output name=due            desc='Due date of the task (as an RFC 3339 timestamp).'/>");
-            builder.bH("<output name=completed      desc='Completion date of the task (as an RFC 3339 timestamp).'/>");
-            builder.bH("<output name=deleted        desc='Flag indicating whether the task has been deleted. The default is False.'/>");
-            builder.bH("<output name=hidden         desc='Flag indicating whether the task is hidden.'/>");
+            builder.Append("<output name=kind           desc='The type of the resource.'/>");
+            builder.Append("<output name=id             desc='The task identifier.'/>");
+            builder.Append("<output name=etag           desc='The ETag of the resource.'/>");
+            builder.Append("<output name=title          desc='The title of the task.'/>");
+            builder.Append("<output name=updated        desc='The last modification time of the task.'/>");
+            builder.Append("<output name=selflink       desc='The URL pointing to this task. Used to retrieve, update, or delete this task.'/>");
+            builder.Append("<output name=parent         desc='The parent task identifier. This field is omitted if it is a top-level task. This field is read-only.'/>");
+            builder.Append("<output name=position       desc='String indicating the position of the task among its sibling tasks under the same parent task or at the top level.'/>");
+            builder.Append("<output name=notes          desc='Notes describing the task.'/>");
+            builder.Append("<output name=status         desc='Status of the task. This is either needsAction or completed.'/>");
+            builder.Append("<output name=due            desc='Due date of the task (as an RFC 3339 timestamp).'/>");
+            builder.Append("<output name=completed      desc='Completion date of the task (as an RFC 3339 timestamp).'/>");
+            builder.Append("<output name=deleted        desc='Flag indicating whether the task has been deleted. The default is False.'/>");
+            builder.Append("<output name=hidden         desc='Flag indicating whether the task is hidden.'/>");
 
-            builder.bH("</mirorel:info>");
+            builder.Append("</mirorel:info>");
             
             string getDescriptionXMLRetVal = builder.ToString();
              

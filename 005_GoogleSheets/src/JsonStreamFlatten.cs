@@ -53,7 +53,7 @@ namespace GoogleSheets
             {
                 if (!pathTracker.IsEmpty())
                 {
-                    nameBuffer.bH(e);
+                    nameBuffer.Append(e);
                 }
 
             }
@@ -314,7 +314,7 @@ namespace GoogleSheets
             // valueOffsets holds 64 entries and is never grown, like the path offsets of the
             // indexed stream.
             valueOffsets[valueTop] = valueBuffer.K();
-            valueBuffer.bH(e);
+            valueBuffer.Append(e);
         }
 
         /// @exclude @hide @nodoc

@@ -301,21 +301,21 @@ namespace GoogleSheets
             // overflows it.
             segmentTop++;
             segmentOffsets[segmentTop] = PathBuffer.K();
-            PathBuffer.bH(e);
+            PathBuffer.Append(e);
         }
 
         private void PushSegment(string e, string k)
         {
             segmentTop++;
             segmentOffsets[segmentTop] = PathBuffer.K();
-            PathBuffer.bH(e).bH(k);
+            PathBuffer.Append(e).Append(k);
        }
 
         private void PushSegment(string e, string k, string l)
         {
             segmentTop++;
             segmentOffsets[segmentTop] = PathBuffer.K();
-            PathBuffer.bH(e).bH(k).bH(l);
+            PathBuffer.Append(e).Append(k).Append(l);
         }
 
         private void PopSegment()

@@ -101,34 +101,34 @@ namespace GoogleSheets
     public   string DescribeOperation()
     {
         TextBuilder builder=new TextBuilder();
-      builder.bH("<mirorel:info desc='Lists Google contact groups.'>");
+      builder.Append("<mirorel:info desc='Lists Google contact groups.'>");
 
-      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
 
-      builder.bH(GoogleServiceBase.AuthTokenInputXml);
-      builder.bH(GoogleServiceBase.EmailInputXml);
-      builder.bH(GoogleServiceBase.PasswordInputXml);
-      builder.bH(GoogleServiceBase.MaxResultsInputXml);
-      builder.bH("<input  name=startindex                  desc='The 1-based index of the first result to be retrieved.' />");
-      builder.bH("<input  name=extendedproperties          desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL'/>");
-      builder.bH("<input  name=startmodifieddate           desc='The lower bound on entry update dates.(yyyy-MM-dd)' />");
-      builder.bH("<input  name=endmodifieddate             desc='The upper bound on entry update dates.(yyyy-MM-dd)' />");
-      builder.bH("<input  name=showdeleted                 desc='Include deleted contact groups in the returned contacts feed'/>");
+      builder.Append(GoogleServiceBase.AuthTokenInputXml);
+      builder.Append(GoogleServiceBase.EmailInputXml);
+      builder.Append(GoogleServiceBase.PasswordInputXml);
+      builder.Append(GoogleServiceBase.MaxResultsInputXml);
+      builder.Append("<input  name=startindex                  desc='The 1-based index of the first result to be retrieved.' />");
+      builder.Append("<input  name=extendedproperties          desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL'/>");
+      builder.Append("<input  name=startmodifieddate           desc='The lower bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.Append("<input  name=endmodifieddate             desc='The upper bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.Append("<input  name=showdeleted                 desc='Include deleted contact groups in the returned contacts feed'/>");
 
-      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
 
-      builder.bH("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
-      builder.bH("<output name=id                          desc='The id of the contact group.' />");
-      builder.bH("<output name=updated                     desc='The last update time.' />");
-      builder.bH("<output name=group                       desc='The title of the contact group.' />");
-      builder.bH("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
-      builder.bH("<output name=selflink                    desc='The self link of the contact.' />");
+      builder.Append("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
+      builder.Append("<output name=id                          desc='The id of the contact group.' />");
+      builder.Append("<output name=updated                     desc='The last update time.' />");
+      builder.Append("<output name=group                       desc='The title of the contact group.' />");
+      builder.Append("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
+      builder.Append("<output name=selflink                    desc='The self link of the contact.' />");
 
-      builder.bH("<output name=totalresults                desc='The total results returned by the query.' />");
-      builder.bH("<output name=startindex                  desc='The index of the first result.' />");
-      builder.bH("<output name=itemsperpage                desc='The items in one page.' />");
-      builder.bH("<output name=nextindex                   desc='The next index to retrieve next page.' />");
-      builder.bH("</mirorel:info>");
+      builder.Append("<output name=totalresults                desc='The total results returned by the query.' />");
+      builder.Append("<output name=startindex                  desc='The index of the first result.' />");
+      builder.Append("<output name=itemsperpage                desc='The items in one page.' />");
+      builder.Append("<output name=nextindex                   desc='The next index to retrieve next page.' />");
+      builder.Append("</mirorel:info>");
       string description=builder.ToString();
       return description;
     }

@@ -124,35 +124,35 @@ namespace GoogleSheets
     public   string DescribeOperation()
     {
         TextBuilder builder=new TextBuilder();
-      builder.bH("<mirorel:info desc='Lists Google contacts.'>");
+      builder.Append("<mirorel:info desc='Lists Google contacts.'>");
 
-      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
 
-      builder.bH(GoogleServiceBase.AuthTokenInputXml);
-      builder.bH(GoogleServiceBase.EmailInputXml);
-      builder.bH(GoogleServiceBase.PasswordInputXml);
-      builder.bH(GoogleServiceBase.MaxResultsInputXml);
-      builder.bH("<input  name=startindex                  desc='The 1-based index of the first result to be retrieved.' />");
-      builder.bH("<input  name=startmodifieddate           desc='The lower bound on entry update dates.(yyyy-MM-dd)' />");
-      builder.bH("<input  name=endmodifieddate             desc='The upper bound on entry update dates.(yyyy-MM-dd)' />");
-      builder.bH("<input  name=showdeleted                 desc='Include deleted contacts in the returned contacts feed'/>");
-      builder.bH("<input  name=group                       desc='The group id constrains the results to only the contacts belonging to the group specified.' />");
-      builder.bH("<input  name=query                       desc='Fulltext query on all contacts data fields.' />");
-      builder.bH("<input  name=domain                      desc='If specified, determines whether or not to list domain contacts. Ex: example.com' />");
+      builder.Append(GoogleServiceBase.AuthTokenInputXml);
+      builder.Append(GoogleServiceBase.EmailInputXml);
+      builder.Append(GoogleServiceBase.PasswordInputXml);
+      builder.Append(GoogleServiceBase.MaxResultsInputXml);
+      builder.Append("<input  name=startindex                  desc='The 1-based index of the first result to be retrieved.' />");
+      builder.Append("<input  name=startmodifieddate           desc='The lower bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.Append("<input  name=endmodifieddate             desc='The upper bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.Append("<input  name=showdeleted                 desc='Include deleted contacts in the returned contacts feed'/>");
+      builder.Append("<input  name=group                       desc='The group id constrains the results to only the contacts belonging to the group specified.' />");
+      builder.Append("<input  name=query                       desc='Fulltext query on all contacts data fields.' />");
+      builder.Append("<input  name=domain                      desc='If specified, determines whether or not to list domain contacts. Ex: example.com' />");
 
-      builder.bH("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");
-      builder.bH("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL' />");
+      builder.Append("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");
+      builder.Append("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL' />");
 
-      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
 
       // Contact fields share one output schema instead of being listed here one by one.
-      builder.bH(ContactsFeedClient.OutputSchema);
+      builder.Append(ContactsFeedClient.OutputSchema);
 
-      builder.bH("<output name=totalresults                desc='The total results returned by the query.' />");
-      builder.bH("<output name=startindex                  desc='The index of the first result.' />");
-      builder.bH("<output name=itemsperpage                desc='The items in one page.' />");
-      builder.bH("<output name=nextindex                   desc='The next index to retrieve next page.' />");
-      builder.bH("</mirorel:info>");
+      builder.Append("<output name=totalresults                desc='The total results returned by the query.' />");
+      builder.Append("<output name=startindex                  desc='The index of the first result.' />");
+      builder.Append("<output name=itemsperpage                desc='The items in one page.' />");
+      builder.Append("<output name=nextindex                   desc='The next index to retrieve next page.' />");
+      builder.Append("</mirorel:info>");
       string description=builder.ToString();
       return description;
     }

@@ -59,21 +59,21 @@ namespace GoogleSheets {
     public string Describe()
     {
       TextBuilder xmlOutput = new TextBuilder();
-      xmlOutput.bH("<mirorel:info desc='List the spreadsheets in a Google Spreadsheets account.'>");
-      xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
-      xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);
-      xmlOutput.bH(GoogleServiceBase.EmailInputXml);
-      xmlOutput.bH(GoogleServiceBase.PasswordInputXml);
-      xmlOutput.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-      xmlOutput.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-      xmlOutput.bH("<output name=author_email  desc='The email of the author of this spreadsheet.'/>");
-      xmlOutput.bH("<output name=author_name   desc='The name of the author of this spreadsheet.'/>");
-      xmlOutput.bH("<output name=id            desc='The assigned ID of the spreadsheet.'/>");
-      xmlOutput.bH("<output name=feedlink      desc='The feed link to work for worksheets of the spreadsheet.'/>");
-      xmlOutput.bH("<output name=name          desc='The name of this spreadsheet.'/>");
-      xmlOutput.bH("<output name=updated       desc='The last updated date and time of this spreadsheet.'/>");
-      xmlOutput.bH("<output name=weblink       desc='Link to the spreadsheet.'/>");
-      xmlOutput.bH("</mirorel:info>");
+      xmlOutput.Append("<mirorel:info desc='List the spreadsheets in a Google Spreadsheets account.'>");
+      xmlOutput.Append(GoogleServiceBase.NamespaceDeclarationXml);
+      xmlOutput.Append(GoogleServiceBase.AuthTokenInputXml);
+      xmlOutput.Append(GoogleServiceBase.EmailInputXml);
+      xmlOutput.Append(GoogleServiceBase.PasswordInputXml);
+      xmlOutput.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+      xmlOutput.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+      xmlOutput.Append("<output name=author_email  desc='The email of the author of this spreadsheet.'/>");
+      xmlOutput.Append("<output name=author_name   desc='The name of the author of this spreadsheet.'/>");
+      xmlOutput.Append("<output name=id            desc='The assigned ID of the spreadsheet.'/>");
+      xmlOutput.Append("<output name=feedlink      desc='The feed link to work for worksheets of the spreadsheet.'/>");
+      xmlOutput.Append("<output name=name          desc='The name of this spreadsheet.'/>");
+      xmlOutput.Append("<output name=updated       desc='The last updated date and time of this spreadsheet.'/>");
+      xmlOutput.Append("<output name=weblink       desc='Link to the spreadsheet.'/>");
+      xmlOutput.Append("</mirorel:info>");
 
       string returnStr = xmlOutput.ToString();
       return returnStr;

@@ -92,26 +92,26 @@ namespace GoogleSheets {
     public string Describe()
     {
       TextBuilder xmlOutput = new TextBuilder();
-      xmlOutput.bH("<mirorel:info desc='List the worksheets in a Google spreadsheet.'>");
-      xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
-      xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);
-      xmlOutput.bH(GoogleServiceBase.EmailInputXml);
-      xmlOutput.bH(GoogleServiceBase.PasswordInputXml);
-      xmlOutput.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-      xmlOutput.bH("<input  name=name           desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
-      xmlOutput.bH("<input  name=feedlink       desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
-      xmlOutput.bH("<input  name=id             desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
-      xmlOutput.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-      xmlOutput.bH("<output name=colcount       desc='Indicates the number of columns in the worksheet, including columns that contain only empty cells.'/>");
-      xmlOutput.bH("<output name=id             desc='The ID of the worksheet.' />");
-      xmlOutput.bH("<output name=rowcount       desc='Indicates the number of total rows in the worksheet, including rows that contain only empty cells.'/>");
-      xmlOutput.bH("<output name=sheetname      desc='The name of the worksheet.'/>");
-      xmlOutput.bH("<output name=updated        desc='The date and time the worksheet was last updated.'/>");
-      xmlOutput.bH("<output name=listfeed       desc='The list feed link of the worksheet.'/>");
-      xmlOutput.bH("<output name=cellsfeed      desc='The cells feed link of the worksheet.'/>");
-      xmlOutput.bH("<output name=visfeedlink    desc='The Google visualization API link for the worksheet.'/>");
-      xmlOutput.bH("<output name=editlink       desc='The edit URL of the worksheet contained within the spreadsheet.'/>");
-      xmlOutput.bH("</mirorel:info>");
+      xmlOutput.Append("<mirorel:info desc='List the worksheets in a Google spreadsheet.'>");
+      xmlOutput.Append(GoogleServiceBase.NamespaceDeclarationXml);
+      xmlOutput.Append(GoogleServiceBase.AuthTokenInputXml);
+      xmlOutput.Append(GoogleServiceBase.EmailInputXml);
+      xmlOutput.Append(GoogleServiceBase.PasswordInputXml);
+      xmlOutput.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+      xmlOutput.Append("<input  name=name           desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
+      xmlOutput.Append("<input  name=feedlink       desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
+      xmlOutput.Append("<input  name=id             desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
+      xmlOutput.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+      xmlOutput.Append("<output name=colcount       desc='Indicates the number of columns in the worksheet, including columns that contain only empty cells.'/>");
+      xmlOutput.Append("<output name=id             desc='The ID of the worksheet.' />");
+      xmlOutput.Append("<output name=rowcount       desc='Indicates the number of total rows in the worksheet, including rows that contain only empty cells.'/>");
+      xmlOutput.Append("<output name=sheetname      desc='The name of the worksheet.'/>");
+      xmlOutput.Append("<output name=updated        desc='The date and time the worksheet was last updated.'/>");
+      xmlOutput.Append("<output name=listfeed       desc='The list feed link of the worksheet.'/>");
+      xmlOutput.Append("<output name=cellsfeed      desc='The cells feed link of the worksheet.'/>");
+      xmlOutput.Append("<output name=visfeedlink    desc='The Google visualization API link for the worksheet.'/>");
+      xmlOutput.Append("<output name=editlink       desc='The edit URL of the worksheet contained within the spreadsheet.'/>");
+      xmlOutput.Append("</mirorel:info>");
 
       string returnStr = xmlOutput.ToString();
       return returnStr;

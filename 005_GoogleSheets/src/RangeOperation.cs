@@ -314,23 +314,23 @@ namespace GoogleSheets {
     public string Describe()
     {
       TextBuilder xmlOutput = new TextBuilder();
-      xmlOutput.bH("<mirorel:info desc='Get a specified range of cells from a Google worksheet.'>");
-      xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
-      xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);
-      xmlOutput.bH(GoogleServiceBase.EmailInputXml);
-      xmlOutput.bH(GoogleServiceBase.PasswordInputXml);
-      xmlOutput.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-      xmlOutput.bH("<input name=name        desc='The spreadsheet name.' />");
-      xmlOutput.bH("<input name=sheetname   desc='The worksheet name.' default='sheet1' />");
-      xmlOutput.bH("<input name=id          desc='The ID of this worksheet. This can be obtained from the googleSheetListWorksheets operation. If you know the ID, enter it to avoid the extra requests to the server. If left empty, the spreadsheet and worksheet names are required.' />");
-      xmlOutput.bH("<input name=cellsfeed   desc='The cells feed of the worksheet. This can be obtained from the googleSheetListWorksheets operation. If you know the cellsfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
-      xmlOutput.bH("<input name=range       desc='The cell range you want to get (i.e. &apos;A1:C4&apos;, &apos;A1&apos). If the range is not specified, all cells will be returned.' />");
-      xmlOutput.bH("<input name=minrow      desc='Specifies a minumum row number to return.'/>");
-      xmlOutput.bH("<input name=maxrow      desc='Specifies a maximum row number to return.'/>");
-      xmlOutput.bH("<input name=showformula desc='Whether to return the formula in a cell, or the cell's value.' ");
-      xmlOutput.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-      xmlOutput.bH("<output name=*          desc='Values of the cells within the specified range. Names of the output parameters will be the columns (i.e. a,b,c...aa,ab,ab...).' />");
-      xmlOutput.bH("</mirorel:info>");
+      xmlOutput.Append("<mirorel:info desc='Get a specified range of cells from a Google worksheet.'>");
+      xmlOutput.Append(GoogleServiceBase.NamespaceDeclarationXml);
+      xmlOutput.Append(GoogleServiceBase.AuthTokenInputXml);
+      xmlOutput.Append(GoogleServiceBase.EmailInputXml);
+      xmlOutput.Append(GoogleServiceBase.PasswordInputXml);
+      xmlOutput.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+      xmlOutput.Append("<input name=name        desc='The spreadsheet name.' />");
+      xmlOutput.Append("<input name=sheetname   desc='The worksheet name.' default='sheet1' />");
+      xmlOutput.Append("<input name=id          desc='The ID of this worksheet. This can be obtained from the googleSheetListWorksheets operation. If you know the ID, enter it to avoid the extra requests to the server. If left empty, the spreadsheet and worksheet names are required.' />");
+      xmlOutput.Append("<input name=cellsfeed   desc='The cells feed of the worksheet. This can be obtained from the googleSheetListWorksheets operation. If you know the cellsfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
+      xmlOutput.Append("<input name=range       desc='The cell range you want to get (i.e. &apos;A1:C4&apos;, &apos;A1&apos). If the range is not specified, all cells will be returned.' />");
+      xmlOutput.Append("<input name=minrow      desc='Specifies a minumum row number to return.'/>");
+      xmlOutput.Append("<input name=maxrow      desc='Specifies a maximum row number to return.'/>");
+      xmlOutput.Append("<input name=showformula desc='Whether to return the formula in a cell, or the cell's value.' ");
+      xmlOutput.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+      xmlOutput.Append("<output name=*          desc='Values of the cells within the specified range. Names of the output parameters will be the columns (i.e. a,b,c...aa,ab,ab...).' />");
+      xmlOutput.Append("</mirorel:info>");
 
       string returnStr = xmlOutput.ToString();
       return returnStr;

@@ -236,7 +236,7 @@ namespace GoogleSheets
                     for (int j = 0; j < columnCount; j++)
                     {
                         labels[j] = GetJsonValue("/json/table/cols/[" + (j + 1) + "]/", "label").Replace(" ", "");
-                        columnIds.bH(GetJsonValue("/json/table/cols/[" + (j + 1) + "]/", "id") + ":" + labels[j] + ", ");
+                        columnIds.Append(GetJsonValue("/json/table/cols/[" + (j + 1) + "]/", "id") + ":" + labels[j] + ", ");
                     }
                     // remove the link ','
                     string columnIdText = StringHelper.q(columnIds, 0, columnIds.K() > 0 ? columnIds.K() - 2 : 0);
@@ -259,7 +259,7 @@ namespace GoogleSheets
 
                             if (!ErrorContext.fY(cell))
                             {
-                                content.bH(labels[j] + ":" + cell + ", ");
+                                content.Append(labels[j] + ":" + cell + ", ");
                             }
 
                             // Put them in the Content
@@ -308,7 +308,7 @@ namespace GoogleSheets
             AppendQuotedKey(builder, parts[0]);
             for (int i = 1; i < parts.Length; i++)
             {
-                builder.bH(",");
+                builder.Append(",");
                 AppendQuotedKey(builder, parts[i]);
             }
             return builder.ToString();
@@ -332,7 +332,7 @@ namespace GoogleSheets
                     if (!IsBracket(part[i]))
                     {
                         // Quote the key that follows the opening brackets
-                        builder.bH(StringHelper.Substring(part, 0, i)).bH("\"").bH(StringHelper.Substring(part, i, colon)).bH("\"").bH(":");
+                        builder.Append(StringHelper.Substring(part, 0, i)).Append("\"").Append(StringHelper.Substring(part, i, colon)).Append("\"").Append(":");
                         AppendQuotedKey(builder, StringHelper.SubstringFrom(part, colon + 1));
                         break;
                     }
@@ -340,7 +340,7 @@ namespace GoogleSheets
             }
             else
             {
-                builder.bH(part);
+                builder.Append(part);
             }
         }
 
@@ -395,50 +395,50 @@ namespace GoogleSheets
         public string GetDescription()
         {
             TextBuilder builder = new TextBuilder();
-            builder.bH("<mirorel:info desc='Query rows in a Google worksheet.'>");
-            builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-            builder.bH(GoogleSheetsBase.GsxNamespaceDeclaration);
-            builder.bH(GoogleServiceBase.AuthTokenInputXml);
-            builder.bH(GoogleServiceBase.EmailInputXml);
-            builder.bH(GoogleServiceBase.PasswordInputXml);
-            builder.bH(GoogleServiceBase.MaxResultsInputXml);
-            builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-            builder.bH("<input name=listfeed" +
+            builder.Append("<mirorel:info desc='Query rows in a Google worksheet.'>");
+            builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+            builder.Append(GoogleSheetsBase.GsxNamespaceDeclaration);
+            builder.Append(GoogleServiceBase.AuthTokenInputXml);
+            builder.Append(GoogleServiceBase.EmailInputXml);
+            builder.Append(GoogleServiceBase.PasswordInputXml);
+            builder.Append(GoogleServiceBase.MaxResultsInputXml);
+            builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+            builder.Append("<input name=listfeed" +
                 "      desc='The listfeed of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the listfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
-            builder.bH("<input  name=name" +
+            builder.Append("<input  name=name" +
                 "         desc='The spreadsheet name.' />");
-            builder.bH("<input  name=sheetname" +
+            builder.Append("<input  name=sheetname" +
             "    desc='The worksheet name.'  default='sheet1' />");
-            builder.bH("<input  name=id" +
+            builder.Append("<input  name=id" +
                 "           desc='The ID of the worksheet that you are searching. This can be obtained from the googleSheetListWorksheets operation. If you know the feed link, enter it to avoid the extra trips to the server. If left empty, both the spreadsheet and worksheet names or visapilink are required.'/>");
-            builder.bH("<input  name=rowid" +
+            builder.Append("<input  name=rowid" +
             "        desc='The ID of the row in the worksheet that you are searching.'/>");
-            builder.bH("<input  name=visapilink" +
+            builder.Append("<input  name=visapilink" +
             "   desc='The Google visualization API link for the worksheet. This can be obtained from the googleSheetListWorksheets operation. If visapilink is specified, you can query sheets by similar SQL language and the query string must be specified.'/>");
-            builder.bH("<input  name=query" +
+            builder.Append("<input  name=query" +
                 "        desc='The query string that specifies the columns to query, the binary operators and the values. Supported binary operators include; &apos;=&apos;, &apos;&lt;&gt;&apos;, &apos;&lt;&apos;, &apos;&gt;&apos;, &apos;and&apos; and &apos;or&apos;. Leave it empty to get all rows. If visapilink is specified. This must be specified and you can query sheets by similar SQL language. e.g. \"select *\", \"select A, B where A = 100\". You can get columns by specifying column id, e.g. \"A\", \"B\", \"C\", \"D\"... or \"*\". More language detail you can obtain from \"http://code.google.com/apis/chart/interactive/docs/querylanguage.html\".' />");
-            builder.bH("<input  name=start" +
+            builder.Append("<input  name=start" +
                 "        desc='The index of the first result to return.' default='1' />");
-            builder.bH("<input  name=reverse" +
+            builder.Append("<input  name=reverse" +
             "      desc='Enter &apos;TRUE&apos; if you want results sorted in descending order by row number. Otherwise, they will be returned in ascending order.' default='FALSE' values='FALSE,TRUE' />");
-            builder.bH("<input  name=orderby" +
+            builder.Append("<input  name=orderby" +
                 "      desc='Enter column name if you want results ordered by that column. By default, results are returned in the same order as they appear in the worksheet.' />");
-            builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-            builder.bH("<output name=content" +
+            builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+            builder.Append("<output name=content" +
                 "      desc='The contents of the row (expect the first column).'/>");
-            builder.bH("<output name=rowlink" +
+            builder.Append("<output name=rowlink" +
                 "      desc='The link for the particular row. This can be used for updating/deleting the row.'/>");
-            builder.bH("<output name=title" +
+            builder.Append("<output name=title" +
                 "        desc='The contents of the first column of the row.'/>");
-            builder.bH("<output name=updated" +
+            builder.Append("<output name=updated" +
                 "      desc='Date and time the row was last updated.'/>");
-            builder.bH("<output name=columnids" +
+            builder.Append("<output name=columnids" +
             "    desc='Each column id and column label [id:label]. This only be output when the visapilink is specified.'/>");
-            builder.bH("<output name=columnOrder#" +
+            builder.Append("<output name=columnOrder#" +
             " desc='List of columns in order that the appear in the spreadsheet.' />");
-            builder.bH("<output name=gsx:*" +
+            builder.Append("<output name=gsx:*" +
             "        desc='Other output determined by the column headers in the worksheet.'/>");
-            builder.bH("</mirorel:info>");
+            builder.Append("</mirorel:info>");
             return builder.ToString();
         }
     }

@@ -46,10 +46,10 @@ namespace GoogleSheets {
         public static TextBuilder BuildJsonPair(string name, string value, bool quote) {
             TextBuilder sb = new TextBuilder();
             if (!ErrorContext.fY(value)) {
-                sb.bH(ErrorContext.Yz(name, true));
-                sb.bH(":");
-                sb.bH(ErrorContext.Yz(value, quote));
-                sb.bH(",");
+                sb.Append(ErrorContext.Yz(name, true));
+                sb.Append(":");
+                sb.Append(ErrorContext.Yz(value, quote));
+                sb.Append(",");
             }
             return sb;
         }

@@ -449,14 +449,14 @@ namespace GoogleSheets
 
       if (hasEntries)
       {
-        builder.bH("?");
+        builder.Append("?");
       }
 
       int index;
       for (index = 0; index < count; index++)
       {
         string pair = entries.ItemAt(index).GetKey() + "=" + ErrorContext.UrlEncode(entries.ItemAt(index).GetValue());
-        builder.bH(index == (count - 1) ? pair : pair + "&");
+        builder.Append(index == (count - 1) ? pair : pair + "&");
       }
 
       string clause = builder.ToString();

@@ -569,9 +569,9 @@ namespace GoogleSheets
 				flag = (builder.K() > 0);
 				if (flag)
 				{
-					builder.bH(",");
+					builder.Append(",");
 				}
-				builder.bH(text);
+				builder.Append(text);
 			}
 			request.AddEntry("sensitiveurlparams", builder.ToString());
 		}
@@ -815,7 +815,7 @@ namespace GoogleSheets
 		public static void LogPageResult(ConnectionHandle connection, string nextPage, long resultCount, long startTime)
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH(StringFormatter.Format("Page successful: {0} results ({1} ms).", new object[]
+			builder.Append(StringFormatter.Format("Page successful: {0} results ({1} ms).", new object[]
 			{
 				resultCount,
 				ArrayHelpers.CurrentMillis() - startTime
@@ -823,7 +823,7 @@ namespace GoogleSheets
 			bool flag = nextPage != null;
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.Format("NextPage: [{0}].", new object[]
+				builder.Append(" ").Append(StringFormatter.Format("NextPage: [{0}].", new object[]
 				{
 					nextPage
 				}));
@@ -833,14 +833,14 @@ namespace GoogleSheets
 		public static void LogQueryExecution(ConnectionHandle connection, SqlParser parser, int mode, long resultCount, long startTime)
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH(StringFormatter.Format("Executed query: [{0}].", new object[]
+			builder.Append(StringFormatter.Format("Executed query: [{0}].", new object[]
 			{
 				parser.GetOriginal()
 			}));
 			bool flag = ExecutionModes.A(mode);
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.Format("Mode: [Schema Only].", new object[0]));
+				builder.Append(" ").Append(StringFormatter.Format("Mode: [Schema Only].", new object[0]));
 			}
 			// The result count is shown only for SELECT statements with a count of zero or more.
 			// Otherwise only the elapsed time is logged.
@@ -848,7 +848,7 @@ namespace GoogleSheets
 			flag = (flag2 && resultCount >= 0L);
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.Format("Success: {0} results ({1} ms).", new object[]
+				builder.Append(" ").Append(StringFormatter.Format("Success: {0} results ({1} ms).", new object[]
 				{
 					resultCount,
 					ArrayHelpers.CurrentMillis() - startTime
@@ -856,7 +856,7 @@ namespace GoogleSheets
 			}
 			else
 			{
-				builder.bH(" ").bH(StringFormatter.Format("Success: ({0} ms).", new object[]
+				builder.Append(" ").Append(StringFormatter.Format("Success: ({0} ms).", new object[]
 				{
 					ArrayHelpers.CurrentMillis() - startTime
 				}));
@@ -943,9 +943,9 @@ namespace GoogleSheets
 			bool flag = builder.K() > 0;
 			if (flag)
 			{
-				builder.bH("_");
+				builder.Append("_");
 			}
-			builder.bH(column.GetColumnName());
+			builder.Append(column.GetColumnName());
 			using (SqlCollectionEnum<SqlExpression> enumerator = column.GetParameters().GetEnumerator())
 			{
 				while (enumerator.MoveNext())
@@ -980,7 +980,7 @@ namespace GoogleSheets
 								{
 								}
 							}
-							builder.bH("_" + SqlApiHelpers.NormalizeName(text));
+							builder.Append("_" + SqlApiHelpers.NormalizeName(text));
 						}
 					}
 				}
@@ -1739,8 +1739,8 @@ namespace GoogleSheets
 			// The script header goes into a builder sized at about 200 characters per column,
 			// because each column becomes one element line. The size is only a starting capacity,
 			// so a longer script still builds.
-			script.bH("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.evdefen.com/ns/rsbscript/2\" xmlns:other=\"http://apiscript.com/ns?v1\">\r\n");
-			script.bH(string.Concat(new string[]
+			script.Append("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.evdefen.com/ns/rsbscript/2\" xmlns:other=\"http://apiscript.com/ns?v1\">\r\n");
+			script.Append(string.Concat(new string[]
 			{
 				"  <api:info title=\"",
 				text,
@@ -1770,15 +1770,15 @@ namespace GoogleSheets
 					// Ordinary columns are written as they are met. Pseudo columns are collected
 					// separately and added after all ordinary columns, so they always come last
 					// inside the info element, whatever their order in the column array.
-					script.bH("    " + SqlApiHelpers.BuildColumnElement(columnInfo, table.GetTableType(), attributes, escapeNames, flag) + "\r\n");
+					script.Append("    " + SqlApiHelpers.BuildColumnElement(columnInfo, table.GetTableType(), attributes, escapeNames, flag) + "\r\n");
 				}
 				else
 				{
-					pseudoColumns.bH("    " + SqlApiHelpers.BuildColumnElement(columnInfo, table.GetTableType(), attributes, escapeNames, flag) + "\r\n");
+					pseudoColumns.Append("    " + SqlApiHelpers.BuildColumnElement(columnInfo, table.GetTableType(), attributes, escapeNames, flag) + "\r\n");
 				}
 			}
-			script.bH(pseudoColumns);
-			script.bH("  </api:info>\r\n\r\n");
+			script.Append(pseudoColumns);
+			script.Append("  </api:info>\r\n\r\n");
 			bool flag3 = settings != null;
 			if (flag3)
 			{
@@ -1796,21 +1796,21 @@ namespace GoogleSheets
 					catch (ApiException)
 					{
 					}
-					script.bH("  <api:set attr=\"").bH(ErrorContext.af(text2, false, true)).bH("\" value=\"").bH(value).bH("\" />\r\n");
+					script.Append("  <api:set attr=\"").Append(ErrorContext.af(text2, false, true)).Append("\" value=\"").Append(value).Append("\" />\r\n");
 				}
 			}
-			script.bH(SqlApiHelpers.BuildMethodScript("GET", getOperation));
+			script.Append(SqlApiHelpers.BuildMethodScript("GET", getOperation));
 			// Tables of type VIEW get only the GET method. POST, MERGE, DELETE and GETDELETED are
 			// written only for other table types.
 			flag3 = !ErrorContext.EqualsIC(table.GetTableType(), "VIEW");
 			if (flag3)
 			{
-				script.bH(SqlApiHelpers.BuildMethodScript("POST", postOperation));
-				script.bH(SqlApiHelpers.BuildMethodScript("MERGE", mergeOperation));
-				script.bH(SqlApiHelpers.BuildMethodScript("DELETE", deleteOperation));
-				script.bH(SqlApiHelpers.BuildMethodScript("GETDELETED", getDeletedOperation));
+				script.Append(SqlApiHelpers.BuildMethodScript("POST", postOperation));
+				script.Append(SqlApiHelpers.BuildMethodScript("MERGE", mergeOperation));
+				script.Append(SqlApiHelpers.BuildMethodScript("DELETE", deleteOperation));
+				script.Append(SqlApiHelpers.BuildMethodScript("GETDELETED", getDeletedOperation));
 			}
-			script.bH("</api:script>");
+			script.Append("</api:script>");
 			string result = script.ToString();
 			return result;
 		}
@@ -1897,7 +1897,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					string extraInfo = column.GetExtraInfo(text);
-					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.EscapeXml(extraInfo) + "\"");
+					builder.Append(" " + text.ToLower() + "=\"" + ErrorContext.EscapeXml(extraInfo) + "\"");
 				}
 			}
 		}
@@ -1913,7 +1913,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					string extraInfo = table.GetExtraInfo(text);
-					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.EscapeXml(extraInfo) + "\"");
+					builder.Append(" " + text.ToLower() + "=\"" + ErrorContext.EscapeXml(extraInfo) + "\"");
 				}
 			}
 		}

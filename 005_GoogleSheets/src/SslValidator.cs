@@ -119,18 +119,18 @@ namespace GoogleSheets
 			if(null != writer && null != certChain){
 				TextBuilder builder = new TextBuilder();
 				if(serverSide){
-					builder.bH("Server Certs:\r\n");
+					builder.Append("Server Certs:\r\n");
 				} else {
-					builder.bH("Client Certs:\r\n");
+					builder.Append("Client Certs:\r\n");
 				}
 				int i = 0;
 				for(;i < certChain.GetCount();i++){
 					if(serverSide) {
-						builder.bH("Server Cert");
+						builder.Append("Server Cert");
 					} else {
-						builder.bH("Client Cert");
+						builder.Append("Client Cert");
 					}
-					builder.bH(ErrorContext.KM("{0}: [{1}]\r\n", new string[]{string.Concat(i), ErrorContext.aU(certChain.ItemAt(i))}));
+					builder.Append(ErrorContext.KM("{0}: [{1}]\r\n", new string[]{string.Concat(i), ErrorContext.aU(certChain.ItemAt(i))}));
 				}
 				writer.WriteLine(5, builder.ToString());
 			}

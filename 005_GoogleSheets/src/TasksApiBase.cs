@@ -66,7 +66,7 @@ namespace GoogleSheets
                   value = this.JsonReader.h(index);
                   if (!ErrorContext.fY(value))
                   {
-                    details.bH(" ").bH(name).bH(":").bH(value);
+                    details.Append(" ").Append(name).Append(":").Append(value);
                   }
                 }
 
@@ -98,55 +98,55 @@ namespace GoogleSheets
             string result;
 
             builder = new TextBuilder();
-            builder.bH("{");
+            builder.Append("{");
             if (map != null && map.A() > 0) {
               keys = map.F();
               while (keys.HasMoreElements()) {
                 key = (string) keys.NextElement();
-                builder.bH(ErrorContext.fk(key)).bH(":");
+                builder.Append(ErrorContext.fk(key)).Append(":");
                 item = map.O(key);
                 if (item is string) {
                   text = (string) item;
-                  builder.bH(ErrorContext.fk(text));
+                  builder.Append(ErrorContext.fk(text));
                 }
                 else if (item is bool || item is int || item is double) {
-                  builder.bH(item);
+                  builder.Append(item);
                 }
                 else if (item is ObjectMap) {
                   childMap = (ObjectMap) item;
-                  builder.bH(SerializeJson(childMap));
+                  builder.Append(SerializeJson(childMap));
                 }
                 else if (item is ObjectList) {
                   list = (ObjectList) item;
-                  builder.bH("[");
+                  builder.Append("[");
                   for (index = 0; index < list.R(); index ++) {
                     element = list.s(index);
                     if (element is string) {
-                      builder.bH(ErrorContext.fk((string) element));
+                      builder.Append(ErrorContext.fk((string) element));
                     }
                     else if (element is bool || element is int || element is double) {
-                      builder.bH(element);
+                      builder.Append(element);
                     }
                     else if (element is ObjectMap) {
-                      builder.bH(SerializeJson((ObjectMap) element));
+                      builder.Append(SerializeJson((ObjectMap) element));
                     }
                     // The comma is skipped after the last element, so a list of 3 items gives
                     // "[a,b,c]".
                     if (index != list.R() - 1) {
-                      builder.bH(",");
+                      builder.Append(",");
                     }
                   }
-                  builder.bH("]");
+                  builder.Append("]");
                 }
                 // The comma goes in only when another key follows, so no trailing comma is
                 // written.
                 if (keys.HasMoreElements())
                 {
-                  builder.bH(",");
+                  builder.Append(",");
                 }
               }
             }
-            builder.bH("}");
+            builder.Append("}");
             result = builder.ToString();
             return result;
 		}

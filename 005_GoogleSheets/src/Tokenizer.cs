@@ -104,7 +104,7 @@ internal sealed class Tokenizer
             if (iExpParen == 4)
               iExpParen = 2;
 
-            sb.bH(c);
+            sb.Append(c);
           }
           continue;
         }
@@ -126,9 +126,9 @@ internal sealed class Tokenizer
 
           // A leading dot gets a zero in front, so ".5" becomes "0.5".
           if (c == '.' && sb.K() == 0)
-            sb.bH('0');
+            sb.Append('0');
 
-          sb.bH(c);
+          sb.Append(c);
 
         } else if (tokenType == TokenOperator) {
 
@@ -148,7 +148,7 @@ internal sealed class Tokenizer
         // whole. MatchWord ignores case, so "TRUE" gives "1".
         if (sb.K() > 0) {
 
-          sb.bH(c);
+          sb.Append(c);
 
         } else {
 
@@ -159,7 +159,7 @@ internal sealed class Tokenizer
           }
 
 
-          sb.bH(c);
+          sb.Append(c);
         }
 
       } else {
@@ -173,7 +173,7 @@ internal sealed class Tokenizer
         // "--" gives two tokens.
         if (tokenType == TokenOperator) {
 
-          sb.bH(c);
+          sb.Append(c);
 
           char cNext = c;
 
@@ -265,7 +265,7 @@ internal sealed class Tokenizer
   private bool AppendIfNext(TextBuilder sb, char next) {
 
     if (position + 1 < expression.Length && expression[position+1] == next) {
-      sb.bH(next);
+      sb.Append(next);
       ++position;
 
       return true;

@@ -95,38 +95,38 @@ namespace GoogleSheets
     public   string DescribeOperation()
     {
         TextBuilder builder=new TextBuilder();
-      builder.bH("<mirorel:info desc='Updates a Google contact group.'>");
+      builder.Append("<mirorel:info desc='Updates a Google contact group.'>");
 
-      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
 
-      builder.bH(GoogleServiceBase.AuthTokenInputXml);
-      builder.bH(GoogleServiceBase.EmailInputXml);
-      builder.bH(GoogleServiceBase.PasswordInputXml);
+      builder.Append(GoogleServiceBase.AuthTokenInputXml);
+      builder.Append(GoogleServiceBase.EmailInputXml);
+      builder.Append(GoogleServiceBase.PasswordInputXml);
       
-      builder.bH("<input name=editlink                     desc='The editlink of the contact you want to update.' req=true />");
-      builder.bH("<input name=group                        desc='The name of the contact group.' />");
-      builder.bH("<input name=etag                         desc='Sets this tag to avoid overwriting other ones"+
+      builder.Append("<input name=editlink                     desc='The editlink of the contact you want to update.' req=true />");
+      builder.Append("<input name=group                        desc='The name of the contact group.' />");
+      builder.Append("<input name=etag                         desc='Sets this tag to avoid overwriting other ones"+
               "\' modifications of the contact. Use the ContactGet operation to get the ETag of the contact.' />");
 
-      builder.bH("<input name=extendedpropertytype"+
+      builder.Append("<input name=extendedpropertytype"+
               "#        desc='The type of the extended property to associate with the group.'  values='KEYVALUEPAIR, XMLBLOB'  def='KEYVALUEPAIR' />");
-      builder.bH("<input name=extendedpropertyname"+
+      builder.Append("<input name=extendedpropertyname"+
               "#        desc='The name of the extended property to associate with the group. "+
               "Each group may have at most ten (10) extended properties associated.' />");
-      builder.bH("<input name=extendedpropertyvalue#       desc='The value of the extended property to associate with the group. "+
+      builder.Append("<input name=extendedpropertyvalue#       desc='The value of the extended property to associate with the group. "+
               "Each group may have at most ten (10) extended properties associated.' />");
 
-      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
       
-      builder.bH("<output name=success                     desc='True if the contact is updated successfully.' />");
-      builder.bH("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
-      builder.bH("<output name=id                          desc='The id of the contact group.' />");
-      builder.bH("<output name=updated                     desc='The last update time.' />");
-      builder.bH("<output name=group                       desc='The title of the contact group.' />");
-      builder.bH("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
-      builder.bH("<output name=selflink                    desc='The self link of the contact group.' />");
-      builder.bH("<output name=editlink                    desc='The edit link of the contact group.' />");
-      builder.bH("</mirorel:info>");
+      builder.Append("<output name=success                     desc='True if the contact is updated successfully.' />");
+      builder.Append("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
+      builder.Append("<output name=id                          desc='The id of the contact group.' />");
+      builder.Append("<output name=updated                     desc='The last update time.' />");
+      builder.Append("<output name=group                       desc='The title of the contact group.' />");
+      builder.Append("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
+      builder.Append("<output name=selflink                    desc='The self link of the contact group.' />");
+      builder.Append("<output name=editlink                    desc='The edit link of the contact group.' />");
+      builder.Append("</mirorel:info>");
       string description=builder.ToString();
       return description;
     }

@@ -82,23 +82,23 @@ namespace GoogleSheets
       {
          TextBuilder builder = new TextBuilder();
 
-         builder.bH("<mirorel:info desc='Update a task list in a Google account.'>");
-         builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-         builder.bH(GoogleServiceBase.AuthTokenInputXml);
-         builder.bH(GoogleServiceBase.EmailInputXml);
-         builder.bH(GoogleServiceBase.PasswordInputXml);
-         builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-         builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
-         builder.bH(GoogleServiceBase.ApiKeyInputXml);
-         builder.bH("<input name=id              desc='The task list identifier.' required='true'/>");
-         builder.bH("<input name=title           desc='The task list title.' required='true'/>");
-         builder.bH("<output name=kind           desc='The type of the resource.'/>");
-         builder.bH("<output name=id             desc='The task list identifier.'/>");
-         builder.bH("<output name=title          desc='The title of the task list.'/>");
-         builder.bH("<output name=updated        desc='The last modification time of the task list.'/>");
-         builder.bH("<output name=selflink       desc='The URL pointing to this task list. Used to retrieve, update, or delete this task list.'/>");
-         builder.bH("<output name=etag           desc='The ETag of the resource.'/>");
-         builder.bH("</mirorel:info>");
+         builder.Append("<mirorel:info desc='Update a task list in a Google account.'>");
+         builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+         builder.Append(GoogleServiceBase.AuthTokenInputXml);
+         builder.Append(GoogleServiceBase.EmailInputXml);
+         builder.Append(GoogleServiceBase.PasswordInputXml);
+         builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+         builder.Append(GoogleServiceBase.ShareAuthTokenInputXml);
+         builder.Append(GoogleServiceBase.ApiKeyInputXml);
+         builder.Append("<input name=id              desc='The task list identifier.' required='true'/>");
+         builder.Append("<input name=title           desc='The task list title.' required='true'/>");
+         builder.Append("<output name=kind           desc='The type of the resource.'/>");
+         builder.Append("<output name=id             desc='The task list identifier.'/>");
+         builder.Append("<output name=title          desc='The title of the task list.'/>");
+         builder.Append("<output name=updated        desc='The last modification time of the task list.'/>");
+         builder.Append("<output name=selflink       desc='The URL pointing to this task list. Used to retrieve, update, or delete this task list.'/>");
+         builder.Append("<output name=etag           desc='The ETag of the resource.'/>");
+         builder.Append("</mirorel:info>");
          
          String description = builder.ToString();
          return description;

@@ -29,27 +29,27 @@ namespace GoogleSheets
 			}
 			//Build the query string for the web service to search.
 			TextBuilder url = new TextBuilder();
-			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
-			url.bH("v=1.0&q=" + ErrorContext.UrlEncode(context.GetInput("search")));
+			url.Append("http://ajax.googleapis.com/ajax/services/search/web?");
+			url.Append("v=1.0&q=" + ErrorContext.UrlEncode(context.GetInput("search")));
 			// The results size is lowercased and appended without URL encoding.
-			url.bH("&rsz=" + context.GetInput("results").ToLower());
+			url.Append("&rsz=" + context.GetInput("results").ToLower());
 			string start = context.GetInput("start");
 			flag = ErrorContext.fY(start);
 			if (!flag)
 			{
-				url.bH("&start=" + ErrorContext.UrlEncode(start));
+				url.Append("&start=" + ErrorContext.UrlEncode(start));
 			}
 			string safeSearch = context.GetInput("safesearch");
 			flag = ErrorContext.fY(safeSearch);
 			if (!flag)
 			{
-				url.bH("&safe=" + safeSearch.ToLower());
+				url.Append("&safe=" + safeSearch.ToLower());
 			}
 			string apiKey = context.GetInput("apikey");
 			flag = ErrorContext.fY(context.GetInput("apikey"));
 			if (!flag)
 			{
-				url.bH("&key=" + ErrorContext.UrlEncode(apiKey));
+				url.Append("&key=" + ErrorContext.UrlEncode(apiKey));
 			}
 			settings.SetUrl(url.ToString());
 			HttpRequest request = new HttpRequest(settings);
@@ -169,13 +169,13 @@ namespace GoogleSheets
 						{
 							// Combines the four hex digits into one UTF-16 code unit. For example,
 							// digits 0,0,4,1 give 0x0041.
-							builder.bH((char)((d1 << 12) | (d2 << 8) | (d3 << 4) | d4));
+							builder.Append((char)((d1 << 12) | (d2 << 8) | (d3 << 4) | d4));
 							i += 5;
 							continue;
 						}
 					}
 				}
-				builder.bH(text[i]);
+				builder.Append(text[i]);
 			}
 			string result = builder.ToString();
 			return result;
@@ -216,26 +216,26 @@ namespace GoogleSheets
 		public string GetDescription()
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH("<mirorel:info desc='Search using the Google web search.'>");
-			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
-			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
-			builder.bH("<input name=search                  desc='The search terms.' required=true />");
-			builder.bH("<input name=results                 desc='The size of the results returned.  SMALL contains 4 results, LARGE contains 8 results.' required=true values='LARGE,SMALL' default='LARGE' />");
-			builder.bH("<input name=start                   desc='The start index of the search results to return.' />");
-			builder.bH("<input name=safesearch              desc='Restrict search results based on Google&apos;s safe search.' default='ACTIVE' values='ACTIVE,MOMDERATE,OFF' />");
-			builder.bH("<input name=apikey                  desc='The API key affiliated with your search requests.' />");
-			builder.bH("<input name=referer                 desc='The referer URL associated with your API key.' />");
-			builder.bH("<output name=cacheurl               desc='The cached URL of the search result.' />");
-			builder.bH("<output name=content                desc='The content of the search result.' />");
-			builder.bH("<output name=title                  desc='The formatted title of the search result.' />");
-			builder.bH("<output name=titlenoformatting      desc='The unformatted title of the search result.' />");
-			builder.bH("<output name=unescapedurl           desc='The unescaped URL of the search result.' />");
-			builder.bH("<output name=url                    desc='The URL of the search result with the query string properly URL escaped.' />");
-			builder.bH("<output name=visibleurl             desc='The URL of the search result displayed to the user.' />");
-			builder.bH("<output name=estimatedresultcount   desc='The estimated count of the results returned.' />");
-			builder.bH("<output name=currentpageindex       desc='The current page index.' />");
-			builder.bH("<output name=moreresultsurl         desc='The url to get more results.' />");
-			builder.bH("</mirorel:info>");
+			builder.Append("<mirorel:info desc='Search using the Google web search.'>");
+			builder.Append(GoogleServiceBase.NamespaceDeclarationXml);
+			builder.Append(GoogleServiceBase.ProxyAndFirewallInputXml);
+			builder.Append("<input name=search                  desc='The search terms.' required=true />");
+			builder.Append("<input name=results                 desc='The size of the results returned.  SMALL contains 4 results, LARGE contains 8 results.' required=true values='LARGE,SMALL' default='LARGE' />");
+			builder.Append("<input name=start                   desc='The start index of the search results to return.' />");
+			builder.Append("<input name=safesearch              desc='Restrict search results based on Google&apos;s safe search.' default='ACTIVE' values='ACTIVE,MOMDERATE,OFF' />");
+			builder.Append("<input name=apikey                  desc='The API key affiliated with your search requests.' />");
+			builder.Append("<input name=referer                 desc='The referer URL associated with your API key.' />");
+			builder.Append("<output name=cacheurl               desc='The cached URL of the search result.' />");
+			builder.Append("<output name=content                desc='The content of the search result.' />");
+			builder.Append("<output name=title                  desc='The formatted title of the search result.' />");
+			builder.Append("<output name=titlenoformatting      desc='The unformatted title of the search result.' />");
+			builder.Append("<output name=unescapedurl           desc='The unescaped URL of the search result.' />");
+			builder.Append("<output name=url                    desc='The URL of the search result with the query string properly URL escaped.' />");
+			builder.Append("<output name=visibleurl             desc='The URL of the search result displayed to the user.' />");
+			builder.Append("<output name=estimatedresultcount   desc='The estimated count of the results returned.' />");
+			builder.Append("<output name=currentpageindex       desc='The current page index.' />");
+			builder.Append("<output name=moreresultsurl         desc='The url to get more results.' />");
+			builder.Append("</mirorel:info>");
 			string description = builder.ToString();
 			return description;
 		}

@@ -389,7 +389,7 @@ namespace GoogleSheets
 				TextBuilder builder = new TextBuilder();
 				foreach (string value in values)
 				{
-					builder.bH(value);
+					builder.Append(value);
 				}
 				this.j.q(key, (string)this.N.O(key), builder.ToString());
 			}
@@ -464,7 +464,7 @@ namespace GoogleSheets
 						TextBuilder builder = new TextBuilder();
 						foreach (string value in values)
 						{
-							builder.bH(value);
+							builder.Append(value);
 						}
 						this.j.q(this.openList.y(), (string)this.N.O(this.openList.y()), builder.ToString());
 						this.hashSets.B(this.openList.y());
@@ -943,9 +943,9 @@ namespace GoogleSheets
 				// gives "a\r\nb".
 				if (this.separateLines && buffer.K() > 0)
 				{
-					buffer.bH("\r\n");
+					buffer.Append("\r\n");
 				}
-				buffer.bH(element.j());
+				buffer.Append(element.j());
 				// Numbered columns are added only when maxIndexCount is non-zero and the depth is
 				// below maxDepth. The first occurrence is index 0.
 				if (this.HasIndexLimit() && depth < this.maxDepth)

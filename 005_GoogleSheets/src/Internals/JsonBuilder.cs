@@ -65,40 +65,40 @@ namespace GoogleSheets {
 		/// suppressSingleValues an array holding one plain value is written as that value.
 		/// </summary>
 		public void K(string prefix, TextBuilder builder, bool suppressSingleValues) {
-			if (!string.IsNullOrEmpty(prefix)) builder.bH(prefix);
+			if (!string.IsNullOrEmpty(prefix)) builder.Append(prefix);
 			switch (kind) {
 				case JsonNodeKind.O:
 					WriteValue(builder);
 					break;
 				case JsonNodeKind.k:
-					builder.bH('{');
+					builder.Append('{');
 					for (int i = 0; i < nodes.Count; i++) {
-						if (i > 0) builder.bH(',');
-						builder.bH(ErrorContext.Yz(nodes[i].key ?? "", true)).bH(':');
+						if (i > 0) builder.Append(',');
+						builder.Append(ErrorContext.Yz(nodes[i].key ?? "", true)).Append(':');
 						nodes[i].K("", builder, suppressSingleValues);
 					}
-					builder.bH('}');
+					builder.Append('}');
 					break;
 				default:
 					if (suppressSingleValues && nodes.Count == 1 && nodes[0].kind == JsonNodeKind.O) {
 						nodes[0].WriteValue(builder);
 						break;
 					}
-					builder.bH('[');
+					builder.Append('[');
 					for (int i = 0; i < nodes.Count; i++) {
-						if (i > 0) builder.bH(',');
+						if (i > 0) builder.Append(',');
 						nodes[i].K("", builder, suppressSingleValues);
 					}
-					builder.bH(']');
+					builder.Append(']');
 					break;
 			}
 		}
 
 		private void WriteValue(TextBuilder builder) {
-			if (value == null) { builder.bH("null"); return; }
-			if (valueType == CategoryCatalog<CategoryKind>.y) builder.bH(ErrorContext.ToBool(value, false) ? "true" : "false");
-			else if (valueType == CategoryCatalog<CategoryKind>.a) builder.bH(value.Trim());
-			else builder.bH(ErrorContext.Yz(value, true));
+			if (value == null) { builder.Append("null"); return; }
+			if (valueType == CategoryCatalog<CategoryKind>.y) builder.Append(ErrorContext.ToBool(value, false) ? "true" : "false");
+			else if (valueType == CategoryCatalog<CategoryKind>.a) builder.Append(value.Trim());
+			else builder.Append(ErrorContext.Yz(value, true));
 		}
 	}
 

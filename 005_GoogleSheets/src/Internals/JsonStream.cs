@@ -131,7 +131,7 @@ namespace GoogleSheets {
 		/// <summary>An element starts: the path grows by its name, a container is pushed, a row may begin.</summary>
 		public virtual void WriteStart(string e) {
 			pathMarks.Add(V.K());
-			if (!ErrorContext.fY(e)) V.bH('/').bH(e);
+			if (!ErrorContext.fY(e)) V.Append('/').Append(e);
 			if (akz || aky) N.Push(akz ? "{" : "[");
 			if (errors != null) errors.MarkMatched(V);
 			if ((akz || aky) && !o.X() && akq.Contains(O.y(V)) && (akz || JsonStreamContext.B(N, N.M() - 1))) {

@@ -3,7 +3,7 @@ using System.Text;
 
 namespace GoogleSheets {
 	/// <summary>
-	/// The part's string builder: bH appends, K gives the length, m the character at an index, t
+	/// The part's string builder: Append appends, K gives the length, m the character at an index, t
 	/// sets the length, YJ inserts at an index.
 	/// </summary>
 	public class TextBuilder {
@@ -13,9 +13,8 @@ namespace GoogleSheets {
 		public TextBuilder(int capacity) { text = new StringBuilder(capacity); }
 		public TextBuilder(string value) { text = new StringBuilder(value); }
 
-		public TextBuilder bH(object value) { text.Append(value); return this; }
-		public TextBuilder bH(char value) { text.Append(value); return this; }
-		public TextBuilder bH(string value) { text.Append(value); return this; }
+		public TextBuilder Append(object value) { text.Append(value); return this; }
+		public TextBuilder Append(char value) { text.Append(value); return this; }
 		public TextBuilder AppendLine(string value) { text.Append(value).Append('\n'); return this; }
 		public int K() { return text.Length; }
 		public char m(int index) { return text[index]; }

@@ -255,7 +255,7 @@ namespace GoogleSheets {
 				if (name.Length >= 2 && ((name[0] == '[' && name[name.Length - 1] == ']') || (name[0] == '"' && name[name.Length - 1] == '"') || (name[0] == '`' && name[name.Length - 1] == '`')))
 					name = name.Substring(1, name.Length - 2);
 				builder.t(0);
-				builder.bH(name);
+				builder.Append(name);
 			}
 			return false;
 		}

@@ -153,9 +153,9 @@ namespace GoogleSheets {
 			pathMarks.Add(m.K());
 			nameMarks.Add(r.K());
 			string step = c ? qName : localName;
-			m.bH('/').bH(step);
-			r.bH('/').bH(step);
-			if (place > 0) r.bH('[').bH(place).bH(']');
+			m.Append('/').Append(step);
+			r.Append('/').Append(step);
+			if (place > 0) r.Append('[').Append(place).Append(']');
 			texts.Add(aqc = new TextBuilder());
 			string path = m.ToString();
 			if (!j.X() && (l.ContainsKey(path) || (b && pathMarks.Count == 1))) j.u(path);
@@ -286,10 +286,10 @@ namespace GoogleSheets {
 							break;
 						}
 						case XmlToken.Text:
-							if (texts.Count > 0) aqc.bH(XmlReaders.Decode(token.Raw));
+							if (texts.Count > 0) aqc.Append(XmlReaders.Decode(token.Raw));
 							break;
 						case XmlToken.CharacterData:
-							if (texts.Count > 0) aqc.bH(token.Raw.Substring(9, token.Raw.Length - 12));
+							if (texts.Count > 0) aqc.Append(token.Raw.Substring(9, token.Raw.Length - 12));
 							break;
 					}
 					if (Q != null) return;
