@@ -94,10 +94,10 @@ namespace ceo190K {
                 l = false;
                 ddx = false;
             }
-            ddq.Q(parser.GetSelect());
+            ddq.Translate(parser.GetSelect());
             MapColumns(Input, columns, isNavigation);
-            String idUrl = ddq.o(ServiceUrl, entitySet, table.GetExtraInfo("other:TableHref"));
-            String countMode = ddq.V();
+            String idUrl = ddq.GetKeyPath(ServiceUrl, entitySet, table.GetExtraInfo("other:TableHref"));
+            String countMode = ddq.GetCountOption();
             // A count-only request turns off select, order, top and skip. idUrl is blanked only
             // when it is non-empty, so a count is never sent to a single-entity URL.
             if (AL.EqualsIgnoreCase(countMode, "CountOnly")) {
@@ -110,12 +110,12 @@ namespace ceo190K {
             }
             INextPageSink pageProvider = (INextPageSink)h.GetObject("pageprovider");
             pageIndex = 0;
-            // A top value is sent only when the query has a LIMIT, top is allowed, ddq.H() holds
+            // A top value is sent only when the query has a LIMIT, top is allowed, ddq.IsFilterPushedDown() holds
             // and the table is not a navigation. Otherwise limit stays 0 and later checks treat it
             // as unlimited.
-            limit = U && ddq.H() && !isNavigation && parser.GetSelect().GetLimit() > -1 ? parser.GetSelect().GetLimit() : 0;
+            limit = U && ddq.IsFilterPushedDown() && !isNavigation && parser.GetSelect().GetLimit() > -1 ? parser.GetSelect().GetLimit() : 0;
             int pageSize = -1;
-            String apply = ddq.N();
+            String apply = ddq.GetApply();
             // The key URL is used only for a plain search with no aggregation, no preset url in
             // ddr, filtering still on and a non-empty idUrl from the key lookup.
             bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(Input.GetAttribute("urltype"));
@@ -193,7 +193,7 @@ namespace ceo190K {
                 Input.SetAttribute("keytypes", keyTypes.ToString());
             }
             if (AL.IsNullOrEmpty(Input.GetAttribute("directurl"))) {
-                String select = ddq.D();
+                String select = ddq.GetSelect();
                 if (limit > 0) {
                     if (U) {
                         // When ddv is positive and smaller than the limit, it caps the page. For
@@ -250,9 +250,9 @@ namespace ceo190K {
                     }
                 }
                 Input.SetAttribute("select", (base.IncludeSelect ? select : ""));
-                Input.SetAttribute("filter", (s ? ddq.Q() : ""));
+                Input.SetAttribute("filter", (s ? ddq.GetFilter() : ""));
                 Input.SetAttribute("apply", apply);
-                Input.SetAttribute("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
+                Input.SetAttribute("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.GetOrderBy() : ""));
                 if (countMode.Equals("CountOnly"))
                     ddx = false;
                 Input.SetAttribute("count", countMode);
@@ -272,7 +272,7 @@ namespace ceo190K {
                         Input.SetAttribute("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
-                                Input.SetAttribute("expand", ddq.I());
+                                Input.SetAttribute("expand", ddq.GetExpand());
                                 // The related set is pushed as the navigation target when there is
                                 // no URL yet or the URL already uses $expand. The parent href, the
                                 // text before the last '/', becomes the table href.

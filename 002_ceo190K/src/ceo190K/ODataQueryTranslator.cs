@@ -10,7 +10,7 @@ namespace ceo190K
         /// present, SELECT becomes an $apply aggregate instead of $select. A $select that is
         /// already set is not rebuilt.
         /// </summary>
-        public virtual void Q(SqlQueryStatement statement)
+        public virtual void Translate(SqlQueryStatement statement)
         {
             if (this.dfb && this.HasAggregateColumns(statement.GetColumns()))
             {
@@ -33,22 +33,22 @@ namespace ceo190K
             this.expandClause = this.BuildExpand();
         }
 
-        public string D()
+        public string GetSelect()
         {
             return this.selectClause;
         }
 
-        public string m()
+        public string GetOrderBy()
         {
             return this.orderByClause;
         }
 
-        public string Q()
+        public string GetFilter()
         {
             return this.filterClause;
         }
 
-        public string I()
+        public string GetExpand()
         {
             return this.expandClause;
         }
@@ -57,7 +57,7 @@ namespace ceo190K
         /// Returns a key path only when dfk is set and the criteria matched every key column.
         /// Otherwise it returns an empty string.
         /// </summary>
-        public virtual string o(string baseUrl, string entitySet, string resourcePath)
+        public virtual string GetKeyPath(string baseUrl, string entitySet, string resourcePath)
         {
             string keyPath = null;
             if (this.dfk)
@@ -75,7 +75,7 @@ namespace ceo190K
         /// Maps the detected count mode to a count option. Count plus other columns gives an inline
         /// count, count alone gives a count-only request, and everything else gives none.
         /// </summary>
-        public virtual string V()
+        public virtual string GetCountOption()
         {
             string countOption = null;
             if (this.countMode == ODataQueryTranslator.CountMode.calcSelevAndRows)
@@ -197,7 +197,7 @@ namespace ceo190K
             this.dfi = value;
         }
 
-        public bool H()
+        public bool IsFilterPushedDown()
         {
             return this.filterPushedDown;
         }
@@ -213,7 +213,7 @@ namespace ceo190K
         /// transformation exists. For example: "compute(...)/filter(A gt
         /// 1)/groupby((B),aggregate(Price with sum as Total))/filter(Total gt 5)".
         /// </summary>
-        public string N()
+        public string GetApply()
         {
             string apply = null;
             if (AL.IsNullOrEmpty(this.applyParts.Compute) && AL.IsNullOrEmpty(this.applyParts.Aggregate) && AL.IsNullOrEmpty(this.applyParts.GroupBy) && AL.IsNullOrEmpty(this.applyParts.Having))
