@@ -21,7 +21,7 @@ namespace ceo190K {
 		protected internal bool IncludeSelect = true;
 		protected internal bool UseCsrfToken = false;
 		protected internal string ServerTimeZone = null;
-		/// <summary>Whether the query translator sends the whole criteria of a navigation (ODataQueryTranslator.Pm).</summary>
+		/// <summary>Whether the query translator sends the whole criteria of a navigation (ODataQueryTranslator.SetSendWholeNavigationCriteria).</summary>
 		protected internal bool SendWholeNavigationCriteria = false;
 		/// <summary>Whether a LIMIT cut the page, so more rows may follow.</summary>
 		protected internal bool PageCut = false;

@@ -97,12 +97,12 @@ namespace ceo190K {
     protected internal EvdeFen.Sql.SqlParser djv = null;
 
     public GraphQueryTranslator() {
-      PQ(true);
-      G("");
+      SetConvertToGmt(true);
+      SetDateTimeOffsetFormat("");
     }
     public GraphQueryTranslator(EvdeFen.Sql.SqlExpression criteria) {
-      PQ(true);
-      G("");
+      SetConvertToGmt(true);
+      SetDateTimeOffsetFormat("");
       p(criteria);
     }
 

@@ -13,15 +13,15 @@ namespace ceo190K {
             if (AL.IsNullOrEmpty(ServiceUrl))
                 ServiceUrl = Input.GetAttribute("url");
             dea = Connection.BoolProperty("SupportsFormulas", dea);
-            ddq.PF(Connection.BoolProperty("UseGMT", false));
-            ddq.PQ(Connection.BoolProperty("convertdatetimetogmt", false) || Connection.BoolProperty("ConvertToGMT", false));
-            ddq.L(DateFormat());
-            ddq.E(DateTimeFormat());
-            ddq.G(base.DateTimeOffsetFormat());
-            ddq.PP(ServerTimeZone);
-            ddq.Pc(dea);
-            ddq.Pm(SendWholeNavigationCriteria);
-            ddq.Pd(Connection.BoolProperty("SupportsGetOnPKFilter", true));
+            ddq.SetUseGmt(Connection.BoolProperty("UseGMT", false));
+            ddq.SetConvertToGmt(Connection.BoolProperty("convertdatetimetogmt", false) || Connection.BoolProperty("ConvertToGMT", false));
+            ddq.SetDateFormat(DateFormat());
+            ddq.SetDateTimeFormat(DateTimeFormat());
+            ddq.SetDateTimeOffsetFormat(base.DateTimeOffsetFormat());
+            ddq.SetServerTimeZone(ServerTimeZone);
+            ddq.SetSupportsFormulas(dea);
+            ddq.SetSendWholeNavigationCriteria(SendWholeNavigationCriteria);
+            ddq.SetSupportsGetOnKeyFilter(Connection.BoolProperty("SupportsGetOnPKFilter", true));
             if (!ddx)
                 ddx = Connection.BoolProperty("UseClientSidePaging", false);
             bool isNavigation = false;
@@ -37,9 +37,9 @@ namespace ceo190K {
                 isNavigation = true;
                 UseIdUrl = false;
             }
-            ddq.N(Connection.GetConnectionProperty("CollectionFilterMode"));
-            ddq.Y(QueryHelpers.GetTableColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
-            ddq.j(ODataVersionNumber() + "");
+            ddq.SetLambdaOperator(Connection.GetConnectionProperty("CollectionFilterMode"));
+            ddq.SetColumns(QueryHelpers.GetTableColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
+            ddq.SetODataVersion(ODataVersionNumber() + "");
             ddq.m(ODataDefaults.K(Connection, ServiceUrl));
             ddq.B(ODataDefaults.G(Connection, ServiceUrl));
             Input.SetAttribute("useidurl", "" + UseIdUrl);
@@ -62,8 +62,8 @@ namespace ceo190K {
                 l = false;
             } else {
                 if (isNavigation) {
-                    ddq.Pj(true);
-                    ddq.PO(table.GetExtraInfo("other:TableKind"));
+                    ddq.SetIsNavigation(true);
+                    ddq.SetTableKind(table.GetExtraInfo("other:TableKind"));
                     kind = "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "Collection" : "Entity";
                     Input.SetAttribute("navigationType", kind);
                     parentIsSingle = AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false);
@@ -74,7 +74,7 @@ namespace ceo190K {
                     hasUrl = parentFiltered = ApplyParentFilter(h, Input, table, columns, parser.GetSelect());
                     if (!parentFiltered && !parentIsSingle) {
                         String tableHref = table.GetExtraInfo("other:TableHref");
-                        ddq.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
+                        ddq.SetNavigationPath(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
                         SetParentIds(columns, Input);
                     }
                 }

@@ -93,12 +93,12 @@ namespace ceo190K
             return countOption;
         }
 
-        public void j(string value)
+        public void SetODataVersion(string value)
         {
             this.odataVersion = AL.ParseDouble(value, this.odataVersion);
         }
 
-        public void Y(TableColumns value)
+        public void SetColumns(TableColumns value)
         {
             this.C = value;
         }
@@ -113,17 +113,17 @@ namespace ceo190K
             this.dfc = value;
         }
 
-        public void E(string value)
+        public void SetDateTimeFormat(string value)
         {
             this.dateTimeFormat = value;
         }
 
-        public void G(string value)
+        public void SetDateTimeOffsetFormat(string value)
         {
             this.dateTimeOffsetFormat = value;
         }
 
-        public void L(string value)
+        public void SetDateFormat(string value)
         {
             this.dateFormat = value;
         }
@@ -131,7 +131,7 @@ namespace ceo190K
         /// <summary>
         /// An empty value is ignored, so lambdaOperator keeps its default "any".
         /// </summary>
-        public void N(string value)
+        public void SetLambdaOperator(string value)
         {
             if (!AL.IsNullOrEmpty(value))
             {
@@ -139,37 +139,37 @@ namespace ceo190K
             }
         }
 
-        public void PQ(bool value)
+        public void SetConvertToGmt(bool value)
         {
             this.dfd = value;
         }
 
-        public void PP(string value)
+        public void SetServerTimeZone(string value)
         {
             this.X = value;
         }
 
-        public void Pj(bool value)
+        public void SetIsNavigation(bool value)
         {
             this.dfe = value;
         }
 
-        public void PF(bool value)
+        public void SetUseGmt(bool value)
         {
             this.dff = value;
         }
 
-        public void PO(string value)
+        public void SetTableKind(string value)
         {
             this.a = value;
         }
 
-        public void PY(string value)
+        public void SetNavigationPath(string value)
         {
             this.i = value;
         }
 
-        public void Pm(bool value)
+        public void SetSendWholeNavigationCriteria(bool value)
         {
             this.M = value;
         }
@@ -178,7 +178,7 @@ namespace ceo190K
         /// Names are stored lower-cased because the lookup in V lower-cases the column name before
         /// comparing.
         /// </summary>
-        public void Pt(string[] columns)
+        public void SetCustomFilterColumns(string[] columns)
         {
             this.customFilterColumns = new SimpleList<string>();
             foreach (string column in columns)
@@ -192,7 +192,7 @@ namespace ceo190K
             this.dfh = value;
         }
 
-        public void Pc(bool value)
+        public void SetSupportsFormulas(bool value)
         {
             this.dfi = value;
         }
@@ -202,7 +202,7 @@ namespace ceo190K
             return this.filterPushedDown;
         }
 
-        public void Pd(bool value)
+        public void SetSupportsGetOnKeyFilter(bool value)
         {
             this.dfk = value;
         }

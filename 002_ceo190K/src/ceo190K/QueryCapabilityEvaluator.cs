@@ -66,16 +66,16 @@ namespace ceo190K {
 
 						check = !supported;
 						if (!check) {
-							dfo.Pc(dfm);
+							dfo.SetSupportsFormulas(dfm);
 							dfo.PX(v);
 							isNavigation = AL.EqualsIgnoreCase(tableKind, "navigation_set") || AL.EqualsIgnoreCase(tableKind, "navigation_single");
-							dfo.Pj(isNavigation);
-							dfo.Y(a);
-							dfo.j("4.0");
-							dfo.N(dfl);
+							dfo.SetIsNavigation(isNavigation);
+							dfo.SetColumns(a);
+							dfo.SetODataVersion("4.0");
+							dfo.SetLambdaOperator(dfl);
 							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.ParseBool(this.j.GetExtraInfo("other:ParentIsSingle"), false));
 							if (!check) {
-								dfo.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
+								dfo.SetNavigationPath(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
 							}
 
 							supported = dfo.Pv(this.statement);
