@@ -8,7 +8,7 @@ namespace Exchange.Tests {
 		private static string Restriction(string where, OperationItem view) {
 			SqlParser query = SqlParser.Parse("SELECT * FROM [Calendar] WHERE " + where);
 			TableColumns columns = new TableColumns(new ExchangeDataConnection().GetColumns(null, null, "Calendar"));
-			return new EwsRestrictionBuilder(query.GetStatement(), columns, query.GetStatementType(), false).B(view);
+			return new EwsRestrictionBuilder(query.GetStatement(), columns, query.GetStatementType(), false).GetRestriction(view);
 		}
 
 		private const string Subject = "<t:FieldURI FieldURI=\"item:Subject\" />";

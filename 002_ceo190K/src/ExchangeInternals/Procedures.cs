@@ -15,12 +15,12 @@ namespace ceo190K {
 			Input.SetAttribute("url", context.GetInput("server"));
 			Input.SetAttribute("foldername", base.Table.ToLower());
 
-			string inserts = Restriction.p();
+			string inserts = Restriction.GetColumnValues();
 			if (AL.IsNullOrEmpty(inserts) || inserts.Equals("|")) {
 				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
-			string[] names = Restriction.V().ToArray(typeof(string));
-			string[] values = Restriction.H().ToArray(typeof(string));
+			string[] names = Restriction.GetFieldNames().ToArray(typeof(string));
+			string[] values = Restriction.GetFieldValues().ToArray(typeof(string));
 			foreach (ColumnInfo column in Columns.A()) {
 				int index = IndexOfName(names, column.GetColumnName());
 				if (index > -1) {
@@ -33,7 +33,7 @@ namespace ceo190K {
 				}
 			}
 			// A ParentFolderId among the values names the folder the item is created in.
-			string parentFolderId = Restriction.G();
+			string parentFolderId = Restriction.GetParentFolderIds();
 			if (!AL.IsNullOrEmpty(parentFolderId)) {
 				Input.SetAttribute("folderid", parentFolderId);
 			}
@@ -74,12 +74,12 @@ namespace ceo190K {
 
 			string itemIds = context.GetInput("ItemId");
 			if (AL.IsNullOrEmpty(itemIds)) {
-				itemIds = FindItemIds(base.Table, Restriction.B(Input));
+				itemIds = FindItemIds(base.Table, Restriction.GetRestriction(Input));
 			}
 			if (AL.IsNullOrEmpty(itemIds)) {
 				return;
 			}
-			string changeKey = Restriction.j();
+			string changeKey = Restriction.GetItemChangeKey();
 			foreach (string itemId in AL.Split(itemIds, true, ',')) {
 				Input.ReplaceAttribute("itemid", itemId);
 				Input.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.GetItemChangeKey(base.Table, itemId) : changeKey);

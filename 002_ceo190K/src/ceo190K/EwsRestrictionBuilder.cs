@@ -36,7 +36,7 @@ namespace ceo190K
 			this.skipUnsupported = skipUnsupported;
 		}
 
-		public string o()
+		public string GetColumnNameList()
 		{
 			string text = "";
 			if (this.statement != null && this.statement.GetColumnNames() != null)
@@ -53,7 +53,7 @@ namespace ceo190K
 			return text;
 		}
 
-		public string G()
+		public string GetParentFolderIds()
 		{
 			TextBuilder tP = new TextBuilder();
 			if ((this.statementType == StatementType.SELECT || this.statementType == StatementType.UPDATE || this.statementType == StatementType.DELETE) && this.statement.GetCriteria() != null)
@@ -67,7 +67,7 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		public string p()
+		public string GetColumnValues()
 		{
 			TextBuilder tP = new TextBuilder();
 			if (this.statement.GetColumns() != null)
@@ -77,7 +77,7 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		public SimpleList<string> K()
+		public SimpleList<string> GetColumnNames()
 		{
 			SimpleList<string> iNb = new SimpleList<string>();
 			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = this.statement.GetColumns().GetEnumerator())
@@ -108,7 +108,7 @@ namespace ceo190K
 			return iNb;
 		}
 
-		public SimpleList<string> W()
+		public SimpleList<string> EvaluateColumnValues()
 		{
 			SimpleList<string> iNb = new SimpleList<string>();
 			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = this.statement.GetColumns().GetEnumerator())
@@ -138,7 +138,7 @@ namespace ceo190K
 			return iNb;
 		}
 
-		public string j()
+		public string GetItemChangeKey()
 		{
 			string result;
 			if (this.statement.GetCriteria() == null)
@@ -161,7 +161,7 @@ namespace ceo190K
 			return result;
 		}
 
-		public string m()
+		public string GetUpdateValues()
 		{
 			TextBuilder tP = new TextBuilder();
 			if (this.statementType == StatementType.UPDATE && this.statement.GetColumns() != null)
@@ -171,17 +171,17 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		public SimpleList<string> V()
+		public SimpleList<string> GetFieldNames()
 		{
 			return this.fieldNames;
 		}
 
-		public SimpleList<string> H()
+		public SimpleList<string> GetFieldValues()
 		{
 			return this.fieldValues;
 		}
 
-		public string u()
+		public string GetSortOrder()
 		{
 			TextBuilder tP = new TextBuilder();
 			if (this.statement != null)
@@ -233,7 +233,7 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		public string Go()
+		public string GetFolderChangeKey()
 		{
 			string result;
 			if (this.statement == null || this.statement.GetCriteria() == null)
@@ -256,7 +256,7 @@ namespace ceo190K
 			return result;
 		}
 
-		public string B(OperationItem restriction)
+		public string GetRestriction(OperationItem restriction)
 		{
 			TextBuilder tP = new TextBuilder();
 			this.hasCalendarStart = false;

@@ -60,9 +60,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     Input.SetAttribute("bodytype",bodytype); 
         
-		string filter=base.Restriction.B(Input);
-    string sortorder=base.Restriction.u();
-    string select=this.ExpandSelection(base.Restriction.o(),base.Table);
+		string filter=base.Restriction.GetRestriction(Input);
+    string sortorder=base.Restriction.GetSortOrder();
+    string select=this.ExpandSelection(base.Restriction.GetColumnNameList(),base.Table);
     string itemid="";
     string folderid="";
     limit=((SqlSelectStatement)base.Query.GetStatement()).GetLimit();
@@ -119,7 +119,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }
 
     //cache the parent folder id to ensure that folders match filters
-    parentfolderid=base.Restriction.G();
+    parentfolderid=base.Restriction.GetParentFolderIds();
     Input.SetAttribute("parentfolderid", parentfolderid);
 		
     //limits

@@ -19,7 +19,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     Input.SetAttribute("foldername", base.Table.ToLower());
     Input.SetAttribute("itemid",context.GetInput("ItemId"));
     
-    string changeKey=Restriction.j();//chanageKey
+    string changeKey=Restriction.GetItemChangeKey();//chanageKey
     if(AL.IsNullOrEmpty(changeKey)){
       // If no change key is supplied, one is looked up by ItemId, because the update request needs
       // it.
@@ -27,13 +27,13 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }
     Input.SetAttribute("itemchangekey",changeKey);
     
-    string updates=Restriction.m();
+    string updates=Restriction.GetUpdateValues();
     if(AL.IsNullOrEmpty(updates)){
       throw new OperationException("ExchangeError","You must specify column(s) to update");
     }
     
-    string[] names=Restriction.V().ToArray(typeof(string));
-		string[] values=Restriction.H().ToArray(typeof(string));
+    string[] names=Restriction.GetFieldNames().ToArray(typeof(string));
+		string[] values=Restriction.GetFieldValues().ToArray(typeof(string));
     
     foreach(ColumnInfo column in Columns.A()){//enumerate all column definitions
       string columnName=column.GetColumnName();//the column name

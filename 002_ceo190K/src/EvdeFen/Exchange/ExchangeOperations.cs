@@ -95,7 +95,7 @@ namespace ceo190K
 				Input.SetAttribute("url", _oRequest.GetInput("server"));
 				Input.SetAttribute("foldername", base.Table);
 
-				string sUpdates = Restriction.p();
+				string sUpdates = Restriction.GetColumnValues();
 				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
@@ -140,14 +140,14 @@ namespace ceo190K
 				Input.SetAttribute("folderid", folderId);
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
-				string folderchangekey = Restriction.Go();
+				string folderchangekey = Restriction.GetFolderChangeKey();
 				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.Table, folderId);
 				}
 				Input.SetAttribute("folderchangekey", folderchangekey);
 
-				string sUpdates = Restriction.m();
+				string sUpdates = Restriction.GetUpdateValues();
 				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
@@ -178,9 +178,9 @@ namespace ceo190K
 				// The required values for deleting a folder
 				Input.SetAttribute("url", _oRequest.GetInput("server"));
 				Input.SetAttribute("foldername", base.Table.ToLower());
-				Input.SetAttribute("parentfoldername", Restriction.G());
+				Input.SetAttribute("parentfoldername", Restriction.GetParentFolderIds());
 				Input.SetAttribute("folderid", _oRequest.GetInput("FolderId"));
-				string folderchangekey = Restriction.Go();
+				string folderchangekey = Restriction.GetFolderChangeKey();
 				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.Table, _oRequest.GetInput("FolderId"));
