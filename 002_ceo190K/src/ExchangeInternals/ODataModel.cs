@@ -85,20 +85,20 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// A response reader of the OData layer: takes the charset (at), content type (ai), protocol
-	/// version (aU), whether to add the headers to the output (aO) from which response (ae) and URL
-	/// (gz), the text in chunks (te); ga tells whether it has read all it wants, gg finishes a record.
+	/// A response reader of the OData layer: takes the charset (SetCharset), content type (SetContentType), protocol
+	/// version (SetProtocolVersion), whether to add the headers to the output (SetAddHeaders) from which response (SetResponse) and URL
+	/// (SetUrl), the text in chunks (ReadChars); HasReadEnough tells whether it has read all it wants, Finish finishes a record.
 	/// </summary>
 	internal interface IResponseReader {
-		void at(string charset);
-		void ai(string contentType);
-		void aU(string version);
-		void aO(bool value);
-		void ae(HttpExchange response);
-		void gz(string url);
-		bool ga();
-		void gg();
-		void te(char[] buffer, int offset, int count);
+		void SetCharset(string charset);
+		void SetContentType(string contentType);
+		void SetProtocolVersion(string version);
+		void SetAddHeaders(bool value);
+		void SetResponse(HttpExchange response);
+		void SetUrl(string url);
+		bool HasReadEnough();
+		void Finish();
+		void ReadChars(char[] buffer, int offset, int count);
 	}
 
 	/// <summary>Decodes bytes of a charset into characters and hands them on (Decode), keeping a split character for the next chunk.</summary>

@@ -58,28 +58,28 @@ namespace ceo190K {
             this.includeEntityTypes = value;
         }
 
-        public void at(string charset) {
+        public void SetCharset(string charset) {
             XmlReader.SetConfig("Charset=" + charset);
         }
 
-        public void aU(string value) {
+        public void SetProtocolVersion(string value) {
             SetODataVersion(value);
         }
 
-        public bool ga() {
+        public bool HasReadEnough() {
             return false;
         }
 
-        public void aO(bool value) {
+        public void SetAddHeaders(bool value) {
         }
 
-        public void ae(HttpExchange value) {
+        public void SetResponse(HttpExchange value) {
         }
 
-        public void gz(string value) {
+        public void SetUrl(string value) {
         }
 
-        public void ai(string type) {
+        public void SetContentType(string type) {
             if (type.Contains("xml") || type.Contains("atom")) {
                 this.contentType = "XML";
             } else {
@@ -94,7 +94,7 @@ namespace ceo190K {
         public void ac(string value) {
         }
 
-        public void te(char[] buffer, int offset, int count) {
+        public void ReadChars(char[] buffer, int offset, int count) {
             if (parseError != null) {
                 return;
             }
@@ -705,7 +705,7 @@ namespace ceo190K {
             return StringHelpers.Substring(name, colon + 1);
         }
 
-        public void gg() {
+        public void Finish() {
         }
 
         private static ODataList<string> propertyAttributes = new ODataList<string>();

@@ -210,20 +210,20 @@ namespace ceo190K {
             this.ConfigureJson(settings);
             this.ConfigureXml(settings);
         }
-        public void gz(string url) {
+        public void SetUrl(string url) {
             this.fullUrl = url;
         }
-        public void aO(bool capture) {
+        public void SetAddHeaders(bool capture) {
             this.captureHeaders = capture;
         }
-        public void ae(HttpExchange source) {
+        public void SetResponse(HttpExchange source) {
             this.connection = source;
         }
         /// <summary>
         /// A version change rebuilds only the JSON setup, because only the JSON paths depend on the
         /// version.
         /// </summary>
-        public void aU(string version) {
+        public void SetProtocolVersion(string version) {
             this.SetODataVersion(version);
             this.ConfigureJson(this.Context);
         }
@@ -231,7 +231,7 @@ namespace ceo190K {
         /// Sends the value to every reader that exists, so the same setting applies whichever
         /// format the response turns out to be.
         /// </summary>
-        public void at(string value) {
+        public void SetCharset(string value) {
             this.xmlReader.W(value);
             if (this.pagingReader != null) {
                 this.pagingReader.K(value);
@@ -246,7 +246,7 @@ namespace ceo190K {
         /// makes parsing fail with an invalid-markup error. The collection format is filled in only
         /// when none was configured.
         /// </summary>
-        public void ai(string contentType) {
+        public void SetContentType(string contentType) {
             if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
                 this.Format = "JSON";
                 if (this.CollectionFormat.Equals("")) {
@@ -265,7 +265,7 @@ namespace ceo190K {
         }
         /// <summary>
         /// With a pagingReader (navigation mode) JSON goes to it, otherwise to jsonReader. The
-        /// collection format is pushed again on each call because ai may have changed it after
+        /// collection format is pushed again on each call because SetContentType may have changed it after
         /// configuration.
         /// </summary>
         public void ac(string text) {
@@ -293,9 +293,9 @@ namespace ceo190K {
         }
         /// <summary>
         /// Chunked variant of ac with the same routing and error rules. It must be called only
-        /// after ai has set the format, or Format may not be "JSON" or "XML".
+        /// after SetContentType has set the format, or Format may not be "JSON" or "XML".
         /// </summary>
-        public void te(char[] buffer, int offset, int length) {
+        public void ReadChars(char[] buffer, int offset, int length) {
             if (this.error == null) {
                 try {
                     if (this.Format.Equals("JSON")) {
@@ -323,7 +323,7 @@ namespace ceo190K {
         /// as "meta:keeppaging" so the caller asks for the next page instead of stopping on an
         /// empty page.
         /// </summary>
-        public void gg() {
+        public void Finish() {
             if (this.pagingReader != null) {
                 this.pagingReader.u();
                 if (this.pagingReader.RowCount == 0) {
@@ -355,11 +355,11 @@ namespace ceo190K {
         /// <summary>
         /// Always returns false.
         /// </summary>
-        public bool ga() {
+        public bool HasReadEnough() {
             return false;
         }
         public void gM() {
-            this.gg();
+            this.Finish();
         }
         private void AddIdPaths(OrderedNameMap map, string path) {
             map.Put(path + "/__metadata/uri", "id");
@@ -835,7 +835,7 @@ namespace ceo190K {
                 aik.Put("meta:nextpage", aik.Size());
                 ((ObjectList)ail.Last()).Add(nextPageBuilder.ToString());
             }
-            // The row count is taken before the base reader is finished, so gg can tell whether
+            // The row count is taken before the base reader is finished, so Finish can tell whether
             // the page was empty.
             RowCount = ail.Size();
             this.A();
@@ -852,7 +852,7 @@ namespace ceo190K {
                     nextPageBuilder.Append((nextPageBuilder.Length() > 0 ? "|" : "rabbithole=")).Append(base.u.ToString());
                 }
             }
-            // Records that the end of an object was seen. gg uses this to decide whether empty
+            // Records that the end of an object was seen. Finish uses this to decide whether empty
             // pages keep paging.
             if ((aja && ("}").Equals(name))) {
                 reachedObjectEnd = true;

@@ -514,7 +514,7 @@ namespace ceo190K {
                         } else {
                             reader.Y = true;
                             reader.ac(content);
-                            reader.gg();
+                            reader.Finish();
                         }
                     }
                 }
@@ -802,9 +802,9 @@ namespace ceo190K {
 
                         if(reader != null) {
                             if(AL.ParseBool(Context.GetInput("addHeadersToOutput"),false)) {
-                                reader.aO(true);
-                                reader.ae(http);
-                                reader.gz(url);
+                                reader.SetAddHeaders(true);
+                                reader.SetResponse(http);
+                                reader.SetUrl(url);
                             }
                             handler = new ResponseStreamHandler(reader,http,Context.GetInput("requireheader"));
                             handler.x(Charset);

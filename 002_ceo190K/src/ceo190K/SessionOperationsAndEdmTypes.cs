@@ -256,7 +256,7 @@ namespace ceo190K {
       if (v == null)
       try {
         if (index == 1) {
-          reader.gg();
+          reader.Finish();
         }
       }
       catch (OperationException e) {
@@ -286,12 +286,12 @@ namespace ceo190K {
             charset = StringHelpers.Substring(charset, 0, charset.IndexOf(';'));
           }
         }
-        reader.at(charset);
-        reader.ai(value);
+        reader.SetCharset(charset);
+        reader.SetContentType(value);
       }
       else if (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion")) {
         try {
-          reader.aU(value);
+          reader.SetProtocolVersion(value);
         }
         catch (OperationException e) {
           v = e;
@@ -343,7 +343,7 @@ namespace ceo190K {
         }
         decoder.Decode(buffer, 0, length);
         // The parser is only driven while the reader does not report itself done.
-        if (!reader.ga()) {
+        if (!reader.HasReadEnough()) {
           parser.Parse();
         }
       }
@@ -356,7 +356,7 @@ namespace ceo190K {
     }
 
     public void s(char[] buf, int start, int len) {
-      reader.te(buf, start, len);
+      reader.ReadChars(buf, start, len);
     }
   }
 }

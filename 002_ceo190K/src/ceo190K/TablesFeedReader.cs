@@ -9,7 +9,7 @@ namespace ceo190K {
 	internal class TablesFeedReader : ODataService, IResponseReader, IXmlEventHandler, IJsonReaderEvents {
 
 		/// <summary>
-		/// Receives xml parser events; te() routes chunks here only when the content type resolved
+		/// Receives xml parser events; ReadChars() routes chunks here only when the content type resolved
 		/// to "XML".
 		/// </summary>
 		private XmlEventReader xmlParser = null;
@@ -26,7 +26,7 @@ namespace ceo190K {
 
 		/// <summary>
 		/// -1 means no feed or entry root seen yet, 0 means inside one, 1 means its end tag has
-		/// been seen; ga() reports the last state.
+		/// been seen; HasReadEnough() reports the last state.
 		/// </summary>
 		private int feedState = -1;
 
@@ -67,7 +67,7 @@ namespace ceo190K {
 		/// Set the user-specified char-set used by the parsers
 		/// </summary>
 		/// <param name="charset"></param>
-		public void at(string charset) {
+		public void SetCharset(string charset) {
 			xmlParser.SetConfig("Charset=" + charset);
 			jsonParser.SetConfig("Charset=" + charset);
 		}
@@ -76,9 +76,9 @@ namespace ceo190K {
 		/// Set the content mime-type; this will drive the deserializer to return the correct form of objects
 		/// </summary>
 		/// <param name="contentType"></param>
-		public void ai(string contentType) {
+		public void SetContentType(string contentType) {
 			// A content type containing "json" in any case wins over "xml" or "atom"; anything
-			// else is kept verbatim, and te() then records an error.
+			// else is kept verbatim, and ReadChars() then records an error.
 			bool p = AL.IsNullOrEmpty(contentType) || !contentType.ToLower().Contains("json");
 			if (!p) {
 				Format = "JSON";
@@ -98,7 +98,7 @@ namespace ceo190K {
 		/// Sets flag to apply response body as 'Bulk Mode' on following entity body
 		/// </summary>
 		/// <param name="enabled"></param>
-		public void aO(bool enabled) {
+		public void SetAddHeaders(bool enabled) {
 			this.bulkMode = enabled;
 		}
 
@@ -106,7 +106,7 @@ namespace ceo190K {
 		/// Sets the content stream for the entire result set
 		/// </summary>
 		/// <param name="stream"></param>
-		public void ae(HttpExchange stream) {
+		public void SetResponse(HttpExchange stream) {
 			contentStream = stream;
 		}
 
@@ -123,7 +123,7 @@ namespace ceo190K {
 		/// <param name="buffer"></param>
 		/// <param name="offset"></param>
 		/// <param name="length"></param>
-		public void te(char[] buffer, int offset, int length) {
+		public void ReadChars(char[] buffer, int offset, int length) {
 			// Once an error is recorded, every later chunk is dropped so gM() can report the first
 			// failure.
 			bool p = !(lastError == null);
@@ -207,7 +207,7 @@ namespace ceo190K {
 		/// Set the container moniker (eg. atom:"feed")
 		/// </summary>
 		/// <param name="moniker"></param>
-		public void aU(string moniker) {
+		public void SetProtocolVersion(string moniker) {
 			SetODataVersion(moniker);
 		}
 
@@ -223,14 +223,14 @@ namespace ceo190K {
 		/// Sets the reader namespace; unused for tables
 		/// </summary>
 		/// <param name="readerNamespace"></param>
-		public void gz(string readerNamespace) {
+		public void SetUrl(string readerNamespace) {
 		}
 
 		/// <summary>
 		/// Returns a flag indicating if the feed or entry element has been closed
 		/// </summary>
 		/// <returns></returns>
-		public bool ga() {
+		public bool HasReadEnough() {
 			return feedState == 1;
 		}
 
@@ -757,7 +757,7 @@ namespace ceo190K {
 		public void X(string tableId) {
 		}
 
-		public void gg() {
+		public void Finish() {
 
 		}
 	}
