@@ -149,15 +149,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// What a service's metadata says it supports: its OData version (n), $apply with aggregate (P),
-	/// filter (T) and groupby (b) transformations, and search (d).
+	/// What a service's metadata says it supports: its OData version (ODataVersion), $apply with aggregate (SupportsAggregate),
+	/// filter (SupportsFilter) and groupby (SupportsGroupBy) transformations, and search (SupportsSearch).
 	/// </summary>
 	internal class ODataCapabilities {
-		public string n = null;
-		public bool P = false;
-		public bool T = false;
-		public bool b = false;
-		public bool d = false;
+		public string ODataVersion = null;
+		public bool SupportsAggregate = false;
+		public bool SupportsFilter = false;
+		public bool SupportsGroupBy = false;
+		public bool SupportsSearch = false;
 	}
 
 	/// <summary>A sent request: its HTTP exchange (L) and the body read as bytes (g) or as text (F).</summary>

@@ -71,7 +71,7 @@ namespace ceo190K {
 			version = Connection.GetConnectionProperty("_DetectedODataVersion");
 			if (!AL.IsNullOrEmpty(version)) return version;
 			string source = AL.DefaultIfEmpty(Connection.GetConnectionProperty("HTTPTestFile"), Connection.GetConnectionProperty("Url"));
-			version = ODataMetadataParser.r(source);
+			version = ODataMetadataParser.GetODataVersion(source);
 			return AL.IsNullOrEmpty(version) || version == "-1.0" ? "3.0" : version;
 		}
 

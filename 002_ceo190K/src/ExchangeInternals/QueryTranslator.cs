@@ -107,15 +107,15 @@ namespace ceo190K {
 		/// </summary>
 		public static bool Y(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.SupportsGroupBy(Source(connection, url));
 		}
 		public static bool K(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.SupportsAggregate(Source(connection, url));
 		}
 		public static bool G(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.SupportsSearch(Source(connection, url));
 		}
 
 		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>

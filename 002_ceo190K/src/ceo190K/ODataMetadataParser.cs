@@ -105,44 +105,44 @@ namespace ceo190K {
             }
         }
 
-        public static string r(string url) {
+        public static string GetODataVersion(string url) {
             if (AL.IsNullOrEmpty(url)) {
                 return "-1.0";
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).n : null;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).ODataVersion : null;
         }
 
-        public static bool T(string url) {
+        public static bool SupportsAggregate(string url) {
             if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).P : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).SupportsAggregate : false;
         }
 
-        public static bool S(string url) {
+        public static bool SupportsGroupBy(string url) {
             if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).b : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).SupportsGroupBy : false;
         }
 
-        public static bool m(string url) {
+        public static bool SupportsSearch(string url) {
             if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).d : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).SupportsSearch : false;
         }
 
         public void gM() {
@@ -233,7 +233,7 @@ namespace ceo190K {
             }
             lock (capabilityCache) {
                 if (!capabilityCache.ContainsKey(serviceUrl)) {
-                    capabilities.n = string.Concat(metadata.I);
+                    capabilities.ODataVersion = string.Concat(metadata.I);
                     capabilityCache.Put(serviceUrl, capabilities);
                 }
             }
@@ -394,9 +394,9 @@ namespace ceo190K {
                     currentSchema.K.Add(function);
                 } else if (currentPath.EndsWith("/EntityContainer/Annotation")) {
                     if ("Org.OData.Aggregation.V1.ApplySupported".Equals(XmlReader.Attribute("Term"))) {
-                        capabilities.P = true;
+                        capabilities.SupportsAggregate = true;
                     }
-                } else if (capabilities.P && currentPath.EndsWith("/EntityContainer/Annotation/Record/PropertyValue")) {
+                } else if (capabilities.SupportsAggregate && currentPath.EndsWith("/EntityContainer/Annotation/Record/PropertyValue")) {
                     if ("Transformations".Equals(XmlReader.Attribute("Property"))) {
                         inTransformations = true;
                     }
@@ -649,11 +649,11 @@ namespace ceo190K {
                         inTransformations = false;
                     } else if (qualifiedName.Equals("String")) {
                         if (currentText.Equals("aggregate")) {
-                            capabilities.P = true;
+                            capabilities.SupportsAggregate = true;
                         } else if (currentText.Equals("filter")) {
-                            capabilities.T = true;
+                            capabilities.SupportsFilter = true;
                         } else if (currentText.Equals("groupby")) {
-                            capabilities.b = true;
+                            capabilities.SupportsGroupBy = true;
                         }
                     }
                 }
