@@ -101,19 +101,19 @@ namespace ceo190K {
 		public static string[] dcu = new string[] { "countdistinct", "average", "sum", "min", "max", "$count" };
 
 		/// <summary>
-		/// Whether $apply groupby (Y), aggregate (K) and search (G) are sent to the service: as the
+		/// Whether $apply groupby (AppliesGroupBy), aggregate (AppliesAggregate) and search (AppliesSearch) are sent to the service: as the
 		/// ApplyTransformations setting says (All, Off, or a list naming aggregate), else as the
 		/// metadata of the service (or of its HTTPTestFile) announced.
 		/// </summary>
-		public static bool Y(IDataConnection connection, string url) {
+		public static bool AppliesGroupBy(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
 			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.SupportsGroupBy(Source(connection, url));
 		}
-		public static bool K(IDataConnection connection, string url) {
+		public static bool AppliesAggregate(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
 			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.SupportsAggregate(Source(connection, url));
 		}
-		public static bool G(IDataConnection connection, string url) {
+		public static bool AppliesSearch(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
 			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.SupportsSearch(Source(connection, url));
 		}

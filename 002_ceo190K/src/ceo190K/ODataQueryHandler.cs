@@ -40,8 +40,8 @@ namespace ceo190K {
             ddq.SetLambdaOperator(Connection.GetConnectionProperty("CollectionFilterMode"));
             ddq.SetColumns(QueryHelpers.GetTableColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
             ddq.SetODataVersion(ODataVersionNumber() + "");
-            ddq.m(ODataDefaults.K(Connection, ServiceUrl));
-            ddq.B(ODataDefaults.G(Connection, ServiceUrl));
+            ddq.SetApplyAggregate(ODataDefaults.AppliesAggregate(Connection, ServiceUrl));
+            ddq.SetApplySearch(ODataDefaults.AppliesSearch(Connection, ServiceUrl));
             Input.SetAttribute("useidurl", "" + UseIdUrl);
             string kind = "Collection";
             bool parentIsSingle = false;

@@ -103,12 +103,12 @@ namespace ceo190K
             this.C = value;
         }
 
-        public void m(bool value)
+        public void SetApplyAggregate(bool value)
         {
             this.dfb = value;
         }
 
-        public void B(bool value)
+        public void SetApplySearch(bool value)
         {
             this.dfc = value;
         }

@@ -30,9 +30,9 @@ namespace ceo190K {
 				a = null;
 				O = true;
 			}
-			T = ODataDefaults.Y(U, U.GetConnectionProperty("Url"));
-			this.u = ODataDefaults.K(U, U.GetConnectionProperty("Url"));
-			this.q = ODataDefaults.G(U, U.GetConnectionProperty("Url"));
+			T = ODataDefaults.AppliesGroupBy(U, U.GetConnectionProperty("Url"));
+			this.u = ODataDefaults.AppliesAggregate(U, U.GetConnectionProperty("Url"));
+			this.q = ODataDefaults.AppliesSearch(U, U.GetConnectionProperty("Url"));
 			functionNames = ODataDefaults.Y(U);
 			check = !this.u;
 			if (!check) {
