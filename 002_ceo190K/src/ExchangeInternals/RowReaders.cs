@@ -3,14 +3,14 @@ using System.Collections.Generic;
 using System.Text;
 
 namespace ceo190K {
-	/// <summary>Takes each row a reader publishes (cy: the row stands as the context's current item and is published there).</summary>
+	/// <summary>Takes each row a reader publishes (PublishRow: the row stands as the context's current item and is published there).</summary>
 	internal interface IRowSink {
-		void cy(OperationContext settings);
+		void PublishRow(OperationContext settings);
 	}
 
 	/// <summary>Takes the rows of a batch at once.</summary>
 	internal interface IRowBatchSink {
-		void cF(SimpleList<OperationItem> rows);
+		void AddRows(SimpleList<OperationItem> rows);
 	}
 
 	/// <summary>The owner of a reader: takes its rows.</summary>
@@ -230,7 +230,7 @@ namespace ceo190K {
 				published.SetPlaces(aik);
 				published.SetRow(values);
 				if (owner != null) {
-					owner.cy(settings);
+					owner.PublishRow(settings);
 				} else {
 					settings.Publish();
 				}

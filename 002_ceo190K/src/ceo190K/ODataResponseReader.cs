@@ -325,13 +325,13 @@ namespace ceo190K {
         /// </summary>
         public void Finish() {
             if (this.pagingReader != null) {
-                this.pagingReader.u();
+                this.pagingReader.FinishPage();
                 if (this.pagingReader.RowCount == 0) {
                     if (AL.IsNullOrEmpty(this.pagingReader.NextLink)) {
                         // With no next link, paging still continues with the marker "cdataoffset",
                         // but only when the reader reached the end of an object and a "top" limit
                         // was given.
-                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.Context.GetInput("top"))) {
+                        if (this.pagingReader.HasReachedObjectEnd() && !AL.IsNullOrEmpty(this.Context.GetInput("top"))) {
                             this.Context.SetOutput("meta:keeppaging", "cdataoffset");
                             this.Context.Publish();
                         }
@@ -709,7 +709,7 @@ namespace ceo190K {
         /// Adds response headers and cookies as extra output rows when capture was requested.
         /// Capture is turned off after one read, so only the first response is recorded.
         /// </summary>
-        public void cy(OperationContext settings) {
+        public void PublishRow(OperationContext settings) {
             OrderedNameMap headers = null;
             OrderedNameMap cookies = null;
             int index;
@@ -756,7 +756,7 @@ namespace ceo190K {
             }
             settings.Publish();
         }
-        public void cF(SimpleList<OperationItem> rows) {
+        public void AddRows(SimpleList<OperationItem> rows) {
         }
     }
     /// <summary>
@@ -824,7 +824,7 @@ namespace ceo190K {
         /// added as a "meta:nextpage" value on the last row. The row is padded with nulls first so
         /// the value sits at the new column's position.
         /// </summary>
-        public void u() {
+        public void FinishPage() {
             if (((nextPageBuilder.Length() > 0 || NextLink != null) && ail.Size() > 0)) {
                 nextPageBuilder.Append((nextPageBuilder.Length() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
                 int count = ((ObjectList)ail.Last()).Size();
@@ -859,7 +859,7 @@ namespace ceo190K {
             }
             base.EndMember(name);
         }
-        public bool x() {
+        public bool HasReachedObjectEnd() {
             return reachedObjectEnd;
         }
     }
