@@ -788,7 +788,7 @@ namespace ceo190K {
 			{
 				// This holds the first key column of the written table, or an empty string when
 				// there is none.
-				string keyColumn = f(lastResult.N(), this.dataConnection);
+				string keyColumn = GetFirstKeyColumn(lastResult.N(), this.dataConnection);
 				SimpleList<OperationItem> entries = lastResult.u();
 				string batch = lastResult.Q();
 				EvdeFen.Sql.SqlParser statement = lastResult.D();
@@ -1955,7 +1955,7 @@ namespace ceo190K {
 		/// Returns the name of the first key column of the table. It returns an empty string when
 		/// the table is null, has no key column or its columns cannot be read.
 		/// </summary>
-		public static string f(EvdeFen.Sql.SqlTable table, EvdeFen.Sql.IDataConnection connection)
+		public static string GetFirstKeyColumn(EvdeFen.Sql.SqlTable table, EvdeFen.Sql.IDataConnection connection)
 		{
 			string keyColumn = "";
 			try
