@@ -54,7 +54,7 @@ namespace ceo190K {
             XmlReader.SetConfig("CacheContent=false");
         }
 
-        public void Y(bool value) {
+        public void SetIncludeEntityTypes(bool value) {
             this.includeEntityTypes = value;
         }
 
@@ -145,7 +145,7 @@ namespace ceo190K {
             return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).SupportsSearch : false;
         }
 
-        public void gM() {
+        public void CompleteMetadata() {
             if (parseError != null) {
                 if (parseError is OperationException) {
                     throw (OperationException)parseError;

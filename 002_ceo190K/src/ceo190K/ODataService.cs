@@ -145,11 +145,11 @@ namespace ceo190K {
                     ODataMetadataParser parser = new ODataMetadataParser(Context);
                     parser.SetODataVersion(ODataVersion.ToString());
                     parser.SetFormat(Format);
-                    parser.Y(option);
+                    parser.SetIncludeEntityTypes(option);
 
                     if(!AL.IsNullOrEmpty(Context.GetInput("_metadatafile"))) {
                         parser.ac(Context.GetInput("_metadatafile"));
-                        parser.gM();
+                        parser.CompleteMetadata();
                     }else{
                         string url = "";
                         if(!AL.IsNullOrEmpty(Context.GetInput("_odataserviceurl"))) {
@@ -170,7 +170,7 @@ namespace ceo190K {
                         SendRequest(url,"",request,parser,"GET",false,"");
                         metadata = parser.Metadata();
                         parser.ClearMetadata();
-                        parser.gM();
+                        parser.CompleteMetadata();
                     }
                 }
                 public void GetServiceDocument() {
