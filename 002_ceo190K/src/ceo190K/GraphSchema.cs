@@ -287,11 +287,11 @@ namespace ceo190K {
       return dju.ToLower() + "/" + recordId;
     }
 
-    protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
+    protected internal override void PlaceSelectedColumn(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
       if (!(AL.IsNullOrEmpty(column.GetExtraInfo("References")) && AL.IsNullOrEmpty(column.GetReference()))) {
         return;
       }
-      base.eq(column, name, builder, values);
+      base.PlaceSelectedColumn(column, name, builder, values);
     }
     internal EvdeFen.Sql.ColumnInfo djw = null;
     private string recordId = null;

@@ -19,13 +19,13 @@ namespace ceo190K
             else if (AL.IsNullOrEmpty(this.selectClause))
             {
                 DetectCountMode(statement);
-                string select = this.PE(statement);
+                string select = this.BuildSelect(statement);
                 this.selectClause = select;
             }
 
             // The filter is built before HAVING and ORDER BY. BuildOrderBy reads applyParts, so it
             // only sees the transformations that were set before it runs.
-            this.filterClause = this.PR(statement);
+            this.filterClause = this.BuildFilter(statement);
             this.applyParts.Having = this.BuildHavingFilter(statement);
             this.orderByClause = this.BuildOrderBy(statement);
             this.applyParts.Filter = this.filterClause;
@@ -292,7 +292,7 @@ namespace ceo190K
             bool found = false;
             foreach (SqlColumn column in columns)
             {
-                if (column is SqlFormulaColumn && m((SqlFormulaColumn)column, this.aggregateFunctions))
+                if (column is SqlFormulaColumn && IsAggregateFormula((SqlFormulaColumn)column, this.aggregateFunctions))
                 {
                     found = true;
                     break;
@@ -308,7 +308,7 @@ namespace ceo190K
         /// case $select is cleared, set to "*" in UseStar mode, or the expand's nested select is
         /// cleared.
         /// </summary>
-        protected internal virtual string PE(SqlQueryStatement statement)
+        protected internal virtual string BuildSelect(SqlQueryStatement statement)
         {
             SimpleList<string> selected = new SimpleList<string>();
             SimpleList<string> unselected = new SimpleList<string>();
@@ -335,14 +335,14 @@ namespace ceo190K
                 }
                 else if (column is SqlGeneralColumn)
                 {
-                    this.G(statement, (SqlGeneralColumn)column, selected, unselected, select);
+                    this.AddSelectColumn(statement, (SqlGeneralColumn)column, selected, unselected, select);
                 }
                 else if (column is SqlFormulaColumn)
                 {
-                    this.D(statement, (SqlFormulaColumn)column, selected, unselected, select);
+                    this.AddFormulaColumns(statement, (SqlFormulaColumn)column, selected, unselected, select);
                     // When dfc is set, supported non-aggregate formulas are also sent as $apply
                     // compute entries. For example, "length(Name) as L".
-                    if (this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
+                    if (this.dfc && CanComputeFormula((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
                         compute.Append(compute.Length() > 0 ? ", " : "").Append(this.FormatFunction((SqlFormulaColumn)column)).Append(" as ").Append(column.GetAlias());
                     }
@@ -378,7 +378,7 @@ namespace ceo190K
                     {
                         unselected.Add(columnName);
                         columnName = columnName.IndexOf('.') > 0 ? StringHelpers.Substring(columnName, 0, columnName.IndexOf('.')) : columnName;
-                        this.eq(column, columnName, select, selected);
+                        this.PlaceSelectedColumn(column, columnName, select, selected);
                     }
                 }
             }
@@ -390,7 +390,7 @@ namespace ceo190K
         /// Adds a plain column to the select. Unknown columns, pseudo-columns, navigation columns
         /// and columns from other tables are ignored.
         /// </summary>
-        protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
+        protected internal virtual void AddSelectColumn(SqlQueryStatement statement, SqlGeneralColumn column, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
         {
             SqlTable table = statement.GetResolvedTable(column.GetTableName());
             if (!((IColumnListing<ColumnInfo>)this.C).H(column.GetColumnName()))
@@ -414,7 +414,7 @@ namespace ceo190K
                     // Only the top-level property is selected. For example, "Address.City" selects
                     // "Address".
                     columnName = columnName.IndexOf('.') > 0 ? StringHelpers.Substring(columnName, 0, columnName.IndexOf('.')) : columnName;
-                    this.eq(info, columnName, select, selected);
+                    this.PlaceSelectedColumn(info, columnName, select, selected);
                 }
             }
         }
@@ -435,11 +435,11 @@ namespace ceo190K
                 {
                     continue;
                 }
-                else if (column is SqlFormulaColumn && m((SqlFormulaColumn)column, this.aggregateFunctions))
+                else if (column is SqlFormulaColumn && IsAggregateFormula((SqlFormulaColumn)column, this.aggregateFunctions))
                 {
                     this.AppendAggregate((SqlFormulaColumn)column, null, aggregate);
                 }
-                else if (column is SqlFormulaColumn && this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
+                else if (column is SqlFormulaColumn && this.dfc && CanComputeFormula((SqlFormulaColumn)column, this.aggregateFunctions))
                 {
                     compute.Append(compute.Length() > 0 ? ", " : "").Append(this.FormatFunction((SqlFormulaColumn)column)).Append(" as ").Append(column.GetAlias());
                 }
@@ -519,13 +519,13 @@ namespace ceo190K
         /// <summary>
         /// Walks formula arguments recursively so that every column a formula uses is selected.
         /// </summary>
-        protected internal virtual void D(SqlQueryStatement statement, SqlFormulaColumn formula, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
+        protected internal virtual void AddFormulaColumns(SqlQueryStatement statement, SqlFormulaColumn formula, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
         {
             foreach (SqlExpression parameter in formula.GetParameters())
             {
                 if (parameter is SqlFormulaColumn)
                 {
-                    this.D(statement, (SqlFormulaColumn)parameter, selected, unselected, select);
+                    this.AddFormulaColumns(statement, (SqlFormulaColumn)parameter, selected, unselected, select);
                 }
                 else if (parameter is SqlWildcardColumn)
                 {
@@ -533,7 +533,7 @@ namespace ceo190K
                 }
                 else if (parameter is SqlGeneralColumn)
                 {
-                    this.G(statement, (SqlGeneralColumn)parameter, selected, unselected, select);
+                    this.AddSelectColumn(statement, (SqlGeneralColumn)parameter, selected, unselected, select);
                 }
             }
         }
@@ -542,7 +542,7 @@ namespace ceo190K
         /// A formula counts as an aggregate when its mapped name is listed in functions.
         /// COUNT(DISTINCT x) only counts when "countdistinct" is listed.
         /// </summary>
-        public static bool m(SqlFormulaColumn formula, string[] functions)
+        public static bool IsAggregateFormula(SqlFormulaColumn formula, string[] functions)
         {
             bool isAggregate = IsInList(GetAggregateName(formula, null), functions);
             if (!isAggregate && AL.EqualsIgnoreCase("count", formula.GetColumnName()) && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlFormulaColumn) && AL.EqualsIgnoreCase("distinct", ((SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()))
@@ -580,7 +580,7 @@ namespace ceo190K
         /// through its first argument, for example SUM(ROUND(x)). The exception is swallowed so
         /// that an unknown name simply reads as unsupported.
         /// </summary>
-        public static bool Y(SqlFormulaColumn formula, string[] functions)
+        public static bool CanComputeFormula(SqlFormulaColumn formula, string[] functions)
         {
             bool supported = false;
             string functionName = null;
@@ -600,7 +600,7 @@ namespace ceo190K
             {
                 if (formula.GetParameters().Size() > 0 && (formula.GetParameters().Get(0) is SqlFormulaColumn))
                 {
-                    supported = Y((SqlFormulaColumn)formula.GetParameters().Get(0), functions);
+                    supported = CanComputeFormula((SqlFormulaColumn)formula.GetParameters().Get(0), functions);
                 }
                 else
                 {
@@ -617,7 +617,7 @@ namespace ceo190K
         /// and from version 4 on they go to the expand's nested $select. Navigation columns are
         /// never selected directly.
         /// </summary>
-        protected internal virtual void eq(ColumnInfo column, string columnName, TextBuilder select, SimpleList<string> selected)
+        protected internal virtual void PlaceSelectedColumn(ColumnInfo column, string columnName, TextBuilder select, SimpleList<string> selected)
         {
             if (this.dfe)
             {
@@ -667,7 +667,7 @@ namespace ceo190K
 
             foreach (SqlOrderSpec spec in statement.GetOrderBy())
             {
-                string path = U(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
+                string path = BuildOrderByItem(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
                 if (!AL.IsNullOrEmpty(path))
                 {
                     ODataRequestBuilder.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (SimpleList<string>)null);
@@ -683,7 +683,7 @@ namespace ceo190K
         /// column sort. The aliases map is only built when dfb is set, and aggregate sort keys
         /// depend on it.
         /// </summary>
-        public static string U(SqlOrderSpec spec, TableColumns columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, TypedHashtable<string, string> aliases)
+        public static string BuildOrderByItem(SqlOrderSpec spec, TableColumns columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, TypedHashtable<string, string> aliases)
         {
             string orderBy = null;
             if (spec.GetExpr() is SqlGeneralColumn)
@@ -700,7 +700,7 @@ namespace ceo190K
                     }
                 }
             }
-            else if ((spec.GetExpr() is SqlFormulaColumn) && m((SqlFormulaColumn)spec.GetExpr(), functions))
+            else if ((spec.GetExpr() is SqlFormulaColumn) && IsAggregateFormula((SqlFormulaColumn)spec.GetExpr(), functions))
             {
                 TextBuilder key = new TextBuilder();
                 j((SqlFormulaColumn)spec.GetExpr(), key);
@@ -744,7 +744,7 @@ namespace ceo190K
         /// columns are counted first, so the key path can later check for a full match. From
         /// version 4 on, a navigation query also renders the criteria into the expand filter.
         /// </summary>
-        public virtual string PR(SqlQueryStatement statement)
+        public virtual string BuildFilter(SqlQueryStatement statement)
         {
             TextBuilder filter = new TextBuilder();
             TextBuilder rawFilter = new TextBuilder();
@@ -785,7 +785,7 @@ namespace ceo190K
         /// Runs the same filter build and reports whether the whole WHERE clause could be sent to
         /// the service.
         /// </summary>
-        public bool Pv(SqlQueryStatement statement)
+        public bool CanSendWholeFilter(SqlQueryStatement statement)
         {
             TextBuilder filter = new TextBuilder();
             TextBuilder rawFilter = new TextBuilder();
@@ -1603,7 +1603,7 @@ namespace ceo190K
         {
             TypedOperand operand = new TypedOperand();
             operand.D = QueryHelpers.OperandKind.FORMULA;
-            if (!m(formula, this.aggregateFunctions))
+            if (!IsAggregateFormula(formula, this.aggregateFunctions))
             {
                 operand.C = this.FormatFunction(formula);
             }
@@ -1693,7 +1693,7 @@ namespace ceo190K
                 TextBuilder key = new TextBuilder();
                 foreach (SqlColumn column in statement.GetColumns())
                 {
-                    if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, this.aggregateFunctions))
+                    if ((column is SqlFormulaColumn) && IsAggregateFormula((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
                         j(column, key);
                         aliases.Put(key.ToString(), column.GetAlias());
@@ -1717,7 +1717,7 @@ namespace ceo190K
             TextBuilder key = new TextBuilder();
             foreach (SqlColumn column in columns)
             {
-                if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, functions))
+                if ((column is SqlFormulaColumn) && IsAggregateFormula((SqlFormulaColumn)column, functions))
                 {
                     j(column, key);
                     aliases.Put(key.ToString(), column.GetAlias());

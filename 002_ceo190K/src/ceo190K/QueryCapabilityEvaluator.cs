@@ -78,7 +78,7 @@ namespace ceo190K {
 								dfo.SetNavigationPath(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
 							}
 
-							supported = dfo.Pv(this.statement);
+							supported = dfo.CanSendWholeFilter(this.statement);
 						}
 					}
 					catch (Exception ) {
@@ -107,7 +107,7 @@ namespace ceo190K {
 				}
 
 				try {
-					orderBy = ODataQueryTranslator.U(orderSpec, a, "", tableKind, m, functionNames, columnAliases);
+					orderBy = ODataQueryTranslator.BuildOrderByItem(orderSpec, a, "", tableKind, m, functionNames, columnAliases);
 					check = !AL.IsNullOrEmpty(orderBy);
 					if (!check) {
 						supported = false;
@@ -137,13 +137,13 @@ namespace ceo190K {
 					formula = (SqlFormulaColumn)column;
 					check = !this.u;
 					if (!check) {
-						supported = ODataQueryTranslator.m(formula, functionNames);
+						supported = ODataQueryTranslator.IsAggregateFormula(formula, functionNames);
 						m = false;
 					}
 
 					check = supported || !this.q;
 					if (!check) {
-						supported = ODataQueryTranslator.Y(formula, functionNames);
+						supported = ODataQueryTranslator.CanComputeFormula(formula, functionNames);
 						m = false;
 					}
 
