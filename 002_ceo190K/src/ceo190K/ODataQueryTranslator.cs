@@ -175,7 +175,7 @@ namespace ceo190K
         }
 
         /// <summary>
-        /// Names are stored lower-cased because the lookup in V lower-cases the column name before
+        /// Names are stored lower-cased because the lookup in BuildCriteria lower-cases the column name before
         /// comparing.
         /// </summary>
         public void SetCustomFilterColumns(string[] columns)
@@ -373,7 +373,7 @@ namespace ceo190K
                 for (int index = 0; index < this.C.B(); index++)
                 {
                     ColumnInfo column = this.C.N(index);
-                    string columnName = mm(column.GetColumnName(), this.C);
+                    string columnName = GetInternalName(column.GetColumnName(), this.C);
                     if (!jQ(column.GetColumnName()) && !unselected.Contains(columnName))
                     {
                         unselected.Add(columnName);
@@ -403,7 +403,7 @@ namespace ceo190K
             bool isNavigation = AL.ParseBool(info.GetExtraInfo("other:isnavigation"), false);
             if (!isPseudo && !isNavigation && (table == null || table.GetName().Equals(statement.GetTableName())))
             {
-                string columnName = mm(column.GetColumnName(), this.C);
+                string columnName = GetInternalName(column.GetColumnName(), this.C);
                 if (!jQ(column.GetColumnName()))
                 {
                     if (unselected.Contains(columnName))
@@ -662,7 +662,7 @@ namespace ceo190K
             TypedHashtable<string, string> aliases = null;
             if (this.dfb)
             {
-                aliases = S(statement.GetColumns(), this.aggregateFunctions);
+                aliases = GetAggregateAliases(statement.GetColumns(), this.aggregateFunctions);
             }
 
             foreach (SqlOrderSpec spec in statement.GetOrderBy())
@@ -703,7 +703,7 @@ namespace ceo190K
             else if ((spec.GetExpr() is SqlFormulaColumn) && IsAggregateFormula((SqlFormulaColumn)spec.GetExpr(), functions))
             {
                 TextBuilder key = new TextBuilder();
-                j((SqlFormulaColumn)spec.GetExpr(), key);
+                BuildColumnKey((SqlFormulaColumn)spec.GetExpr(), key);
                 if (aliases != null && aliases.ContainsKey(key.ToString()))
                 {
                     orderBy = aliases.Get(key.ToString());
@@ -761,10 +761,10 @@ namespace ceo190K
             {
                 if (this.odataVersion >= 4 && !AL.IsNullOrEmpty(this.i))
                 {
-                    this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
+                    this.BuildCriteria(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
                 }
 
-                this.V(filter, rawFilter, (SqlExpression)statement.GetCriteria(), false, null);
+                this.BuildCriteria(filter, rawFilter, (SqlExpression)statement.GetCriteria(), false, null);
             }
 
             string result;
@@ -803,10 +803,10 @@ namespace ceo190K
             {
                 if (this.odataVersion >= 4 && !AL.IsNullOrEmpty(this.i))
                 {
-                    this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
+                    this.BuildCriteria(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
                 }
 
-                outcome = this.V(filter, rawFilter, (SqlExpression)statement.GetCriteria(), false, null);
+                outcome = this.BuildCriteria(filter, rawFilter, (SqlExpression)statement.GetCriteria(), false, null);
             }
 
             bool pushedDown;
@@ -828,14 +828,14 @@ namespace ceo190K
         /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
         /// rows from the service still have to be filtered locally.
         /// </summary>
-        protected internal virtual ODataQueryTranslator.CriteriaOutcome V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
+        protected internal virtual ODataQueryTranslator.CriteriaOutcome BuildCriteria(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
         {
             ODataQueryTranslator.CriteriaOutcome result = CriteriaOutcome.eval;
             if (expression is SqlCondition)
             {
                 SqlCondition condition = (SqlCondition)expression;
                 TextBuilder left = new TextBuilder();
-                ODataQueryTranslator.CriteriaOutcome leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
+                ODataQueryTranslator.CriteriaOutcome leftResult = this.BuildCriteria(left, rawFilter, condition.GetLeft(), forExpand, aliases);
                 SqlLogicalOperator logicOp = condition.GetLogicOp();
                 string separator = "";
                 // The separator is only needed once the left side produced text. When the left
@@ -853,7 +853,7 @@ namespace ceo190K
                 }
 
                 TextBuilder right = new TextBuilder();
-                ODataQueryTranslator.CriteriaOutcome rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
+                ODataQueryTranslator.CriteriaOutcome rightResult = this.BuildCriteria(right, rawFilter, condition.GetRight(), forExpand, aliases);
                 TextBuilder combined = new TextBuilder();
                 if (leftResult != CriteriaOutcome.skipsql && left.Length() > 0)
                 {
@@ -924,7 +924,7 @@ namespace ceo190K
                 // A negation cannot be expressed as a key path, so the key lookup is turned off.
                 this.keyLookup.KeyValues = null;
                 filter.Append("not ");
-                result = this.V(filter, rawFilter, ((SqlConditionNot)expression).GetCondition(), forExpand, aliases);
+                result = this.BuildCriteria(filter, rawFilter, ((SqlConditionNot)expression).GetCondition(), forExpand, aliases);
                 // The 4 characters removed are exactly "not ", which was appended above. Removing
                 // them keeps a skipped inner condition from leaving a dangling "not ".
                 if (result == CriteriaOutcome.skipsql)
@@ -1097,9 +1097,9 @@ namespace ceo190K
                 }
 
                 string op = "eq";
-                // W folds the SQL operator into an OData operator or a marker word ("like", "in",
+                // MapOperator folds the SQL operator into an OData operator or a marker word ("like", "in",
                 // "booleanformula", "skipcriteria"). The branches below dispatch on these words.
-                op = this.W(criteria, rightOperand.C);
+                op = this.MapOperator(criteria, rightOperand.C);
                 if (op.Equals("skipcriteria"))
                 {
                     result = CriteriaOutcome.skipsql;
@@ -1483,7 +1483,7 @@ namespace ceo190K
         /// ne, since value is null for a NULL literal. IS TRUE becomes a boolean formula. Any other
         /// IS, IS NOT, or an unlisted operator returns "skipcriteria".
         /// </summary>
-        protected internal virtual string W(SqlCriteria criteria, string value)
+        protected internal virtual string MapOperator(SqlCriteria criteria, string value)
         {
             string op = "";
             if (criteria.GetOperator() == ComparisonType.EQUAL)
@@ -1610,7 +1610,7 @@ namespace ceo190K
             else
             {
                 TextBuilder key = new TextBuilder();
-                j(formula, key);
+                BuildColumnKey(formula, key);
                 if (aliases.ContainsKey(key.ToString()))
                 {
                     operand.C = aliases.Get(key.ToString());
@@ -1635,7 +1635,7 @@ namespace ceo190K
             TextBuilder groupBy = new TextBuilder();
             foreach (SqlExpression expression in expressions)
             {
-                string path = V(expression, columns, quoted, navigationPath);
+                string path = GetGroupByPath(expression, columns, quoted, navigationPath);
                 if (!AL.IsNullOrEmpty(path))
                 {
                     groupBy.Append((groupBy.Length() > 0 ? "," : "")).Append(AL.EscapeUrl(path));
@@ -1659,7 +1659,7 @@ namespace ceo190K
         /// Only known plain columns yield a path. Expressions yield null and are left out of
         /// groupby.
         /// </summary>
-        public static string V(SqlExpression expression, TableColumns columns, bool quoted, string navigationPath)
+        public static string GetGroupByPath(SqlExpression expression, TableColumns columns, bool quoted, string navigationPath)
         {
             string result = null;
             if (expression is SqlGeneralColumn)
@@ -1689,13 +1689,13 @@ namespace ceo190K
             string having = null;
             if (this.dfb && ((SqlSelectStatement)statement).GetHavingClause() != null)
             {
-                TypedHashtable<string, string> aliases = S(statement.GetColumns(), this.aggregateFunctions);
+                TypedHashtable<string, string> aliases = GetAggregateAliases(statement.GetColumns(), this.aggregateFunctions);
                 TextBuilder key = new TextBuilder();
                 foreach (SqlColumn column in statement.GetColumns())
                 {
                     if ((column is SqlFormulaColumn) && IsAggregateFormula((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
-                        j(column, key);
+                        BuildColumnKey(column, key);
                         aliases.Put(key.ToString(), column.GetAlias());
                         key.SetLength(0);
                     }
@@ -1703,7 +1703,7 @@ namespace ceo190K
 
                 TextBuilder filter = new TextBuilder();
 
-                this.V(filter, new TextBuilder(), (SqlExpression)((SqlSelectStatement)statement).GetHavingClause(), false, aliases);
+                this.BuildCriteria(filter, new TextBuilder(), (SqlExpression)((SqlSelectStatement)statement).GetHavingClause(), false, aliases);
 
                 having = filter.ToString();
             }
@@ -1711,7 +1711,7 @@ namespace ceo190K
             return having;
         }
 
-        public static TypedHashtable<string, string> S(SqlCollection<SqlColumn> columns, string[] functions)
+        public static TypedHashtable<string, string> GetAggregateAliases(SqlCollection<SqlColumn> columns, string[] functions)
         {
             TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
             TextBuilder key = new TextBuilder();
@@ -1719,7 +1719,7 @@ namespace ceo190K
             {
                 if ((column is SqlFormulaColumn) && IsAggregateFormula((SqlFormulaColumn)column, functions))
                 {
-                    j(column, key);
+                    BuildColumnKey(column, key);
                     aliases.Put(key.ToString(), column.GetAlias());
                     key.SetLength(0);
                 }
@@ -1733,7 +1733,7 @@ namespace ceo190K
         /// "SUM_ROUND_Price". The same key built in SELECT, HAVING and ORDER BY lets their
         /// aggregates be matched to one alias.
         /// </summary>
-        public static void j(SqlColumn column, TextBuilder key)
+        public static void BuildColumnKey(SqlColumn column, TextBuilder key)
         {
             key.Append(column.GetColumnName());
             if (column is SqlFormulaColumn)
@@ -1743,7 +1743,7 @@ namespace ceo190K
                     key.Append("_");
                     if (parameter is SqlColumn)
                     {
-                        j((SqlColumn)parameter, key);
+                        BuildColumnKey((SqlColumn)parameter, key);
                     }
                     else if (parameter is SqlValueExpression)
                     {
@@ -1835,7 +1835,7 @@ namespace ceo190K
             }
             else if (argument is SqlCriteria)
             {
-                this.V(builder, null, argument, false, null);
+                this.BuildCriteria(builder, null, argument, false, null);
             }
         }
 
@@ -2198,7 +2198,7 @@ namespace ceo190K
         protected internal virtual bool jQ(string columnName)
         {
             bool isKeyword = false;
-            string internalName = mm(columnName, this.C);
+            string internalName = GetInternalName(columnName, this.C);
             if (internalName.StartsWith("EvdeFen."))
             {
                 isKeyword = true;
@@ -2235,7 +2235,7 @@ namespace ceo190K
             return dataType;
         }
 
-        protected internal static string mm(string columnName, TableColumns columns)
+        protected internal static string GetInternalName(string columnName, TableColumns columns)
         {
             string internalName = columnName;
             ColumnInfo column = QueryHelpers.ColumnByName(columnName, columns);
@@ -2256,18 +2256,18 @@ namespace ceo190K
             string path = null;
             if (AL.IsNullOrEmpty(navigationPath))
             {
-                path = mm(column.GetColumnName(), columns);
+                path = GetInternalName(column.GetColumnName(), columns);
             }
             else
             {
                 ColumnInfo info = QueryHelpers.ColumnByName(column.GetColumnName(), columns);
                 if ((ODataRequestBuilder.x(info)))
                 {
-                    path = mm(column.GetColumnName(), columns);
+                    path = GetInternalName(column.GetColumnName(), columns);
                 }
                 else
                 {
-                    path = navigationPath + "/" + mm(column.GetColumnName(), columns);
+                    path = navigationPath + "/" + GetInternalName(column.GetColumnName(), columns);
                 }
             }
 

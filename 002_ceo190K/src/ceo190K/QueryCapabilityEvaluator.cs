@@ -103,7 +103,7 @@ namespace ceo190K {
 				supported = bby;
 				check = !this.u || columnAliases != null;
 				if (!check) {
-					columnAliases = ODataQueryTranslator.S(this.statement.GetColumns(), functionNames);
+					columnAliases = ODataQueryTranslator.GetAggregateAliases(this.statement.GetColumns(), functionNames);
 				}
 
 				try {
@@ -175,7 +175,7 @@ namespace ceo190K {
 			try {
 				bool check = !supported;
 				if (!check) {
-					supported = !(ODataQueryTranslator.V(expression, a, true, "") == null);
+					supported = !(ODataQueryTranslator.GetGroupByPath(expression, a, true, "") == null);
 					m = false;
 				}
 			}
