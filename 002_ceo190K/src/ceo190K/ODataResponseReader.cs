@@ -268,7 +268,7 @@ namespace ceo190K {
         /// collection format is pushed again on each call because SetContentType may have changed it after
         /// configuration.
         /// </summary>
-        public void ac(string text) {
+        public void ReadText(string text) {
             if (this.error == null) {
                 try {
                     if (this.Format.Equals("JSON")) {
@@ -292,7 +292,7 @@ namespace ceo190K {
             }
         }
         /// <summary>
-        /// Chunked variant of ac with the same routing and error rules. It must be called only
+        /// Chunked variant of ReadText with the same routing and error rules. It must be called only
         /// after SetContentType has set the format, or Format may not be "JSON" or "XML".
         /// </summary>
         public void ReadChars(char[] buffer, int offset, int length) {

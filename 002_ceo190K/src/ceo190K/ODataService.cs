@@ -513,7 +513,7 @@ namespace ceo190K {
                             Context.Publish();
                         } else {
                             reader.Y = true;
-                            reader.ac(content);
+                            reader.ReadText(content);
                             reader.Finish();
                         }
                     }
