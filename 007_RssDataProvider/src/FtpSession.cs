@@ -440,372 +440,372 @@ internal sealed class FtpSession : FtpClientBase {
 	
 	protected internal override string Kd(SettingsReader setting)
 	{
-		if (setting.r("BlockConnectOnPASV") || setting.r("ConnectDIFirst"))
+		if (setting.Matches("BlockConnectOnPASV") || setting.Matches("ConnectDIFirst"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetBlockConnectOnPasv();
 			}
-			SetBlockConnectOnPasv(setting.Y());
+			SetBlockConnectOnPasv(setting.GetBool());
 		}
-		else if (setting.r("MultilineBanner"))
+		else if (setting.Matches("MultilineBanner"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+multilineBanner;
 			}
-			multilineBanner = setting.Y();
+			multilineBanner = setting.GetBool();
 		}
-		else if (setting.r("FTPProxyType"))
+		else if (setting.Matches("FTPProxyType"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+proxyType;
 			}
-			proxyType = setting.Q();
+			proxyType = setting.GetInt();
 		}
-		else if (setting.r("FTPProxyUser"))
+		else if (setting.Matches("FTPProxyUser"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return proxyUser;
 			}
-			proxyUser = setting.T();
+			proxyUser = setting.GetValue();
 		}
-		else if (setting.r("FTPProxyPassword"))
+		else if (setting.Matches("FTPProxyPassword"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return proxyPassword;
 			}
-			proxyPassword = setting.T();
+			proxyPassword = setting.GetValue();
 		}
-		else if (setting.r("PortRange"))
+		else if (setting.Matches("PortRange"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return dataInterface.s() ?? "";
 			}
-			dataInterface.Q(setting.T());
+			dataInterface.Q(setting.GetValue());
 		}
-		else if (setting.r("PortRangeLastPort"))
+		else if (setting.Matches("PortRangeLastPort"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.M();
 			}
-			dataInterface.E(setting.Q());
+			dataInterface.E(setting.GetInt());
 		}
-		else if (setting.r("UseRemoteHostAddressForPassive"))
+		else if (setting.Matches("UseRemoteHostAddressForPassive"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+useRemoteHostForPassive;
 			}
-			useRemoteHostForPassive = setting.Y();
+			useRemoteHostForPassive = setting.GetBool();
 		}
-		else if (setting.r("ActiveModePORTAddress"))
+		else if (setting.Matches("ActiveModePORTAddress"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return activeModeAddress != null ? activeModeAddress : "";
 			}
-			activeModeAddress = setting.L();
+			activeModeAddress = setting.GetUntrimmedValue();
 		}
-		else if (setting.r("MaxDirEntries"))
+		else if (setting.Matches("MaxDirEntries"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+maxDirEntries;
 			}
-			maxDirEntries = setting.Q();
+			maxDirEntries = setting.GetInt();
 		}
-		else if (setting.r("UseClearChannel") || setting.r("UseClearCommandChannel"))
+		else if (setting.Matches("UseClearChannel") || setting.Matches("UseClearCommandChannel"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetClearChannel();
 			}
-			SetClearChannel(setting.Y());
+			SetClearChannel(setting.GetBool());
 		}
-		else if (setting.r("UseClearDataChannel"))
+		else if (setting.Matches("UseClearDataChannel"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetClearDataChannel();
 			}
-			SetClearDataChannel(setting.Y());
+			SetClearDataChannel(setting.GetBool());
 		}
-		else if (setting.r("IgnorableErrors"))
+		else if (setting.Matches("IgnorableErrors"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return StringUtil.Join(ignorableErrors, ",");
 			}
-			ignorableErrors = StringUtil.Split(setting.L(), ",");
+			ignorableErrors = StringUtil.Split(setting.GetUntrimmedValue(), ",");
 		}
-		else if (setting.r("IgnoreDISSLHandshakeErrors"))
+		else if (setting.Matches("IgnoreDISSLHandshakeErrors"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+false;
 			}
 		}
-		else if (setting.r("StopSSLBeforeDisconnecting"))
+		else if (setting.Matches("StopSSLBeforeDisconnecting"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+stopSslBeforeDisconnect;
 			}
-			stopSslBeforeDisconnect = setting.Y();
+			stopSslBeforeDisconnect = setting.GetBool();
 		}
-		else if (setting.r(""))
+		else if (setting.Matches(""))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetImplicit();
 			}
-			SetImplicit(setting.Y());
+			SetImplicit(setting.GetBool());
 		}
-		else if (setting.r("DisconnectDIWhenSSLComplete"))
+		else if (setting.Matches("DisconnectDIWhenSSLComplete"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetDisconnectWhenSslComplete();
 			}
-			SetDisconnectWhenSslComplete(setting.Y());
+			SetDisconnectWhenSslComplete(setting.GetBool());
 		}
-		else if (setting.r("ReuseSSLSessionInDI"))
+		else if (setting.Matches("ReuseSSLSessionInDI"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetReuseSslSession();
 			}
-			SetReuseSslSession(setting.Y());
+			SetReuseSslSession(setting.GetBool());
 		}
-		else if (setting.r("ReusePISSLSessionInDI"))
+		else if (setting.Matches("ReusePISSLSessionInDI"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetReusePiSslSession();
 			}
-			SetReusePiSslSession(setting.Y());
+			SetReusePiSslSession(setting.GetBool());
 		}
-		else if (setting.r("UseProtWhenImplicit"))
+		else if (setting.Matches("UseProtWhenImplicit"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+useProtWhenImplicit;
 			}
-			useProtWhenImplicit = setting.Y();
+			useProtWhenImplicit = setting.GetBool();
 		}
-		else if (setting.r("UseEPSV"))
+		else if (setting.Matches("UseEPSV"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+useEpsv;
 			}
-			useEpsv = setting.Y();
+			useEpsv = setting.GetBool();
 		}
-		else if (setting.r("UseEPRT"))
+		else if (setting.Matches("UseEPRT"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+useEprt;
 			}
-			useEprt = setting.Y();
+			useEprt = setting.GetBool();
 		}
-		else if (setting.r("SingleLineCommandResponse"))
+		else if (setting.Matches("SingleLineCommandResponse"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+singleLineResponse;
 			}
-			singleLineResponse = setting.Y();
+			singleLineResponse = setting.GetBool();
 		}
-		else if (setting.r("DirEntryFormat"))
+		else if (setting.Matches("DirEntryFormat"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return dirEntryParser != null ? dirEntryParser.r() : "";
 			}
-			dirEntryParser = new DirEntryParser(setting.L());
+			dirEntryParser = new DirEntryParser(setting.GetUntrimmedValue());
 		}
-		else if (setting.r("DirEntryPattern"))
+		else if (setting.Matches("DirEntryPattern"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return GetDirEntryPattern();
 			}
-			SetDirEntryPattern(setting.L());
+			SetDirEntryPattern(setting.GetUntrimmedValue());
 		}
-		else if (setting.r("IgnoreEntries"))
+		else if (setting.Matches("IgnoreEntries"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return StringUtil.Join(ignoreEntries, ",");
 			}
-			ignoreEntries = StringUtil.Split(setting.L(), ",", true, false);
+			ignoreEntries = StringUtil.Split(setting.GetUntrimmedValue(), ",", true, false);
 		}
-		else if (setting.r("CheckTotalEntry"))
+		else if (setting.Matches("CheckTotalEntry"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return checkTotalEntry ? "True" : "False";
 			}
-			checkTotalEntry = setting.Y();
+			checkTotalEntry = setting.GetBool();
 		}
-		else if (setting.r("SynchronizeDIEvents"))
+		else if (setting.Matches("SynchronizeDIEvents"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+synchronizeEvents;
 			}
-			synchronizeEvents = setting.Y();
+			synchronizeEvents = setting.GetBool();
 		}
-		else if (setting.r("CalculatePercentDone"))
+		else if (setting.Matches("CalculatePercentDone"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetCalculatePercentDone();
 			}
-			SetCalculatePercentDone(setting.Y());
+			SetCalculatePercentDone(setting.GetBool());
 		}
-		else if (setting.r("PreserveFileTime"))
+		else if (setting.Matches("PreserveFileTime"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetPreserveFileTime();
 			}
-			SetPreserveFileTime(setting.Y());
+			SetPreserveFileTime(setting.GetBool());
 		}
-		else if (setting.r("FileTimeFormat"))
+		else if (setting.Matches("FileTimeFormat"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return fileTimeFormat;
 			}
-			fileTimeFormat = setting.L();
+			fileTimeFormat = setting.GetUntrimmedValue();
 		}
-		else if (setting.r("UseModeZ"))
+		else if (setting.Matches("UseModeZ"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetUseModeZ();
 			}
-			SetUseModeZ(setting.Y());
+			SetUseModeZ(setting.GetBool());
 		}
-		else if (setting.r("ModeZCompressionLevel"))
+		else if (setting.Matches("ModeZCompressionLevel"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+GetModeZLevel();
 			}
-			SetModeZLevel(setting.Q());
+			SetModeZLevel(setting.GetInt());
 		}
-		else if (setting.r("DILinger"))
+		else if (setting.Matches("DILinger"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.iJ();
 			}
-			dataInterface.LK(setting.Y());
+			dataInterface.LK(setting.GetBool());
 		}
-		else if (setting.r("DILingerTime"))
+		else if (setting.Matches("DILingerTime"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.it();
 			}
-			dataInterface.Lo(setting.Q());
+			dataInterface.Lo(setting.GetInt());
 		}
-		else if (setting.r("DIMaxLineLength"))
+		else if (setting.Matches("DIMaxLineLength"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.ip();
 			}
-			dataInterface.LD(setting.Q());
+			dataInterface.LD(setting.GetInt());
 		}
-		else if (setting.r("RealTimeUpload"))
+		else if (setting.Matches("RealTimeUpload"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.D();
 			}
-			dataInterface.x(setting.Y());
+			dataInterface.x(setting.GetBool());
 		}
-		else if (setting.r("RealTimeUploadAgeLimit"))
+		else if (setting.Matches("RealTimeUploadAgeLimit"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.c();
 			}
-			dataInterface.G(setting.Q());
+			dataInterface.G(setting.GetInt());
 		}
-		else if (setting.r("MaxTransferRate"))
+		else if (setting.Matches("MaxTransferRate"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+dataInterface.iV();
 			}
-			dataInterface.La(setting.b());
+			dataInterface.La(setting.GetLong());
 		}
-		else if (setting.r("AppendToLocalFile"))
+		else if (setting.Matches("AppendToLocalFile"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return appendToLocalFile ? "True" : "False";
 			}
-			appendToLocalFile = setting.Y();
+			appendToLocalFile = setting.GetBool();
 		}
-		else if (setting.r("UseMLSD"))
+		else if (setting.Matches("UseMLSD"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return useMlsd ? "True" : "False";
 			}
-			useMlsd = setting.Y();
+			useMlsd = setting.GetBool();
 		}
-		else if (setting.r("UseMLST"))
+		else if (setting.Matches("UseMLST"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return useMlst ? "True" : "False";
 			}
-			useMlst = setting.Y();
+			useMlst = setting.GetBool();
 		}
-		else if (setting.r("ActiveModeIP"))
+		else if (setting.Matches("ActiveModeIP"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return activeModeIp != null ? activeModeIp : "";
 			}
-			activeModeIp = setting.L();
+			activeModeIp = setting.GetUntrimmedValue();
 		}
-		else if (setting.r("DILocalPort"))
+		else if (setting.Matches("DILocalPort"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return ""+localPort;
 			}
-			localPort = setting.Q();
+			localPort = setting.GetInt();
 		}
-		else if (setting.r("VirtualHostName"))
+		else if (setting.Matches("VirtualHostName"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return virtualHostName;
 			}
-			virtualHostName = setting.L();
+			virtualHostName = setting.GetUntrimmedValue();
 		}
-		else if (setting.r("AutoSelectDataIP"))
+		else if (setting.Matches("AutoSelectDataIP"))
 		{
-			if (setting.x())
+			if (setting.IsQuery())
 			{
 				return autoSelectDataIp ? "True" : "False";
 			}
-			autoSelectDataIp = setting.Y();
+			autoSelectDataIp = setting.GetBool();
 		}
 		else
 		{

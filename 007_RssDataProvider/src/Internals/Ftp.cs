@@ -52,7 +52,7 @@ namespace RssDataProvider
         public const int dpg = 60;
     }
 
-    /// <summary>A config setting ("Name" to read it, "Name=Value" to set it): r its name, x whether it is a read, Y/Q/b/T/L its value.</summary>
+    /// <summary>A config setting ("Name" to read it, "Name=Value" to set it): Matches its name, IsQuery whether it is a read, GetBool/GetInt/GetLong/GetValue/GetUntrimmedValue its value.</summary>
     internal sealed class SettingsReader
     {
         private readonly string name;
@@ -67,19 +67,19 @@ namespace RssDataProvider
 
         public string Name => name;
 
-        public bool r(string settingName) => string.Equals(name, settingName, StringComparison.OrdinalIgnoreCase);
+        public bool Matches(string settingName) => string.Equals(name, settingName, StringComparison.OrdinalIgnoreCase);
 
-        public bool x() => value == null;
+        public bool IsQuery() => value == null;
 
-        public bool Y() => value.Trim().Equals("true", StringComparison.OrdinalIgnoreCase) || value.Trim() == "1";
+        public bool GetBool() => value.Trim().Equals("true", StringComparison.OrdinalIgnoreCase) || value.Trim() == "1";
 
-        public int Q() => int.Parse(value.Trim());
+        public int GetInt() => int.Parse(value.Trim());
 
-        public long b() => long.Parse(value.Trim());
+        public long GetLong() => long.Parse(value.Trim());
 
-        public string T() => value.Trim();
+        public string GetValue() => value.Trim();
 
-        public string L() => value;
+        public string GetUntrimmedValue() => value;
     }
 
     /// <summary>The bytes of a transfer against its size (V): k the percent done.</summary>
@@ -644,12 +644,12 @@ namespace RssDataProvider
         /// <summary>The settings no subclass takes are kept here.</summary>
         protected internal virtual string Kd(SettingsReader setting)
         {
-            if (setting.x())
+            if (setting.IsQuery())
             {
                 string value;
                 return settings.TryGetValue(setting.Name, out value) ? value : "";
             }
-            settings[setting.Name] = setting.L();
+            settings[setting.Name] = setting.GetUntrimmedValue();
             return "";
         }
 
@@ -982,8 +982,8 @@ namespace RssDataProvider
         {
             SettingsReader setting = new SettingsReader(config);
             string value;
-            if (setting.x()) return sslSettings.TryGetValue(setting.Name, out value) ? value : "";
-            sslSettings[setting.Name] = setting.L();
+            if (setting.IsQuery()) return sslSettings.TryGetValue(setting.Name, out value) ? value : "";
+            sslSettings[setting.Name] = setting.GetUntrimmedValue();
             return "";
         }
     }
