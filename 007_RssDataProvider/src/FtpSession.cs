@@ -167,9 +167,9 @@ internal sealed class FtpSession : FtpClientBase {
 		if (StringUtil.IsNullOrEmpty(value))
 			return "";
 		UrlEncoder encoder = new UrlEncoder();
-		encoder.N(value);
-		encoder.h();
-		return encoder.D();
+		encoder.SetText(value);
+		encoder.Decode();
+		return encoder.GetText();
 	} // method _getLocEncoding
 
 	private bool ParseUrl(String url)
@@ -1006,7 +1006,7 @@ internal sealed class FtpSession : FtpClientBase {
 	} // method _issueCommand
 
     protected internal override String eA(byte[] buffer, int offset, int length) {
-      return l.r(buffer, offset, length);
+      return l.Decode(buffer, offset, length);
 		}
 
 	private void HandleResponse(bool acceptPreliminary)
@@ -1287,11 +1287,11 @@ internal sealed class FtpSession : FtpClientBase {
 			int dotIndex = c().LastIndexOf(".");
 			if (dotIndex > 0)
 			{
-				dataInterface.M(c().Substring(0, dotIndex) + "_" + port + "_" + UniqueIdGenerator.N() + c().Substring(dotIndex));
+				dataInterface.M(c().Substring(0, dotIndex) + "_" + port + "_" + UniqueIdGenerator.NewId() + c().Substring(dotIndex));
 			}
 			else
 			{
-				dataInterface.M(c() + "_" + port + "_" + UniqueIdGenerator.N());
+				dataInterface.M(c() + "_" + port + "_" + UniqueIdGenerator.NewId());
 			}
 		}
 		return;
@@ -1510,7 +1510,7 @@ internal sealed class FtpSession : FtpClientBase {
 		}
 		finally
 		{
-	    if (LockHelper.b() == ((IConnectionBase)this).X && !syncQueue.f()) {
+	    if (LockHelper.CurrentThread() == ((IConnectionBase)this).X && !syncQueue.f()) {
 		    syncQueue.G();
 			}
 		}
@@ -1520,12 +1520,12 @@ internal sealed class FtpSession : FtpClientBase {
 	{
 		lock(dpk)
 		{
-			LockHelper.h(dpk);
+			LockHelper.PulseAll(dpk);
 			while (!syncQueue.f())
 			{
-				LockHelper.k(dpk, 20);
+				LockHelper.Wait(dpk, 20);
 			}
-			LockHelper.h(dpk);
+			LockHelper.PulseAll(dpk);
 		}
 	} // method _doEvent
 
@@ -1713,16 +1713,16 @@ internal sealed class FtpSession : FtpClientBase {
 
 				if (isAbort)
 				{
-					LockHelper.h(dpk);
-					Stopwatch deadline = (new Stopwatch()).E((dpm > 0)
+					LockHelper.PulseAll(dpk);
+					Stopwatch deadline = (new Stopwatch()).SetFromNow((dpm > 0)
 					 ? (dpm * r) : 10000);
 					while (activeAction != ActionNone)
 					{
-						if (deadline.Y(Stopwatch.r()) < 0)
+						if (deadline.GetRemaining(Stopwatch.NowMillis()) < 0)
 						{
 							throw new FtpException2(201, "Timeout.");
 						}
-						LockHelper.k(dpk, 20);
+						LockHelper.Wait(dpk, 20);
 					}
 				}
 
@@ -1896,7 +1896,7 @@ internal sealed class FtpSession : FtpClientBase {
 					break;
 				}		
 				case ActionDownload: { // cmdGetFileCC()
-					if (overwrite == false && localFile != null && localFile.G()
+					if (overwrite == false && localFile != null && localFile.Exists()
 					 && appendToLocalFile == false) {
 						throw new FtpException2(148, "LocalFile already exists "
 						 + "and Overwrite is False.");
@@ -1908,12 +1908,12 @@ internal sealed class FtpSession : FtpClientBase {
 					}
 					if (localFile != null)
 					{
-						if ((startByte > 0) && localFile.G() == false)
+						if ((startByte > 0) && localFile.Exists() == false)
 						{
 							throw new FtpException2(145, "Local file does not " +
 							 "exist and StartByte > 0");
 						}
-						if (appendToLocalFile && localFile.G() == false)
+						if (appendToLocalFile && localFile.Exists() == false)
 						{
 							throw new FtpException2(145, "Local file does not exist " +
 							 "and AppendToLocalFile=True");
@@ -1925,11 +1925,11 @@ internal sealed class FtpSession : FtpClientBase {
 					{
 						downloadStream = A;
 					}
-					dso[1].V = 0L;
+					dso[1].Total = 0L;
 					if (calculatePercentDone) {
 				    try {
 		        	IssueCommand("SIZE", remoteFile);
-		        	dso[1].V = long.Parse(StringUtil.Substring(O, 4));
+		        	dso[1].Total = long.Parse(StringUtil.Substring(O, 4));
 						}
 						catch (FtpException2)
 						{
@@ -1970,20 +1970,20 @@ internal sealed class FtpSession : FtpClientBase {
 				}
 
 				uploadStream = dsl;
-				dso[1].V = 0L;
+				dso[1].Total = 0L;
 				if (uploadStream == null)
 				{
 					uploadStream = new ThrottledWriteStream(new FileReadStream(localFile));
 					closeStreams = true;
 			    if (calculatePercentDone) {
-			      dso[0].V = localFile.b();
+			      dso[0].Total = localFile.GetLength();
 					}
 				}
 				else
 				{
 			    if (calculatePercentDone) {
   			    try {
-  		        dso[0].V = dsl.gm();
+  		        dso[0].Total = dsl.gm();
 		      	}
 						catch (System.IO.IOException)
 						{
@@ -2223,15 +2223,15 @@ internal sealed class FtpSession : FtpClientBase {
 			      System.DateTime fileTime = System.DateTime.ParseExact(timeText, "yyyyMMddHHmmss", null);
 			        
 			  	  	long fileTimeMillis = (long)(fileTime.Subtract(new System.DateTime(1970, 1, 1, 0, 0, 0)).TotalMilliseconds + fraction);
-				      localFile.k(fileTimeMillis);
+				      localFile.SetLastWriteTime(fileTimeMillis);
 			    }
 					}
 		
 					if (action == ActionUpload && localFile != null && preserveFileTime)
 					{
-						long fileTimeMillis = localFile.u();
+						long fileTimeMillis = localFile.GetLastWriteTime();
 						Stopwatch fileStamp = new Stopwatch(fileTimeMillis);
-						String stampText = fileStamp.k("");
+						String stampText = fileStamp.Format("");
 						SendCommand("MFMT", stampText + " " + remoteFile, true, true);
 					}
 				}
@@ -2243,9 +2243,9 @@ internal sealed class FtpSession : FtpClientBase {
 			}
 		
 			if (error != null) {
-				if (action == ActionDownload && localFile != null && localFile.b() == 0L)
+				if (action == ActionDownload && localFile != null && localFile.GetLength() == 0L)
 				{
-					localFile.N();
+					localFile.Delete();
 				}
 				if ((error.V() == 301))
 				{
@@ -2412,7 +2412,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public override void gA(int direction)
 	{
-		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.b() != ((IConnectionBase)this).X)
+		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
 			syncQueue.V(direction);
 			WaitForEvent();
@@ -2426,21 +2426,21 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public override void eJ(int direction, long bytesTransferred, byte[] text)
 	{
-		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.b() != ((IConnectionBase)this).X)
+		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
 			syncQueue.a(direction, bytesTransferred, text);
 			WaitForEvent();
     }
     else{
 		if (eventSink != null) {
-		  eventSink.WH(direction, bytesTransferred, calculatePercentDone ? dso[direction].k(bytesTransferred) : 0, text);
+		  eventSink.WH(direction, bytesTransferred, calculatePercentDone ? dso[direction].GetPercent(bytesTransferred) : 0, text);
 		}
    }
 	} // method fireTransferEvent
 
 	public override void gJ(int direction)
 	{
-		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.b() != ((IConnectionBase)this).X)
+		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
 			syncQueue.M(direction);
 			WaitForEvent();
@@ -2469,7 +2469,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public void FireDirEntry(String entry, String fileName, bool isDirectory, long fileSize, String fileTime)
 	{
-		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.b() != ((IConnectionBase)this).X)
+		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
 			syncQueue.c(entry, fileName, isDirectory, fileSize, fileTime);
 			WaitForEvent();

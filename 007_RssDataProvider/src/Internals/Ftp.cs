@@ -82,49 +82,49 @@ namespace RssDataProvider
         public string GetUntrimmedValue() => value;
     }
 
-    /// <summary>The bytes of a transfer against its size (V): k the percent done.</summary>
+    /// <summary>The bytes of a transfer against its size (Total): GetPercent the percent done.</summary>
     internal sealed class TransferProgress
     {
-        public long V;
+        public long Total;
 
-        public int k(long bytes) => V > 0 ? (int)Math.Min(100, bytes * 100 / V) : 0;
+        public int GetPercent(long bytes) => Total > 0 ? (int)Math.Min(100, bytes * 100 / Total) : 0;
     }
 
     /// <summary>Decodes the control connection's lines (UTF-8).</summary>
     internal sealed class LineDecoder
     {
-        public string r(byte[] buffer, int offset, int length) => Encoding.UTF8.GetString(buffer, offset, length);
+        public string Decode(byte[] buffer, int offset, int length) => Encoding.UTF8.GetString(buffer, offset, length);
     }
 
     internal static class LockHelper
     {
-        public static object b() => Thread.CurrentThread;
+        public static object CurrentThread() => Thread.CurrentThread;
 
-        public static void h(object lockObject) => Monitor.PulseAll(lockObject);
+        public static void PulseAll(object lockObject) => Monitor.PulseAll(lockObject);
 
-        public static void k(object lockObject, int milliseconds) => Monitor.Wait(lockObject, milliseconds);
+        public static void Wait(object lockObject, int milliseconds) => Monitor.Wait(lockObject, milliseconds);
     }
 
-    /// <summary>A point in time in milliseconds: E sets it so far from now, Y the time left until it, k its MFMT form.</summary>
+    /// <summary>A point in time in milliseconds: SetFromNow sets it so far from now, GetRemaining the time left until it, Format its MFMT form.</summary>
     internal sealed class Stopwatch
     {
         private long time;
 
-        public Stopwatch() { time = r(); }
+        public Stopwatch() { time = NowMillis(); }
 
         public Stopwatch(long milliseconds) { time = milliseconds; }
 
-        public static long r() => (long)(DateTime.UtcNow - new DateTime(1970, 1, 1)).TotalMilliseconds;
+        public static long NowMillis() => (long)(DateTime.UtcNow - new DateTime(1970, 1, 1)).TotalMilliseconds;
 
-        public Stopwatch E(long milliseconds)
+        public Stopwatch SetFromNow(long milliseconds)
         {
-            time = r() + milliseconds;
+            time = NowMillis() + milliseconds;
             return this;
         }
 
-        public long Y(long now) => time - now;
+        public long GetRemaining(long now) => time - now;
 
-        public string k(string format)
+        public string Format(string format)
         {
             DateTime at = new DateTime(1970, 1, 1).AddMilliseconds(time);
             return at.ToString(string.IsNullOrEmpty(format) ? "yyyyMMddHHmmss" : format);
@@ -133,37 +133,37 @@ namespace RssDataProvider
 
     internal static class UniqueIdGenerator
     {
-        public static string N() => Guid.NewGuid().ToString("N").Substring(0, 12);
+        public static string NewId() => Guid.NewGuid().ToString("N").Substring(0, 12);
     }
 
-    /// <summary>Decodes the %-escapes of a URL part: N the text, h decodes, D the result.</summary>
+    /// <summary>Decodes the %-escapes of a URL part: SetText the text, Decode decodes, GetText the result.</summary>
     internal sealed class UrlEncoder
     {
         private string text = "";
 
-        public void N(string value) => text = value;
+        public void SetText(string value) => text = value;
 
-        public void h() => text = Uri.UnescapeDataString(text);
+        public void Decode() => text = Uri.UnescapeDataString(text);
 
-        public string D() => text;
+        public string GetText() => text;
     }
 
-    /// <summary>A local file: G exists, b its length, u/k its time in milliseconds, N deletes it.</summary>
+    /// <summary>A local file: Exists, GetLength its length, GetLastWriteTime/SetLastWriteTime its time in milliseconds, Delete deletes it.</summary>
     internal sealed class LocalFileInfo
     {
         internal readonly string Path;
 
         public LocalFileInfo(string path) { Path = path; }
 
-        public bool G() => File.Exists(Path);
+        public bool Exists() => File.Exists(Path);
 
-        public long b() => G() ? new FileInfo(Path).Length : 0L;
+        public long GetLength() => Exists() ? new FileInfo(Path).Length : 0L;
 
-        public long u() => (long)(File.GetLastWriteTimeUtc(Path) - new DateTime(1970, 1, 1)).TotalMilliseconds;
+        public long GetLastWriteTime() => (long)(File.GetLastWriteTimeUtc(Path) - new DateTime(1970, 1, 1)).TotalMilliseconds;
 
-        public void k(long milliseconds) => File.SetLastWriteTimeUtc(Path, new DateTime(1970, 1, 1).AddMilliseconds(milliseconds));
+        public void SetLastWriteTime(long milliseconds) => File.SetLastWriteTimeUtc(Path, new DateTime(1970, 1, 1).AddMilliseconds(milliseconds));
 
-        public void N() => File.Delete(Path);
+        public void Delete() => File.Delete(Path);
     }
 
     /// <summary>A stream a transfer reads from or writes to: gX closes, gm its length, gO skips to an offset.</summary>
@@ -608,7 +608,7 @@ namespace RssDataProvider
         /// <summary>Begins an action on this thread.</summary>
         public void a()
         {
-            owner = LockHelper.b();
+            owner = LockHelper.CurrentThread();
             pending = null;
         }
 
@@ -838,7 +838,7 @@ namespace RssDataProvider
             if (line.Length > 0)
             {
                 byte[] bytes = line.ToArray();
-                owner.HandleEntry(decoder.r(bytes, 0, bytes.Length), mode);
+                owner.HandleEntry(decoder.Decode(bytes, 0, bytes.Length), mode);
             }
             line.SetLength(0);
         }
