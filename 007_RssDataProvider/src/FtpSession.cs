@@ -1983,7 +1983,7 @@ internal sealed class FtpSession : FtpClientBase {
 				{
 			    if (calculatePercentDone) {
   			    try {
-  		        dso[0].Total = dsl.gm();
+  		        dso[0].Total = dsl.GetLength();
 		      	}
 						catch (System.IO.IOException)
 						{
@@ -1993,7 +1993,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 				if (startByte != 0L)
 				{
-					uploadStream.gO(startByte);
+					uploadStream.Seek(startByte);
 				}
 
 				dataInterface.r(DataModeSend);
@@ -2186,7 +2186,7 @@ internal sealed class FtpSession : FtpClientBase {
 				{
 					try
 					{
-						downloadStream.gX();
+						downloadStream.Close();
 					}
 					catch (System.IO.IOException)
 					{
@@ -2198,7 +2198,7 @@ internal sealed class FtpSession : FtpClientBase {
 				{
 					if (uploadStream != null && closeStreams)
 					{
-						uploadStream.gX();
+						uploadStream.Close();
 					}
 					uploadStream = null;
 				}

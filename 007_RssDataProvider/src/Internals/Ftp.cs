@@ -166,12 +166,12 @@ namespace RssDataProvider
         public void Delete() => File.Delete(Path);
     }
 
-    /// <summary>A stream a transfer reads from or writes to: gX closes, gm its length, gO skips to an offset.</summary>
+    /// <summary>A stream a transfer reads from or writes to: Close closes, GetLength its length, Seek skips to an offset.</summary>
     internal interface IStreamBase
     {
-        void gX();
-        long gm();
-        void gO(long offset);
+        void Close();
+        long GetLength();
+        void Seek(long offset);
         int Read(byte[] buffer, int offset, int count);
         void Write(byte[] buffer, int offset, int count);
     }
@@ -182,11 +182,11 @@ namespace RssDataProvider
 
         public StreamBase(Stream stream) { this.stream = stream; }
 
-        public void gX() => stream.Close();
+        public void Close() => stream.Close();
 
-        public long gm() => stream.Length;
+        public long GetLength() => stream.Length;
 
-        public void gO(long offset) => stream.Seek(offset, SeekOrigin.Begin);
+        public void Seek(long offset) => stream.Seek(offset, SeekOrigin.Begin);
 
         public int Read(byte[] buffer, int offset, int count) => stream.Read(buffer, offset, count);
 
@@ -213,11 +213,11 @@ namespace RssDataProvider
 
         public ThrottledStream(IStreamBase inner) { this.inner = inner; }
 
-        public void gX() => inner.gX();
+        public void Close() => inner.Close();
 
-        public long gm() => inner.gm();
+        public long GetLength() => inner.GetLength();
 
-        public void gO(long offset) => inner.gO(offset);
+        public void Seek(long offset) => inner.Seek(offset);
 
         public int Read(byte[] buffer, int offset, int count) => inner.Read(buffer, offset, count);
 
