@@ -627,7 +627,7 @@ internal sealed class FtpSession : FtpClientBase {
 		{
 			if (setting.IsQuery())
 			{
-				return dirEntryParser != null ? dirEntryParser.r() : "";
+				return dirEntryParser != null ? dirEntryParser.GetFormat() : "";
 			}
 			dirEntryParser = new DirEntryParser(setting.GetUntrimmedValue());
 		}
@@ -1510,8 +1510,8 @@ internal sealed class FtpSession : FtpClientBase {
 		}
 		finally
 		{
-	    if (LockHelper.CurrentThread() == ((IConnectionBase)this).X && !syncQueue.f()) {
-		    syncQueue.G();
+	    if (LockHelper.CurrentThread() == ((IConnectionBase)this).X && !syncQueue.IsEmpty()) {
+		    syncQueue.FireAll();
 			}
 		}
 	}
@@ -1521,7 +1521,7 @@ internal sealed class FtpSession : FtpClientBase {
 		lock(dpk)
 		{
 			LockHelper.PulseAll(dpk);
-			while (!syncQueue.f())
+			while (!syncQueue.IsEmpty())
 			{
 				LockHelper.Wait(dpk, 20);
 			}
@@ -2349,51 +2349,51 @@ internal sealed class FtpSession : FtpClientBase {
 					}
 				} while (separator >= 0);
 			}
-			else if (dirEntryPatternParser != null && (match = dirEntryPatternParser.Q(line)).V()) {
+			else if (dirEntryPatternParser != null && (match = dirEntryPatternParser.Match(line)).Success()) {
 				if (typeField != -1) {
-					isDirectory = match.Y(typeField).Equals(typeValue);
+					isDirectory = match.GetGroup(typeField).Equals(typeValue);
 				}
 				if (sizeField != -1) {
-					String sizeText = match.Y(sizeField);
+					String sizeText = match.GetGroup(sizeField);
 					if ((sizeText != null) && (sizeText.Length > 0)) {
-						fileSize = long.Parse(ListRegex.N(sizeText, ",", ""));
+						fileSize = long.Parse(ListRegex.Replace(sizeText, ",", ""));
 					}
 				}
 				if (dateField != -1) {
-					fileTime = match.Y(dateField);
+					fileTime = match.GetGroup(dateField);
 				}
 				if (nameField != -1) {
-					fileName = match.Y(nameField);
+					fileName = match.GetGroup(nameField);
 				}
 			}
 			else if (dirEntryParser != null) {
-				dirEntryParser.Q(line);
-				isDirectory = dirEntryParser.E();
-				fileSize = dirEntryParser.f();
-				fileTime = dirEntryParser.w();
-				fileName = dirEntryParser.T();
+				dirEntryParser.Parse(line);
+				isDirectory = dirEntryParser.IsDirectory();
+				fileSize = dirEntryParser.GetSize();
+				fileTime = dirEntryParser.GetTime();
+				fileName = dirEntryParser.GetName();
 			}
-			else if ((match = unixListRegex.Q(line)).V()) {
-				isDirectory = StringUtil.EqualsOrdinal(match.Y(1), "d");
-				fileSize = long.Parse(match.Y(2));
-				fileTime = match.Y(3);
-				fileName = match.Y(4);
+			else if ((match = unixListRegex.Match(line)).Success()) {
+				isDirectory = StringUtil.EqualsOrdinal(match.GetGroup(1), "d");
+				fileSize = long.Parse(match.GetGroup(2));
+				fileTime = match.GetGroup(3);
+				fileName = match.GetGroup(4);
 			} 
-			else if ((match = dosListRegex.Q(line)).V()) {
-				fileTime = match.Y(1);
-				isDirectory = StringUtil.EqualsOrdinal(match.Y(2), "<DIR>");
+			else if ((match = dosListRegex.Match(line)).Success()) {
+				fileTime = match.GetGroup(1);
+				isDirectory = StringUtil.EqualsOrdinal(match.GetGroup(2), "<DIR>");
 				if (isDirectory == false) {
-					fileSize = long.Parse(ListRegex.N(match.Y(2), ",", ""));
+					fileSize = long.Parse(ListRegex.Replace(match.GetGroup(2), ",", ""));
 				}
-				fileName = match.Y(3);
+				fileName = match.GetGroup(3);
 			} 
-			else if ((match = otherListRegex.Q(line)).V()) {
-				fileName = match.Y(3);
-				String sizeText = match.Y(1);
+			else if ((match = otherListRegex.Match(line)).Success()) {
+				fileName = match.GetGroup(3);
+				String sizeText = match.GetGroup(1);
 				if ((sizeText != null) && (sizeText.Length > 0)) {
-					fileSize = long.Parse(ListRegex.N(sizeText, ",", ""));
+					fileSize = long.Parse(ListRegex.Replace(sizeText, ",", ""));
 				}
-				fileTime = match.Y(2);
+				fileTime = match.GetGroup(2);
 				isDirectory = false;
 			}
 			FireDirEntry(line, fileName, isDirectory, fileSize, fileTime);
@@ -2414,7 +2414,7 @@ internal sealed class FtpSession : FtpClientBase {
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
-			syncQueue.V(direction);
+			syncQueue.AddTransferStarted(direction);
 			WaitForEvent();
 	    }
 	    else{
@@ -2428,7 +2428,7 @@ internal sealed class FtpSession : FtpClientBase {
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
-			syncQueue.a(direction, bytesTransferred, text);
+			syncQueue.AddTransferProgress(direction, bytesTransferred, text);
 			WaitForEvent();
     }
     else{
@@ -2442,7 +2442,7 @@ internal sealed class FtpSession : FtpClientBase {
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
-			syncQueue.M(direction);
+			syncQueue.AddTransferEnded(direction);
 			WaitForEvent();
 	}
 	else 
@@ -2471,13 +2471,13 @@ internal sealed class FtpSession : FtpClientBase {
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
-			syncQueue.c(entry, fileName, isDirectory, fileSize, fileTime);
+			syncQueue.AddDirEntry(entry, fileName, isDirectory, fileSize, fileTime);
 			WaitForEvent();
     }
     else {
 	      if (maxDirEntries == -1 || (maxDirEntries > 0 && entryList.Size() < maxDirEntries)) {
 					DirEntry dirEntry = new DirEntry(entry, fileName, isDirectory, fileSize, fileTime);
-					entryList.h(dirEntry);
+					entryList.AddEntry(dirEntry);
 				}
 	      if (eventSink != null) {
 		      eventSink.Wn(entry, fileName, isDirectory, fileSize, fileTime);

@@ -245,9 +245,9 @@ namespace RssDataProvider
             regex = new Regex(pattern, options);
         }
 
-        public ListMatch Q(string line) => new ListMatch(regex.Match(line));
+        public ListMatch Match(string line) => new ListMatch(regex.Match(line));
 
-        public static string N(string text, string oldValue, string newValue) => text.Replace(oldValue, newValue);
+        public static string Replace(string text, string oldValue, string newValue) => text.Replace(oldValue, newValue);
     }
 
     internal sealed class ListMatch
@@ -256,14 +256,14 @@ namespace RssDataProvider
 
         public ListMatch(Match match) { this.match = match; }
 
-        public bool V() => match.Success;
+        public bool Success() => match.Success;
 
-        public string Y(int group) => match.Groups[group].Value;
+        public string GetGroup(int group) => match.Groups[group].Value;
     }
 
     /// <summary>
     /// A directory entry format (DirEntryFormat): a pattern with the groups name, size, time and dir
-    /// (dir matched when the entry is a directory). Q reads a line; T, f, w, E give its fields.
+    /// (dir matched when the entry is a directory). Parse reads a line; GetName, GetSize, GetTime, IsDirectory give its fields.
     /// </summary>
     internal sealed class DirEntryParser
     {
@@ -277,17 +277,17 @@ namespace RssDataProvider
             regex = new Regex(format);
         }
 
-        public string r() => format;
+        public string GetFormat() => format;
 
-        public void Q(string line) => match = regex.Match(line);
+        public void Parse(string line) => match = regex.Match(line);
 
-        public string T() => match.Groups["name"].Value;
+        public string GetName() => match.Groups["name"].Value;
 
-        public long f() => match.Groups["size"].Success && match.Groups["size"].Value.Length > 0 ? long.Parse(match.Groups["size"].Value.Replace(",", "")) : 0L;
+        public long GetSize() => match.Groups["size"].Success && match.Groups["size"].Value.Length > 0 ? long.Parse(match.Groups["size"].Value.Replace(",", "")) : 0L;
 
-        public string w() => match.Groups["time"].Value;
+        public string GetTime() => match.Groups["time"].Value;
 
-        public bool E() => match.Groups["dir"].Success && match.Groups["dir"].Value.Length > 0;
+        public bool IsDirectory() => match.Groups["dir"].Success && match.Groups["dir"].Value.Length > 0;
     }
 
     internal sealed class DirEntry
@@ -305,12 +305,12 @@ namespace RssDataProvider
     /// <summary>The entries of the last listing.</summary>
     internal sealed class EntryList : ItemList<DirEntry>
     {
-        public void h(DirEntry entry) => Add(entry);
+        public void AddEntry(DirEntry entry) => Add(entry);
     }
 
     /// <summary>
     /// Events raised on another thread than the session's, kept until the session's thread takes
-    /// them (G): V transfer start, a progress, M end, c a directory entry; f whether none wait.
+    /// them (FireAll): AddTransferStarted, AddTransferProgress, AddTransferEnded, AddDirEntry; IsEmpty whether none wait.
     /// </summary>
     internal sealed class SyncEventQueue
     {
@@ -333,7 +333,7 @@ namespace RssDataProvider
             }
         }
 
-        public bool f()
+        public bool IsEmpty()
         {
             lock (lockObject)
             {
@@ -341,7 +341,7 @@ namespace RssDataProvider
             }
         }
 
-        public void G()
+        public void FireAll()
         {
             lock (lockObject)
             {
@@ -353,13 +353,13 @@ namespace RssDataProvider
             }
         }
 
-        public void V(int direction) => Add(() => owner.gA(direction));
+        public void AddTransferStarted(int direction) => Add(() => owner.gA(direction));
 
-        public void a(int direction, long bytes, byte[] text) => Add(() => owner.eJ(direction, bytes, text));
+        public void AddTransferProgress(int direction, long bytes, byte[] text) => Add(() => owner.eJ(direction, bytes, text));
 
-        public void M(int direction) => Add(() => owner.gJ(direction));
+        public void AddTransferEnded(int direction) => Add(() => owner.gJ(direction));
 
-        public void c(string entry, string fileName, bool isDirectory, long fileSize, string fileTime)
+        public void AddDirEntry(string entry, string fileName, bool isDirectory, long fileSize, string fileTime)
             => Add(() => owner.FireDirEntry(entry, fileName, isDirectory, fileSize, fileTime));
     }
 
