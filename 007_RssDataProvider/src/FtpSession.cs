@@ -996,7 +996,7 @@ internal sealed class FtpSession : FtpClientBase {
 				logLine += "*";
 			}
 		}
-		OI(0, logLine);
+		FireMessageLogged(0, logLine);
 		awaitingReply = false;
 		base.M(line + "\r" + "\n");
 		if (waitForReply)
@@ -1025,7 +1025,7 @@ internal sealed class FtpSession : FtpClientBase {
 			while (true)
 			{
 				b();
-				OI(1, O);
+				FireMessageLogged(1, O);
 				if (O.Length == 0)
 				{
 					continue;
@@ -1449,7 +1449,7 @@ internal sealed class FtpSession : FtpClientBase {
 					try {
 						dataInterface.r();
 					} catch (FtpException2 connectEx) {
-						Ov(connectEx.V(), "Could not open a connection bound to a specific interface, trying INADDR_ANY.");
+						FireExceptionEvent(connectEx.V(), "Could not open a connection bound to a specific interface, trying INADDR_ANY.");
 						dataInterface.KZ("");
 						dataInterface.r();
 					}
@@ -1461,7 +1461,7 @@ internal sealed class FtpSession : FtpClientBase {
 					}
 				}
 				else {
-					Ov(141, "Unexpected server reply.");
+					FireExceptionEvent(141, "Unexpected server reply.");
 				}
 			}
 			else { /* Nonpassive */
@@ -1611,7 +1611,7 @@ internal sealed class FtpSession : FtpClientBase {
 			do {
 				b();
 				LL(false);
-				OI(1, O);
+				FireMessageLogged(1, O);
 			} while (O.Length == 0 || (multilineBanner && !char.IsDigit(O[0])));
 
 			if (O.StartsWith("220-")) {
@@ -1657,7 +1657,7 @@ internal sealed class FtpSession : FtpClientBase {
 	public void ConnectOrDisconnect(bool connect) {
     if (connect) {
 			if (ik() == false) {
-				OI(2, "Connecting to FTP server at " + kY() + ":"
+				FireMessageLogged(2, "Connecting to FTP server at " + kY() + ":"
 					+ kU() + ".");
 
 				Lh(true);
@@ -1699,7 +1699,7 @@ internal sealed class FtpSession : FtpClientBase {
 					}
 					catch (FtpException2 abortEx)
 					{
-						Ov(141, "Failed to send ABOR command: "
+						FireExceptionEvent(141, "Failed to send ABOR command: "
 						 + FtpException2.T(abortEx));
 						action = ActionInterrupt;
 					}
@@ -1879,7 +1879,7 @@ internal sealed class FtpSession : FtpClientBase {
 						{
 							if (quitEx.V() == 301)
 							{
-								OI(2, "Forcing disconnection from FTP server.");
+								FireMessageLogged(2, "Forcing disconnection from FTP server.");
 							}
 
 							KR(quitEx);
@@ -2237,7 +2237,7 @@ internal sealed class FtpSession : FtpClientBase {
 				}
 				catch (System.Exception timeEx)
 				{
-					Ov(142, "Failed to preserve file time. Error: "
+					FireExceptionEvent(142, "Failed to preserve file time. Error: "
 					 + FtpException2.T(timeEx));
 				}
 			}
@@ -2403,14 +2403,14 @@ internal sealed class FtpSession : FtpClientBase {
 		}
 	} // method _handleMsgEntry
 	
-	public override void WU(String command, int replyCode, String replyText, String extra)
+	public override void FireReplyCodeReceived(String command, int replyCode, String replyText, String extra)
 	{
 	    if (eventSink != null) {
-	      eventSink.ep(command, replyCode, replyText);
+	      eventSink.OnReply(command, replyCode, replyText);
 	    }
 	} // method fireReplyCodeReceived
 
-	public override void gA(int direction)
+	public override void FireBeginTransferEvent(int direction)
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
@@ -2419,12 +2419,12 @@ internal sealed class FtpSession : FtpClientBase {
 	    }
 	    else{
 		if (eventSink != null) {
-		  eventSink.td(direction);
+		  eventSink.OnStartTransfer(direction);
 		}
       }
 	} // method fireBeginTransferEvent
 
-	public override void eJ(int direction, long bytesTransferred, byte[] text)
+	public override void FireTransferEvent(int direction, long bytesTransferred, byte[] text)
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
@@ -2433,12 +2433,12 @@ internal sealed class FtpSession : FtpClientBase {
     }
     else{
 		if (eventSink != null) {
-		  eventSink.WH(direction, bytesTransferred, calculatePercentDone ? dso[direction].GetPercent(bytesTransferred) : 0, text);
+		  eventSink.OnTransfer(direction, bytesTransferred, calculatePercentDone ? dso[direction].GetPercent(bytesTransferred) : 0, text);
 		}
    }
 	} // method fireTransferEvent
 
-	public override void gJ(int direction)
+	public override void FireEndTransferEvent(int direction)
 	{
 		if (synchronizeEvents && ((IConnectionBase)this).X != null && LockHelper.CurrentThread() != ((IConnectionBase)this).X)
 		{
@@ -2448,22 +2448,22 @@ internal sealed class FtpSession : FtpClientBase {
 	else 
     {
 		if (eventSink != null) {
-		  eventSink.tF(direction);
+		  eventSink.OnEndTransfer(direction);
 		}
       }
 	} // method fireEndTransferEvent
 
-	public override void Ov(int code, String description)
+	public override void FireExceptionEvent(int code, String description)
 	{
 		if (eventSink != null) {
-	    eventSink.lJ(code, description);
+	    eventSink.OnError(code, description);
 	  }
 	} // method fireExceptionEvent
 
-	public override void OI(int level, String message)
+	public override void FireMessageLogged(int level, String message)
 	{
 		if (eventSink != null) {
-	    eventSink.lA(level, message);
+	    eventSink.OnLog(level, message);
 	  }
 	} // method fireMessageLogged
 
@@ -2480,7 +2480,7 @@ internal sealed class FtpSession : FtpClientBase {
 					entryList.AddEntry(dirEntry);
 				}
 	      if (eventSink != null) {
-		      eventSink.Wn(entry, fileName, isDirectory, fileSize, fileTime);
+		      eventSink.OnDirEntry(entry, fileName, isDirectory, fileSize, fileTime);
 	      }
 	        
         }

@@ -19,13 +19,13 @@ namespace RssDataProvider
     /// <summary>The events of an FTP session: reply, transfer start/progress/end, error, log, directory entry.</summary>
     internal interface FtpEventSink
     {
-        void ep(string command, int replyCode, string replyText);
-        void td(int direction);
-        void WH(int direction, long bytesTransferred, int percentDone, byte[] text);
-        void tF(int direction);
-        void lJ(int code, string description);
-        void lA(int level, string message);
-        void Wn(string entry, string fileName, bool isDirectory, long fileSize, string fileTime);
+        void OnReply(string command, int replyCode, string replyText);
+        void OnStartTransfer(int direction);
+        void OnTransfer(int direction, long bytesTransferred, int percentDone, byte[] text);
+        void OnEndTransfer(int direction);
+        void OnError(int code, string description);
+        void OnLog(int level, string message);
+        void OnDirEntry(string entry, string fileName, bool isDirectory, long fileSize, string fileTime);
     }
 
     /// <summary>The component whose thread (X) takes its events.</summary>
@@ -353,11 +353,11 @@ namespace RssDataProvider
             }
         }
 
-        public void AddTransferStarted(int direction) => Add(() => owner.gA(direction));
+        public void AddTransferStarted(int direction) => Add(() => owner.FireBeginTransferEvent(direction));
 
-        public void AddTransferProgress(int direction, long bytes, byte[] text) => Add(() => owner.eJ(direction, bytes, text));
+        public void AddTransferProgress(int direction, long bytes, byte[] text) => Add(() => owner.FireTransferEvent(direction, bytes, text));
 
-        public void AddTransferEnded(int direction) => Add(() => owner.gJ(direction));
+        public void AddTransferEnded(int direction) => Add(() => owner.FireEndTransferEvent(direction));
 
         public void AddDirEntry(string entry, string fileName, bool isDirectory, long fileSize, string fileTime)
             => Add(() => owner.FireDirEntry(entry, fileName, isDirectory, fileSize, fileTime));
@@ -435,17 +435,17 @@ namespace RssDataProvider
 
         protected internal abstract string eA(byte[] buffer, int offset, int length);
 
-        public abstract void WU(string command, int replyCode, string replyText, string extra);
+        public abstract void FireReplyCodeReceived(string command, int replyCode, string replyText, string extra);
 
-        public abstract void Ov(int code, string description);
+        public abstract void FireExceptionEvent(int code, string description);
 
-        public abstract void OI(int level, string message);
+        public abstract void FireMessageLogged(int level, string message);
 
-        public abstract void gA(int direction);
+        public abstract void FireBeginTransferEvent(int direction);
 
-        public abstract void eJ(int direction, long bytesTransferred, byte[] text);
+        public abstract void FireTransferEvent(int direction, long bytesTransferred, byte[] text);
 
-        public abstract void gJ(int direction);
+        public abstract void FireEndTransferEvent(int direction);
 
         /// <summary>Closes the connection.</summary>
         public virtual void KC(bool force) => Lh(false);
@@ -575,7 +575,7 @@ namespace RssDataProvider
             int code;
             if (O.Length > 3 && O[3] == ' ' && int.TryParse(O.Substring(0, 3), out code))
             {
-                WU(lastCommand, code, O.Substring(4), "");
+                FireReplyCodeReceived(lastCommand, code, O.Substring(4), "");
             }
         }
 
@@ -782,7 +782,7 @@ namespace RssDataProvider
                     stream = ssl;
                 }
                 int direction = mode == DataModeSend ? 0 : 1;
-                owner.gA(direction);
+                owner.FireBeginTransferEvent(direction);
                 byte[] buffer = new byte[bufferSize];
                 int count;
                 if (mode == DataModeSend)
@@ -793,7 +793,7 @@ namespace RssDataProvider
                         transferred += count;
                         byte[] chunk = new byte[count];
                         Array.Copy(buffer, chunk, count);
-                        owner.eJ(0, transferred, chunk);
+                        owner.FireTransferEvent(0, transferred, chunk);
                     }
                 }
                 else if (mode == DataModeReceive || mode == DataModeReceiveToStream)
@@ -804,7 +804,7 @@ namespace RssDataProvider
                         transferred += count;
                         byte[] chunk = new byte[count];
                         Array.Copy(buffer, chunk, count);
-                        owner.eJ(1, transferred, chunk);
+                        owner.FireTransferEvent(1, transferred, chunk);
                     }
                 }
                 else
@@ -824,7 +824,7 @@ namespace RssDataProvider
                     Entry(line);
                 }
                 stream.Close();
-                owner.gJ(direction);
+                owner.FireEndTransferEvent(direction);
             }
             finally
             {

@@ -363,16 +363,16 @@ namespace RssDataProvider
             session = null;
         }
 
-        public void WH(int direction, long bytesTransferred, int percentDone, byte[] text) => listener.OnDataChunk(direction, bytesTransferred, percentDone, text);
+        public void OnTransfer(int direction, long bytesTransferred, int percentDone, byte[] text) => listener.OnDataChunk(direction, bytesTransferred, percentDone, text);
 
-        public void tF(int direction) => listener.OnSetupDone(direction);
+        public void OnEndTransfer(int direction) => listener.OnSetupDone(direction);
 
-        public void lJ(int code, string description) => listener.OnStatus(code, description);
+        public void OnError(int code, string description) => listener.OnStatus(code, description);
 
-        public void ep(string command, int replyCode, string replyText) { }
-        public void td(int direction) { }
-        public void lA(int level, string message) { }
-        public void Wn(string entry, string fileName, bool isDirectory, long fileSize, string fileTime) { }
+        public void OnReply(string command, int replyCode, string replyText) { }
+        public void OnStartTransfer(int direction) { }
+        public void OnLog(int level, string message) { }
+        public void OnDirEntry(string entry, string fileName, bool isDirectory, long fileSize, string fileTime) { }
     }
 
     internal static class TransferFactory
