@@ -136,9 +136,9 @@ internal sealed class FtpSession : FtpClientBase {
 			dataInterface = null;
 		}
 		dataInterface = new DataInterface(this, dpk);
-		YZ(21);
+		SetRemotePort(21);
 		Li(FtpSettings.dpg);
-		Yi(true);
+		SetKeepAlive(true);
 		activeAction = ActionNone;
 		transferType = 0;
 		usePassiveMode = false;
@@ -293,12 +293,12 @@ internal sealed class FtpSession : FtpClientBase {
 			return false;
 		}
 
-		b(isIpv6);
-		Yo(useSsl);
+		SetUseIpv6(isIpv6);
+		SetUseSsl(useSsl);
 		SetUser(Encode(userName));
 		SetPassword(Encode(userPassword));
-		Yb(Encode(host));
-		YZ(port);
+		SetRemoteHost(Encode(host));
+		SetRemotePort(port);
 		SetDirectory(Encode(directory));
 		SetRemoteFile(Encode(fileName));
 		
@@ -310,7 +310,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public void SetServer(String url)
 	{
-		Yb(url);
+		SetRemoteHost(url);
 		ParseUrl(url);
 	} // method setURL
 
@@ -1024,7 +1024,7 @@ internal sealed class FtpSession : FtpClientBase {
 		{
 			while (true)
 			{
-				b();
+				ReadReply();
 				FireMessageLogged(1, O);
 				if (O.Length == 0)
 				{
@@ -1147,7 +1147,7 @@ internal sealed class FtpSession : FtpClientBase {
 			directory = "";
 		}
 		currentDirectory = directory;
-		if (ik())
+		if (IsConnected())
 		{
 			DoCommand(ActionChangeDirectory);
 		}
@@ -1155,7 +1155,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public String GetDirectory()
 	{
-		if (ik())
+		if (IsConnected())
 		{
 			currentDirectory = "";
 			IssueCommand("PWD");
@@ -1198,7 +1198,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public void SetTransferType(int type)
 	{
-		if (ik())
+		if (IsConnected())
 		{
 			if (type == TransferTypeAscii)
 			{
@@ -1214,7 +1214,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public void SetUseModeZ(bool value)
 	{
-		if (ik())
+		if (IsConnected())
 		{
 			DoCommand(value ? ActionModeZ : ActionModeS);
 		}
@@ -1229,7 +1229,7 @@ internal sealed class FtpSession : FtpClientBase {
 	public void SetModeZLevel(int level)
 	{
 		modeZLevel = level;
-		if (ik())
+		if (IsConnected())
 		{
 			DoCommand(ActionModeZLevel);
 		}
@@ -1301,13 +1301,13 @@ internal sealed class FtpSession : FtpClientBase {
 		dataInterface.N(false, false);
 
 		while (!dataInterface.iQ()) {
-			ME();
+			DoEvents();
 			dataInterface.Kp(20);
 		}
 
 		dataInterface.ko();
 
-		if (kn() == SslNone || useClearDataChannel) {
+		if (GetSslStartMode() == SslNone || useClearDataChannel) {
 			dataInterface.YK(SslNone);
 		} else {
 			dataInterface.YK(SslExplicit);
@@ -1333,7 +1333,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 		bool extendedPassive = useEpsv;
 		bool extendedPort = useEprt;
-		if (mE()) {
+		if (GetUseIpv6()) {
 			extendedPassive = extendedPort = true;
 			dataInterface.b(true);
 		}
@@ -1345,7 +1345,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 		dataInterface.gy(localPort);
 
-		dataInterface.KF(k());
+		dataInterface.KF(GetBufferSize());
 
 		try {
 			if (usePassiveMode) { /* Passive = true */
@@ -1398,7 +1398,7 @@ internal sealed class FtpSession : FtpClientBase {
 							dataHost = parts[2];
 						}
 						else {
-							dataHost = kY();
+							dataHost = GetRemoteHost();
 						}
 
 						try {
@@ -1427,10 +1427,10 @@ internal sealed class FtpSession : FtpClientBase {
 						}
 
 						if (autoSelectDataIp) {
-							dataHost = FixPassiveIp(kY(), StringUtil.Join(".", parts, 0, 4));
+							dataHost = FixPassiveIp(GetRemoteHost(), StringUtil.Join(".", parts, 0, 4));
 						}
 						else if (useRemoteHostForPassive) {
-							dataHost = kY();
+							dataHost = GetRemoteHost();
 						}
 						else {
 							dataHost = StringUtil.Join(".", parts, 0, 4);
@@ -1438,8 +1438,8 @@ internal sealed class FtpSession : FtpClientBase {
 					}
 
 					if (dataInterface.kp() && GetReusePiSslSession()) {
-						if (dataHost.Equals(kL()) && (kY().Equals(kL()) == false)) {
-							dataHost = kY();
+						if (dataHost.Equals(GetRemoteAddress()) && (GetRemoteHost().Equals(GetRemoteAddress()) == false)) {
+							dataHost = GetRemoteHost();
 						}
 					}
 					dataInterface.Yb(dataHost);
@@ -1456,7 +1456,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 					if (blockConnectOnPasv) {
 						while (dataInterface.ik() == false) {
-							ME();
+							DoEvents();
 						}
 					}
 				}
@@ -1472,7 +1472,7 @@ internal sealed class FtpSession : FtpClientBase {
 					String dataHost = StringUtil.IsNullOrEmpty(activeModeIp) ? dataInterface.KS() : activeModeIp;
 					if (extendedPort) {
 						int protocol = 1;
-						if (mE()) {
+						if (GetUseIpv6()) {
 							protocol = 2;
 							int zoneIndex = dataHost.IndexOf("%");
 							if (zoneIndex > -1) {
@@ -1558,20 +1558,20 @@ internal sealed class FtpSession : FtpClientBase {
 
 		bool greetingRead = false;
 		bool hostSent = false;
-		int sslStartMode = kn();
-		if (sslStartMode == SslAutomatic && kU() == 21) {
+		int sslStartMode = GetSslStartMode();
+		if (sslStartMode == SslAutomatic && GetRemotePort() == 21) {
 			sslStartMode = SslExplicit;
 		}
 		switch (sslStartMode) {
 		case SslAutomatic:
-			kH();
+			StartTls();
 			break;
 
 		case SslExplicit:
 			HandleResponse(false);
 			greetingRead = true;
 			IssueCommand("AUTH", sslRequested ? "SSL" : "TLS");
-			kH();
+			StartTls();
 			if (sslRequested == false) {
 				if (StringUtil.IsNullOrEmpty(virtualHostName) == false) {
 					IssueCommand("HOST", virtualHostName);
@@ -1587,7 +1587,7 @@ internal sealed class FtpSession : FtpClientBase {
 			break;
  
 		case SslImplicit:
-			kH();
+			StartTls();
 			break;
 
 		case SslNone:
@@ -1609,7 +1609,7 @@ internal sealed class FtpSession : FtpClientBase {
 			SendCommand("USER", user, false, false);
 
 			do {
-				b();
+				ReadReply();
 				LL(false);
 				FireMessageLogged(1, O);
 			} while (O.Length == 0 || (multilineBanner && !char.IsDigit(O[0])));
@@ -1656,11 +1656,11 @@ internal sealed class FtpSession : FtpClientBase {
 
 	public void ConnectOrDisconnect(bool connect) {
     if (connect) {
-			if (ik() == false) {
-				FireMessageLogged(2, "Connecting to FTP server at " + kY() + ":"
-					+ kU() + ".");
+			if (IsConnected() == false) {
+				FireMessageLogged(2, "Connecting to FTP server at " + GetRemoteHost() + ":"
+					+ GetRemotePort() + ".");
 
-				Lh(true);
+				SetConnected(true);
 				StartConnect();
 			}
 		} else {
@@ -1739,7 +1739,7 @@ internal sealed class FtpSession : FtpClientBase {
 	
 			if (action == ActionReset)
 			{
-				if (ik())
+				if (IsConnected())
 				{
 					throw new FtpException2(143, "Busy performing current action.");
 				}
@@ -1750,7 +1750,7 @@ internal sealed class FtpSession : FtpClientBase {
 			base.a();
 		} // lock
 		
-		if (!ik()) {
+		if (!IsConnected()) {
 			int requested = action;
 			switch (requested)
 			{
@@ -1813,8 +1813,8 @@ internal sealed class FtpSession : FtpClientBase {
 					}
 					else
 					{
-						if (useProtWhenImplicit && (kn() == SslImplicit ||
-						 (kn() == SslAutomatic && kU() != 21)))
+						if (useProtWhenImplicit && (GetSslStartMode() == SslImplicit ||
+						 (GetSslStartMode() == SslAutomatic && GetRemotePort() != 21)))
 						{
 							IssueCommand("PBSZ 0");
 							IssueCommand("PROT P");
@@ -1824,7 +1824,7 @@ internal sealed class FtpSession : FtpClientBase {
 					if (useClearControlChannel)
 					{
 						IssueCommand("CCC");
-						kt();
+						StopTls();
 					}
 
 					if (transferType == TransferTypeAscii)
@@ -1869,7 +1869,7 @@ internal sealed class FtpSession : FtpClientBase {
 					break;
 				}
 				case ActionDisconnect: { // cmdDisconnectCC()
-					if (ik())
+					if (IsConnected())
 					{
 						try
 						{
@@ -1888,7 +1888,7 @@ internal sealed class FtpSession : FtpClientBase {
 						{
 							if (stopSslBeforeDisconnect && (dro == 3))
 							{
-								kt();
+								StopTls();
 							}
 							ConnectOrDisconnect(false);
 						}
@@ -1950,7 +1950,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 					while (dataInterface.w() == 0)
 					{
-						ME();
+						DoEvents();
 					}
 					break;
 				}
@@ -2023,7 +2023,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 				while (dataInterface.w() == 0)
 				{
-					ME();
+					DoEvents();
 				}
 				break;
 			}
@@ -2055,7 +2055,7 @@ internal sealed class FtpSession : FtpClientBase {
 		
 					while (dataInterface.w() == 0)
 					{
-						ME();
+						DoEvents();
 					}
 				}
 				break;
@@ -2078,7 +2078,7 @@ internal sealed class FtpSession : FtpClientBase {
 		
 					while (dataInterface.w() == 0)
 					{
-						ME();
+						DoEvents();
 					}
 				}
 				break;
@@ -2161,7 +2161,7 @@ internal sealed class FtpSession : FtpClientBase {
 				lock(dpk) {
 					while (dataInterface.im())
 					{
-						ME();
+						DoEvents();
 					}
 
 					dataInterface.N(false, false);
@@ -2169,7 +2169,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 					while (dataInterface.w() == 0)
 					{
-						ME();
+						DoEvents();
 					}
 				} // lock
 			}
@@ -2249,7 +2249,7 @@ internal sealed class FtpSession : FtpClientBase {
 				}
 				if ((error.V() == 301))
 				{
-					message = ik() ? "Interrupted." : "Timeout.";
+					message = IsConnected() ? "Interrupted." : "Timeout.";
 			    error = new FtpException2(error, error.V(), message);
 				}
 			}
@@ -2261,7 +2261,7 @@ internal sealed class FtpSession : FtpClientBase {
 			
 			try
 			{
-				if (awaitingReply == false && ik())
+				if (awaitingReply == false && IsConnected())
 				{ // Not aborted on a timeout in Nowait mode or Thread Pool Mode
 					HandleResponse(false, error == null);
 				}
@@ -2281,7 +2281,7 @@ internal sealed class FtpSession : FtpClientBase {
 			  activeAction = ActionNone;
 			}
 
-			if (error != null && action == ActionConnect && ik())
+			if (error != null && action == ActionConnect && IsConnected())
 			{ // Connect failed
 				ConnectOrDisconnect(false);
 			}

@@ -364,8 +364,8 @@ namespace RssDataProvider
     }
 
     /// <summary>
-    /// The control connection of an FTP session: the server (Yb, YZ), the TLS start mode (kn: 0
-    /// automatic, 1 implicit, 2 explicit, 3 none), reply lines read into O (b) and commands sent (M),
+    /// The control connection of an FTP session: the server (SetRemoteHost, SetRemotePort), the TLS start mode (GetSslStartMode: 0
+    /// automatic, 1 implicit, 2 explicit, 3 none), reply lines read into O (ReadReply) and commands sent (M),
     /// the local file or streams of a transfer, the error of the running action (KR, P, x) and the
     /// config settings (o). The session raises its events through the abstract members.
     /// </summary>
@@ -448,10 +448,10 @@ namespace RssDataProvider
         public abstract void FireEndTransferEvent(int direction);
 
         /// <summary>Closes the connection.</summary>
-        public virtual void KC(bool force) => Lh(false);
+        public virtual void KC(bool force) => SetConnected(false);
 
         /// <summary>Interrupts the running action by closing the connection.</summary>
-        internal virtual void KB() => Lh(false);
+        internal virtual void KB() => SetConnected(false);
 
         /// <summary>Waits for events: the lock is given up meanwhile.</summary>
         internal virtual void Kp(int timeout)
@@ -467,11 +467,11 @@ namespace RssDataProvider
         }
 
         /// <summary>Takes the events that wait.</summary>
-        public void ME() => Kp(0);
+        public void DoEvents() => Kp(0);
 
         public virtual void KF(int size) => bufferSize = size;
 
-        public int k() => bufferSize;
+        public int GetBufferSize() => bufferSize;
 
         public virtual void gW(int timeout) => connectTimeout = timeout;
 
@@ -479,38 +479,38 @@ namespace RssDataProvider
 
         public void Li(int timeout) => dpm = timeout;
 
-        public void Yi(bool value)
+        public void SetKeepAlive(bool value)
         {
             keepAlive = value;
             if (connection != null) connection.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, value);
         }
 
-        public void Yb(string remoteHost) => host = remoteHost ?? "";
+        public void SetRemoteHost(string remoteHost) => host = remoteHost ?? "";
 
-        public string kY() => host;
+        public string GetRemoteHost() => host;
 
-        public void YZ(int remotePort) => port = remotePort;
+        public void SetRemotePort(int remotePort) => port = remotePort;
 
-        public int kU() => port;
+        public int GetRemotePort() => port;
 
         /// <summary>The server's address, once connected.</summary>
-        public string kL() => connection != null && connection.Connected ? ((IPEndPoint)connection.Client.RemoteEndPoint).Address.ToString() : host;
+        public string GetRemoteAddress() => connection != null && connection.Connected ? ((IPEndPoint)connection.Client.RemoteEndPoint).Address.ToString() : host;
 
         /// <summary>This side's address on the control connection.</summary>
         internal string LocalAddress() => ((IPEndPoint)connection.Client.LocalEndPoint).Address.ToString();
 
-        public void b(bool useIpv6) => ipv6 = useIpv6;
+        public void SetUseIpv6(bool useIpv6) => ipv6 = useIpv6;
 
-        public bool mE() => ipv6;
+        public bool GetUseIpv6() => ipv6;
 
-        public void Yo(bool useSsl) => sslStartMode = useSsl ? 1 : 3;
+        public void SetUseSsl(bool useSsl) => sslStartMode = useSsl ? 1 : 3;
 
-        public int kn() => sslStartMode;
+        public int GetSslStartMode() => sslStartMode;
 
-        public bool ik() => connection != null && connection.Connected;
+        public bool IsConnected() => connection != null && connection.Connected;
 
         /// <summary>Connects to the server or disconnects.</summary>
-        public void Lh(bool connect)
+        public void SetConnected(bool connect)
         {
             if (!connect)
             {
@@ -527,17 +527,17 @@ namespace RssDataProvider
             connection.SendTimeout = connection.ReceiveTimeout = dpm * r;
             if (!connection.ConnectAsync(host, port).Wait(connectTimeout * r))
             {
-                Lh(false);
+                SetConnected(false);
                 throw new FtpException2(301, "Timeout.");
             }
             if (keepAlive) connection.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, true);
             stream = networkStream = connection.GetStream();
         }
 
-        public void LX(bool connect) => Lh(connect);
+        public void LX(bool connect) => SetConnected(connect);
 
         /// <summary>Starts TLS on the control connection.</summary>
-        public void kH()
+        public void StartTls()
         {
             SslStream ssl = new SslStream(networkStream, true);
             ssl.AuthenticateAsClient(host);
@@ -546,14 +546,14 @@ namespace RssDataProvider
         }
 
         /// <summary>Goes back to the clear control connection (CCC).</summary>
-        public void kt()
+        public void StopTls()
         {
             stream = networkStream;
             dro = 0;
         }
 
         /// <summary>Reads a reply line into O.</summary>
-        public void b()
+        public void ReadReply()
         {
             if (stream == null) throw new FtpException2(301, "Not connected.");
             MemoryStream line = new MemoryStream();
