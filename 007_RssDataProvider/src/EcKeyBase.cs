@@ -79,9 +79,9 @@ namespace RssDataProvider
 		public static byte[] EncodePoint(byte[] x, byte[] y, int curveBits)
 		{
 			ByteBufferWriter writer = new ByteBufferWriter();
-			writer.N((byte)4);
-			writer.u(KeyComponents.D(x, EcCurveUtilities.Q(curveBits)));
-			writer.u(KeyComponents.D(y, EcCurveUtilities.Q(curveBits)));
+			writer.WriteByte((byte)4);
+			writer.Write(KeyComponents.D(x, EcCurveUtilities.Q(curveBits)));
+			writer.Write(KeyComponents.D(y, EcCurveUtilities.Q(curveBits)));
 			return writer.o();
 		}
 

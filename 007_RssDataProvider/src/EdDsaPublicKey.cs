@@ -51,7 +51,7 @@ namespace RssDataProvider
 			if (obj is EdDsaPublicKey candidate)
 			{
 				other = candidate;
-				result = ByteBufferWriter.L(GetPublicKeyBytes(), other.GetPublicKeyBytes());
+				result = ByteBufferWriter.BytesEqual(GetPublicKeyBytes(), other.GetPublicKeyBytes());
 			}
 			else
 			{

@@ -74,7 +74,7 @@ namespace RssDataProvider
 
         public void SetKey(byte[] b)
         {
-            this.key = BinaryHelper.k(b);
+            this.key = BinaryHelper.CloneBytes(b);
         }
 
         public string GetIssuer()

@@ -41,7 +41,7 @@ namespace RssDataProvider
             {
                 this.errorSink = (ErrorSink)d;
             }
-            this.D("utf-8");
+            this.SetCharset("utf-8");
         }
 
         public void SetOutputPath(string d)
@@ -96,23 +96,23 @@ namespace RssDataProvider
         protected internal override string ApplyOption(XmlWriterOption d)
         {
             string result;
-            if (d.r("CloseStream"))
+            if (d.Matches("CloseStream"))
             {
-                if (d.x())
+                if (d.IsQuery())
                 {
                     result = string.Concat(this.GetCloseStream());
                     return result;
                 }
-                this.SetCloseStream(d.Y());
+                this.SetCloseStream(d.GetBool());
             }
-            else if (d.r("QuoteChar"))
+            else if (d.Matches("QuoteChar"))
             {
-                if (d.x())
+                if (d.IsQuery())
                 {
                     result = string.Concat(this.GetQuoteChar());
                     return result;
                 }
-                this.SetQuoteChar(d.L()[0]);
+                this.SetQuoteChar(d.GetValue()[0]);
             }
             else
             {
@@ -132,8 +132,8 @@ namespace RssDataProvider
             catch (XmlWriterException)
             {
             }
-            this.buffer.i();
-            this.elements.Q();
+            this.buffer.Clear();
+            this.elements.Clear();
             this.lastAction = 0;
             this.depth = 0;
             this.hasOutput = false;
@@ -144,7 +144,7 @@ namespace RssDataProvider
             XmlWriterException error = null;
             try
             {
-                while (this.elements.o() > 0)
+                while (this.elements.GetCount() > 0)
                 {
                     this.WriteEndElement();
                 }
@@ -154,7 +154,7 @@ namespace RssDataProvider
                 error = ex;
             }
             this.CloseOutput();
-            this.elements.Q();
+            this.elements.Clear();
             this.lastAction = 0;
             this.depth = 0;
             if (error != null)
@@ -179,14 +179,14 @@ namespace RssDataProvider
             this.SplitName(d, array2, array);
             this.BeginAction(1);
             OpenElement openElement = new OpenElement(array2[0], array[0], e);
-            if (this.elements.x())
+            if (this.elements.IsEmpty())
             {
-                openElement.o("", "").SetWritten(true);
+                openElement.Declare("", "").SetWritten(true);
             }
-            this.elements.f(openElement);
+            this.elements.Push(openElement);
             if (this.FindNamespace(array2[0], e, true) == null)
             {
-                openElement.o(array2[0], e);
+                openElement.Declare(array2[0], e);
             }
             this.WriteText("<" + d);
         }
@@ -194,7 +194,7 @@ namespace RssDataProvider
         public void WriteEndElement()
         {
             this.BeginAction(2);
-            this.elements.M();
+            this.elements.Pop();
         }
 
         public void WriteElementString(string d, string e, string aa)
@@ -219,7 +219,7 @@ namespace RssDataProvider
             {
                 if (this.FindNamespace(array[0], aa, true) == null)
                 {
-                    ((OpenElement)this.elements.w()).o(array[0], aa);
+                    ((OpenElement)this.elements.Peek()).Declare(array[0], aa);
                 }
             }
             else
@@ -230,11 +230,11 @@ namespace RssDataProvider
                 {
                     if (this.IsEmpty(array2[0]))
                     {
-                        array2[0] = ((OpenElement)this.elements.w()).x;
+                        array2[0] = ((OpenElement)this.elements.Peek()).Prefix;
                     }
                     if (this.FindNamespace(array2[0], e, false) == null)
                     {
-                        ((OpenElement)this.elements.w()).o(array2[0], e);
+                        ((OpenElement)this.elements.Peek()).Declare(array2[0], e);
                     }
                 }
             }
@@ -291,8 +291,8 @@ namespace RssDataProvider
             int num = d.IndexOf(':');
             if (num > 0)
             {
-                e[0] = BinaryHelper.f(d, 0, num);
-                aa[0] = BinaryHelper.nf(d, num + 1);
+                e[0] = BinaryHelper.Substring(d, 0, num);
+                aa[0] = BinaryHelper.SubstringFrom(d, num + 1);
                 flag = this.IsValidName(e[0]);
                 flag = (flag && this.IsValidName(aa[0]));
             }
@@ -418,7 +418,7 @@ namespace RssDataProvider
                     this.hasOutput = false;
                 }
             }
-            OpenElement openElement = this.elements.x() ? null : ((OpenElement)this.elements.w());
+            OpenElement openElement = this.elements.IsEmpty() ? null : ((OpenElement)this.elements.Peek());
             switch (d)
             {
                 case 1:
@@ -430,7 +430,7 @@ namespace RssDataProvider
                     this.depth++;
                     break;
                 case 2:
-                    if (this.elements.x())
+                    if (this.elements.IsEmpty())
                     {
                         throw new XmlWriterException(401, "No elements are currently open.");
                     }
@@ -443,7 +443,7 @@ namespace RssDataProvider
                     {
                         this.depth--;
                         this.WriteIndent();
-                        this.WriteText("</" + openElement.h() + ">");
+                        this.WriteText("</" + openElement.GetQualifiedName() + ">");
                     }
                     break;
                 case 3:
@@ -453,7 +453,7 @@ namespace RssDataProvider
                     }
                     break;
                 case 4:
-                    if (this.elements.x())
+                    if (this.elements.IsEmpty())
                     {
                         throw new XmlWriterException(401, "Can't write content text here.");
                     }
@@ -461,7 +461,7 @@ namespace RssDataProvider
                     {
                         this.CloseStartTag(false);
                     }
-                    openElement.K = true;
+                    openElement.HasContent = true;
                     break;
                 case 5:
                     if (this.lastAction == 1 || this.lastAction == 3)
@@ -475,7 +475,7 @@ namespace RssDataProvider
                     {
                         this.CloseStartTag(false);
                     }
-                    openElement.K = true;
+                    openElement.HasContent = true;
                     break;
                 case 7:
                     if (this.lastAction != 0 && this.lastAction != 2)
@@ -490,7 +490,7 @@ namespace RssDataProvider
                     }
                     if (openElement != null)
                     {
-                        openElement.K = true;
+                        openElement.HasContent = true;
                     }
                     break;
             }
@@ -499,11 +499,11 @@ namespace RssDataProvider
 
         private void CloseStartTag(bool d)
         {
-            OpenElement openElement = (OpenElement)this.elements.w();
+            OpenElement openElement = (OpenElement)this.elements.Peek();
             int num = 0;
-            while (num < openElement.eiz.k())
+            while (num < openElement.Declarations.GetCount())
             {
-                NamespaceDeclaration declaration = (NamespaceDeclaration)openElement.eiz.f(num);
+                NamespaceDeclaration declaration = (NamespaceDeclaration)openElement.Declarations.GetAt(num);
                 if (!declaration.IsWritten())
                 {
                     declaration.SetWritten(true);
@@ -523,10 +523,10 @@ namespace RssDataProvider
         private NamespaceDeclaration FindNamespace(string d, string e, bool aa)
         {
             int num = 0;
-            while (num < this.elements.o())
+            while (num < this.elements.GetCount())
             {
-                OpenElement openElement = (OpenElement)this.elements.c(num);
-                NamespaceDeclaration declaration = openElement.i(d);
+                OpenElement openElement = (OpenElement)this.elements.PeekAt(num);
+                NamespaceDeclaration declaration = openElement.FindDeclaration(d);
                 if (declaration != null)
                 {
                     if (declaration.HasUri(e))
@@ -549,10 +549,10 @@ namespace RssDataProvider
         {
             if (this.hasOutput)
             {
-                if (!this.elements.x())
+                if (!this.elements.IsEmpty())
                 {
-                    OpenElement openElement = (OpenElement)this.elements.w();
-                    if (openElement.K)
+                    OpenElement openElement = (OpenElement)this.elements.Peek();
+                    if (openElement.HasContent)
                     {
                         return;
                     }
@@ -588,7 +588,7 @@ namespace RssDataProvider
             if (d != null && d.Length > 0)
             {
                 string @string = e ? this.Escape(d) : d;
-                this.WriteBytes(this.l.Y(@string));
+                this.WriteBytes(this.Encoder.GetBytes(@string));
             }
         }
 
@@ -607,7 +607,7 @@ namespace RssDataProvider
                     throw new XmlWriterException(e);
                 }
             }
-            this.buffer.u(d);
+            this.buffer.Write(d);
         }
 
         private void CloseOutput()

@@ -33,11 +33,11 @@ namespace RssDataProvider
         }
 
         /// <summary>Whether the option has this name.</summary>
-        public bool r(string other) => StringUtil2.EqualsIgnoreCase(name, other);
+        public bool Matches(string other) => StringUtil2.EqualsIgnoreCase(name, other);
         /// <summary>Whether the option only asks for the value.</summary>
-        public bool x() => value == null;
-        public bool Y() => StringUtil2.ToBoolean(value, false);
-        public string L() => value;
+        public bool IsQuery() => value == null;
+        public bool GetBool() => StringUtil2.ToBoolean(value, false);
+        public string GetValue() => value;
     }
 
     /// <summary>Turns text into bytes in the writer's charset.</summary>
@@ -45,28 +45,28 @@ namespace RssDataProvider
     {
         private readonly Encoding encoding;
         public TextEncoder(string charset) { encoding = Encoding.GetEncoding(charset); }
-        public byte[] Y(string s) => encoding.GetBytes(s);
+        public byte[] GetBytes(string s) => encoding.GetBytes(s);
         public string GetName() => encoding.WebName;
     }
 
     /// <summary>The base of the XML writer: its charset and options.</summary>
     internal abstract class XmlWriterBase : IDisposable
     {
-        protected internal TextEncoder l;
+        protected internal TextEncoder Encoder;
         private readonly object events;
 
         protected XmlWriterBase(object events) { this.events = events; }
 
         /// <summary>Sets the charset.</summary>
-        public void D(string charset) { l = new TextEncoder(charset); }
+        public void SetCharset(string charset) { Encoder = new TextEncoder(charset); }
 
         /// <summary>Reads or sets a setting: Charset is known here, the rest to the writer.</summary>
         protected internal virtual string ApplyOption(XmlWriterOption option)
         {
-            if (option.r("Charset"))
+            if (option.Matches("Charset"))
             {
-                if (option.x()) return l.GetName();
-                D(option.L());
+                if (option.IsQuery()) return Encoder.GetName();
+                SetCharset(option.GetValue());
                 return "";
             }
             throw new XmlWriterException(301, "Unknown configuration setting.");
@@ -79,39 +79,39 @@ namespace RssDataProvider
         public virtual void Dispose() { }
     }
 
-    /// <summary>An element being written: its prefix (x), name, namespace, whether it has content (K), its declarations (eiz).</summary>
+    /// <summary>An element being written: its prefix (Prefix), name, namespace, whether it has content (HasContent), its declarations (Declarations).</summary>
     internal class OpenElement
     {
-        public string x;
-        public bool K;
-        public readonly DeclarationList eiz = new DeclarationList();
+        public string Prefix;
+        public bool HasContent;
+        public readonly DeclarationList Declarations = new DeclarationList();
         private readonly string localName;
         private readonly string ns;
 
         public OpenElement(string prefix, string localName, string ns)
         {
-            x = prefix;
+            Prefix = prefix;
             this.localName = localName;
             this.ns = ns;
         }
 
         /// <summary>The element's qualified name.</summary>
-        public string h() => string.IsNullOrEmpty(x) ? localName : x + ":" + localName;
+        public string GetQualifiedName() => string.IsNullOrEmpty(Prefix) ? localName : Prefix + ":" + localName;
 
         /// <summary>Declares a prefix on the element.</summary>
-        public NamespaceDeclaration o(string prefix, string uri)
+        public NamespaceDeclaration Declare(string prefix, string uri)
         {
             NamespaceDeclaration d = new NamespaceDeclaration(prefix, uri);
-            eiz.Add(d);
+            Declarations.Add(d);
             return d;
         }
 
         /// <summary>The element's declaration of a prefix, or null.</summary>
-        public NamespaceDeclaration i(string prefix)
+        public NamespaceDeclaration FindDeclaration(string prefix)
         {
-            for (int n = 0; n < eiz.k(); n++)
+            for (int n = 0; n < Declarations.GetCount(); n++)
             {
-                NamespaceDeclaration d = (NamespaceDeclaration)eiz.f(n);
+                NamespaceDeclaration d = (NamespaceDeclaration)Declarations.GetAt(n);
                 if (d.GetName() == prefix) return d;
             }
             return null;
@@ -121,35 +121,35 @@ namespace RssDataProvider
     /// <summary>The namespace declarations of an element.</summary>
     internal class DeclarationList : List<NamespaceDeclaration>
     {
-        public int k() => Count;
-        public object f(int i) => this[i];
+        public int GetCount() => Count;
+        public object GetAt(int i) => this[i];
     }
 
     /// <summary>The open elements, innermost on top.</summary>
     internal class ElementStack
     {
         private readonly List<object> items = new List<object>();
-        public bool x() => items.Count == 0;
-        public object w() => items[items.Count - 1];
-        public void f(object item) => items.Add(item);
-        public object M() { object o = w(); items.RemoveAt(items.Count - 1); return o; }
-        public int o() => items.Count;
+        public bool IsEmpty() => items.Count == 0;
+        public object Peek() => items[items.Count - 1];
+        public void Push(object item) => items.Add(item);
+        public object Pop() { object o = Peek(); items.RemoveAt(items.Count - 1); return o; }
+        public int GetCount() => items.Count;
         /// <summary>The element at a depth from the top (0 the innermost).</summary>
-        public object c(int i) => items[items.Count - 1 - i];
-        public void Q() => items.Clear();
+        public object PeekAt(int i) => items[items.Count - 1 - i];
+        public void Clear() => items.Clear();
     }
 
     /// <summary>Keeps the bytes written while no output is set.</summary>
     internal class ByteBufferWriter
     {
         private readonly MemoryStream data = new MemoryStream();
-        public void u(byte[] bytes) => data.Write(bytes, 0, bytes.Length);
-        public void i() => data.SetLength(0);
+        public void Write(byte[] bytes) => data.Write(bytes, 0, bytes.Length);
+        public void Clear() => data.SetLength(0);
         public byte[] ToArray() => data.ToArray();
-        public void N(byte b) => data.WriteByte(b);
+        public void WriteByte(byte b) => data.WriteByte(b);
         public byte[] o() => data.ToArray();
         /// <summary>Whether two byte arrays hold the same bytes (two nulls are equal).</summary>
-        public static bool L(byte[] a, byte[] b) => a == null || b == null ? a == b : System.Linq.Enumerable.SequenceEqual(a, b);
+        public static bool BytesEqual(byte[] a, byte[] b) => a == null || b == null ? a == b : System.Linq.Enumerable.SequenceEqual(a, b);
     }
 
     /// <summary>A stream written to: el writes bytes, gX closes.</summary>
@@ -187,9 +187,9 @@ namespace RssDataProvider
     /// <summary>Name cutting for the writer (Java-style substring).</summary>
     internal static class BinaryHelper
     {
-        public static string f(string s, int start, int end) => s.Substring(start, end - start);
-        public static string nf(string s, int start) => s.Substring(start);
+        public static string Substring(string s, int start, int end) => s.Substring(start, end - start);
+        public static string SubstringFrom(string s, int start) => s.Substring(start);
         /// <summary>A copy of the bytes (null stays null).</summary>
-        public static byte[] k(byte[] b) => b == null ? null : (byte[])b.Clone();
+        public static byte[] CloneBytes(byte[] b) => b == null ? null : (byte[])b.Clone();
     }
 }
