@@ -17,51 +17,51 @@ namespace RssDataProvider
 				int version;
 				try
 				{
-					reader.o();
-					version = reader.T();
+					reader.EnterSequence();
+					version = reader.ReadInt();
 				}
 				catch (Exception)
 				{
 					string text = "Error decoding key: password was incorrect.";
 					throw new FtpException2(280, text);
 				}
-				byte[] array = reader.pE();
+				byte[] array = reader.ReadContent();
 				// In the wrapped form, p, q and g come from the parameters inside the algorithm
 				// element rather than from the top level.
-				if ((reader.h() & 0x10) == 16)
+				if ((reader.GetTag() & 0x10) == 16)
 				{
 					Asn1Writer algorithmReader = new Asn1Writer(array);
-					string oid = algorithmReader.ph();
-					paramReader = new Asn1Writer(algorithmReader.pE());
-					array = paramReader.pE();
+					string oid = algorithmReader.ReadOid();
+					paramReader = new Asn1Writer(algorithmReader.ReadContent());
+					array = paramReader.ReadContent();
 				}
-				if ((paramReader.h() & 2) != 2)
+				if ((paramReader.GetTag() & 2) != 2)
 				{
 					string text = "Unknown ASN.1 format for DSA key.";
 					throw new FtpException2(280, text);
 				}
 				PrimeP = new KeyInteger(1, array);
-				PrimeQ = new KeyInteger(1, paramReader.pE());
-				Generator = new KeyInteger(1, paramReader.pE());
-				array = reader.pE();
+				PrimeQ = new KeyInteger(1, paramReader.ReadContent());
+				Generator = new KeyInteger(1, paramReader.ReadContent());
+				array = reader.ReadContent();
 				// An OCTET STRING wrapper around the private integer is unwrapped first.
-				if ((reader.h() & 4) == 4)
+				if ((reader.GetTag() & 4) == 4)
 				{
 					reader = new Asn1Writer(array);
-					array = reader.pE();
+					array = reader.ReadContent();
 				}
-				if ((reader.h() & 2) != 2)
+				if ((reader.GetTag() & 2) != 2)
 				{
 					string text = "Unknown ASN.1 format for DSA key.";
 					throw new FtpException2(280, text);
 				}
 				// If another element follows, the current integer is y and the next one is x.
 				// Otherwise the single integer is x.
-				if (reader.D())
+				if (reader.HasMore())
 				{
 					PublicValue = new KeyInteger(1, array);
-					array = reader.pE();
-					if ((reader.h() & 2) != 2)
+					array = reader.ReadContent();
+					if ((reader.GetTag() & 2) != 2)
 					{
 						string text = "Unknown ASN.1 format for DSA key.";
 						throw new FtpException2(280, text);

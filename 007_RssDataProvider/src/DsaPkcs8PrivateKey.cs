@@ -17,39 +17,39 @@ namespace RssDataProvider
 				byte[] array = null;
 				try
 				{
-					reader.o();
-					array = reader.pE();
+					reader.EnterSequence();
+					array = reader.ReadContent();
 				}
 				catch (Exception)
 				{
 					string text = "Error decoding key: password was incorrect.";
 					throw new FtpException2(280, text);
 				}
-				if ((reader.h() & 0x10) == 16)
+				if ((reader.GetTag() & 0x10) == 16)
 				{
 					Asn1Writer algorithmReader = new Asn1Writer(array);
-					string oid = algorithmReader.ph();
-					paramReader = new Asn1Writer(algorithmReader.pE());
-					array = paramReader.pE();
+					string oid = algorithmReader.ReadOid();
+					paramReader = new Asn1Writer(algorithmReader.ReadContent());
+					array = paramReader.ReadContent();
 				}
-				if ((paramReader.h() & 2) != 2)
+				if ((paramReader.GetTag() & 2) != 2)
 				{
 					string text = "Unknown ASN.1 format for DSA key.";
 					throw new FtpException2(280, text);
 				}
 				PrimeP = new KeyInteger(1, array);
-				PrimeQ = new KeyInteger(1, paramReader.pE());
-				Generator = new KeyInteger(1, paramReader.pE());
-				array = reader.pE();
+				PrimeQ = new KeyInteger(1, paramReader.ReadContent());
+				Generator = new KeyInteger(1, paramReader.ReadContent());
+				array = reader.ReadContent();
 				// The leading unused-bit count byte is stripped before the embedded INTEGER is
 				// parsed.
-				if ((reader.h() & 3) == 3)
+				if ((reader.GetTag() & 3) == 3)
 				{
 					int unusedBits = array[0];
 					reader = new Asn1Writer(StringUtil.CopyRange(array, 1, array.Length - 1));
-					array = reader.pE();
+					array = reader.ReadContent();
 				}
-				if ((reader.h() & 2) != 2)
+				if ((reader.GetTag() & 2) != 2)
 				{
 					string text = "Unknown ASN.1 format for DSA key.";
 					throw new FtpException2(280, text);

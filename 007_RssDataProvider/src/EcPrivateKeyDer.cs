@@ -25,21 +25,21 @@ namespace RssDataProvider
 		{
 			EcDomainParameters domainParameters = null;
 			Asn1Writer reader = new Asn1Writer(data);
-			reader.T();
-			Asn1Writer fieldReader = new Asn1Writer(reader.pE());
+			reader.ReadInt();
+			Asn1Writer fieldReader = new Asn1Writer(reader.ReadContent());
 			fieldReader.pr();
-			KeyInteger prime = new KeyInteger(1, fieldReader.pE());
+			KeyInteger prime = new KeyInteger(1, fieldReader.ReadContent());
 			EcPrimeField field = new EcPrimeField(prime);
-			Asn1Writer curveReader = new Asn1Writer(reader.pE());
-			KeyInteger a = new KeyInteger(1, curveReader.pE());
-			KeyInteger b = new KeyInteger(1, curveReader.pE());
+			Asn1Writer curveReader = new Asn1Writer(reader.ReadContent());
+			KeyInteger a = new KeyInteger(1, curveReader.ReadContent());
+			KeyInteger b = new KeyInteger(1, curveReader.ReadContent());
 			byte[] seed = null;
-			if (!curveReader.s())
+			if (!curveReader.IsAtEnd())
 			{
-				seed = curveReader.pQ();
+				seed = curveReader.ReadBitString();
 			}
 			EcCurve curve = new EcCurve(field, a, b, seed);
-			byte[] array = reader.pE();
+			byte[] array = reader.ReadContent();
 			// The generator is assumed to be uncompressed, so each coordinate is half of the
 			// length minus 1. For example, 65 bytes give 32 bytes per coordinate.
 			int size = (array.Length - 1) / 2;
@@ -47,12 +47,12 @@ namespace RssDataProvider
 			byte[] y = new byte[size];
 			EcCurveUtilities.a(array, ref x, ref y);
 			EcPoint generator = new EcPoint(new KeyInteger(1, x), new KeyInteger(1, y));
-			KeyInteger order = new KeyInteger(1, reader.pE());
+			KeyInteger order = new KeyInteger(1, reader.ReadContent());
 			// When the cofactor is absent it defaults to 1.
 			int cofactor = 1;
-			if (!reader.s())
+			if (!reader.IsAtEnd())
 			{
-				cofactor = reader.T();
+				cofactor = reader.ReadInt();
 			}
 			domainParameters = new EcDomainParameters(curve, generator, order, cofactor);
 			return domainParameters;
@@ -66,8 +66,8 @@ namespace RssDataProvider
 			Asn1Writer reader = new Asn1Writer(data);
 			try
 			{
-				reader.o();
-				reader.T();
+				reader.EnterSequence();
+				reader.ReadInt();
 			}
 			catch (Exception)
 			{
@@ -76,7 +76,7 @@ namespace RssDataProvider
 			}
 			try
 			{
-				PrivateScalar = new KeyInteger(1, reader.pE());
+				PrivateScalar = new KeyInteger(1, reader.ReadContent());
 			}
 			catch (Exception)
 			{
@@ -84,36 +84,36 @@ namespace RssDataProvider
 				throw new FtpException2(280, text);
 			}
 			byte[] array = null;
-			if (!reader.s())
+			if (!reader.IsAtEnd())
 			{
-				array = reader.pE();
+				array = reader.ReadContent();
 			}
 			// Constructed context tag 0 holds either a named-curve OID or explicit parameters.
 			// Explicit parameters are resolved to a known curve.
-			if (array != null && (reader.h() & 0x20) == 32 && (reader.h() & 0xF) == 0)
+			if (array != null && (reader.GetTag() & 0x20) == 32 && (reader.GetTag() & 0xF) == 0)
 			{
 				Asn1Writer parameterReader = new Asn1Writer(array);
-				if ((parameterReader.po() & 0x10) == 16)
+				if ((parameterReader.PeekTag() & 0x10) == 16)
 				{
-					EcDomainParameters curveParameters = ParseCurveParameters(parameterReader.pE());
+					EcDomainParameters curveParameters = ParseCurveParameters(parameterReader.ReadContent());
 					curveOid = EcCurveUtilities.f(GetCurveSize(curveParameters));
 				}
 				else
 				{
-					curveOid = parameterReader.ph();
+					curveOid = parameterReader.ReadOid();
 				}
 				// The next element is read only when [0] was consumed, so a [1] element can
 				// follow.
-				if (!reader.s())
+				if (!reader.IsAtEnd())
 				{
-					array = reader.pE();
+					array = reader.ReadContent();
 				}
 			}
 			// Constructed context tag 1 holds the public point as a BIT STRING.
-			if (array != null && (reader.h() & 0x20) == 32 && (reader.h() & 0xF) == 1)
+			if (array != null && (reader.GetTag() & 0x20) == 32 && (reader.GetTag() & 0xF) == 1)
 			{
 				Asn1Writer publicKeyReader = new Asn1Writer(array);
-				SetPublicPoint(publicKeyReader.pQ(), curveOid);
+				SetPublicPoint(publicKeyReader.ReadBitString(), curveOid);
 			}
 			CurveIdentifier = EcCurveUtilities.T(curveOid);
 			Initialize(provider);

@@ -13,31 +13,31 @@ namespace RssDataProvider
 			Asn1Writer reader = new Asn1Writer(data);
 			try
 			{
-				reader.o();
-				reader.T();
+				reader.EnterSequence();
+				reader.ReadInt();
 			}
 			catch (Exception)
 			{
 				string text = "Error decoding key: password was incorrect.";
 				throw new FtpException2(280, text);
 			}
-			byte[] array = reader.pE();
+			byte[] array = reader.ReadContent();
 			// If the second element is not a SEQUENCE, nothing is parsed and no key is built.
-			if ((reader.h() & 0x10) == 16)
+			if ((reader.GetTag() & 0x10) == 16)
 			{
 				Asn1Writer algorithmReader = new Asn1Writer(array);
-				algorithmReader.ph();
+				algorithmReader.ReadOid();
 				string curveOid = null;
-				if ((algorithmReader.po() & 0x10) == 16)
+				if ((algorithmReader.PeekTag() & 0x10) == 16)
 				{
-					EcDomainParameters curveParameters = EcPrivateKeyDer.ParseCurveParameters(algorithmReader.pE());
+					EcDomainParameters curveParameters = EcPrivateKeyDer.ParseCurveParameters(algorithmReader.ReadContent());
 					curveOid = EcCurveUtilities.f(GetCurveSize(curveParameters));
 				}
 				else
 				{
-					curveOid = algorithmReader.ph();
+					curveOid = algorithmReader.ReadOid();
 				}
-				array = reader.pE();
+				array = reader.ReadContent();
 				ParseEcKey(array, provider, curveOid);
 			}
 		}

@@ -13,8 +13,8 @@ namespace RssDataProvider
 			Asn1Writer reader = new Asn1Writer(data);
 			try
 			{
-				reader.o();
-				reader.T();
+				reader.EnterSequence();
+				reader.ReadInt();
 			}
 			catch (Exception)
 			{
@@ -26,11 +26,11 @@ namespace RssDataProvider
 			int curve = -1;
 			byte[] privateKey = null;
 			byte[] publicKey = null;
-			byte[] element = reader.pE();
-			if ((reader.h() & 0x10) == 16)
+			byte[] element = reader.ReadContent();
+			if ((reader.GetTag() & 0x10) == 16)
 			{
 				Asn1Writer innerReader = new Asn1Writer(element);
-				string oid = innerReader.ph();
+				string oid = innerReader.ReadOid();
 				if (oid == "1.3.101.112")
 				{
 					curve = 3;
@@ -39,15 +39,15 @@ namespace RssDataProvider
 				{
 					curve = 4;
 				}
-				element = reader.pE();
+				element = reader.ReadContent();
 				innerReader = new Asn1Writer(element);
-				privateKey = innerReader.pE();
-				while (!reader.s())
+				privateKey = innerReader.ReadContent();
+				while (!reader.IsAtEnd())
 				{
-					element = reader.pE();
+					element = reader.ReadContent();
 					// Only a primitive context-specific [1] element is taken as the public key.
 					// Any other trailing element is ignored.
-					if ((reader.h() & 0x20) != 32 && (reader.h() & 0x81) == 129)
+					if ((reader.GetTag() & 0x20) != 32 && (reader.GetTag() & 0x81) == 129)
 					{
 						publicKey = element;
 					}

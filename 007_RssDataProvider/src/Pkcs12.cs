@@ -22,17 +22,17 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.version.EncodeTo(writer);
             this.authSafeInfo.EncodeTo(writer);
-            if (this.macData.Kn())
+            if (this.macData.IsPresent())
             {
                 this.macData.EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int e)
         {
-            e = this.version.OK(a, e);
+            e = this.version.Decode(a, e);
             int result;
             if (!this.version.dor)
             {
@@ -40,7 +40,7 @@ namespace RssDataProvider
             }
             else
             {
-                e = this.authSafeInfo.OK(a, e);
+                e = this.authSafeInfo.Decode(a, e);
                 if (!this.authSafeInfo.dor)
                 {
                     result = e;
@@ -56,11 +56,11 @@ namespace RssDataProvider
                         }
                         this.CheckMacData(a, e);
                     }
-                    if (this.macData.Kn())
+                    if (this.macData.IsPresent())
                     {
-                        e = this.macData.OK(a, e);
+                        e = this.macData.Decode(a, e);
                     }
-                    e = this.o(a, e);
+                    e = this.GetEnd(a, e);
                     result = e;
                 }
             }
@@ -69,9 +69,9 @@ namespace RssDataProvider
 
         private void CheckMacData(byte[] a, int e)
         {
-            if (this.h(a, e) == 48)
+            if (this.TagAt(a, e) == 48)
             {
-                this.macData.u(true);
+                this.macData.SetPresent(true);
             }
             this.macDataChecked = true;
         }
@@ -97,17 +97,17 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.contentInfos.EncodeTo(writer);
             this.dataInfo.EncodeTo(writer);
-            if (this.encryptedInfo.Kn())
+            if (this.encryptedInfo.IsPresent())
             {
                 this.encryptedInfo.EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int e)
         {
-            e = this.contentInfos.OK(a, e);
+            e = this.contentInfos.Decode(a, e);
             int result;
             if (!this.contentInfos.dor)
             {
@@ -115,7 +115,7 @@ namespace RssDataProvider
             }
             else
             {
-                e = this.dataInfo.OK(a, e);
+                e = this.dataInfo.Decode(a, e);
                 if (!this.dataInfo.dor)
                 {
                     result = e;
@@ -131,11 +131,11 @@ namespace RssDataProvider
                         }
                         this.CheckEncryptedInfo(a, e);
                     }
-                    if (this.encryptedInfo.Kn())
+                    if (this.encryptedInfo.IsPresent())
                     {
-                        e = this.encryptedInfo.OK(a, e);
+                        e = this.encryptedInfo.Decode(a, e);
                     }
-                    e = this.o(a, e);
+                    e = this.GetEnd(a, e);
                     result = e;
                 }
             }
@@ -144,7 +144,7 @@ namespace RssDataProvider
 
         private void CheckEncryptedInfo(byte[] a, int e)
         {
-            this.encryptedInfo.u(this.h(a, e) == 2);
+            this.encryptedInfo.SetPresent(this.TagAt(a, e) == 2);
             this.encryptedInfoChecked = true;
         }
     }
@@ -167,8 +167,8 @@ namespace RssDataProvider
                 }
                 ((ContentInfo)this.R.Get(i)).EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override Asn1Sequence CreateItem()
@@ -195,8 +195,8 @@ namespace RssDataProvider
                 }
                 ((SafeContents)this.R.Get(i)).EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override Asn1Sequence CreateItem()
@@ -225,18 +225,18 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.contentType.EncodeTo(writer);
             this.content.EncodeTo(writer);
-            if (this.attributes.Kn())
+            if (this.attributes.IsPresent())
             {
-                this.attributes.L(49);
+                this.attributes.SetTag(49);
                 this.attributes.EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int b)
         {
-            b = this.contentType.OK(a, b);
+            b = this.contentType.Decode(a, b);
             if (!this.contentType.dor)
             {
                 return b;
@@ -263,24 +263,24 @@ namespace RssDataProvider
                 {
                     this.CheckAttributes(a, b);
                 }
-                if (this.attributes.Kn())
+                if (this.attributes.IsPresent())
                 {
-                    b = this.attributes.OK(a, b);
+                    b = this.attributes.Decode(a, b);
                 }
             }
-            b = this.o(a, b);
+            b = this.GetEnd(a, b);
             return b;
         }
 
         private void CheckAttributes(byte[] a, int b)
         {
-            if (this.h(a, b) == 49)
+            if (this.TagAt(a, b) == 49)
             {
-                this.attributes.u(true);
+                this.attributes.SetPresent(true);
             }
             else
             {
-                this.attributes.u(false);
+                this.attributes.SetPresent(false);
             }
             this.attributesChecked = true;
         }
@@ -306,13 +306,13 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.first.EncodeTo(writer);
             this.second.EncodeTo(writer);
-            writer.pi();
-            a.j(writer.vE());
+            writer.WrapSequence();
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int b)
         {
-            b = this.first.OK(a, b);
+            b = this.first.Decode(a, b);
             int result;
             if (!this.first.dor)
             {
@@ -320,14 +320,14 @@ namespace RssDataProvider
             }
             else
             {
-                b = this.second.OK(a, b);
+                b = this.second.Decode(a, b);
                 if (!this.second.dor)
                 {
                     result = b;
                 }
                 else
                 {
-                    b = this.o(a, b);
+                    b = this.GetEnd(a, b);
                     result = b;
                 }
             }
@@ -357,8 +357,8 @@ namespace RssDataProvider
                 }
                 ((AttributePair)this.R.Get(i)).EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override Asn1Sequence CreateItem()
@@ -384,7 +384,7 @@ namespace RssDataProvider
         public SafeBag()
         {
             this.n = 48;
-            this.bagExtra.u(false);
+            this.bagExtra.SetPresent(false);
             this.bagExtra.n = 160;
         }
 
@@ -394,19 +394,19 @@ namespace RssDataProvider
             this.bagId.EncodeTo(writer);
             this.bagValue.EncodeTo(writer);
             this.bagAttributes.EncodeTo(writer);
-            if (this.bagExtra.Kn())
+            if (this.bagExtra.IsPresent())
             {
-                this.bagExtra.L(160);
+                this.bagExtra.SetTag(160);
                 this.bagExtra.EncodeTo(writer);
             }
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int b)
         {
             int num = b + this.l;
-            b = this.bagId.OK(a, b);
+            b = this.bagId.Decode(a, b);
             int result;
             if (!this.bagId.dor)
             {
@@ -414,14 +414,14 @@ namespace RssDataProvider
             }
             else
             {
-                b = this.bagValue.OK(a, b);
+                b = this.bagValue.Decode(a, b);
                 if (!this.bagValue.dor)
                 {
                     result = b;
                 }
                 else
                 {
-                    b = this.bagAttributes.OK(a, b);
+                    b = this.bagAttributes.Decode(a, b);
                     if (!this.bagAttributes.dor)
                     {
                         result = b;
@@ -430,7 +430,7 @@ namespace RssDataProvider
                     {
                         if (b == num)
                         {
-                            b = this.o(a, b);
+                            b = this.GetEnd(a, b);
                             result = b;
                         }
                         else
@@ -444,11 +444,11 @@ namespace RssDataProvider
                                 }
                                 this.CheckBagExtra(a, b);
                             }
-                            if (this.bagExtra.Kn())
+                            if (this.bagExtra.IsPresent())
                             {
-                                b = this.bagExtra.OK(a, b);
+                                b = this.bagExtra.Decode(a, b);
                             }
-                            b = this.o(a, b);
+                            b = this.GetEnd(a, b);
                             result = b;
                         }
                     }
@@ -459,9 +459,9 @@ namespace RssDataProvider
 
         private void CheckBagExtra(byte[] a, int b)
         {
-            if (this.h(a, b) == 160)
+            if (this.TagAt(a, b) == 160)
             {
-                this.bagExtra.u(true);
+                this.bagExtra.SetPresent(true);
             }
             this.bagExtraChecked = true;
         }
@@ -483,13 +483,13 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.algorithm.EncodeTo(writer);
             this.data.EncodeTo(writer);
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int b)
         {
-            b = this.algorithm.OK(a, b);
+            b = this.algorithm.Decode(a, b);
             int result;
             if (!this.algorithm.dor)
             {
@@ -497,14 +497,14 @@ namespace RssDataProvider
             }
             else
             {
-                b = this.data.OK(a, b);
+                b = this.data.Decode(a, b);
                 if (!this.data.dor)
                 {
                     result = b;
                 }
                 else
                 {
-                    b = this.o(a, b);
+                    b = this.GetEnd(a, b);
                     result = b;
                 }
             }
@@ -532,13 +532,13 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.certId.EncodeTo(writer);
             this.certValue.EncodeTo(writer);
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int b)
         {
-            b = this.certId.OK(a, b);
+            b = this.certId.Decode(a, b);
             int result;
             if (!this.certId.dor)
             {
@@ -546,14 +546,14 @@ namespace RssDataProvider
             }
             else
             {
-                b = this.certValue.OK(a, b);
+                b = this.certValue.Decode(a, b);
                 if (!this.certValue.dor)
                 {
                     result = b;
                 }
                 else
                 {
-                    b = this.o(a, b);
+                    b = this.GetEnd(a, b);
                     result = b;
                 }
             }
@@ -577,13 +577,13 @@ namespace RssDataProvider
             Asn1Writer writer = new Asn1Writer();
             this.bagTypeOid.EncodeTo(writer);
             this.bagValueSet.EncodeTo(writer);
-            writer.G(this.n);
-            a.j(writer.vE());
+            writer.Wrap(this.n);
+            a.Append(writer.ToArray());
         }
 
         protected internal override int DecodeFrom(byte[] a, int e)
         {
-            e = this.bagTypeOid.OK(a, e);
+            e = this.bagTypeOid.Decode(a, e);
             if (!this.bagTypeOid.dor)
             {
                 return e;
@@ -596,7 +596,7 @@ namespace RssDataProvider
                     return e;
                 }
             }
-            e = this.o(a, e);
+            e = this.GetEnd(a, e);
             return e;
         }
     }

@@ -15,33 +15,33 @@ namespace RssDataProvider
 			// as an unreadable header.
 			try
 			{
-				reader.o();
-				reader.T();
+				reader.EnterSequence();
+				reader.ReadInt();
 			}
 			catch (Exception)
 			{
 				string text = "Error decoding key: password was incorrect.";
 				throw new FtpException2(280, text);
 			}
-			byte[] array = reader.pE();
+			byte[] array = reader.ReadContent();
 			// A SEQUENCE element here means the wrapped form. The algorithm element is skipped and
 			// the inner OCTET STRING is opened as a fresh reader.
-			if ((reader.h() & 0x10) == 16)
+			if ((reader.GetTag() & 0x10) == 16)
 			{
 				Asn1Writer algorithmReader = new Asn1Writer(array);
-				string oid = algorithmReader.ph();
-				algorithmReader.ps();
-				array = reader.pE();
-				if ((reader.h() & 4) == 4)
+				string oid = algorithmReader.ReadOid();
+				algorithmReader.Skip();
+				array = reader.ReadContent();
+				if ((reader.GetTag() & 4) == 4)
 				{
 					reader = new Asn1Writer(array);
-					reader.o();
-					int version = reader.T();
-					array = reader.pE();
+					reader.EnterSequence();
+					int version = reader.ReadInt();
+					array = reader.ReadContent();
 				}
 			}
 			// The next element must be an INTEGER, which is the modulus.
-			if ((reader.h() & 2) != 2)
+			if ((reader.GetTag() & 2) != 2)
 			{
 				string text = "Unknown ASN.1 format for RSA key.";
 				throw new FtpException2(280, text);
@@ -51,13 +51,13 @@ namespace RssDataProvider
 				// The remaining integers must appear in this fixed order. Any short read surfaces
 				// as the password error.
 				Modulus = new KeyInteger(1, array);
-				PublicExponent = new KeyInteger(1, reader.pE());
-				PrivateExponent = new KeyInteger(1, reader.pE());
-				Prime1 = new KeyInteger(1, reader.pE());
-				Prime2 = new KeyInteger(1, reader.pE());
-				Exponent1 = new KeyInteger(1, reader.pE());
-				Exponent2 = new KeyInteger(1, reader.pE());
-				Coefficient = new KeyInteger(1, reader.pE());
+				PublicExponent = new KeyInteger(1, reader.ReadContent());
+				PrivateExponent = new KeyInteger(1, reader.ReadContent());
+				Prime1 = new KeyInteger(1, reader.ReadContent());
+				Prime2 = new KeyInteger(1, reader.ReadContent());
+				Exponent1 = new KeyInteger(1, reader.ReadContent());
+				Exponent2 = new KeyInteger(1, reader.ReadContent());
+				Coefficient = new KeyInteger(1, reader.ReadContent());
 			}
 			catch (Exception)
 			{

@@ -14,31 +14,31 @@ namespace RssDataProvider
 			byte[] array = null;
 			try
 			{
-				reader.o();
-				array = reader.pE();
+				reader.EnterSequence();
+				array = reader.ReadContent();
 			}
 			catch (Exception)
 			{
 				string text = "Error decoding key: password was incorrect.";
 				throw new FtpException2(280, text);
 			}
-			if ((reader.h() & 0x10) == 16)
+			if ((reader.GetTag() & 0x10) == 16)
 			{
 				Asn1Writer algorithmReader = new Asn1Writer(array);
-				string oid = algorithmReader.ph();
-				algorithmReader.ps();
-				array = reader.pE();
+				string oid = algorithmReader.ReadOid();
+				algorithmReader.Skip();
+				array = reader.ReadContent();
 			}
 			// The first byte of a BIT STRING is the unused-bit count. It is dropped before the
 			// remaining bytes are parsed as DER.
-			if ((reader.h() & 3) == 3)
+			if ((reader.GetTag() & 3) == 3)
 			{
 				int unusedBits = array[0];
 				reader = new Asn1Writer(StringUtil.CopyRange(array, 1, array.Length - 1));
-				reader.o();
-				array = reader.pE();
+				reader.EnterSequence();
+				array = reader.ReadContent();
 			}
-			if ((reader.h() & 2) != 2)
+			if ((reader.GetTag() & 2) != 2)
 			{
 				string text = "Unknown ASN.1 format for RSA key.";
 				throw new FtpException2(280, text);
@@ -47,7 +47,7 @@ namespace RssDataProvider
 			try
 			{
 				Modulus = new KeyInteger(1, array);
-				PublicExponent = new KeyInteger(1, reader.pE());
+				PublicExponent = new KeyInteger(1, reader.ReadContent());
 			}
 			catch (Exception)
 			{

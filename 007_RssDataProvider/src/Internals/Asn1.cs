@@ -84,7 +84,7 @@ namespace RssDataProvider
         }
 
         /// <summary>Enters the SEQUENCE (or other constructed element) that comes next.</summary>
-        public void o()
+        public void EnterSequence()
         {
             int length;
             int start = ReadHeader(data, pos, out tag, out length);
@@ -93,7 +93,7 @@ namespace RssDataProvider
         }
 
         /// <summary>The content of the next element.</summary>
-        public byte[] pE()
+        public byte[] ReadContent()
         {
             if (pos >= end)
             {
@@ -108,33 +108,33 @@ namespace RssDataProvider
         }
 
         /// <summary>The tag of the element read last.</summary>
-        public int h()
+        public int GetTag()
         {
             return tag;
         }
 
         /// <summary>The tag of the next element, which stays unread.</summary>
-        public int po()
+        public int PeekTag()
         {
             return pos < end ? data[pos] & 0xFF : -1;
         }
 
         /// <summary>Whether an element follows.</summary>
-        public bool D()
+        public bool HasMore()
         {
             return pos < end;
         }
 
         /// <summary>Whether the elements are all read.</summary>
-        public bool s()
+        public bool IsAtEnd()
         {
             return pos >= end;
         }
 
         /// <summary>The next element, an INTEGER, as a number.</summary>
-        public int T()
+        public int ReadInt()
         {
-            byte[] content = pE();
+            byte[] content = ReadContent();
             int value = content.Length > 0 && (content[0] & 0x80) != 0 ? -1 : 0;
             for (int i = 0; i < content.Length; i++)
             {
@@ -144,45 +144,45 @@ namespace RssDataProvider
         }
 
         /// <summary>The next element, an OBJECT IDENTIFIER, in dotted form.</summary>
-        public string ph()
+        public string ReadOid()
         {
-            return DecodeOid(pE());
+            return DecodeOid(ReadContent());
         }
 
         /// <summary>Skips the next element (the parameters or the field type).</summary>
-        public void ps()
+        public void Skip()
         {
-            pE();
+            ReadContent();
         }
 
         public void pr()
         {
-            pE();
+            ReadContent();
         }
 
         /// <summary>The next element, a BIT STRING, without its unused-bit count.</summary>
-        public byte[] pQ()
+        public byte[] ReadBitString()
         {
-            byte[] content = pE();
+            byte[] content = ReadContent();
             byte[] bits = new byte[Math.Max(content.Length - 1, 0)];
             Array.Copy(content, 1, bits, 0, bits.Length);
             return bits;
         }
 
         /// <summary>A reader over the content of the next element.</summary>
-        public Asn1Writer M()
+        public Asn1Writer ReadNested()
         {
-            return new Asn1Writer(pE());
+            return new Asn1Writer(ReadContent());
         }
 
         /// <summary>Appends encoded bytes.</summary>
-        public void j(byte[] bytes)
+        public void Append(byte[] bytes)
         {
             output.Write(bytes, 0, bytes.Length);
         }
 
         /// <summary>Wraps what was written in an element of the tag.</summary>
-        public void G(int wrapTag)
+        public void Wrap(int wrapTag)
         {
             byte[] element = Element(wrapTag, output.ToArray());
             output = new MemoryStream();
@@ -190,12 +190,12 @@ namespace RssDataProvider
         }
 
         /// <summary>Wraps what was written in a SEQUENCE.</summary>
-        public void pi()
+        public void WrapSequence()
         {
-            G(0x30);
+            Wrap(0x30);
         }
 
-        public byte[] vE()
+        public byte[] ToArray()
         {
             return output.ToArray();
         }
@@ -252,9 +252,9 @@ namespace RssDataProvider
     }
 
     /// <summary>
-    /// One ASN.1 element of a structure: n its tag, OK decodes it at an offset (and dor says whether
-    /// it was there), Kn/u whether an optional element is present, EncodeTo writes it. A structure
-    /// decodes its parts in DecodeFrom and ends with o, the offset after itself.
+    /// One ASN.1 element of a structure: n its tag, Decode decodes it at an offset (and dor says whether
+    /// it was there), IsPresent/SetPresent whether an optional element is present, EncodeTo writes it. A structure
+    /// decodes its parts in DecodeFrom and ends with GetEnd, the offset after itself.
     /// </summary>
     internal abstract class Asn1Sequence
     {
@@ -269,17 +269,17 @@ namespace RssDataProvider
 
         private bool present = true;
 
-        public bool Kn()
+        public bool IsPresent()
         {
             return present;
         }
 
-        public void u(bool isPresent)
+        public void SetPresent(bool isPresent)
         {
             present = isPresent;
         }
 
-        public void L(int newTag)
+        public void SetTag(int newTag)
         {
             n = newTag;
         }
@@ -289,14 +289,14 @@ namespace RssDataProvider
         /// <summary>Decodes the content that starts at e; gives the offset after the element.</summary>
         protected internal virtual int DecodeFrom(byte[] a, int e)
         {
-            return o(a, e);
+            return GetEnd(a, e);
         }
 
         /// <summary>Decodes the element whose header is at e (of tag n, or any tag when n is 0).</summary>
-        public int OK(byte[] a, int e)
+        public int Decode(byte[] a, int e)
         {
             dor = false;
-            if (e >= a.Length || (n != 0 && h(a, e) != n))
+            if (e >= a.Length || (n != 0 && TagAt(a, e) != n))
             {
                 return e;
             }
@@ -317,13 +317,13 @@ namespace RssDataProvider
         }
 
         /// <summary>The tag at an offset.</summary>
-        protected internal int h(byte[] a, int e)
+        protected internal int TagAt(byte[] a, int e)
         {
             return a[e] & 0xFF;
         }
 
         /// <summary>The offset after the element decoded.</summary>
-        protected internal int o(byte[] a, int e)
+        protected internal int GetEnd(byte[] a, int e)
         {
             return elementEnd;
         }
@@ -343,7 +343,7 @@ namespace RssDataProvider
             while (e < end)
             {
                 Asn1Sequence item = CreateItem();
-                int next = item.OK(a, e);
+                int next = item.Decode(a, e);
                 if (!item.dor)
                 {
                     return next;
@@ -351,7 +351,7 @@ namespace RssDataProvider
                 R.Add(item);
                 e = next;
             }
-            return o(a, e);
+            return GetEnd(a, e);
         }
     }
 
@@ -371,7 +371,7 @@ namespace RssDataProvider
 
         public override void EncodeTo(Asn1Writer a)
         {
-            a.j(Asn1Writer.Element(n != 0 ? n : valueTag, value));
+            a.Append(Asn1Writer.Element(n != 0 ? n : valueTag, value));
         }
     }
 
@@ -434,7 +434,7 @@ namespace RssDataProvider
 
         public override void EncodeTo(Asn1Writer a)
         {
-            a.j(Asn1Writer.Element(6, Asn1Writer.EncodeOid(B)));
+            a.Append(Asn1Writer.Element(6, Asn1Writer.EncodeOid(B)));
         }
     }
 
@@ -451,7 +451,7 @@ namespace RssDataProvider
         public int s(byte[] a, int e, Asn1Sequence content)
         {
             dor = false;
-            if (e >= a.Length || h(a, e) != n)
+            if (e >= a.Length || TagAt(a, e) != n)
             {
                 return e;
             }
@@ -460,7 +460,7 @@ namespace RssDataProvider
             int start = Asn1Writer.ReadHeader(a, e, out tag, out length);
             OnHeader(tag, a, start, length);
             inner = content;
-            int next = content.OK(a, start);
+            int next = content.Decode(a, start);
             dor = content.dor && next == start + length;
             return start + length;
         }
@@ -474,8 +474,8 @@ namespace RssDataProvider
             }
             Asn1Writer writer = new Asn1Writer();
             inner.EncodeTo(writer);
-            writer.G(n);
-            a.j(writer.vE());
+            writer.Wrap(n);
+            a.Append(writer.ToArray());
         }
     }
 

@@ -356,11 +356,11 @@ namespace RssDataProvider
             {
                 if (part != null)
                 {
-                    writer.j(part);
+                    writer.Append(part);
                 }
             }
-            writer.pi();
-            return writer.vE();
+            writer.WrapSequence();
+            return writer.ToArray();
         }
 
         internal static byte[] Oid(string oid) => Asn1Writer.Element(6, Asn1Writer.EncodeOid(oid));
