@@ -485,10 +485,10 @@ namespace SshTransport {
 			if(AlgorithmNames.IsEcdhKeyExchangeName(KeyExchangeAlgorithm)) {
 				byte[] secret=null;
 				EcdsaKey peerKey=new EcdsaKey();
-				int coordinateLength=(DhF.P().Length-1)/2;
+				int coordinateLength=(DhF.ToByteArray().Length-1)/2;
 				byte[] pointX=new byte[coordinateLength];
 				byte[] pointY=new byte[coordinateLength];
-				CurveHelper.O(DhF.P(),ref pointX,ref pointY);
+				CurveHelper.O(DhF.ToByteArray(),ref pointX,ref pointY);
 				peerKey.B=pointX;
 				peerKey.J=pointY;
 				peerKey.U=base.EcdsaKey.U;
@@ -499,7 +499,7 @@ namespace SshTransport {
 				DhSharedSecret=new BigNumber(1,secret);
 			}
 			else {
-				DhSharedSecret=DhF.w(DhPrivateExponent,DhPrime);
+				DhSharedSecret=DhF.ModPow(DhPrivateExponent,DhPrime);
 			}
 		}
 		public override void SendVersion(string version) {
@@ -531,7 +531,7 @@ namespace SshTransport {
 				Log("Sending Diffie-Hellman key exchange initialization "+
 					"request.");
 				packet=SshTransportBase.CreatePacket(30);
-				packet.WriteBinaryString(GetDhE().P());
+				packet.WriteBinaryString(GetDhE().ToByteArray());
 				SendPacketEx(packet,true);
 			}
 		}
@@ -564,7 +564,7 @@ namespace SshTransport {
 				}
 				base.EcdsaKey=curve.xM(true);
 				DhE=new BigNumber(base.EcdsaKey.K(false));
-				packet.WriteBinaryString(DhE.P());
+				packet.WriteBinaryString(DhE.ToByteArray());
 				SendPacketEx(packet,true);
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
@@ -574,7 +574,7 @@ namespace SshTransport {
 		protected internal void HandleDhGroupReply(SshPacket packet) {
 			DhPrime=new BigNumber(1,packet.ReadBinaryString());
 			DhGenerator=new BigNumber(1,packet.ReadBinaryString());
-			int primeBits=DhPrime.K();
+			int primeBits=DhPrime.GetBitLength();
 			try {
 				if(KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroupExchangeSha256)) {
 					ExchangeHashAlgorithm=CryptoUtil.CreateHash("SHA256");
@@ -593,7 +593,7 @@ namespace SshTransport {
 				"Server selected safe prime with order of "+
 				primeBits+" bits.");
 			packet=SshTransportBase.CreatePacket(32);
-			packet.WriteBinaryString(DhE.P());
+			packet.WriteBinaryString(DhE.ToByteArray());
 			SendPacketEx(packet,true);
 		}
 		protected internal void VerifyDhReply(SshPacket packet) {

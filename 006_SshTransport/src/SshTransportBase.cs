@@ -1343,7 +1343,7 @@ namespace SshTransport
 			}
 			else
 			{
-				bytes = value.P();
+				bytes = value.ToByteArray();
 				if (bytes[0] == 0)
 				{
 					bytes = ByteUtil.CopyRange(bytes, 1, bytes.Length - 1);
@@ -1391,22 +1391,22 @@ namespace SshTransport
 					rsaParameters = default(System.Security.Cryptography.RSAParameters);
 					if (rsaPublic != null)
 					{
-						rsaParameters.Modulus = ToUnsignedBytes(rsaPublic.xu());
-						rsaParameters.Exponent = ToUnsignedBytes(rsaPublic.xR());
+						rsaParameters.Modulus = ToUnsignedBytes(rsaPublic.GetModulus());
+						rsaParameters.Exponent = ToUnsignedBytes(rsaPublic.GetExponent());
 					}
 					if (rsaPrivate != null)
 					{
-						rsaParameters.Modulus = ToUnsignedBytes(rsaPrivate.xu());
-						rsaParameters.D = ToUnsignedBytes(rsaPrivate.xp());
+						rsaParameters.Modulus = ToUnsignedBytes(rsaPrivate.GetModulus());
+						rsaParameters.D = ToUnsignedBytes(rsaPrivate.GetPrivateExponent());
 						if (rsaPrivate is RsaPrivateKeyMaterial)
 						{
 							rsaFull = (RsaPrivateKeyMaterial) rsaPrivate;
-							rsaParameters.Exponent = ToUnsignedBytes(rsaFull.xh());
-							rsaParameters.P = ToUnsignedBytes(rsaFull.xL());
-							rsaParameters.Q = ToUnsignedBytes(rsaFull.xe());
-							rsaParameters.DP = ToUnsignedBytes(rsaFull.xN());
-							rsaParameters.DQ = ToUnsignedBytes(rsaFull.xW());
-							rsaParameters.InverseQ = ToUnsignedBytes(rsaFull.xg());
+							rsaParameters.Exponent = ToUnsignedBytes(rsaFull.GetPublicExponent());
+							rsaParameters.P = ToUnsignedBytes(rsaFull.GetP());
+							rsaParameters.Q = ToUnsignedBytes(rsaFull.GetQ());
+							rsaParameters.DP = ToUnsignedBytes(rsaFull.GetDP());
+							rsaParameters.DQ = ToUnsignedBytes(rsaFull.GetDQ());
+							rsaParameters.InverseQ = ToUnsignedBytes(rsaFull.GetInverseQ());
 						}
 					}
 					result = rsaParameters;
@@ -1464,22 +1464,22 @@ namespace SshTransport
 					dsaDomain = null;
 					if (dsaPublic != null)
 					{
-						dsaParameters.Y = ToUnsignedBytes(dsaPublic.xB());
-						dsaDomain = dsaPublic.xk();
+						dsaParameters.Y = ToUnsignedBytes(dsaPublic.GetY());
+						dsaDomain = dsaPublic.GetDomain();
 					}
 					if (dsaPrivate != null)
 					{
-						dsaParameters.X = ToUnsignedBytes(dsaPrivate.xt());
+						dsaParameters.X = ToUnsignedBytes(dsaPrivate.GetX());
 						if (dsaPublic == null)
 						{
-							dsaDomain = dsaPrivate.xk();
+							dsaDomain = dsaPrivate.GetDomain();
 						}
 					}
 					if (dsaDomain != null)
 					{
-						dsaParameters.P = ToUnsignedBytes(dsaDomain.xM());
-						dsaParameters.G = ToUnsignedBytes(dsaDomain.xI());
-						dsaParameters.Q = ToUnsignedBytes(dsaDomain.xx());
+						dsaParameters.P = ToUnsignedBytes(dsaDomain.GetP());
+						dsaParameters.G = ToUnsignedBytes(dsaDomain.GetG());
+						dsaParameters.Q = ToUnsignedBytes(dsaDomain.GetQ());
 					}
 					result = dsaParameters;
 				}
@@ -2102,7 +2102,7 @@ namespace SshTransport
 			DhPrivateExponent = value;
 
 			// Send the value
-			SendDhInit(DhGenerator.w(DhPrivateExponent, DhPrime));
+			SendDhInit(DhGenerator.ModPow(DhPrivateExponent, DhPrime));
 		}
 
 		/// <summary>
@@ -2261,17 +2261,17 @@ namespace SshTransport
 				{
 					data.WriteUInt32(DhMaxGroupSize);
 				}
-				data.WriteBinaryString(DhPrime.P());
-				data.WriteBinaryString(DhGenerator.P());
-				data.WriteBinaryString(DhE.P());
-				data.WriteBinaryString(DhF.P());
-				data.WriteBinaryString(DhSharedSecret.P());
+				data.WriteBinaryString(DhPrime.ToByteArray());
+				data.WriteBinaryString(DhGenerator.ToByteArray());
+				data.WriteBinaryString(DhE.ToByteArray());
+				data.WriteBinaryString(DhF.ToByteArray());
+				data.WriteBinaryString(DhSharedSecret.ToByteArray());
 			}
 			else
 			{
-				data.WriteBinaryString(DhE.P());
-				data.WriteBinaryString(DhF.P());
-				data.WriteBinaryString(DhSharedSecret.P());
+				data.WriteBinaryString(DhE.ToByteArray());
+				data.WriteBinaryString(DhF.ToByteArray());
+				data.WriteBinaryString(DhSharedSecret.ToByteArray());
 			}
 			try
 			{
@@ -2347,7 +2347,7 @@ namespace SshTransport
 			{
 				key = new byte[length];
 				hash = this.GetExchangeHash();
-				secret = DhSharedSecret.P();
+				secret = DhSharedSecret.ToByteArray();
 
 				// HASH(K || H || letter || session_id)
 				data = new SshPacket();
@@ -2769,8 +2769,8 @@ namespace SshTransport
 			{
 				rsaParameters = (System.Security.Cryptography.RSAParameters) keyParameters;
 				blob.WriteString("ssh-rsa");
-				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Exponent).P());
-				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Modulus).P());
+				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Exponent).ToByteArray());
+				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Modulus).ToByteArray());
 			}
 			else if (keyParameters is EcdsaKey)
 			{
@@ -2787,10 +2787,10 @@ namespace SshTransport
 			{
 				dsaParameters = (System.Security.Cryptography.DSAParameters) keyParameters;
 				blob.WriteString("ssh-dss");
-				blob.WriteBinaryString(new BigNumber(1, dsaParameters.P).P());
-				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Q).P());
-				blob.WriteBinaryString(new BigNumber(1, dsaParameters.G).P());
-				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Y).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.P).ToByteArray());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Q).ToByteArray());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.G).ToByteArray());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Y).ToByteArray());
 			}
 			result = blob.ToArray();
 			return result;

@@ -73,7 +73,7 @@ namespace SshTransport
 		}
 
 		/// <summary>Unsigned big-endian bytes as an mpint body (a leading zero when the top bit is set).</summary>
-		public static byte[] ToMpint(byte[] unsigned) { return new BigNumber(1, unsigned).P(); }
+		public static byte[] ToMpint(byte[] unsigned) { return new BigNumber(1, unsigned).ToByteArray(); }
 
 		/// <summary>The key-pair generator of the ECDH key exchange.</summary>
 		public static object CreateKeyPairGenerator(string kind) { return new CurveHelper(); }

@@ -31,9 +31,9 @@ namespace SshTransport
 
 		public BigNumber(string text, int radix) { value = new BigInteger(text, radix); }
 
-		public byte[] P() { return value.ToByteArray(); }
+		public byte[] ToByteArray() { return value.ToByteArray(); }
 
-		public int K() { return value.Abs().BitLength; }
+		public int GetBitLength() { return value.Abs().BitLength; }
 
 		public string tI(int radix) { return value.ToString(radix); }
 
@@ -41,7 +41,7 @@ namespace SshTransport
 
 		internal BigInteger Value { get { return value; } }
 
-		public BigNumber w(BigNumber exponent, BigNumber modulus) { return new BigNumber(value.ModPow(exponent.value, modulus.value)); }
+		public BigNumber ModPow(BigNumber exponent, BigNumber modulus) { return new BigNumber(value.ModPow(exponent.value, modulus.value)); }
 	}
 
 	/// <summary>
@@ -61,59 +61,59 @@ namespace SshTransport
 		public override int GetHashCode() { return Blob == null ? 0 : Blob.Length; }
 	}
 
-	/// <summary>RSA public key: xu modulus, xR public exponent.</summary>
+	/// <summary>RSA public key: GetModulus modulus, GetExponent public exponent.</summary>
 	internal class RsaPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal BigNumber Modulus, Exponent;
-		public BigNumber xu() { return Modulus; }
-		public BigNumber xR() { return Exponent; }
+		public BigNumber GetModulus() { return Modulus; }
+		public BigNumber GetExponent() { return Exponent; }
 	}
 
-	/// <summary>RSA private key: xu modulus, xp private exponent.</summary>
+	/// <summary>RSA private key: GetModulus modulus, GetPrivateExponent private exponent.</summary>
 	internal class RsaKeyMaterial
 	{
 		internal BigNumber Modulus, PrivateExponent;
-		public BigNumber xu() { return Modulus; }
-		public BigNumber xp() { return PrivateExponent; }
+		public BigNumber GetModulus() { return Modulus; }
+		public BigNumber GetPrivateExponent() { return PrivateExponent; }
 	}
 
-	/// <summary>RSA private key with its CRT values: xh public exponent, xL p, xe q, xN dp, xW dq, xg q^-1 mod p.</summary>
+	/// <summary>RSA private key with its CRT values: GetPublicExponent public exponent, GetP p, GetQ q, GetDP dp, GetDQ dq, GetInverseQ q^-1 mod p.</summary>
 	internal class RsaPrivateKeyMaterial : RsaKeyMaterial
 	{
 		internal BigNumber PublicExponent, P, Q, DP, DQ, InverseQ;
-		public BigNumber xh() { return PublicExponent; }
-		public BigNumber xL() { return P; }
-		public BigNumber xe() { return Q; }
-		public BigNumber xN() { return DP; }
-		public BigNumber xW() { return DQ; }
-		public BigNumber xg() { return InverseQ; }
+		public BigNumber GetPublicExponent() { return PublicExponent; }
+		public BigNumber GetP() { return P; }
+		public BigNumber GetQ() { return Q; }
+		public BigNumber GetDP() { return DP; }
+		public BigNumber GetDQ() { return DQ; }
+		public BigNumber GetInverseQ() { return InverseQ; }
 	}
 
-	/// <summary>DSA domain: xM p, xx q, xI g.</summary>
+	/// <summary>DSA domain: GetP p, GetQ q, GetG g.</summary>
 	internal class DsaParameters
 	{
 		internal BigNumber P, Q, G;
-		public BigNumber xM() { return P; }
-		public BigNumber xx() { return Q; }
-		public BigNumber xI() { return G; }
+		public BigNumber GetP() { return P; }
+		public BigNumber GetQ() { return Q; }
+		public BigNumber GetG() { return G; }
 	}
 
-	/// <summary>DSA public key: xB y, xk the domain.</summary>
+	/// <summary>DSA public key: GetY y, GetDomain the domain.</summary>
 	internal class DsaPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal BigNumber Y;
 		internal DsaParameters Domain;
-		public BigNumber xB() { return Y; }
-		public DsaParameters xk() { return Domain; }
+		public BigNumber GetY() { return Y; }
+		public DsaParameters GetDomain() { return Domain; }
 	}
 
-	/// <summary>DSA private key: xt x, xk the domain.</summary>
+	/// <summary>DSA private key: GetX x, GetDomain the domain.</summary>
 	internal class DsaKeyMaterial
 	{
 		internal BigNumber X;
 		internal DsaParameters Domain;
-		public BigNumber xt() { return X; }
-		public DsaParameters xk() { return Domain; }
+		public BigNumber GetX() { return X; }
+		public DsaParameters GetDomain() { return Domain; }
 	}
 
 	/// <summary>Elliptic-curve public key (NIST curve index and point).</summary>
@@ -329,8 +329,8 @@ namespace SshTransport
 			RSAParameters parameters = rsa.ExportParameters(false);
 			SshPacket packet = new SshPacket();
 			packet.WriteString("ssh-rsa");
-			packet.WriteBinaryString(new BigNumber(1, parameters.Exponent).P());
-			packet.WriteBinaryString(new BigNumber(1, parameters.Modulus).P());
+			packet.WriteBinaryString(new BigNumber(1, parameters.Exponent).ToByteArray());
+			packet.WriteBinaryString(new BigNumber(1, parameters.Modulus).ToByteArray());
 			blob = packet.ToArray();
 			publicKey = ReadBlob(blob, out keyType);
 		}
