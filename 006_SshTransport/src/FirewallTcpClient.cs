@@ -2201,7 +2201,7 @@ namespace SshTransport
 
 		private object GetChannelBinding()
 		{
-			object binding = engine.NY() == null ? null : engine.NY().WY();
+			object binding = engine.NY() == null ? null : engine.NY().GetChannelBinding();
 			// The TLS channel binding is taken from the active secure channel, if any, for
 			// extended protection.
 			return binding;
@@ -3261,7 +3261,7 @@ namespace SshTransport
 					if (!internalTls)
 					{
 						channel = new SslClient(sslClientMode, useDefaultCredentials, GetCipherStrength(), GetSslProvider(), GetSecurityFlags(), reuseSslSession, certChainFlags, includeCertChain);
-						((SslClient)channel).H(alpnExtension);
+						((SslClient)channel).SetAlpn(alpnExtension);
 						// A session cached from the other TLS implementation does not fit this
 						// one, so it is dropped, not reused.
 						if (sslSession != null && !(sslSession is ILegacySslCallback))
@@ -3275,25 +3275,25 @@ namespace SshTransport
 						((TlsClient)channel).E(tls12SignatureAlgorithms);
 						((TlsClient)channel).V(tls13SignatureAlgorithms);
 						((TlsClient)channel).b(tls13DheGroups);
-						((TlsClient)channel).l(alpnExtension);
+						((TlsClient)channel).SetAlpn(alpnExtension);
 						((TlsClient)channel).D(allowWeakDhKeys);
 						((TlsClient)channel).X(tlsBufferSize);
-						((TlsClient)channel).j(caCertFilePaths);
+						((TlsClient)channel).SetCaFiles(caCertFilePaths);
 						if (sslSession != null && !(sslSession is ISslCallback))
 						{
 							sslSession = null;
 						}
 					}
-					channel.WM(this);
-					channel.Wh(sslCertificate);
+					channel.SetClient(this);
+					channel.SetCertificate(sslCertificate);
 					channel.Wp(SupportsAdvancedTls());
-					channel.WL(sslSession);
+					channel.SetSession(sslSession);
 					channel.WN(connectionOptions);
-					channel.We(enabledProtocols);
-					channel.WR(sslClientMode ? GetRemoteHost() : GetLocalHost());
-					channel.WW(reuseSslSession);
+					channel.SetProtocols(enabledProtocols);
+					channel.SetServerName(sslClientMode ? GetRemoteHost() : GetLocalHost());
+					channel.SetReuseSession(reuseSslSession);
 					channel.Wg(internalTls ? includeCertChainInternal : includeCertChain);
-					channel.Wu(cipherSuiteList);
+					channel.SetCipherSuites(cipherSuiteList);
 					channel.Wx(renegotiationEnabled);
 					engine.NL(channel);
 					if (timeout > 0)
@@ -3314,9 +3314,9 @@ namespace SshTransport
 							if (!internalTls)
 							{
 								SslClient client = (SslClient)channel;
-								if (client.f() != null)
+								if (client.GetError() != null)
 								{
-									throw client.f();
+									throw client.GetError();
 								}
 							}
 							else
@@ -3331,11 +3331,11 @@ namespace SshTransport
 						}
 						if (!internalTls)
 						{
-							sessionInfo = ((SslClient)channel).b();
+							sessionInfo = ((SslClient)channel).GetInfo();
 						}
 						else
 						{
-							sessionInfo = ((TlsClient)channel).X();
+							sessionInfo = ((TlsClient)channel).GetInfo();
 						}
 					}
 					return true;
@@ -3577,7 +3577,7 @@ namespace SshTransport
 				ReportStatus("SSL handshake complete.", base.e);
 				if (engine.NY() != null)
 				{
-					object session = engine.NY().WQ();
+					object session = engine.NY().GetSession();
 					// A new TLS session replaces the previous handle, and the old one is disposed
 					// first. The same session is kept as is.
 					if (session != null && !session.Equals(sslSession))

@@ -702,9 +702,9 @@ namespace SshTransport
         {
           // If the filter already has decoded data buffered, that data is delivered without
           // reading from the socket. The ready flag is set again so the next post continues.
-          if(coi.Wd())
+          if(coi.HasData())
           {
-            decoded = coi.Yp(buffer, offset, length);
+            decoded = coi.Read(buffer, offset, length);
             cni.E(1, buffer, offset, decoded);
             cnp = A(cnp, decoded);
             cnq = true;

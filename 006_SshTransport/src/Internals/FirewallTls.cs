@@ -26,9 +26,9 @@ namespace SshTransport
 	/// The TLS channel the firewall client puts in front of its socket (engine.NL): record-level
 	/// TLS by BouncyCastle's non-blocking client protocol. Raw bytes from the socket go in (Feed),
 	/// the handshake's and the records' bytes go out through the engine, the application data
-	/// comes out (Wd whether any, Yp reads it). The client's settings: WM the client, Wh its
-	/// certificate, WL a session to resume, We the protocols (bits: 192 TLS 1.0, 768 TLS 1.1,
-	/// 3072 TLS 1.2, 12288 TLS 1.3), WR the server name, Wu the cipher suites ("*": the default).
+	/// comes out (HasData whether any, Read reads it). The client's settings: SetClient the client, SetCertificate its
+	/// certificate, SetSession a session to resume, SetProtocols the protocols (bits: 192 TLS 1.0, 768 TLS 1.1,
+	/// 3072 TLS 1.2, 12288 TLS 1.3), SetServerName the server name, SetCipherSuites the cipher suites ("*": the default).
 	/// </summary>
 	internal abstract class SecureChannel
 	{
@@ -46,22 +46,22 @@ namespace SshTransport
 		private bool established;
 		protected internal ConnectionException ctv;
 
-		public void WM(FirewallTcpClient value) { client = value; }
-		public void Wh(TlsCertificate value) { certificate = value; }
+		public void SetClient(FirewallTcpClient value) { client = value; }
+		public void SetCertificate(TlsCertificate value) { certificate = value; }
 		public void Wp(bool value) { }
-		public void WL(object value) { session = value; }
+		public void SetSession(object value) { session = value; }
 		public void WN(ConnectionOptions value) { }
-		public void We(int value) { protocols = value; }
-		public void WR(string value) { serverName = value ?? ""; }
-		public void WW(bool value) { reuseSession = value; }
+		public void SetProtocols(int value) { protocols = value; }
+		public void SetServerName(string value) { serverName = value ?? ""; }
+		public void SetReuseSession(bool value) { reuseSession = value; }
 		public void Wg(bool value) { }
-		public void Wu(string value) { }
+		public void SetCipherSuites(string value) { }
 		public void Wx(bool value) { }
 
 		/// <summary>The channel binding (tls-server-end-point) for extended protection.</summary>
-		public object WY() { return established && tls != null ? tls.Binding() : null; }
+		public object GetChannelBinding() { return established && tls != null ? tls.Binding() : null; }
 		/// <summary>The session of the finished handshake.</summary>
-		public object WQ() { return established && tls != null && tls.Session() != null ? new TlsSessionHandle(tls.Session()) : null; }
+		public object GetSession() { return established && tls != null && tls.Session() != null ? new TlsSessionHandle(tls.Session()) : null; }
 
 		internal bool IsEstablished() { return established; }
 		internal bool IsClosed() { return protocol == null || protocol.IsClosed; }
@@ -106,9 +106,9 @@ namespace SshTransport
 			}
 		}
 
-		public bool Wd() { return protocol != null && protocol.GetAvailableInputBytes() > 0; }
+		public bool HasData() { return protocol != null && protocol.GetAvailableInputBytes() > 0; }
 
-		public int Yp(byte[] buffer, int offset, int length)
+		public int Read(byte[] buffer, int offset, int length)
 		{
 			return protocol.ReadInput(buffer, offset, Math.Min(length, protocol.GetAvailableInputBytes()));
 		}
@@ -288,18 +288,18 @@ namespace SshTransport
 
 	/// <summary>
 	/// The client of the platform TLS provider (SSLProvider other than "Internal"): there is no
-	/// platform provider here, so it runs on the same TLS engine. f the error, b the session info.
+	/// platform provider here, so it runs on the same TLS engine. GetError the error, GetInfo the session info.
 	/// </summary>
 	internal sealed class SslClient : SecureChannel
 	{
 		public SslClient(bool clientMode, bool useDefaultCredentials, int cipherStrength, string provider, int securityFlags, bool reuseSession, int chainFlags, bool includeChain) { }
 
-		public void H(string value) { alpn = value ?? ""; }
-		public ConnectionException f() { return ctv; }
-		public string b() { return Info(); }
+		public void SetAlpn(string value) { alpn = value ?? ""; }
+		public ConnectionException GetError() { return ctv; }
+		public string GetInfo() { return Info(); }
 	}
 
-	/// <summary>The built-in TLS client (SSLProvider "Internal"); X() the session info.</summary>
+	/// <summary>The built-in TLS client (SSLProvider "Internal"); GetInfo the session info.</summary>
 	internal sealed class TlsClient : SecureChannel
 	{
 		public TlsClient(bool clientMode, int securityFlags) { }
@@ -307,11 +307,11 @@ namespace SshTransport
 		public void E(string tls12SignatureAlgorithms) { }
 		public void V(string tls13SignatureAlgorithms) { }
 		public void b(string tls13Groups) { }
-		public void l(string value) { alpn = value ?? ""; }
+		public void SetAlpn(string value) { alpn = value ?? ""; }
 		public void D(bool allowWeakDhKeys) { }
 		public void X(int bufferSize) { }
-		public void j(string caCertFilePaths) { caFiles = caCertFilePaths ?? ""; }
-		public string X() { return Info(); }
+		public void SetCaFiles(string caCertFilePaths) { caFiles = caCertFilePaths ?? ""; }
+		public string GetInfo() { return Info(); }
 	}
 
 	/// <summary>
