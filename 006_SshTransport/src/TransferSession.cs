@@ -168,10 +168,10 @@ namespace SshTransport {
 				return j;
 			} else if (SourcePath != null && SourcePath.Length > 0) {
 				LocalFile t = new LocalFile(SourcePath);
-				if (!t.q()) {
+				if (!t.Exists()) {
 					throw new CryptoWrapException(303, "Specified file does not exist.");
 				} else {
-					return t.j();
+					return t.GetLength();
 				}
 			}
 			return 0L;
@@ -184,8 +184,8 @@ namespace SshTransport {
 				// resumes.
 				if (u == 0L) {
 					LocalFile t = new LocalFile(DestinationPath);
-					if (t.q()) {
-						t.E();
+					if (t.Exists()) {
+						t.Delete();
 					}
 				}
 

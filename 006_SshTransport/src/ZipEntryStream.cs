@@ -16,8 +16,8 @@ namespace SshTransport {
 			{
 				return -1;
 			}
-			Reader.w(Position++);
-			return Reader.K() & 255;
+			Reader.Seek(Position++);
+			return Reader.ReadByte() & 255;
 		}
 		public override int Read(byte[] buffer, int offset, int length) {
 			if (length > End - Position)
@@ -28,8 +28,8 @@ namespace SshTransport {
 					return -1;
 				}
 			}
-			Reader.w(Position);
-			int count = Reader.T(buffer, offset, length);
+			Reader.Seek(Position);
+			int count = Reader.Read(buffer, offset, length);
 			if (count > 0)
 			{
 				Position += length;

@@ -31,7 +31,7 @@ namespace SshTransport {
 			Encoding     = encoding;
 			FileName     = fileName;
 			LocalFile file = new LocalFile(fileName);
-			if (file.j() > Zip32Max)
+			if (file.GetLength() > Zip32Max)
 			{
 				IsZip64 = true;
 			}
@@ -42,7 +42,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception)
 			{
-				Reader.w();
+				Reader.Close();
 				throw;
 			}
 		}
@@ -89,7 +89,7 @@ namespace SshTransport {
 		}
 		internal int ReadByte()
 		{
-			return Reader.K() & 255;
+			return Reader.ReadByte() & 255;
 		}
 		internal int ReadUInt16()
 		{
@@ -106,7 +106,7 @@ namespace SshTransport {
 		internal string ReadString(int length)
 		{
 			byte[] data = new byte[length];
-			Reader.T(data, 0, data.Length);
+			Reader.Read(data, 0, data.Length);
 			return Encoding.Equals("") ? StringHelper.D(data) : StringHelper.LD(data, Encoding);
 		}
 		internal void ReadZip64EndOfCentralDirectory(long endOffset)
@@ -115,11 +115,11 @@ namespace SshTransport {
 			do
 			{
 				position--;
-				if (position < 0L || Reader.i() - position > 65557L)
+				if (position < 0L || Reader.GetLength() - position > 65557L)
 				{
 					throw new CryptoWrapException(101, "The central directory was not found.");
 				}
-				Reader.w(position);
+				Reader.Seek(position);
 			} while (ReadUInt32() != 117853008);
 			if (ReadUInt32() != 0)
 			{
@@ -130,7 +130,7 @@ namespace SshTransport {
 			{
 				throw new CryptoWrapException(101, "Archives spanning multiple disks are not supported.");
 			}
-			Reader.w(zip64EndOffset);
+			Reader.Seek(zip64EndOffset);
 			if (ReadUInt32() != 101075792)
 			{
 				throw new CryptoWrapException(101, "The Zip64 central directory was not found.");
@@ -148,7 +148,7 @@ namespace SshTransport {
 			}
 			ReadUInt64();
 			long entryCount = ReadUInt64();
-			if (entryCount < 0L || entryCount > Reader.i() / 46L || entryCount > int.MaxValue)
+			if (entryCount < 0L || entryCount > Reader.GetLength() / 46L || entryCount > int.MaxValue)
 			{
 				throw new CryptoWrapException(101, "Invalid number of entries in the Zip64 central directory.");
 			}
@@ -205,27 +205,27 @@ namespace SshTransport {
 		}
 		private void ApplyZip64Extra(ZipEntry entry)
 		{
-			ExtraData = entry.xY();
+			ExtraData = entry.GetExtra();
 			byte[] zip64 = ExtractZip64Extra();
-			entry.EV(ExtraData);
+			entry.SetExtra(ExtraData);
 			if (zip64.Length > 0)
 			{
-				entry.E(true);
+				entry.SetZip64(true);
 			}
 			int offset = 0;
-			if (entry.V() == 4294967295L)
+			if (entry.GetSize() == 4294967295L)
 			{
-				entry.m(ReadUInt64At(zip64, offset));
+				entry.SetSize(ReadUInt64At(zip64, offset));
 				offset += 8;
 			}
-			if (entry.z() == 4294967295L)
+			if (entry.GetCompressedSize() == 4294967295L)
 			{
-				entry.A(ReadUInt64At(zip64, offset));
+				entry.SetCompressedSize(ReadUInt64At(zip64, offset));
 				offset += 8;
 			}
-			if (entry.xx() == 4294967295L)
+			if (entry.GetLocalOffset() == 4294967295L)
 			{
-				entry.EN(ReadUInt64At(zip64, offset));
+				entry.SetLocalOffset(ReadUInt64At(zip64, offset));
 				offset += 8;
 			}
 		}
@@ -235,9 +235,9 @@ namespace SshTransport {
 			ExtraData = extra;
 			byte[] zip64 = ExtractZip64Extra();
 			int offset = 0;
-			entry.m(ReadUInt64At(zip64, offset));
+			entry.SetSize(ReadUInt64At(zip64, offset));
 			offset += 8;
-			entry.A(ReadUInt64At(zip64, offset));
+			entry.SetCompressedSize(ReadUInt64At(zip64, offset));
 			offset += 8;
 			if (offset != zip64.Length)
 			{
@@ -249,7 +249,7 @@ namespace SshTransport {
 		{
 			for (; position >= 0; position--)
 			{
-				Reader.w(position);
+				Reader.Seek(position);
 				if (ReadUInt32() == 33639248)
 				{
 					return position;
@@ -259,11 +259,11 @@ namespace SshTransport {
 		}
 		internal long FindLocalHeaderOffset(int index)
 		{
-			long limit = Reader.P();
+			long limit = Reader.GetPosition();
 			int found  = -1;
 			for (long position = 0; position < limit - 4; position++)
 			{
-				Reader.w(position);
+				Reader.Seek(position);
 				if (ReadUInt32() == 67324752)
 				{
 					found++;
@@ -278,41 +278,41 @@ namespace SshTransport {
 		}
 		internal void ReadCentralDirectory()
 		{
-			long searchPosition = Reader.i() - 22;
+			long searchPosition = Reader.GetLength() - 22;
 			do
 			{
-				if (searchPosition < 0L || Reader.i() - searchPosition > 65557L)
+				if (searchPosition < 0L || Reader.GetLength() - searchPosition > 65557L)
 				{
 					throw new CryptoWrapException(101, "The central directory was not found.");
 				}
-				Reader.w(searchPosition--);
+				Reader.Seek(searchPosition--);
 			} while (ReadUInt32() != 101010256);
-			long endOffset = Reader.P() - 4;
+			long endOffset = Reader.GetPosition() - 4;
 			if (ReadUInt16() != 0)
 			{
 				throw new CryptoWrapException(101, "Archives spanning multiple disks are not supported.");
 			}
-			Reader.w(endOffset + 10);
+			Reader.Seek(endOffset + 10);
 			EntryCount = ReadUInt16();
-			Reader.w(endOffset + 16);
+			Reader.Seek(endOffset + 16);
 			CentralDirectoryOffset = ReadUInt32() & 4294967295L;
 			if (CentralDirectoryOffset == 4294967295L || EntryCount == 65535)
 			{
 				IsZip64 = true;
 				ReadZip64EndOfCentralDirectory(endOffset);
 			}
-			Reader.w(endOffset + 20);
+			Reader.Seek(endOffset + 20);
 			int archiveCommentLength = ReadUInt16();
 			if (archiveCommentLength > 0)
 			{
 				Comment = ReadString(archiveCommentLength);
 			}
-			Reader.w(CentralDirectoryOffset);
+			Reader.Seek(CentralDirectoryOffset);
 			Entries = new ZipEntry[EntryCount];
 			bool recovered = false;
 			for (int index = 0; index < EntryCount; index++)
 			{
-				long headerOffset = Reader.P();
+				long headerOffset = Reader.GetPosition();
 				if (ReadUInt32() != 33639248)
 				{
 					if (!recovered)
@@ -322,16 +322,16 @@ namespace SshTransport {
 						if (found >= 0)
 						{
 							CentralDirectoryOffset = found;
-							Reader.w(CentralDirectoryOffset);
+							Reader.Seek(CentralDirectoryOffset);
 							index--;
 							continue;
 						}
 					}
 					throw new CryptoWrapException(101, "Wrong central directory signature.");
 				}
-				Reader.w(headerOffset + 6);
+				Reader.Seek(headerOffset + 6);
 				int versionMadeBy = ReadUInt16();
-				Reader.w(headerOffset + 8);
+				Reader.Seek(headerOffset + 8);
 				int flags          = ReadUInt16();
 				bool encrypted     = (flags & 1) == 1;
 				int method         = ReadUInt16();
@@ -345,7 +345,7 @@ namespace SshTransport {
 				ReadUInt16();
 				ReadUInt16();
 				int externalAttributes = ReadUInt32();
-				Reader.w(headerOffset + 42);
+				Reader.Seek(headerOffset + 42);
 				long localOffset = ReadUInt32() & 4294967295L;
 				if (localOffset == 4294967295L || compressedSize == 4294967295L || size == 4294967295L)
 				{
@@ -353,38 +353,38 @@ namespace SshTransport {
 				}
 				if (localOffset == 0 && (recovered || index > 0))
 				{
-					long current = Reader.P();
+					long current = Reader.GetPosition();
 					long located = FindLocalHeaderOffset(index);
 					if (located >= 0)
 					{
 						localOffset = located;
 					}
-					Reader.w(current);
+					Reader.Seek(current);
 				}
 				ZipEntry entry = new ZipEntry(ReadString(nameLength));
 				if (method == 99)
 				{
-					entry.EE(true);
+					entry.SetWinZipAes(true);
 				}
 				else
 				{
-					entry.X(method);
+					entry.SetMethod(method);
 				}
-				entry.w(crc & 4294967295L);
-				entry.m(size);
-				entry.A(compressedSize);
-				entry.Es(dosTime);
-				entry.EJ(encrypted);
-				entry.ER(flags);
-				entry.EQ(versionMadeBy);
-				entry.Ew(externalAttributes);
-				entry.Et(index);
-				entry.EN(localOffset);
+				entry.SetCrc(crc & 4294967295L);
+				entry.SetSize(size);
+				entry.SetCompressedSize(compressedSize);
+				entry.SetDosTime(dosTime);
+				entry.SetEncrypted(encrypted);
+				entry.SetFlags(flags);
+				entry.SetVersionMadeBy(versionMadeBy);
+				entry.SetExternalAttributes(externalAttributes);
+				entry.SetIndex(index);
+				entry.SetLocalOffset(localOffset);
 				if (extraLength > 0)
 				{
 					byte[] extra = new byte[extraLength];
-					Reader.T(extra, 0, extraLength);
-					entry.EV(extra);
+					Reader.Read(extra, 0, extraLength);
+					entry.SetExtra(extra);
 					if (IsZip64)
 					{
 						ApplyZip64Extra(entry);
@@ -394,13 +394,13 @@ namespace SshTransport {
 						byte[] strongEncryption = FindExtraField(extra, 23, false);
 						if (strongEncryption != null && strongEncryption.Length > 0)
 						{
-							entry.Eh(strongEncryption);
+							entry.SetStrongEncryption(strongEncryption);
 						}
 					}
-					if (entry.YT())
+					if (entry.IsWinZipAes())
 					{
 						byte[] aesExtra = FindExtraField(extra, 39169, false);
-						entry.EC(aesExtra);
+						entry.SetAesExtra(aesExtra);
 						if (AesInfo == null)
 						{
 							AesInfo = new AesKeyData();
@@ -409,7 +409,7 @@ namespace SshTransport {
 				}
 				if (commentLength > 0)
 				{
-					entry.EY(ReadString(commentLength));
+					entry.SetComment(ReadString(commentLength));
 				}
 				Entries[index] = entry;
 			}
@@ -430,28 +430,28 @@ namespace SshTransport {
 		}
 		private long ReadLocalHeader(ZipEntry entry, int index)
 		{
-			long headerOffset = entry.xx();
-			Reader.w(headerOffset);
+			long headerOffset = entry.GetLocalOffset();
+			Reader.Seek(headerOffset);
 			if (ReadUInt32() != 67324752)
 			{
 				ReportError(false, new CryptoWrapException(101, "Wrong local header signature"), index);
 			}
-			Reader.w(headerOffset + 6);
+			Reader.Seek(headerOffset + 6);
 			int flags = ReadUInt16();
-			if (entry.YO() != ((flags & 1) == 1))
+			if (entry.IsEncrypted() != ((flags & 1) == 1))
 			{
 				ReportError(false, new CryptoWrapException(101, "Encryption bit mismatch"), index);
 			}
-			if (entry.G() != ReadUInt16())
+			if (entry.GetMethod() != ReadUInt16())
 			{
 				ReportError(false, new CryptoWrapException(101, "Compression method mismatch"), index);
 			}
 			long dosTime = ReadUInt32();
-			if (dosTime != 0 && entry.xW() != dosTime)
+			if (dosTime != 0 && entry.GetDosTime() != dosTime)
 			{
 				ReportError(true, new CryptoWrapException(101, "Dos time mismatch"), index);
 			}
-			Reader.w(headerOffset + 26);
+			Reader.Seek(headerOffset + 26);
 			int nameLength  = ReadUInt16();
 			int extraLength = ReadUInt16();
 			long dataOffset = headerOffset + 30L + nameLength + extraLength;
@@ -461,8 +461,8 @@ namespace SshTransport {
 			}
 			long size           = 0;
 			long compressedSize = 0;
-			Reader.w(headerOffset + 14);
-			if (entry.P() != (ReadUInt32() & 4294967295L))
+			Reader.Seek(headerOffset + 14);
+			if (entry.GetCrc() != (ReadUInt32() & 4294967295L))
 			{
 				ReportError(false, new CryptoWrapException(101, "CRC mismatch"), index);
 			}
@@ -478,21 +478,21 @@ namespace SshTransport {
 			}
 			if (localCompressedSize == 4294967295L || localSize == 4294967295L)
 			{
-				Reader.w(headerOffset + 30 + nameLength);
+				Reader.Seek(headerOffset + 30 + nameLength);
 				byte[] extra = new byte[extraLength];
 				for (int position = 0; position < extraLength; position++)
 				{
-					extra[position] = Reader.K();
+					extra[position] = Reader.ReadByte();
 				}
 				ZipEntry zip64 = ParseLocalZip64Extra(extra);
-				compressedSize = zip64.z();
-				size           = zip64.V();
+				compressedSize = zip64.GetCompressedSize();
+				size           = zip64.GetSize();
 			}
-			if (size != entry.V())
+			if (size != entry.GetSize())
 			{
 				ReportError(false, new CryptoWrapException(101, "Decompressed size mismatch in local header"), index);
 			}
-			if (compressedSize != entry.z())
+			if (compressedSize != entry.GetCompressedSize())
 			{
 				ReportError(false, new CryptoWrapException(101, "Ccompressed size mismatch in local header"), index);
 			}
@@ -506,44 +506,44 @@ namespace SshTransport {
 			}
 			ZipEntry entry  = GetEntry(index);
 			long dataOffset = this.ReadLocalHeader(entry, index);
-			int method      = entry.r();
-			DataStream stream = new ZipEntryStream(Reader, dataOffset, entry.z());
-			if (entry.YO())
+			int method      = entry.GetDecompressMethod();
+			DataStream stream = new ZipEntryStream(Reader, dataOffset, entry.GetCompressedSize());
+			if (entry.IsEncrypted())
 			{
 				if (Password.Length == 0)
 				{
 					throw new CryptoWrapException(105, "A password is required, but was not supplied.");
 				}
-				if (entry.YT())
+				if (entry.IsWinZipAes())
 				{
-					stream = new ZipAesStream(stream, Password, entry.YP(), entry.z(), AesInfo);
+					stream = new ZipAesStream(stream, Password, entry.GetAesKeyStrength(), entry.GetCompressedSize(), AesInfo);
 				}
-				else if (entry.Yi())
+				else if (entry.HasStrongEncryption())
 				{
-					stream = new ZipAesDecryptStream(stream, Password, entry.z());
+					stream = new ZipAesDecryptStream(stream, Password, entry.GetCompressedSize());
 				}
 				else
 				{
-					stream = new ZipCryptoDecryptStream(stream, Password, entry.P(), entry.xW());
+					stream = new ZipCryptoDecryptStream(stream, Password, entry.GetCrc(), entry.GetDosTime());
 				}
 			}
-			bool verifyCrc = !entry.Yr();
+			bool verifyCrc = !entry.IsAe2();
 			DataStream result;
 			switch (method) {
 				case 0:
-					result = new ZipCrcCheckStream(stream, (int) (entry.P() & 4294967295L), verifyCrc);
+					result = new ZipCrcCheckStream(stream, (int) (entry.GetCrc() & 4294967295L), verifyCrc);
 					break;
 				case 8:
-					result = new InflateStream(stream, new DeflateInflater(), 4096, (int) (entry.P() & 4294967295L), verifyCrc);
+					result = new InflateStream(stream, new DeflateInflater(), 4096, (int) (entry.GetCrc() & 4294967295L), verifyCrc);
 					break;
 				case 9:
-					result = new InflateStream(stream, new Deflate64Inflater(), 4096, (int) (entry.P() & 4294967295L), verifyCrc);
+					result = new InflateStream(stream, new Deflate64Inflater(), 4096, (int) (entry.GetCrc() & 4294967295L), verifyCrc);
 					break;
 				case 98:
-					result = new InflateStream(stream, new PpmdDecoder(entry.z()), 4096, (int) (entry.P() & 4294967295L), verifyCrc);
+					result = new InflateStream(stream, new PpmdDecoder(entry.GetCompressedSize()), 4096, (int) (entry.GetCrc() & 4294967295L), verifyCrc);
 					break;
 				case 12:
-					result = new Bzip2Stream(stream, new Bzip2Decoder(), 4096, (int) (entry.P() & 4294967295L), verifyCrc);
+					result = new Bzip2Stream(stream, new Bzip2Decoder(), 4096, (int) (entry.GetCrc() & 4294967295L), verifyCrc);
 					break;
 				default:
 					throw new CryptoWrapException(199, "Unsupported compression method");
@@ -554,17 +554,17 @@ namespace SshTransport {
 		{
 			if (!suspended)
 			{
-				Reader.w();
+				Reader.Close();
 			}
 			Entries = null;
 		}
 		public void Suspend()
 		{
-			Reader.w();
+			Reader.Close();
 			suspended = true;
-			if (Reader.E())
+			if (Reader.IsFile())
 			{
-				fileStamp = new LocalFile(FileName).D();
+				fileStamp = new LocalFile(FileName).GetLastWriteTicks();
 			}
 		}
 		public void Resume()
@@ -575,20 +575,20 @@ namespace SshTransport {
 			}
 			else
 			{
-				Reader.w();
+				Reader.Close();
 			}
 			fileStamp = 0;
 		}
 		public void Reopen()
 		{
-			if (!Reader.E())
+			if (!Reader.IsFile())
 			{
 				return;
 			}
 			suspended = false;
 			LocalFile file = new LocalFile(FileName);
 			Reader = new ZipRandomReader(file, "r");
-			if (fileStamp != new LocalFile(FileName).D())
+			if (fileStamp != new LocalFile(FileName).GetLastWriteTicks())
 			{
 				Entries = null;
 				try
@@ -597,7 +597,7 @@ namespace SshTransport {
 				}
 				catch (System.IO.IOException)
 				{
-					Reader.w();
+					Reader.Close();
 					throw;
 				}
 			}

@@ -91,22 +91,22 @@ namespace SshTransport
 		public virtual void Flush() { target.Flush(); }
 	}
 
-	/// <summary>A file of the ZIP reader: j its length, D its last write time (ticks).</summary>
+	/// <summary>A file of the ZIP reader: GetLength its length, GetLastWriteTicks its last write time (ticks).</summary>
 	internal sealed class LocalFile
 	{
 		internal readonly string Path;
 
 		public LocalFile(string path) { Path = path; }
 
-		public long j() { return new FileInfo(Path).Length; }
-		public long D() { return File.GetLastWriteTimeUtc(Path).Ticks; }
-		public bool q() { return File.Exists(Path); }
-		public void E() { File.Delete(Path); }
+		public long GetLength() { return new FileInfo(Path).Length; }
+		public long GetLastWriteTicks() { return File.GetLastWriteTimeUtc(Path).Ticks; }
+		public bool Exists() { return File.Exists(Path); }
+		public void Delete() { File.Delete(Path); }
 	}
 
 	/// <summary>
-	/// Random access to a ZIP archive (a file, bytes or a whole stream): w(position) moves, K reads
-	/// a byte, T reads a part, i gives the length, P the position, E whether it is a file, w()
+	/// Random access to a ZIP archive (a file, bytes or a whole stream): Seek moves, ReadByte reads
+	/// a byte, Read reads a part, GetLength gives the length, GetPosition the position, IsFile whether it is a file, Close
 	/// closes it.
 	/// </summary>
 	internal sealed class ZipRandomReader
@@ -132,17 +132,17 @@ namespace SshTransport
 			stream = copy;
 		}
 
-		public void w(long position) { stream.Position = position; }
-		public void w() { stream.Dispose(); }
+		public void Seek(long position) { stream.Position = position; }
+		public void Close() { stream.Dispose(); }
 
-		public byte K()
+		public byte ReadByte()
 		{
 			int value = stream.ReadByte();
 			if (value < 0) throw new EndOfStreamException("Unexpected end of the Zip archive.");
 			return (byte)value;
 		}
 
-		public int T(byte[] buffer, int offset, int length)
+		public int Read(byte[] buffer, int offset, int length)
 		{
 			int total = 0;
 			while (total < length)
@@ -154,9 +154,9 @@ namespace SshTransport
 			return total;
 		}
 
-		public long i() { return stream.Length; }
-		public long P() { return stream.Position; }
-		public bool E() { return isFile; }
+		public long GetLength() { return stream.Length; }
+		public long GetPosition() { return stream.Position; }
+		public bool IsFile() { return isFile; }
 	}
 
 	/// <summary>Reports a ZIP reading error (J: code, reserved, entry index, file, whether to go on, which it may change).</summary>
@@ -167,10 +167,10 @@ namespace SshTransport
 
 	/// <summary>
 	/// An entry of a ZIP archive's central directory, under the names the reader sets and reads:
-	/// method (X, G as written, r the one to decompress with), CRC (w, P), sizes (m, V; A, z), DOS
-	/// time (Es, xW), encrypted (EJ, YO), flags (ER), made by (EQ), attributes (Ew), index (Et),
-	/// local header offset (EN, xx), extra data (EV, xY), Zip64 (E), strong encryption header (Eh,
-	/// Yi), WinZip AES (EE, YT; its extra EC, key strength YP, AE-2 without CRC Yr), comment (EY).
+	/// method (SetMethod, GetMethod as written, GetDecompressMethod the one to decompress with), CRC, sizes, DOS
+	/// time, encrypted, flags, made by, attributes, index,
+	/// local header offset, extra data, Zip64, strong encryption header, WinZip AES (its extra,
+	/// key strength GetAesKeyStrength, AE-2 without CRC IsAe2), comment.
 	/// </summary>
 	internal sealed class ZipEntry
 	{
@@ -184,36 +184,36 @@ namespace SshTransport
 
 		public ZipEntry(string name) { Name = name; }
 
-		public void X(int value) { method = value; }
-		public int G() { return winZipAes ? 99 : method; }
-		public int r() { return winZipAes && aesExtra != null && aesExtra.Length >= 7 ? ZipFileReader.ReadUInt16At(aesExtra, 5) : method; }
-		public void w(long value) { crc = value; }
-		public long P() { return crc; }
-		public void m(long value) { size = value; }
-		public long V() { return size; }
-		public void A(long value) { compressedSize = value; }
-		public long z() { return compressedSize; }
-		public void Es(int value) { dosTime = value & 4294967295L; }
-		public long xW() { return dosTime; }
-		public void EJ(bool value) { encrypted = value; }
-		public bool YO() { return encrypted; }
-		public void ER(int value) { flags = value; }
-		public void EQ(int value) { versionMadeBy = value; }
-		public void Ew(int value) { externalAttributes = value; }
-		public void Et(int value) { index = value; }
-		public void EN(long value) { localOffset = value; }
-		public long xx() { return localOffset; }
-		public void EV(byte[] value) { extra = value; }
-		public byte[] xY() { return extra; }
-		public void E(bool value) { zip64 = value; }
-		public void Eh(byte[] value) { strongEncryption = value; }
-		public bool Yi() { return strongEncryption != null && strongEncryption.Length > 0; }
-		public void EE(bool value) { winZipAes = value; }
-		public bool YT() { return winZipAes; }
-		public void EC(byte[] value) { aesExtra = value; }
-		public int YP() { return aesExtra != null && aesExtra.Length >= 5 ? aesExtra[4] : 3; }
-		public bool Yr() { return winZipAes && aesExtra != null && aesExtra.Length >= 2 && ZipFileReader.ReadUInt16At(aesExtra, 0) == 2; }
-		public void EY(string value) { comment = value; }
+		public void SetMethod(int value) { method = value; }
+		public int GetMethod() { return winZipAes ? 99 : method; }
+		public int GetDecompressMethod() { return winZipAes && aesExtra != null && aesExtra.Length >= 7 ? ZipFileReader.ReadUInt16At(aesExtra, 5) : method; }
+		public void SetCrc(long value) { crc = value; }
+		public long GetCrc() { return crc; }
+		public void SetSize(long value) { size = value; }
+		public long GetSize() { return size; }
+		public void SetCompressedSize(long value) { compressedSize = value; }
+		public long GetCompressedSize() { return compressedSize; }
+		public void SetDosTime(int value) { dosTime = value & 4294967295L; }
+		public long GetDosTime() { return dosTime; }
+		public void SetEncrypted(bool value) { encrypted = value; }
+		public bool IsEncrypted() { return encrypted; }
+		public void SetFlags(int value) { flags = value; }
+		public void SetVersionMadeBy(int value) { versionMadeBy = value; }
+		public void SetExternalAttributes(int value) { externalAttributes = value; }
+		public void SetIndex(int value) { index = value; }
+		public void SetLocalOffset(long value) { localOffset = value; }
+		public long GetLocalOffset() { return localOffset; }
+		public void SetExtra(byte[] value) { extra = value; }
+		public byte[] GetExtra() { return extra; }
+		public void SetZip64(bool value) { zip64 = value; }
+		public void SetStrongEncryption(byte[] value) { strongEncryption = value; }
+		public bool HasStrongEncryption() { return strongEncryption != null && strongEncryption.Length > 0; }
+		public void SetWinZipAes(bool value) { winZipAes = value; }
+		public bool IsWinZipAes() { return winZipAes; }
+		public void SetAesExtra(byte[] value) { aesExtra = value; }
+		public int GetAesKeyStrength() { return aesExtra != null && aesExtra.Length >= 5 ? aesExtra[4] : 3; }
+		public bool IsAe2() { return winZipAes && aesExtra != null && aesExtra.Length >= 2 && ZipFileReader.ReadUInt16At(aesExtra, 0) == 2; }
+		public void SetComment(string value) { comment = value; }
 	}
 
 	/// <summary>The CRC-32 of ZIP entries: Ys adds bytes, LJ gives the value; Update steps one byte (the PKWARE keys use it).</summary>
