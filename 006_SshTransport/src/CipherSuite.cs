@@ -1183,13 +1183,13 @@ namespace SshTransport
         public static System.Byte[] BuildMacInput(System.Byte[] d, System.Int32 m, System.Byte[] r, System.Byte[] v)
         {
             ByteWriter aa = new ByteWriter();
-            aa.z(m);
-            aa.q(v.Length + d.Length);
-            aa.b(v);
-            aa.b(d);
-            aa.q(r.Length);
-            aa.b(r);
-            System.Byte[] ab = aa.U();
+            aa.WriteUInt16(m);
+            aa.WriteByte(v.Length + d.Length);
+            aa.WriteBytes(v);
+            aa.WriteBytes(d);
+            aa.WriteByte(r.Length);
+            aa.WriteBytes(r);
+            System.Byte[] ab = aa.ToArray();
             return ab;
         }
         public static System.Byte[] ComputeTlsMac(System.Int32 d, System.Byte[] m, System.Byte[] r, System.Byte[] v, System.Int32 aa, System.Byte[] ab)

@@ -585,11 +585,11 @@ namespace SshTransport
 		public ByteWriter() { }
 		public ByteWriter(byte[] data) { Write(data, 0, data.Length); }
 
-		/// <summary>Writes a 16-bit big-endian number (z), a byte (q), bytes as they are (b); U gives what was written.</summary>
-		public void z(int value) { buffer.WriteByte((byte)(value >> 8)); buffer.WriteByte((byte)value); }
-		public void q(int value) { buffer.WriteByte((byte)value); }
-		public void b(byte[] data) { Write(data, 0, data.Length); }
-		public byte[] U() { return buffer.ToArray(); }
+		/// <summary>Writes a 16-bit big-endian number (WriteUInt16), a byte (WriteByte), bytes as they are (WriteBytes); ToArray gives what was written.</summary>
+		public void WriteUInt16(int value) { buffer.WriteByte((byte)(value >> 8)); buffer.WriteByte((byte)value); }
+		public void WriteByte(int value) { buffer.WriteByte((byte)value); }
+		public void WriteBytes(byte[] data) { Write(data, 0, data.Length); }
+		public byte[] ToArray() { return buffer.ToArray(); }
 
 		public void Reset() { buffer = new MemoryStream(); position = 0; }
 
