@@ -39,7 +39,7 @@ namespace RssDataProvider
 			{
 				// A missing public value is derived as y = g^x mod p. For example, g = 2, x = 3
 				// and p = 7 give 1.
-				PublicValue = Generator.E(PrivateValue, PrimeP);
+				PublicValue = Generator.ModPow(PrivateValue, PrimeP);
 			}
 			try
 			{
@@ -63,7 +63,7 @@ namespace RssDataProvider
 		public override int GetKeySize()
 		{
 			// The key size is the bit length of p, or 0 when p is unset.
-			return (PrimeP != null) ? PrimeP.b() : 0;
+			return (PrimeP != null) ? PrimeP.GetBitLength() : 0;
 		}
 	}
 }

@@ -61,15 +61,15 @@ namespace RssDataProvider
 		protected internal void SetPublicPoint(byte[] data, string curveOid)
 		{
 			EcPoint point = DecodePoint(data, curveOid);
-			PublicX = point.x();
-			PublicY = point.f();
+			PublicX = point.GetX();
+			PublicY = point.GetY();
 		}
 
 		public override int GetKeySize()
 		{
 			// Prefers the bit length of the scalar, then of x. Either may be shorter than the
 			// curve when leading bits are zero.
-			return (PrivateScalar != null) ? PrivateScalar.b() : ((PublicX != null) ? PublicX.b() : 0);
+			return (PrivateScalar != null) ? PrivateScalar.GetBitLength() : ((PublicX != null) ? PublicX.GetBitLength() : 0);
 		}
 
 		/// <summary>
@@ -198,8 +198,8 @@ namespace RssDataProvider
 			}
 			else
 			{
-				EcPrimeField field = parameters.h().j();
-				EcCurveTable entry = new EcCurveTable(ToByteArray(field.i()), ToByteArray(parameters.h().f()), ToByteArray(parameters.h().Q()), ToByteArray(parameters.a().x()), ToByteArray(parameters.a().f()), ToByteArray(parameters.c()), parameters.h().D());
+				EcPrimeField field = parameters.GetCurve().GetField();
+				EcCurveTable entry = new EcCurveTable(ToByteArray(field.GetPrime()), ToByteArray(parameters.GetCurve().GetA()), ToByteArray(parameters.GetCurve().GetB()), ToByteArray(parameters.GetGenerator().GetX()), ToByteArray(parameters.GetGenerator().GetY()), ToByteArray(parameters.GetOrder()), parameters.GetCurve().GetCofactor());
 				result = entry.P();
 			}
 			return result;
@@ -214,7 +214,7 @@ namespace RssDataProvider
 			}
 			else
 			{
-				result = value.s();
+				result = value.ToByteArray();
 			}
 			return result;
 		}

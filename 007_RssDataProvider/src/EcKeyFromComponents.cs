@@ -9,8 +9,8 @@ namespace RssDataProvider
 		public EcKeyFromComponents(string curveOid, EcPoint publicPoint, KeyInteger privateScalar, string provider)
 		{
 			CurveIdentifier = EcCurveUtilities.T(curveOid);
-			PublicX = publicPoint.x();
-			PublicY = publicPoint.f();
+			PublicX = publicPoint.GetX();
+			PublicY = publicPoint.GetY();
 			PrivateScalar = privateScalar;
 			Initialize(provider);
 		}

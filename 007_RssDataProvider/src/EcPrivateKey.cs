@@ -35,14 +35,14 @@ namespace RssDataProvider
 		/// </summary>
 		public byte[] EncodeToBytes()
 		{
-			byte[] array = PublicX.s();
+			byte[] array = PublicX.ToByteArray();
 			int curveBits = EcCurveUtilities.T(curveOid);
 			SshEcPrivateKeyEncoder encoder = new SshEcPrivateKeyEncoder();
 			encoder.I = new KeyComponents();
 			encoder.I.B = curveBits;
 			encoder.I.q = array;
-			encoder.I.F = KeyComponents.D(PublicY.s(), EcCurveUtilities.Q(curveBits));
-			encoder.I.S = KeyComponents.D(PrivateScalar.s(), EcCurveUtilities.Q(curveBits));
+			encoder.I.F = KeyComponents.D(PublicY.ToByteArray(), EcCurveUtilities.Q(curveBits));
+			encoder.I.S = KeyComponents.D(PrivateScalar.ToByteArray(), EcCurveUtilities.Q(curveBits));
 			byte[] array2 = encoder.Kv();
 			return array2;
 		}

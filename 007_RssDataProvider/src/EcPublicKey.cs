@@ -31,7 +31,7 @@ namespace RssDataProvider
 		public byte[] EncodeToBytes()
 		{
 			int curveBits = EcCurveUtilities.T(curveOid);
-			byte[] point = EcKeyBase.EncodePoint(publicPoint.x().s(), publicPoint.f().s(), curveBits);
+			byte[] point = EcKeyBase.EncodePoint(publicPoint.GetX().ToByteArray(), publicPoint.GetY().ToByteArray(), curveBits);
 			SshEcPublicKeyEncoder encoder = new SshEcPublicKeyEncoder();
 			encoder.n = curveOid;
 			encoder.X = point;
@@ -55,7 +55,7 @@ namespace RssDataProvider
 			if (obj is EcPublicKey candidate)
 			{
 				other = candidate;
-				result = (publicPoint.x().Equals(other.publicPoint.x()) && publicPoint.f().Equals(other.publicPoint.f()) && curveOid.Equals(other.curveOid));
+				result = (publicPoint.GetX().Equals(other.publicPoint.GetX()) && publicPoint.GetY().Equals(other.publicPoint.GetY()) && curveOid.Equals(other.curveOid));
 			}
 			else
 			{

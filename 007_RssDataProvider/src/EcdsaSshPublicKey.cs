@@ -46,7 +46,7 @@ namespace RssDataProvider
 				string curveName = EcKeyBase.OidToCurveName(EcCurveUtilities.f(curveSize));
 				buffer.Qe("ecdsa-sha2-" + curveName);
 				buffer.Qe(curveName);
-				buffer.QQ(EcKeyBase.EncodePoint(EcKeyBase.ToByteArray(publicKey.GetPublicPoint().x()), EcKeyBase.ToByteArray(publicKey.GetPublicPoint().f()), curveSize));
+				buffer.QQ(EcKeyBase.EncodePoint(EcKeyBase.ToByteArray(publicKey.GetPublicPoint().GetX()), EcKeyBase.ToByteArray(publicKey.GetPublicPoint().GetY()), curveSize));
 			}
 		}
 	}

@@ -64,17 +64,17 @@ namespace RssDataProvider
 						{
 							// Exponent1 is d mod (p - 1). For example, d = 7 and p = 5 give 7 mod
 							// 4 = 3.
-							Exponent1 = PrivateExponent.c(Prime1.f(KeyInteger.dmv));
+							Exponent1 = PrivateExponent.Mod(Prime1.Subtract(KeyInteger.dmv));
 						}
 						if (Exponent2 == null)
 						{
-							Exponent2 = PrivateExponent.c(Prime2.f(KeyInteger.dmv));
+							Exponent2 = PrivateExponent.Mod(Prime2.Subtract(KeyInteger.dmv));
 						}
 						if (Coefficient == null)
 						{
 							// The coefficient is computed from Prime2 and Prime1 in this order, so
 							// swapping the operands changes the result.
-							Coefficient = Prime2.G(Prime1);
+							Coefficient = Prime2.ModInverse(Prime1);
 						}
 						PrivateKey = keyFactory.Kn(new RsaPrivateKeyCrt(Modulus, PublicExponent, PrivateExponent, Prime1, Prime2, Exponent1, Exponent2, Coefficient));
 					}
@@ -94,7 +94,7 @@ namespace RssDataProvider
 		public override int GetKeySize()
 		{
 			// Reports 0 when no modulus has been set.
-			return (Modulus != null) ? Modulus.b() : 0;
+			return (Modulus != null) ? Modulus.GetBitLength() : 0;
 		}
 	}
 }

@@ -74,18 +74,18 @@ namespace RssDataProvider
             Value = value;
         }
 
-        public KeyInteger c(KeyInteger modulus) => new KeyInteger(Value.Mod(modulus.Value));
+        public KeyInteger Mod(KeyInteger modulus) => new KeyInteger(Value.Mod(modulus.Value));
 
-        public KeyInteger f(KeyInteger other) => new KeyInteger(Value.Subtract(other.Value));
+        public KeyInteger Subtract(KeyInteger other) => new KeyInteger(Value.Subtract(other.Value));
 
-        public KeyInteger G(KeyInteger modulus) => new KeyInteger(Value.ModInverse(modulus.Value));
+        public KeyInteger ModInverse(KeyInteger modulus) => new KeyInteger(Value.ModInverse(modulus.Value));
 
-        public KeyInteger E(KeyInteger exponent, KeyInteger modulus) => new KeyInteger(Value.ModPow(exponent.Value, modulus.Value));
+        public KeyInteger ModPow(KeyInteger exponent, KeyInteger modulus) => new KeyInteger(Value.ModPow(exponent.Value, modulus.Value));
 
-        public int b() => Value.BitLength;
+        public int GetBitLength() => Value.BitLength;
 
         /// <summary>The two's-complement bytes, most significant first.</summary>
-        public byte[] s() => Value.ToByteArray();
+        public byte[] ToByteArray() => Value.ToByteArray();
 
         public override bool Equals(object obj) => obj is KeyInteger other && Value.Equals(other.Value);
 
@@ -198,19 +198,19 @@ namespace RssDataProvider
     {
         private readonly KeyInteger px, py;
         public EcPoint(KeyInteger x, KeyInteger y) { px = x; py = y; }
-        public KeyInteger x() => px;
-        public KeyInteger f() => py;
+        public KeyInteger GetX() => px;
+        public KeyInteger GetY() => py;
     }
 
-    /// <summary>The prime field of a curve: i its prime.</summary>
+    /// <summary>The prime field of a curve: GetPrime its prime.</summary>
     internal sealed class EcPrimeField
     {
         private readonly KeyInteger prime;
         public EcPrimeField(KeyInteger prime) { this.prime = prime; }
-        public KeyInteger i() => prime;
+        public KeyInteger GetPrime() => prime;
     }
 
-    /// <summary>A curve y^2 = x^3 + ax + b: j its field, f a, Q b, D the cofactor of the domain it serves.</summary>
+    /// <summary>A curve y^2 = x^3 + ax + b: GetField its field, GetA a, GetB b, GetCofactor the cofactor of the domain it serves.</summary>
     internal sealed class EcCurve
     {
         private readonly EcPrimeField field;
@@ -218,13 +218,13 @@ namespace RssDataProvider
         private readonly byte[] seed;
         internal int cofactor = 1;
         public EcCurve(EcPrimeField field, KeyInteger a, KeyInteger b, byte[] seed) { this.field = field; this.a = a; this.b = b; this.seed = seed; }
-        public EcPrimeField j() => field;
-        public KeyInteger f() => a;
-        public KeyInteger Q() => b;
-        public int D() => cofactor;
+        public EcPrimeField GetField() => field;
+        public KeyInteger GetA() => a;
+        public KeyInteger GetB() => b;
+        public int GetCofactor() => cofactor;
     }
 
-    /// <summary>A curve's domain: h the curve, a the generator, c the order.</summary>
+    /// <summary>A curve's domain: GetCurve the curve, GetGenerator the generator, GetOrder the order.</summary>
     internal sealed class EcDomainParameters
     {
         private readonly EcCurve curve;
@@ -237,9 +237,9 @@ namespace RssDataProvider
             this.order = order;
             curve.cofactor = cofactor;
         }
-        public EcCurve h() => curve;
-        public EcPoint a() => generator;
-        public KeyInteger c() => order;
+        public EcCurve GetCurve() => curve;
+        public EcPoint GetGenerator() => generator;
+        public KeyInteger GetOrder() => order;
     }
 
     /// <summary>
