@@ -1116,7 +1116,7 @@ namespace SshTransport
         public static System.Byte[] ComputeMacOnce(System.Int32 d, System.Byte[] m, System.Byte[] r)
         {
             HashEngine v = CreateHashEngine(d);
-            v.D(m);
+            v.SetKey(m);
             System.Byte[] aa = v.ComputeHash(r);
             System.Byte[] ab = aa;
             return ab;
@@ -1154,7 +1154,7 @@ namespace SshTransport
                 {
 
                     aa = CreateHashEngine(d);
-                    aa.D(m);
+                    aa.SetKey(m);
                     af = new ByteBuffer(ad);
                     af.i(r);
                     af.m((System.Byte)(ae & 0xff));

@@ -820,7 +820,7 @@ namespace SshTransport
 		public static void q(SymmetricAlgorithm algorithm, byte[] key) { algorithm.Key = key; }
 		public static byte[] Ls(SymmetricAlgorithm algorithm) { return algorithm.IV; }
 		public static int LF(HashEngine hash) { return hash.HashSize; }
-		public static void U(HashEngine hash, byte[] key) { hash.D(key); }
+		public static void U(HashEngine hash, byte[] key) { hash.SetKey(key); }
 		public static byte[] Lo(HashEngine hash) { return hash.Hash; }
 	}
 

@@ -7,7 +7,7 @@ using Org.BouncyCastle.Crypto.Parameters;
 namespace SshTransport
 {
 	/// <summary>
-	/// An HMAC (of a cipher suite, CipherSuite.CreateHashEngine, or of a WinZip AES entry): D sets
+	/// An HMAC (of a cipher suite, CipherSuite.CreateHashEngine, or of a WinZip AES entry): SetKey sets
 	/// its key, ComputeHash computes it at once, Initialize/TransformBlock/TransformFinalBlock over
 	/// parts and Hash gives the result; HashSize is its size in bits.
 	/// </summary>
@@ -17,7 +17,7 @@ namespace SshTransport
 
 		protected HashEngine(HMAC hmac) { this.hmac = hmac; }
 
-		public void D(byte[] key) { hmac.Key = key; }
+		public void SetKey(byte[] key) { hmac.Key = key; }
 		public byte[] ComputeHash(byte[] data) { return hmac.ComputeHash(data); }
 		public int HashSize { get { return hmac.HashSize; } }
 		public void Initialize() { hmac.Initialize(); }
