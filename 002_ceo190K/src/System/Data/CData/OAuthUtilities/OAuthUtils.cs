@@ -556,9 +556,15 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}    
 				else if(SignatureMethod == RSA_SHA1){
-					// With no key bytes set, the signer's output from the certificate store is
-					// sent as the signature.
-					byte[] Signature = StrPrivateKey;
+					// Key bytes set (an RSA private key blob, as ExportCspBlob(true) gives) sign the
+					// base string; with none, the signer signs it with a certificate from the store.
+					byte[] Signature = null;
+					if (StrPrivateKey != null) {
+						using (RSACryptoServiceProvider Key = new RSACryptoServiceProvider()) {
+							Key.ImportCspBlob(StrPrivateKey);
+							Signature = Key.SignData(HttpString, "SHA1");
+						}
+					}
 					if (StrPrivateKey == null) {
 						RsaSha1Signer Signer = new RsaSha1Signer();
 						Signer.B(GetSignatureBaseString(HttpMethod, URL));
