@@ -75,5 +75,23 @@ namespace Exchange.Tests {
 				Assert.Equal("NoError", rows[0].GetAttribute("ews:ResponseCode"));
 			}
 		}
+
+		[Fact]
+		public void SendItemWithSaveToFolderFalseKeepsNoCopy() {
+			string reply = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>" +
+				"<m:SendItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages>" +
+				"<m:SendItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:SendItemResponseMessage>" +
+				"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
+			using (LocalEws ews = new LocalEws(request => reply)) {
+				OperationItem input = Input(ews.Url);
+				input.SetAttribute("itemid", "AAA1");
+				input.SetAttribute("itemchangekey", "CK1");
+				input.SetAttribute("savetofolder", "false");
+				new OperationContext(new OperationItem()).RunAndCollect(new ExchangeSendItem(), input);
+
+				Assert.Contains("<m:SendItem SaveItemToFolder=\"false\">", ews.LastRequest);
+				Assert.DoesNotContain("SavedItemFolderId", ews.LastRequest);
+			}
+		}
 	}
 }

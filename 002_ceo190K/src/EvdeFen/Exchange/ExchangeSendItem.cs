@@ -38,7 +38,7 @@ namespace ceo190K {
 
       // Saving defaults to true when the input is absent, so callers must pass false to send
       // without keeping a copy.
-      bool saveItemToFolder = AL.ParseBool(mirorel.GetInput("saveItemToFolder"), true);
+      bool saveItemToFolder = AL.ParseBool(mirorel.GetInput("savetofolder"), true);
       string savedItemFolder = "";
       if (saveItemToFolder) {
         // An empty folder input falls back to SentItems.
@@ -136,8 +136,7 @@ namespace ceo190K {
     }
 
     /// <summary>
-    /// Describes the operation's inputs and outputs for the caller; the shown Request reads
-    /// saveItemToFolder, not the savetofolder name listed here.
+    /// Describes the operation's inputs and outputs for the caller.
     /// </summary>
     protected internal virtual string MIROREL() {
       string rstream = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>"
