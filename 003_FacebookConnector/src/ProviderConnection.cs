@@ -769,6 +769,7 @@ namespace FacebookConnector {
 
       string cacheDb = "cache.db";
       bool success = false;
+      bool existed = true;
       FileStream fs = null;
       try {
         try {
@@ -776,6 +777,7 @@ namespace FacebookConnector {
           cacheDb = assembly.GetName().Name + ".db";
           if (!assembly.GlobalAssemblyCache) {
             fullCachePath = this.ResolveFilePath(cacheDb, true);
+            existed = File.Exists(fullCachePath);
             fs = File.Open(fullCachePath, FileMode.OpenOrCreate, FileAccess.ReadWrite);
             success = true;
           }
@@ -785,7 +787,7 @@ namespace FacebookConnector {
         if (fs != null) {
           fs.Close();
           try {
-            File.Delete(fullCachePath);
+            if (!existed) File.Delete(fullCachePath);
           } catch {
           }
         }
