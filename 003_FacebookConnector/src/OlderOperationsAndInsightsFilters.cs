@@ -105,7 +105,7 @@ namespace FacebookConnector
 				String pageTok = "";
 
 				// RelationType, Target and URL are borrowed to query the accounts relation, so
-				// their values are saved here and put back once a token is found.
+				// their values are saved here and put back once the pages are read.
 				String oldRType = connectionParams.FP("RelationType");
 				String oldTarget = connectionParams.FP("Target");
 				String oldUrl = connectionParams.FP("URL");
@@ -171,15 +171,14 @@ namespace FacebookConnector
 					}
 				}
 
-				// When no page matched, this throws before the borrowed parameters are restored,
-				// leaving RelationType, Target and URL set to the accounts query.
+				connectionParams.Fc("Target", oldTarget);
+				connectionParams.Fc("RelationType", oldRType);
+				connectionParams.Fc("URL", oldUrl);
+				// When no page matched, this throws after the borrowed parameters are restored.
 				if (StringHelper.Df(pageTok)) {
 					throw ErrorMessages.CreateError("ExtraActionsException", string.Format("Unable to authenticate as {0}. It is not authorized for use by the current account or Facebook app.", pageId));
 				}
 
-				connectionParams.Fc("Target", oldTarget);
-				connectionParams.Fc("RelationType", oldRType);
-				connectionParams.Fc("URL", oldUrl);
 				_persist_page_access_token = pageTok;
 			}
 

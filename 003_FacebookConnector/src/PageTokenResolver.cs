@@ -25,7 +25,7 @@ namespace FacebookConnector
             string str4 = parameters.GetValue("Target");
             string str5_uri = parameters.GetValue("URL");
             // RelationType, Target and URL are overwritten for the page search here and put back
-            // before returning, so the caller's parameters come out unchanged on success.
+            // before returning or throwing, so the caller's parameters come out unchanged.
             parameters.Set("RelationType", "accounts");
             parameters.Set("Target", "me");
             IParameterBag[] apiHfRList = ((CommandRunner)context).RunOperation(new RelationSearch(), parameters);
@@ -76,9 +76,11 @@ namespace FacebookConnector
                     apiHfRList = ((CommandRunner)context).RunOperation(new RelationSearch(), parameters);
                 }
             }
+            parameters.Set("Target", str4);
+            parameters.Set("RelationType", str3);
+            parameters.Set("URL", str5_uri);
             flag = !Strings.IsNullOrEmpty(str2);
-            // No page matched on any fetched page, so the caller's parameters are not restored
-            // before the throw.
+            // No page matched on any fetched page; the caller's parameters are already put back.
             if (!flag) {
                 string str9 = "ExtraActionsException";
                 string str10 = "Unable to authenticate as {0}. It is not authorized for use by the current account or Facebook app.";
@@ -86,9 +88,6 @@ namespace FacebookConnector
                 objArray[0] = str;
                 throw MessageLocalizer.CreateException(str9, str10, objArray);
             }
-            parameters.Set("Target", str4);
-            parameters.Set("RelationType", str3);
-            parameters.Set("URL", str5_uri);
             return str2;
         }
         return str5;

@@ -238,5 +238,26 @@ namespace Facebook.Tests
                 Assert.Contains("Unable to authenticate as Someone Else", e.Message);
             }
         }
+
+        [Fact]
+        public void APageNotManagedLeavesTheRequestInputsAsTheyWere()
+        {
+            // The accounts search borrows RelationType, Target and URL (two pages of accounts);
+            // refused, the request keeps its own values for the query that follows.
+            using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("after=P2")
+                ? "{\"data\":[{\"id\":\"42\",\"name\":\"Our Page\",\"access_token\":\"token-of-42\"}]}"
+                : "{\"data\":[{\"id\":\"1\",\"name\":\"First\",\"access_token\":\"token-of-1\"}],\"paging\":{\"next\":\"https://graph.facebook.com/v2.12/me/accounts?after=P2\"}}"))
+            {
+                ConnectionSession session = Session(server, "AuthenticateAsPage", "Someone Else");
+                ResultRow inputs = Inputs(server);
+                inputs.Set("RelationType", "posts");
+                inputs.Set("Target", "20531316728");
+                Assert.ThrowsAny<Exception>(() => AccessTokenHelper.x(Context(session, null, null), session, inputs));
+                Assert.Equal(2, server.Requests.Count);
+                Assert.Equal("posts", inputs.GetValue("RelationType"));
+                Assert.Equal("20531316728", inputs.GetValue("Target"));
+                Assert.True(string.IsNullOrEmpty(inputs.GetValue("URL")));
+            }
+        }
     }
 }
