@@ -131,8 +131,9 @@ namespace FacebookConnector
         }
         public void ClearCaches()
         {
-            tokensById = null;
-            tokensByUserName = null;
+            tokensById = new CountingMap<string, string>();
+            tokensByUserName = new CountingMap<string, string>();
+            cacheExpiry = 0;
         }
     }
 }

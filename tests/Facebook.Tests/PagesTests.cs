@@ -218,6 +218,25 @@ namespace Facebook.Tests
         }
 
         [Fact]
+        public void AfterClearCachesTheAccountPagesAreReadAgain()
+        {
+            using (LocalGraphServer server = new LocalGraphServer(r => "{\"data\":[{\"id\":\"42\",\"username\":\"OurPage\",\"access_token\":\"token-of-42\"}]}"))
+            {
+                ConnectionSession session = Session(server);
+                AccountTokenResolver resolver = new AccountTokenResolver();
+                ResultRow inputs = Inputs(server);
+                inputs.Set("ID", "42");
+                resolver.ResolveAccessToken(Context(session, null, null), inputs);
+                resolver.ClearCaches();
+                inputs = Inputs(server);
+                inputs.Set("ID", "42");
+                resolver.ResolveAccessToken(Context(session, null, null), inputs);
+                Assert.Equal("token-of-42", inputs.GetValue("AccessToken"));
+                Assert.Equal(2, server.Requests.Count);
+            }
+        }
+
+        [Fact]
         public void AuthenticateAsPageTakesTheTokenOfThePageNamedAndRefusesOneNotManaged()
         {
             Func<LocalGraphServer.Request, string> answer = r => "{\"data\":[{\"id\":\"42\",\"name\":\"Our Page\",\"access_token\":\"token-of-42\"}]}";
