@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.Service = new ODataService(context);
 			this.ApplyVersionAndFormat(context);
-			this.Service.Delete(context.GetInput(""));
+			this.Service.Delete(context.GetInput("httpmethod"));
 		}
 		public string Describe() {
 			return "";

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.Service = new ODataService(context);
 			this.ApplyVersionAndFormat(context);
-			this.Service.Insert(context.GetInput(""));
+			this.Service.Insert(context.GetInput("httpmethod"));
 		}
 		public string Describe() {
 			return "";

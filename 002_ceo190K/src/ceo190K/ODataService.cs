@@ -522,7 +522,7 @@ namespace ceo190K {
                     SetCharset(Context.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
-                    string method = Context.GetInput("");
+                    string method = Context.GetInput("httpmethod");
                     ODataResponseReader reader = new ODataResponseReader(Context);
 
                     AddVersionHeaders(request);
