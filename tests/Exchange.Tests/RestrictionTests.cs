@@ -39,6 +39,16 @@ namespace Exchange.Tests {
 		}
 
 		[Fact]
+		public void EachUpdateValueIsPairedWithItsOwnField() {
+			SqlParser query = SqlParser.Parse("UPDATE [Calendar] SET ParentFolderId = 'F1', Subject = 'New', Location = 'Room 2' WHERE ItemId = 'AAA1'");
+			TableColumns columns = new TableColumns(new ExchangeDataConnection().GetColumns(null, null, "Calendar"));
+			EwsRestrictionBuilder builder = new EwsRestrictionBuilder(query.GetStatement(), columns, query.GetStatementType(), false);
+			builder.GetUpdateValues();
+			Assert.Equal(new[] { "Subject", "Location" }, builder.GetFieldNames().ToArray(typeof(string)));
+			Assert.Equal(new[] { "New", "Room 2" }, builder.GetFieldValues().ToArray(typeof(string)));
+		}
+
+		[Fact]
 		public void ALeadingWildcardAloneIsRefused() {
 			Assert.ThrowsAny<System.Exception>(() => Restriction("Subject LIKE '%aun'", new OperationItem()));
 		}

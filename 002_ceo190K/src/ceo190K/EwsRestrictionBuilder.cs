@@ -287,7 +287,6 @@ namespace ceo190K
 							if (StringHelpers.EqualsIgnoreCase(serverValue, columnInfo.GetColumnName()))
 							{
 								serverValue = columnInfo.GetColumnName();
-								fieldNameSetter.Add(serverValue);
 								break;
 							}
 						}
@@ -323,6 +322,7 @@ namespace ceo190K
 						}
 						string text4 = FormatValue(text3, this.GetColumnDataType(sqlColumn));
 						text2 += text4;
+						fieldNameSetter.Add(serverValue);
 						valueSetter.Add(text4);
 					}
 				}
