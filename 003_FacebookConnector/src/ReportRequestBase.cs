@@ -106,6 +106,7 @@ namespace FacebookConnector
 					}
 				}
 
+				state.Started = ProviderDateTime.k();
 			}
 			else
 			{

@@ -236,6 +236,41 @@ namespace Facebook.Tests
             }
         }
 
+        /// <summary>An ad account request whose answer reports the account's usage.</summary>
+        private sealed class UsageRequest : IRequestHandler
+        {
+            public string Usage = "0";
+            public void Execute(IRequestContext context)
+            {
+                context.SetOutput("x-ad-account-usage", Usage);
+                context.iU();
+            }
+            public string GetDescription() { return ""; }
+        }
+
+        [Fact]
+        public void UsageAtTheLimitAfterTheFirstWindowStillWaits()
+        {
+            // ThrottleSeconds 2: the usage reaches the limit after the first two seconds; the next
+            // request waits until two seconds after the one that reported it.
+            using (LocalGraphServer server = new LocalGraphServer(r => "{\"data\":[]}"))
+            {
+                ConnectionSession session = Session(server);
+                FacebookOperation operation = new FacebookOperation();
+                operation.Context = Context(session, null, null);
+                operation.Connection = session;
+                typeof(ReportRequestBase).GetField("throttleSeconds", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(operation, 2);
+                UsageRequest request = new UsageRequest();
+                operation.ThrottleRequest(request, Inputs(server), operation, "x-ad-account-usage");
+                System.Threading.Thread.Sleep(3000);
+                request.Usage = "0.96";
+                operation.ThrottleRequest(request, Inputs(server), operation, "x-ad-account-usage");
+                System.Diagnostics.Stopwatch watch = System.Diagnostics.Stopwatch.StartNew();
+                operation.ThrottleRequest(request, Inputs(server), operation, "x-ad-account-usage");
+                Assert.True(watch.Elapsed.TotalSeconds >= 0.9, "waited " + watch.Elapsed);
+            }
+        }
+
         [Fact]
         public void AuthenticateAsPageTakesTheTokenOfThePageNamedAndRefusesOneNotManaged()
         {
