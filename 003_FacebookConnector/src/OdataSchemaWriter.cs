@@ -37,6 +37,7 @@ namespace FacebookConnector
                     }
                 }
                 appName = row.GetValue("odata:appname");
+                entityName = row.GetValue("odata:table");
             }
             this.builder.Append("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
             this.builder.Append("<Model xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" Name=\"" + appName + " OData Schema\" xmlns=\"http://schemas.microsoft.com/windows/2007/BusinessDataCatalog\">");
