@@ -437,7 +437,7 @@ namespace FacebookConnector {
 				proxyUser = config.FP("proxy_user");
 				proxyPassword = config.FP("proxy_password");
 				proxyAuthToken = config.FP("proxy_authtoken");
-				proxyAuthScheme = config.FP("");
+				proxyAuthScheme = config.FP("proxy_authscheme");
 				sslType = config.FP("proxy_ssltype");
 				flag = sslType == null;
 				if (!flag) {

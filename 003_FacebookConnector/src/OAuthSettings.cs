@@ -368,7 +368,7 @@ namespace FacebookConnector {
             settings.FirewallPort(context.Bm("firewall_port"));
 
             settings.ProxyAuto(context.Bm("proxy_auto"));
-            settings.ProxyHeader(context.Bm(""));
+            settings.ProxyHeader(context.Bm("proxy_authscheme"));
             settings.ProxySslType(context.Bm("proxy_ssltype"));
             settings.ProxyServer(context.Bm("proxy_server"));
             settings.ProxyUser(context.Bm("proxy_user"));
