@@ -129,5 +129,10 @@ namespace Exchange.Tests {
 				Assert.Contains("BadRequest: Invalid filter clause", error.Message);
 			}
 		}
+
+		[Fact]
+		public void TheAdminAuthorizationUrlProcedureIsMappedUnderTheGraphOperations() {
+			Assert.IsType<GraphGetAdminOAuthAuthorizationUrlProcedure>(ProcedureDataAccess.Procedure("MELMETRO.OUTLOOKADOOPS.GETADMINOAUTHAUTHORIZATIONURL"));
+		}
 }
 }

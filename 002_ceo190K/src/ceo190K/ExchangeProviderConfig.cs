@@ -69,7 +69,7 @@ namespace ceo190K
 
             I.Put("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(GraphGetOAuthAccessTokenProcedure));
             I.Put("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(GraphGetOAuthAuthorizationUrlProcedure));
-            I.Put("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(GraphGetAdminOAuthAuthorizationUrlProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(GraphGetAdminOAuthAuthorizationUrlProcedure));
 
 #if CREATESCHEMA // Xg, which writes a table's schema file, is not in the first commit
             I.Put("MELMETRO.COREOPS.CREATESCHEMA", typeof(Xg));
