@@ -11,6 +11,7 @@ namespace SshTransport {
 /// </summary>
 internal sealed class PacketCipher : ICryptoTransform, IDisposable {
   private const int BlockAlignment = 16;
+  private const int MaxPacketSize = 1048576 + 65536;
   public PacketCipher(byte[] key, byte[] iv, int algorithm, bool encryptionMode, bool useAEAD) {
     try {
       // In AEAD mode the 64-byte key is split: bytes 32..63 key the length authenticator and bytes
@@ -64,13 +65,20 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
       if (length < 4) {
         return 0;
       }
+      int packetLength;
       if (poly1305 != null && !isEncryption) {
         // When decrypting in AEAD mode the length field must pass through the length authenticator
         // before it can be used.
-        transformedData = new byte[4 + ReadPacketLength(src, index, aad, null, 0) + (cryptoProvider.GetTagBits()/8)];
+        packetLength = ReadPacketLength(src, index, aad, null, 0);
       } else {
-        transformedData = new byte[4 + ByteUtil.ReadBigEndian(src, index, 4) + (cryptoProvider.GetTagBits()/8)];
+        packetLength = ByteUtil.ReadBigEndian(src, index, 4);
       }
+      // A received length is checked before the buffer is made: the transport takes no packet
+      // longer than its default receive window (1 MB) plus 64 KB of framing.
+      if (!isEncryption && (packetLength < 0 || packetLength > MaxPacketSize - 4 - (cryptoProvider.GetTagBits()/8))) {
+        throw new SshException(1015, "SSH packet verification failed: invalid packet length " + packetLength + ".");
+      }
+      transformedData = new byte[4 + packetLength + (cryptoProvider.GetTagBits()/8)];
     }
     if (length >= transformedData.Length) {
       try {

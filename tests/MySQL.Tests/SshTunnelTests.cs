@@ -112,5 +112,16 @@ namespace MySQL.Tests
                 channel.SetConnected(false);
             }
         }
+
+        [Fact]
+        public void AReceivedAesGcmPacketLongerThanTheTransportTakesIsRefusedBeforeItsBufferIsMade()
+        {
+            // A 16 MB length field: the transport takes packets of at most 1 MB plus 64 KB.
+            PacketCipher incoming = new PacketCipher(new byte[32], new byte[12], 128, false, false);
+            byte[] header = { 0x01, 0x00, 0x00, 0x00 };
+            SshException refused = Assert.Throws<SshException>(() => incoming.ProcessPacket(new byte[12], header, 0, header.Length, new byte[64], 0));
+            Assert.Contains("invalid packet length", refused.Message);
+            Assert.Equal(0, incoming.GetPacketLength());
+        }
     }
 }
