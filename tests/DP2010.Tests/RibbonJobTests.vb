@@ -290,4 +290,32 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    ''' <summary>
+    ''' A web image refreshing every 50 ms whose capture takes longer (held here at its first log
+    ''' line) is captured once, not once a tick: one picture replaces the shape.
+    ''' </summary>
+    <Fact>
+    Public Sub AWebImageCaptureLongerThanItsRefreshIsNotStartedAgainMeanwhile()
+        Dim Pic As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddPicture(_File, MsoTriState.msoFalse, MsoTriState.msoTrue, 10, 60, 100, 80)
+        Dim Picture As String = Path.Combine(Path.GetTempPath(), "RibbonJobTests.jpg")
+        File.WriteAllText(Picture, "")
+        Dim Web As New Runtime.WebsiteImage(False, _Pres.FullName, Pic, "http://localhost/", Picture, False, 800, 600, 30, 0, True, False, False, True, 0.05)
+        Dim Captures As Func(Of Integer) = Function() _AddIn.LogText().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("CaptureWebpageThread saving as " & Picture))
+        Dim Before As Integer = Captures()
+        SyncLock PPLIB.Logging
+            Web.Alive = True
+            Threading.Thread.Sleep(600)
+            Web.Alive = False
+        End SyncLock
+        For i As Integer = 1 To 100
+            If Web.Shape IsNot Pic Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Threading.Thread.Sleep(1000)
+        Assert.Equal(Before + 1, Captures())
+        Assert.Equal(Pic.Id + 1, Web.Shape.Id)
+        Assert.Equal(2, _Pres.Slides(1).Shapes.Count)
+        _Pres.Close()
+    End Sub
+
 End Class

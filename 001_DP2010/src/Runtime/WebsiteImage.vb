@@ -394,14 +394,18 @@ Public Class WebsiteImage
                 _Shape.LinkFormat.Update()
             End If
     End Sub
+    Private _CaptureThread As System.Threading.Thread
     ''' <summary>
-    ''' Every tick starts its own capture thread, whether or not the previous capture has finished.
+    ''' Every tick starts its own capture thread, unless the previous tick's capture has not finished
+    ''' yet: that tick is skipped, so two captures never write the file and replace the shape at once.
     ''' </summary>
     Private Sub _tmr_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles _tmr.Elapsed
         Try
             Dim thrd As System.Threading.Thread
 
+            If _CaptureThread IsNot Nothing AndAlso _CaptureThread.IsAlive Then Exit Sub
             thrd = New System.Threading.Thread(AddressOf CaptureWebpageThread)
+            _CaptureThread = thrd
             thrd.Start()
         Catch ex As Exception
                 LogMessageToFile("Website URL timer error: " & ex.Message)
