@@ -71,10 +71,10 @@ Public Class MicrosoftYammerList
                         Dim groups As List(Of YammerAPIInt.Data.YammerGroup) = DataProvider.MicrosoftYammer.GetGroups(Me.AccessToken)
                         ' nvgroups is rebuilt on every assignment, but the list box is not
                         ' cleared, so names added by an earlier call remain.
-                        nvgroups = New Hashtable
+                        nvgroups = New Specialized.OrderedDictionary
                         For Each group As YammerAPIInt.Data.YammerGroup In groups
                             ' A name already in the list is shown once, yet every ID is still
-                            ' added to nvgroups. Hashtable.Add throws on a repeated ID, and the
+                            ' added to nvgroups. Add throws on a repeated ID, and the
                             ' empty Catch then ends the fill early.
                             If Not ListBoxGroups.Items.Contains(group.Name) Then
                                 ListBoxGroups.Items.Add(group.Name)
@@ -228,7 +228,7 @@ Public Class MicrosoftYammerList
         End Set
     End Property
 
-    Private nvgroups As New Hashtable
+    Private nvgroups As New Specialized.OrderedDictionary
     Public Property Group() As String
         Get
             ' An empty string stands for all groups, matching the setter, where "" checks All

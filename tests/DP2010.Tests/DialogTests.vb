@@ -261,4 +261,39 @@ Public Class DialogTests
         d.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' The Yammer query dialog lists the groups the service gives in their order, and a row stands
+    ''' for its own group: the saved group comes back selected, and the first row hands back the
+    ''' first group's ID.
+    ''' </summary>
+    <Fact>
+    Public Sub AYammerGroupChosenInTheListIsTheGroupOfThatRow()
+        Dim Pres As PowerPoint.Presentation = _AddIn.App.Presentations.Add()
+        Dim Proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+        Dim Check As Net.Security.RemoteCertificateValidationCallback = Net.ServicePointManager.ServerCertificateValidationCallback
+        Using Service As New LocalTlsService(Function(Target) If(Target.EndsWith("page=1"), "[{""id"":10,""name"":""Alpha""},{""id"":20,""name"":""Beta""},{""id"":30,""name"":""Gamma""}]", "[]"))
+            Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", Service.Port)
+            Net.ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) True
+            Try
+                Dim Query As New DataServer.DataConnection(Pres, 2, "", DataServer.enumConnectionLevel.Query, 1)
+                Query.Type = DataServer.enumConnectionTypes.MicrosoftYammer
+                Query.MicrosoftYammer.Username = "ann"
+                Query.MicrosoftYammer.Password = "secret"
+                Query.MicrosoftYammer.AccessToken = "token"
+                Query.MicrosoftYammer.Group = "20"
+                Using d As New MicrosoftYammerList
+                    d.DataConnection = Query
+                    Assert.Equal({"Alpha", "Beta", "Gamma"}, d.ListBoxGroups.Items.Cast(Of String).ToArray)
+                    Assert.Equal("Beta", d.ToString)
+                    d.ListBoxGroups.SelectedIndex = 0
+                    Assert.Equal("10", d.DataConnection.MicrosoftYammer.Group)
+                End Using
+            Finally
+                Net.WebRequest.DefaultWebProxy = Proxy
+                Net.ServicePointManager.ServerCertificateValidationCallback = Check
+                Pres.Close()
+            End Try
+        End Using
+    End Sub
+
 End Class
