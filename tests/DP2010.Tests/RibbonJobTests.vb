@@ -318,4 +318,26 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    ''' <summary>
+    ''' A web image refreshing during a slide show stops refreshing when the show ends.
+    ''' </summary>
+    <Fact>
+    Public Sub AWebImageStopsRefreshingWhenTheSlideShowEnds()
+        Dim Picture As String = Path.Combine(Path.GetTempPath(), "RibbonJobTests.Show.jpg")
+        File.WriteAllText(Picture, "")
+        Dim Pic As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddPicture(Picture, MsoTriState.msoTrue, MsoTriState.msoFalse, 10, 60, 100, 80)
+        Dim Web As New Design.WebsiteImage(_Pres, Pic, "") With {.URL = "http://localhost/", .PictureFilename = Picture, .RefreshContinuously = True, .RefreshRate = 0.05}
+        Dim Captures As Func(Of Integer) = Function() _AddIn.LogText().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("CaptureWebpageThread saving as " & Picture))
+        Dim Before As Integer = Captures()
+        _Pres.SlideShowSettings.Run()
+        Threading.Thread.Sleep(500)
+        _Pres.SlideShowWindow.View.Exit()
+        Threading.Thread.Sleep(300)
+        Dim Ended As Integer = Captures()
+        Threading.Thread.Sleep(500)
+        Assert.True(Ended > Before)
+        Assert.Equal(Ended, Captures())
+        _Pres.Close()
+    End Sub
+
 End Class

@@ -1271,6 +1271,9 @@ Namespace Runtime
                                             Image.AutoRefresh = False
                                             Image.Alive = False
                                             ConnectionID = Image.DataConnectionID
+                                        Case DP2010.Design.Shape.enumShapeType.WebsiteImage
+                                            Dim WebsiteImage As WebsiteImage = RuntimeShape.Shape
+                                            WebsiteImage.Alive = False
                                         Case DP2010.Design.Shape.enumShapeType.[Object]
                                             Dim [Object] As [Object] = RuntimeShape.Shape
                                             Dim Shape As Microsoft.Office.Interop.PowerPoint.Shape = [Object].Shape
