@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.UpdateEntity(args.GetVariable(""));
+            this.helper.UpdateEntity(args.GetVariable("httpmethod"));
         }
 
         public String Describe()

@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.InsertEntity(args.GetVariable(""));
+            this.helper.InsertEntity(args.GetVariable("httpmethod"));
         }
 
         public String Describe()

@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.DeleteEntity(args.GetVariable(""));
+            this.helper.DeleteEntity(args.GetVariable("httpmethod"));
         }
 
         public String Describe()

@@ -24,7 +24,7 @@ namespace ODataProvider {
             RequestData.PutValue("httpmethod", Connection.GetConnectionProperty("UpdateHTTPMethod"));
           } else {
             condition = StringHelper.IsNullOrEmpty(HttpMethod);
-            if (!condition) { RequestData.PutValue("", HttpMethod); }
+            if (!condition) { RequestData.PutValue("httpmethod", HttpMethod); }
           }
           ExecuteInsert(args, ColumnMap, new DeleteOperation(), EntitySetName, "", EntityKind, "update");
         } catch (CompileException ex) {

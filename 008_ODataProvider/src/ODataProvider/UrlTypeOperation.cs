@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.ExecuteRequest(args.GetVariable("url"), args.GetVariable("urltype"), args.GetVariable(""));
+            this.helper.ExecuteRequest(args.GetVariable("url"), args.GetVariable("urltype"), args.GetVariable("httpmethod"));
         }
 
         public String Describe()
