@@ -54,5 +54,19 @@ namespace SharePoint.Tests
         {
             Assert.Equal("contoso.example", OAuthAuthorizeAction.ExtractHost("https://contoso.example:8443"));
         }
+
+        [Fact]
+        public void TheProxyAuthenticationSchemeInputIsTaken()
+        {
+            BuilderState inputs = new BuilderState();
+            inputs.PutValue("proxy_authscheme", "NTLM");
+            inputs.PutValue("proxy_ssltype", "TUNNEL");
+            OAuthContext fromParameters = OAuthContext.CreateFromParameters(inputs);
+            OAuthContext fromSettings = OAuthContext.CreateFromSettings(new CommandArguments(inputs));
+
+            Assert.Equal("TUNNEL", fromParameters.GetProxySslType());
+            Assert.Equal("NTLM", fromParameters.GetProxySetting());
+            Assert.Equal("NTLM", fromSettings.GetProxySetting());
+        }
     }
 }

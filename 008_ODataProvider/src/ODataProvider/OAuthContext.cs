@@ -647,7 +647,7 @@ namespace ODataProvider {
             context.SetFirewallPassword(settings.GetVariable("firewall_password"));
             context.SetFirewallPort(settings.GetVariable("firewall_port"));
             context.SetProxyAuto(settings.GetVariable("proxy_auto"));
-            context.SetProxySetting(settings.GetVariable(""));
+            context.SetProxySetting(settings.GetVariable("proxy_authscheme"));
             context.SetProxySslType(settings.GetVariable("proxy_ssltype"));
             context.SetProxyServer(settings.GetVariable("proxy_server"));
             context.SetProxyUser(settings.GetVariable("proxy_user"));
@@ -704,7 +704,7 @@ namespace ODataProvider {
             context.SetFirewallPassword(parameters.GetValue("firewall_password"));
             context.SetFirewallPort(parameters.GetValue("firewall_port"));
             context.SetProxyAuto(parameters.GetValue("proxy_auto"));
-            context.SetProxySetting(parameters.GetValue(""));
+            context.SetProxySetting(parameters.GetValue("proxy_authscheme"));
             context.SetProxySslType(parameters.GetValue("proxy_ssltype"));
             context.SetProxyServer(parameters.GetValue("proxy_server"));
             context.SetProxyUser(parameters.GetValue("proxy_user"));
