@@ -633,8 +633,8 @@ namespace SharePointProvider {
         }
         /// <summary>
         /// Uses the configured location when it names a folder. Otherwise it probes whether a
-        /// writable file named after the assembly can be created. The probe file is deleted
-        /// afterwards.
+        /// writable file named after the assembly can be created. A probe file it created is
+        /// deleted afterwards; an existing one is kept.
         /// </summary>
         public string GetCacheFilePath() {
             connection.CheckLocationExists();
@@ -650,6 +650,7 @@ namespace SharePointProvider {
                 }
                 string fileName = "cache.db";
                 bool canWrite = false;
+                bool existed = true;
                 FileStream stream = null;
                 // The probe runs under the global lock so concurrent connections do not create and
                 // delete the same file at once.
@@ -659,6 +660,7 @@ namespace SharePointProvider {
                         fileName = executingAssembly.GetName().Name + ".db";
                         if (!executingAssembly.GlobalAssemblyCache) {
                             path = connection.ResolveFilePath(fileName, true);
+                            existed = System.IO.File.Exists(path);
                             stream = System.IO.File.Open(path, FileMode.OpenOrCreate, FileAccess.ReadWrite);
                             canWrite = true;
                         }
@@ -668,7 +670,7 @@ namespace SharePointProvider {
                     if (stream != null) {
                         stream.Close();
                         try {
-                            System.IO.File.Delete(path);
+                            if (!existed) System.IO.File.Delete(path);
                         }
                         catch {
                         }
