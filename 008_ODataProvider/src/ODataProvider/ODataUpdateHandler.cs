@@ -148,7 +148,7 @@ namespace ODataProvider {
       batch.vQ("--batch_" + batchId + "--\r\n");
 
       //Send the batch request
-      RequestData.PutValue("", batchId);
+      RequestData.PutValue("batchid", batchId);
       RequestData.PutValue("postdata", batch.ToString());
       RequestData.PutValue("continueonerror", Connection.GetConnectionProperty("ContinueOnError"));
       AddODataVersionHeader(RequestData);
