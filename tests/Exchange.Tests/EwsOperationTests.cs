@@ -14,6 +14,12 @@ namespace Exchange.Tests {
 			"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:Subject>Launch</t:Subject><t:IsRecurring>false</t:IsRecurring></t:CalendarItem>" +
 			"</t:Items></m:RootFolder></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse></s:Body></s:Envelope>";
 
+		private const string SendItemResponse =
+			"<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>" +
+			"<m:SendItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages>" +
+			"<m:SendItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:SendItemResponseMessage>" +
+			"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
+
 		private static OperationItem Input(string server) {
 			OperationItem input = new OperationItem();
 			input.SetAttribute("server", server);
@@ -58,11 +64,7 @@ namespace Exchange.Tests {
 	
 		[Fact]
 		public void SendItemSavesACopyAndReturnsTheResponseClass() {
-			string reply = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>" +
-				"<m:SendItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages>" +
-				"<m:SendItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:SendItemResponseMessage>" +
-				"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
-			using (LocalEws ews = new LocalEws(request => reply)) {
+			using (LocalEws ews = new LocalEws(request => SendItemResponse)) {
 				OperationItem input = Input(ews.Url);
 				input.SetAttribute("itemid", "AAA1");
 				input.SetAttribute("itemchangekey", "CK1");
@@ -78,11 +80,7 @@ namespace Exchange.Tests {
 
 		[Fact]
 		public void SendItemWithSaveToFolderFalseKeepsNoCopy() {
-			string reply = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>" +
-				"<m:SendItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages>" +
-				"<m:SendItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:SendItemResponseMessage>" +
-				"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
-			using (LocalEws ews = new LocalEws(request => reply)) {
+			using (LocalEws ews = new LocalEws(request => SendItemResponse)) {
 				OperationItem input = Input(ews.Url);
 				input.SetAttribute("itemid", "AAA1");
 				input.SetAttribute("itemchangekey", "CK1");
