@@ -184,8 +184,8 @@ namespace FacebookConnector
 
      ResultRow row = context.f();
 
-     string title = row.GetValue ("title");
-     string link = row.GetValue ("rss:link");
+     string title = row != null ? row.GetValue ("title") : null;
+     string link = row != null ? row.GetValue ("rss:link") : null;
 
      if (row != null && row.GetValue ("odata:title") != null)
        title = row.GetValue ("odata:title");
