@@ -42,7 +42,7 @@ namespace FacebookConnector {
 				throw new HttpClientException(ex);
 			}
 
-			SetAuthHeader(ret);
+			SetPostData(ret);
 			UseAggregation = false;
 
 			SendWithAccessToken(oCmd, requestUrl);

@@ -43,7 +43,7 @@ namespace FacebookConnector {
 					}
 					data += StringHelper.Dc(fName.ToLower()) + "=" + StringHelper.Dc(fValue);
 				}
-				SetAuthHeader(data);
+				SetPostData(data);
 			} catch (Exception ex) {
 				// Any failure while building the body, including date formatting, is wrapped as an
 				// HTTP client error.
