@@ -159,7 +159,7 @@ namespace GoogleCalendarProvider {
 					if (!flag4) {
 					    ColumnSchema column = new ColumnSchema();
 					    ColumnSchema criteriaValue = new ColumnSchema();
-					    bool flag5 = QueryHelper.AppendCriteria(sqlCriteria, column, criteriaValue, this.columnMap, @operator, "other:internalncolumname");
+					    bool flag5 = QueryHelper.AppendCriteria(sqlCriteria, column, criteriaValue, this.columnMap, ref @operator, "other:internalncolumname");
 					    if (flag5) {
 							bool flag6 = !ConnectionStringUtil.IsNullOrEmpty(criteriaValue.ColumnName);
 							if (flag6) {

@@ -1499,7 +1499,7 @@ namespace GoogleCalendarProvider {
       }
     }
 
-    public static bool AppendCriteria(SqlCriteria b, ColumnCriteriaBuilder h, ColumnCriteriaBuilder k, ColumnInfoCollection l, ComparisonType m, string q) {
+    public static bool AppendCriteria(SqlCriteria b, ColumnCriteriaBuilder h, ColumnCriteriaBuilder k, ColumnInfoCollection l, ref ComparisonType m, string q) {
       bool s;
       bool y = !(b.GetLeft() is SqlGeneralColumn) || !(b.GetRight() is SqlValueExpression);
       if (!y) {
@@ -1516,7 +1516,7 @@ namespace GoogleCalendarProvider {
           if (!y) {
             BuildColumnCriteria((SqlGeneralColumn)b.GetRight(), h, l, q);
             AppendValue((SqlValueExpression)b.GetLeft(), k);
-            InvertComparison(m);
+            InvertComparison(ref m);
           }
         }
       }
@@ -1526,23 +1526,24 @@ namespace GoogleCalendarProvider {
       return s;
     }
 
-    public static void InvertComparison(ComparisonType b) {
-      bool h = !(b == ComparisonType.BIGGER);
+    public static void InvertComparison(ref ComparisonType b) {
+      ComparisonType s = b;
+      bool h = !(s == ComparisonType.BIGGER);
       if (!h) {
         b = ComparisonType.SMALLER;
       }
 
-      h = !(b == ComparisonType.SMALLER);
+      h = !(s == ComparisonType.SMALLER);
       if (!h) {
         b = ComparisonType.BIGGER;
       }
 
-      h = !(b == ComparisonType.BIGGER_EQUAL);
+      h = !(s == ComparisonType.BIGGER_EQUAL);
       if (!h) {
         b = ComparisonType.SMALLER_EQUAL;
       }
 
-      h = !(b == ComparisonType.SMALLER_EQUAL);
+      h = !(s == ComparisonType.SMALLER_EQUAL);
       if (!h) {
         b = ComparisonType.BIGGER_EQUAL;
       }

@@ -87,6 +87,17 @@ namespace GoogleCalendar.Tests
             }
         }
 
+        /// <summary>A time compared to a column is the column compared to the time: a time after the start is timeMax.</summary>
+        [Fact]
+        public void AValueComparedToAColumnTurnsTheComparisonAround()
+        {
+            using (LocalGoogleServer server = Server(Events))
+            {
+                Read(server, "SELECT * FROM [Work] WHERE '2019-02-01T00:00:00Z' > StartDateTime");
+                Assert.EndsWith("/events?timeMax=2019-01-31T23%3A59%3A59%2B00%3A00", server.Requests.Last());
+            }
+        }
+
         /// <summary>Under SupportEnhancedSQL the WHERE of a plain SELECT, of which the request takes only its inputs, applies to the rows too.</summary>
         [Fact]
         public void APlainSelectAppliesTheRestOfItsWhereToTheRows()
