@@ -632,13 +632,13 @@ namespace GoogleCalendarProvider {
 						partitionColumns.Add(innerColumn);
 						criteria.Add(new SqlCriteria(outerColumn, ComparisonType.EQUAL, new SqlGeneralColumn(partitionTable, outerColumn.GetAlias())));
 					}
-					// Several equalities are folded left into one criteria tree, first with
+					// Several equalities are folded left into one AND tree, first with
 					// second, then that result with the third, and so on.
 					SqlConditionNode condition = null;
 					if (criteria.K() > 0) {
 						condition = criteria.yO(0);
 						for (int i = 1; i < criteria.K(); i++) {
-							condition = new SqlCriteria(condition, ComparisonType.EQUAL, criteria.yO(i));
+							condition = new SqlCondition(condition, SqlLogicalOperator.And, criteria.yO(i));
 						}
 					}
 					partitionTables.Add(partitionTable);
