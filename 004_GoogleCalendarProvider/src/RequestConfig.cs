@@ -90,7 +90,7 @@ namespace GoogleCalendarProvider
             try
             {
                 {
-                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("followredirects"), true);
+                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("usehttpkeepalive"), true);
                     String urlValue;
                     String currentUrl = targetUrl;
                     if (currentUrl == null) {
