@@ -6,20 +6,18 @@ namespace GoogleCalendarProvider
 		{
 			BufferWriter.Sample sample = new BufferWriter.Sample();
 			buffer.i++;
-			// The counter advances before the check, so when it reaches 100 this sample is dropped
-			// and Jv receives the buffer.
+			// The counter advances before the check, so when it reaches 100 Jv receives the full
+			// buffer and this sample goes into the first slot of the new one.
 			bool full = buffer.i >= 100;
 			if (full)
 			{
 				BufferWriter.Jv(buffer, sink);
+				buffer.i++;
 			}
-			else
-			{
-				buffer.w[buffer.i] = sample;
-				sample.x = first;
-				sample.o = second;
-				sample.G = sink;
-			}
+			buffer.w[buffer.i] = sample;
+			sample.x = first;
+			sample.o = second;
+			sample.G = sink;
 		}
 	}
 }
