@@ -34,9 +34,11 @@ namespace GoogleSheets {
 
 		public object Clone()
 		{
-			// MemberwiseClone copies only the field references, so the copy shares both buffer
-			// objects with this one; setting text on either instance also changes the other.
-			object result = MemberwiseClone();
+			// The copy gets buffer objects of its own holding the same text, so setting text on
+			// either instance leaves the other unchanged.
+			DraftState result = new DraftState();
+			result.SetPrimaryText(GetPrimaryText());
+			result.SetSecondaryText(GetSecondaryText());
 			return result;
 		}
 

@@ -200,5 +200,19 @@ namespace GoogleSheets.Tests {
 				Assert.Equal("TRUE", table.Rows[0]["Success"]);
 			}
 		}
+
+		/// <summary>A request parameter of the Drive client (its name and value) cloned keeps its text when the original's is set anew.</summary>
+		[Fact]
+		public void AClonedDraftStateKeepsItsTextWhenTheOriginalChanges() {
+			DraftState original = new DraftState();
+			original.SetPrimaryText("q");
+			original.SetSecondaryText("trashed=false");
+			DraftState copy = (DraftState)original.Clone();
+			original.SetPrimaryText("fields");
+			original.SetSecondaryText("*");
+
+			Assert.Equal("q", copy.GetPrimaryText());
+			Assert.Equal("trashed=false", copy.GetSecondaryText());
+		}
 	}
 }
