@@ -981,18 +981,18 @@ namespace GoogleSheets {
       SetTrashed(aa, false);
     }
 
-    // Sets the stream that downloaded content is written to and clears the local file path.
+    // Sets the stream that uploaded content is read from and clears the local file path.
     public void SetUploadStream(IStream aa) {
-      downloadStream = aa;
+      uploadStream = aa;
       bool ab = aa == null;
       if (!ab) {
         SetLocalFilePath("");
       }
     }
 
-    // Sets the stream that uploaded content is read from and clears the local file path.
+    // Sets the stream that downloaded content is written to and clears the local file path.
     public void SetDownloadStream(IStream aa) {
-      uploadStream = aa;
+      downloadStream = aa;
       bool ab = aa == null;
       if (!ab) {
         SetLocalFilePath("");

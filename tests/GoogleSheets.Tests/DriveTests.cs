@@ -214,5 +214,21 @@ namespace GoogleSheets.Tests {
 			Assert.Equal("q", copy.GetPrimaryText());
 			Assert.Equal("trashed=false", copy.GetSecondaryText());
 		}
+
+		/// <summary>The Drive client of the other version writes a download into the stream set as its download stream.</summary>
+		[Fact]
+		public void TheDriveClientDownloadsIntoTheDownloadStream() {
+			const string File = "{\"id\":\"f1\",\"name\":\"a.txt\",\"mimeType\":\"text/plain\"}";
+			System.Collections.Generic.List<string> requests = new System.Collections.Generic.List<string>();
+			using (System.Net.HttpListener listener = new System.Net.HttpListener()) {
+				DriveFileClient client = new DriveFileClient(null, null);
+				client.Config("HostName=" + WriteTests.Listen(listener, requests, target => File).TrimEnd('/'));
+				MemoryOutputSink sink = new MemoryOutputSink();
+				client.SetDownloadStream(sink);
+				client.DownloadFile("f1", "");
+
+				Assert.Equal(File, System.Text.Encoding.UTF8.GetString(sink.q()));
+			}
+		}
 	}
 }
