@@ -22,11 +22,11 @@ namespace GoogleSheets
 
     private GrowableList<string> errorMessages = null;
 
-    protected internal GrowableList<string> CodePaths = null;
+    protected internal GrowableList<string> CodePaths = new GrowableList<string>();
 
     /// <summary> * List of all Error Message Paths to extract error.
     /// </summary>
-    protected internal GrowableList<string> MessagePaths = null;
+    protected internal GrowableList<string> MessagePaths = new GrowableList<string>();
 
     /// <summary> * List of all Throttling Patterns to look for.
     /// </summary>

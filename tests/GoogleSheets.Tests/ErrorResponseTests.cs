@@ -37,5 +37,18 @@ namespace GoogleSheets.Tests {
 		public void ResponseWithoutErrorMessagesGivesNoError() {
 			Assert.Null(Read("/json/error/details", "none"));
 		}
+
+		/// <summary>Error settings with message paths but no code path read the message under the default code.</summary>
+		[Fact]
+		public void MessagePathsWithoutACodePathGiveTheMessage() {
+			Item settings = new Item();
+			ErrorContext.R(settings, new[] { "/json/error/message" }, null, null, null, null, null, null, "json");
+			ErrorResponseParser parser = new ErrorResponseParser(new RequestContext(settings));
+			parser.MarkMatched(new TextBuilder("/json/error/message"));
+			parser.ProcessResponse(new TextBuilder("/json/error/message"), "Bad request");
+			ApiException error = parser.BuildResult();
+			Assert.Equal("500", error.GetCode());
+			Assert.Equal("Bad request. ", error.Message);
+		}
 	}
 }
