@@ -299,7 +299,7 @@ namespace GoogleSheets
           }
           else
           {
-            check = SqlApiHelpers.ApplyCriteria((SqlCriteria)expression, (FilterBuilder)left, (FilterBuilder)right, Schema, comparison, "other:internalname"); //left and right are sourced here.
+            check = SqlApiHelpers.ApplyCriteria((SqlCriteria)expression, (FilterBuilder)left, (FilterBuilder)right, Schema, ref comparison, "other:internalname"); //left and right are sourced here.
 
             if (check)
             {

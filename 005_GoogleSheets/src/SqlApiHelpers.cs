@@ -1459,7 +1459,7 @@ namespace GoogleSheets
 		/// against column. The result is true only when both filters were given an operand type.
 		/// Any other shape leaves them unset and returns false.
 		/// </summary>
-		public static bool ApplyCriteria(SqlCriteria criteria, FilterBuilder columnFilter, FilterBuilder valueFilter, ColumnSet columns, ComparisonType comparison, string extraInfoName)
+		public static bool ApplyCriteria(SqlCriteria criteria, FilterBuilder columnFilter, FilterBuilder valueFilter, ColumnSet columns, ref ComparisonType comparison, string extraInfoName)
 		{
 			bool flag = criteria.GetLeft() is SqlGeneralColumn && criteria.GetRight() is SqlValueExpression;
 			if (flag)
@@ -1482,7 +1482,7 @@ namespace GoogleSheets
 					{
 						SqlApiHelpers.ApplyColumnInfo((SqlGeneralColumn)criteria.GetRight(), columnFilter, columns, extraInfoName);
 						SqlApiHelpers.ApplyValueFilter((SqlValueExpression)criteria.GetLeft(), valueFilter);
-						SqlApiHelpers.InvertComparison(comparison);
+						SqlApiHelpers.InvertComparison(ref comparison);
 					}
 				}
 			}
@@ -1703,24 +1703,25 @@ namespace GoogleSheets
 			}
 			return result;
 		}
-		public static void InvertComparison(ComparisonType comparison)
+		public static void InvertComparison(ref ComparisonType comparison)
 		{
-			bool flag = comparison == ComparisonType.BIGGER;
+			ComparisonType original = comparison;
+			bool flag = original == ComparisonType.BIGGER;
 			if (flag)
 			{
 				comparison = ComparisonType.SMALLER;
 			}
-			flag = (comparison == ComparisonType.SMALLER);
+			flag = (original == ComparisonType.SMALLER);
 			if (flag)
 			{
 				comparison = ComparisonType.BIGGER;
 			}
-			flag = (comparison == ComparisonType.BIGGER_EQUAL);
+			flag = (original == ComparisonType.BIGGER_EQUAL);
 			if (flag)
 			{
 				comparison = ComparisonType.SMALLER_EQUAL;
 			}
-			flag = (comparison == ComparisonType.SMALLER_EQUAL);
+			flag = (original == ComparisonType.SMALLER_EQUAL);
 			if (flag)
 			{
 				comparison = ComparisonType.BIGGER_EQUAL;
