@@ -376,10 +376,9 @@ namespace System.Data.CData.GoogleSheets {
             this.Open();
           // open the transaction
           connectionHandle.Execute((int)isolationLevel);
-          // The isolation level is passed to the handle as its integer value, then committed
-          // straight away. Failures are translated, and the _transaction field is not replaced
-          // when this throws.
-          connectionHandle.Commit();
+          // The isolation level is passed to the handle as its integer value, and the transaction
+          // stays open until the returned transaction commits or rolls back. Failures are
+          // translated, and the _transaction field is not replaced when this throws.
         } catch (Exception ex) {
           throw ExceptionTranslator.Translate(ex);
         }
