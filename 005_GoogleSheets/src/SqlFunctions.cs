@@ -696,7 +696,9 @@ internal class DatePartFunction : FunctionBase, IFunction // DatePart() - done.
         case 13: 
         	throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "TZoffset is not yet supported."); 
         case 14: 
-        	OuT = "" + System.Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(Dt.fi(), System.Globalization.CalendarWeekRule.FirstDay, (DayOfWeek) (Df - 1));
+        	// ISO weeks start on Monday and belong to the year of their Thursday, whatever datefirst says.
+        	DateTime Th = Dt.fi().AddDays(3 - ((int)Dt.fi().DayOfWeek + 6) % 7);
+        	OuT = "" + ((Th.DayOfYear - 1) / 7 + 1);
         	break;
         default:
             throw new ParameterMissingException(FunctionErrors.B("Invalid date-part string."));
