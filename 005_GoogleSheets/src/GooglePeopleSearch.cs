@@ -63,8 +63,8 @@ namespace GoogleSheets
 					string name = this.h.g(property);
 					string value = this.h.h(property);
 					// For a single nested object, each child becomes a column named parent plus
-					// child. For example, "name" with "givenName" gives "namegivenName". The
-					// parent's own value is prefixed onto each child value.
+					// child. For example, "name" with "givenName" gives "namegivenName", holding
+					// the child's own value.
 					flag = ((name.Equals("name")) || (name.Equals("image")));
 					if (flag)
 					{
@@ -74,7 +74,7 @@ namespace GoogleSheets
 						{
 							string childName = this.h.g(child);
 							string childValue = this.h.h(child);
-							context.AddOutput(name + childName, value + childValue);
+							context.AddOutput(name + childName, childValue);
 						}
 						// Navigates back to the person node so the outer property index stays
 						// valid for the next property.
@@ -98,7 +98,7 @@ namespace GoogleSheets
 								{
 									string childName = this.h.g(child);
 									string childValue = this.h.h(child);
-									context.AddOutput(name + childName + "#", value + childValue);
+									context.AddOutput(name + childName + "#", childValue);
 								}
 								this.h.J("..");
 							}
