@@ -161,7 +161,7 @@ namespace GoogleSheets
                     // elements such as link or title are skipped.
                     for (nodeIndex = 1; nodeIndex <= query.GetChildCount(); nodeIndex++)
                     {
-                        nodeName = query.GetNodeLocalName(nodeIndex - 1);
+                        nodeName = query.GetNodeSerial(nodeIndex - 1);
                         
                         flag = nodeName.IndexOf(":") != -1;
                         if (!flag)
