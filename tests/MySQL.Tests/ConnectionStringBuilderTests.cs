@@ -26,5 +26,15 @@ namespace MySQL.Tests
         {
             Assert.Throws<System.ArgumentException>(() => new MySQLConnectionStringBuilder("NoSuchSetting=1"));
         }
+
+        [Fact]
+        public void ANewConnectionStringReplacesTheSettingsTheConnectionHadRead()
+        {
+            var connection = new MySQLConnection("Server=127.0.0.1;Database=first");
+            Assert.Equal("first", connection.Database);
+
+            connection.ConnectionString = "Server=127.0.0.1;Database=second";
+            Assert.Equal("second", connection.Database);
+        }
     }
 }

@@ -244,6 +244,8 @@ public class MySQLConnection : DataConnectionBase, System.Data.IDbConnection, ID
             CheckConnectionOpen();
 			this.connectionString = value;
 			connString = null;
+			connectionProperties = new ConnectionProperties();
+			_dataConnection = null;
         }
     }
 
