@@ -66,7 +66,7 @@ namespace SshTransport {
         }
       } else {
         converter = IValueConverter.Factory.Create();
-        converter.SetCulture(((DataConnectionHandle)connection).GetContext().GetName());
+        converter.SetCulture(System.Globalization.CultureInfo.CurrentCulture.Name);
       }
 
       Initialize(serverName, serverPort, databaseName, userName, userPassword, useSshTunnel, sshServer, sshPort, sshUser, sshPassword, sshFingerprint, connectionSetting);
