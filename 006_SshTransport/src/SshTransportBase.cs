@@ -1313,7 +1313,7 @@ namespace SshTransport
 				}
 				else if (ecKey.U == 2)
 				{
-					hashName = "SHA521";
+					hashName = "SHA512";
 				}
 				if (CurveHelper.aS(ecKey))
 				{
