@@ -245,8 +245,8 @@ if(!StringUtil2.IsNullOrEmpty(source.Get("resultcodexpath")))
 elementMap.Put(source.Get("resultcodexpath"),"resultcodexpath");
 if(!StringUtil2.IsNullOrEmpty(source.Get("resultsuccesscode")))
 elementMap.Put(source.Get("resultsuccesscode"),"resultsuccesscode");
-if(!StringUtil2.IsNullOrEmpty(source.Get("")))
-elementMap.Put(source.Get(""),"errormsgxpath");
+if(!StringUtil2.IsNullOrEmpty(source.Get("errormsgxpath")))
+elementMap.Put(source.Get("errormsgxpath"),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
 for(i=0;i<source.GetSettings().Count("repeatelement");i++)
 repeatElements.Add(source.GetAt("repeatelement",i));
@@ -263,10 +263,10 @@ throw LastError;
 if(Handler.GetElementMapValues().ContainsKey("resultcodexpath"))
 {
 if(!Handler.GetElementMapValues().Get("resultcodexpath").Get(0).ToLower().Equals(source.Get("resultsuccesscode").ToLower()))
-throw new CacheException("XMLGetOps",Handler.GetElementMapValues().Get("").Get(0));
+throw new CacheException("XMLGetOps",Handler.GetElementMapValues().Get("errormsgxpath").Get(0));
 }
 else if(Handler.GetElementMapValues().ContainsKey("errormsgxpath"))
-throw new CacheException("XMLGetOps",Handler.GetElementMapValues().Get("").Get(0));
+throw new CacheException("XMLGetOps",Handler.GetElementMapValues().Get("errormsgxpath").Get(0));
 }
 else
 this.ExecuteRequest(source);

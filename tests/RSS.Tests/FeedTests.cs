@@ -293,6 +293,25 @@ namespace RSS.Tests
         }
 
         [Fact]
+        public void TheErrorMessageXPathInputFailsTheReadWithTheMessageFound()
+        {
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "rss-error-" + Guid.NewGuid().ToString("N") + ".xml");
+            System.IO.File.WriteAllText(file, "<response><error>Quota exceeded</error></response>");
+            try
+            {
+                RssDataProvider.ConfigReader inputs = new RssDataProvider.ConfigReader();
+                inputs.Push("uri", file);
+                inputs.Push("errormsgxpath", "/response/error");
+                RssDataProvider.CacheException e = Assert.Throws<RssDataProvider.CacheException>(() => new RssDataProvider.ConfigSource(null, null).Exec(new RssDataProvider.XmlGetRowsOperation(), inputs, null));
+                Assert.Equal("Quota exceeded", e.Message);
+            }
+            finally
+            {
+                System.IO.File.Delete(file);
+            }
+        }
+
+        [Fact]
         public void FeedThatIsNotFoundFailsTheSchemaRead()
         {
             using (LocalFeedServer server = new LocalFeedServer())
