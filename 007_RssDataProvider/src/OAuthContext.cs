@@ -558,7 +558,7 @@ namespace RssDataProvider
         }
         public void SetJwtCertStoreTypeByName(string value)
         {
-            int val = StringUtil2.ToInt(value, 0);
+            int val = StringUtil2.ToCertStoreType(value);
             bool cond1 = (value == null);
             if (!cond1)
             {
@@ -886,7 +886,7 @@ namespace RssDataProvider
             oAuthContext.SetJwtScope(configuration.Get("jwt_scope"));
             oAuthContext.SetJwtSignatureAlgorithm(configuration.Get("jwt_signature_algorithm"));
 
-            oAuthContext.SetJwtCertStoreType(StringUtil2.ToInt(configuration.Get("jwt_cert_store_type"), 0));
+            oAuthContext.SetJwtCertStoreTypeByName(configuration.Get("jwt_cert_store_type"));
             oAuthContext.SetJwtCertStore(configuration.Get("jwt_cert_store"));
             oAuthContext.SetJwtCertStorePassword(configuration.Get("jwt_cert_store_password"));
             oAuthContext.SetJwtCertSubject(configuration.Get("jwt_cert_subject"));

@@ -312,6 +312,14 @@ namespace RSS.Tests
         }
 
         [Fact]
+        public void TheJwtCertificateStoreTypeIsTakenByName()
+        {
+            RssDataProvider.ConfigReader inputs = new RssDataProvider.ConfigReader();
+            inputs.Push("jwt_cert_store_type", "PFXFILE");
+            Assert.Equal(2, RssDataProvider.OAuthContext.CreateFromConfig(inputs).GetJwtCertStoreType());
+        }
+
+        [Fact]
         public void FeedThatIsNotFoundFailsTheSchemaRead()
         {
             using (LocalFeedServer server = new LocalFeedServer())

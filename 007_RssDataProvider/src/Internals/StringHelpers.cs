@@ -48,6 +48,9 @@ namespace RssDataProvider
             long l;
             return !IsNullOrEmpty(s) && long.TryParse(s.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out l);
         }
+        private static readonly string[] certStoreTypes = { "USER", "MACHINE", "PFXFILE", "PFXBLOB", "JKSFILE", "JKSBLOB", "PEMKEY_FILE", "PEMKEY_BLOB", "PUBLIC_KEY_FILE", "PUBLIC_KEY_BLOB", "SSHPUBLIC_KEY_BLOB", "P7BFILE", "P7BBLOB", "SSHPUBLIC_KEY_FILE", "PPKFILE", "PPKBLOB", "XMLFILE", "XMLBLOB" };
+        /// <summary>The number of a certificate store type by name (USER 0, MACHINE 1, PFXFILE 2 ...); none given is USER, an unknown name -1.</summary>
+        public static int ToCertStoreType(string name) => IsNullOrEmpty(name) ? 0 : Array.IndexOf(certStoreTypes, name.Trim().ToUpperInvariant());
 
         // --- formatting ---
         public static string FromInt(int i) => i.ToString(CultureInfo.InvariantCulture);

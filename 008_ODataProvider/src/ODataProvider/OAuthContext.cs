@@ -692,7 +692,7 @@ namespace ODataProvider {
             context.SetJwtAudience(parameters.GetValue("jwt_audience"));
             context.SetJwtScope(parameters.GetValue("jwt_scope"));
             context.SetJwtSignatureAlgorithm(parameters.GetValue("jwt_signature_algorithm"));
-            context.SetJwtCertStoreType(StringHelper.ToInt(parameters.GetValue("jwt_cert_store_type"), 0));
+            context.SetJwtCertStoreTypeName(parameters.GetValue("jwt_cert_store_type"));
             context.SetJwtCertStore(parameters.GetValue("jwt_cert_store"));
             context.SetJwtCertStorePassword(parameters.GetValue("jwt_cert_store_password"));
             context.SetJwtCertSubject(parameters.GetValue("jwt_cert_subject"));
