@@ -31,7 +31,8 @@ namespace Exchange.Tests {
 
 		/// <summary>
 		/// The add-in's connection string (DataProvider/MicrosoftExchange.vb) reaches the data
-		/// connection under the names the procedures read, with the connection's defaults.
+		/// connection under the names the procedures read, with the connection's defaults; a new
+		/// connection string replaces them.
 		/// </summary>
 		[Fact]
 		public void TheAddInsConnectionStringGivesTheSettingsTheProceduresRead() {
@@ -42,6 +43,10 @@ namespace Exchange.Tests {
 				Assert.Equal("Exchange2013", connection.w.GetConnectionProperty("platform"));
 				Assert.Equal("NONE", connection.w.GetConnectionProperty("authscheme"));
 				Assert.Equal("1000", connection.w.GetConnectionProperty("pagesize"));
+
+				connection.ConnectionString = "server=http://127.0.0.1:9/EWS/Exchange.asmx;user=bob;platform=Exchange2013;auth scheme=NONE;";
+				connection.Initialize();
+				Assert.Equal("bob", connection.w.GetConnectionProperty("user"));
 			}
 			Assert.ThrowsAny<ArgumentException>(() => new ExchangeConnectionStringBuilder("NoSuchSetting=1"));
 		}

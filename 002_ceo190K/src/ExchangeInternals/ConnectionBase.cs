@@ -33,12 +33,13 @@ namespace ceo190K {
 		/// <summary>The licence check, run on every open.</summary>
 		internal abstract void o();
 
-		/// <summary>Drops the data connection, so that a new connection string takes effect.</summary>
+		/// <summary>Drops the data connection and the properties read from the old string, so that a new connection string takes effect.</summary>
 		internal void E() {
 			if (w != null) {
 				w.Close();
 				w = null;
 			}
+			avo = new OrderedNameMap();
 		}
 
 		public override void Open() {
