@@ -27,7 +27,7 @@ public void Execute(IRequestContext context){
 if(ErrorContext.s()) ErrorContext.OU( context , null);
 
 Config = context;
-string authToken = base.GetAuthToken(context, ServiceName);
+string authToken = ((GoogleServiceBase)this).GetAuthToken(context, ServiceName);
 string feedUrl="";
 string feedLink = context.GetInput("feedlink");
 string id = context.GetInput("id");

@@ -5,7 +5,7 @@ internal class DeleteRow : GoogleSheetsBase, IApiMethod{
 public void Execute(IRequestContext context) {
 		if(ErrorContext.s()) ErrorContext.OU(context, null);
 		Config = context;
-String authToken = base.GetAuthToken(context, ServiceName);
+String authToken = ((GoogleServiceBase)this).GetAuthToken(context, ServiceName);
 string rowLink = context.GetInput("rowlink");
 string row = context.GetInput("row");
 string name = context.GetInput("name");

@@ -28,7 +28,7 @@ public void Execute(IRequestContext context){
 if(ErrorContext.s()) ErrorContext.OU( context , null);
 
 Config = context;
-string authToken = base.GetAuthToken(context,ServiceName);
+string authToken = ((GoogleServiceBase)this).GetAuthToken(context, ServiceName);
 string worksheetUrl="";
 string feedLink = context.GetInput("feedlink");
 string id = context.GetInput("id");

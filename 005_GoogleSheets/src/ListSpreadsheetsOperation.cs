@@ -9,7 +9,7 @@ namespace GoogleSheets {
 
       if (ErrorContext.s()) ErrorContext.OU(xml, null);
       agt = xml;
-      string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
+      string connName = ((GoogleServiceBase)this).GetAuthToken(xml, GoogleSheetsBase.ServiceName);
       string feedName = GoogleSheetsBase.FeedsBaseUrl + "spreadsheets/private/full";
 
       string str = SendRequestWithVersion(GoogleServiceBase.GetAction, null, connName, feedName, "3.0");

@@ -17,7 +17,7 @@ namespace GoogleSheets {
       agt = xml;
 
       // connection name
-      string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
+      string connName = ((GoogleServiceBase)this).GetAuthToken(xml, GoogleSheetsBase.ServiceName);
      
       // inputs
       string feedLink = xml.GetInput("feedlink");

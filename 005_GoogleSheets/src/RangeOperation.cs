@@ -28,7 +28,7 @@ namespace GoogleSheets {
       
       if (ErrorContext.s()) ErrorContext.OU(xml, null);
       agt = xml;
-      string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
+      string connName = ((GoogleServiceBase)this).GetAuthToken(xml, GoogleSheetsBase.ServiceName);
 
       // get op specific inputs
       string range       = xml.GetInput("range");
