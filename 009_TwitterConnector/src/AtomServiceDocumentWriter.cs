@@ -87,7 +87,7 @@ namespace Twitter.Connector
         {
             HeaderWritten = true;
             Item data = pResult.PeekOutput();
-            this.BaseUri = data.GetValue("rss:link");
+            this.BaseUri = data != null ? data.GetValue("rss:link") : null;
             if (data != null && data.GetValue("odata:link") != null)
             {
                 this.BaseUri = data.GetValue("odata:link");

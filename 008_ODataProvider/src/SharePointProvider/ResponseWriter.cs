@@ -936,7 +936,7 @@ namespace SharePointProvider {
     protected internal void Initialize(SessionSettings p) {
       apq = true;
       DataRecord info = p.b();
-      serviceRoot = info.s("rss:link");
+      serviceRoot = info != null ? info.s("rss:link") : null;
       int rscIndex;
       string scope;
       bool skip = info == null || info.s("odata:link") == null;
