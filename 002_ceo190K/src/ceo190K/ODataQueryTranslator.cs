@@ -1596,7 +1596,7 @@ namespace ceo190K
 
         /// <summary>
         /// Aggregates inside HAVING are resolved to the alias the same aggregate has in SELECT,
-        /// matched through the key that j builds. An aggregate that is missing from SELECT is an
+        /// matched through the key that BuildColumnKey builds. An aggregate that is missing from SELECT is an
         /// error, because the $apply output only exposes aliases.
         /// </summary>
         private TypedOperand ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
@@ -1628,7 +1628,7 @@ namespace ceo190K
 
         /// <summary>
         /// Returns "(A,B)" for the groupby transformation, or null when there are no usable
-        /// columns, so that N can test for absence.
+        /// columns, so that GetApply can test for absence.
         /// </summary>
         private static string BuildGroupBy(SqlCollection<SqlExpression> expressions, TableColumns columns, bool quoted, string navigationPath)
         {
