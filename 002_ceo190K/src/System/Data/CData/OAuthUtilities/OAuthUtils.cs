@@ -565,7 +565,7 @@ namespace System.Data.CData.OAuthUtilities {
 							Signature = Key.SignData(HttpString, "SHA1");
 						}
 					}
-					if (StrPrivateKey == null) {
+					else {
 						RsaSha1Signer Signer = new RsaSha1Signer();
 						Signer.B(GetSignatureBaseString(HttpMethod, URL));
 						Signer.H(0);
