@@ -131,8 +131,8 @@ namespace FacebookConnector
         }
         public void ClearCaches()
         {
-            tokensById = new CountingMap<string, string>();
-            tokensByUserName = new CountingMap<string, string>();
+            tokensById.Clear();
+            tokensByUserName.Clear();
             cacheExpiry = 0;
         }
     }
