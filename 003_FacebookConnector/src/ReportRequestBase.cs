@@ -106,14 +106,13 @@ namespace FacebookConnector
 					}
 				}
 
-				state.Started = ProviderDateTime.k();
 			}
 			else
 			{
 				state = new ThrottleState();
-				state.Started = ProviderDateTime.k();
 				throttleStates.k(key, state);
 			}
+			state.Started = ProviderDateTime.k();
 
 			RunRequest(handler, parameters, sink);
 			if (Rows.d() > 0)
