@@ -107,8 +107,7 @@ namespace FacebookConnector
 	internal partial class XmlReaderBase
 	{
 		/// <summary>
-		/// Besides the element names: the names as its other callers read them (PeekCount the count of the
-		/// element now open, Size the depth, GetCount the count at a depth), and the key paths the key path
+		/// Besides the element names and their repeat counts (XmlReaderBase.cs): the key paths the key path
 		/// writer follows. x(path) pushes a key path, whose element is written as XML from then on:
 		/// C starts a child element in every open key path, x(name, value) gives it an attribute, y
 		/// writes text, E ends an element; u(name, i) starts the element of the key path at i and
@@ -118,7 +117,6 @@ namespace FacebookConnector
 		public sealed partial class PathStack
 		{
 			private readonly List<KeyValuePair<string, XmlFragment>> keyPaths = new List<KeyValuePair<string, XmlFragment>>();
-
 
 			public bool b() { return keyPaths.Count == 0; }
 			public int O() { return keyPaths.Count; }
