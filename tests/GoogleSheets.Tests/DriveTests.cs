@@ -219,10 +219,9 @@ namespace GoogleSheets.Tests {
 		[Fact]
 		public void TheDriveClientDownloadsIntoTheDownloadStream() {
 			const string File = "{\"id\":\"f1\",\"name\":\"a.txt\",\"mimeType\":\"text/plain\"}";
-			System.Collections.Generic.List<string> requests = new System.Collections.Generic.List<string>();
-			using (System.Net.HttpListener listener = new System.Net.HttpListener()) {
+			using (LocalSheetsServer server = new LocalSheetsServer(target => File)) {
 				DriveFileClient client = new DriveFileClient(null, null);
-				client.Config("HostName=" + WriteTests.Listen(listener, requests, target => File).TrimEnd('/'));
+				client.Config("HostName=http://127.0.0.1:" + server.Port);
 				MemoryOutputSink sink = new MemoryOutputSink();
 				client.SetDownloadStream(sink);
 				client.DownloadFile("f1", "");

@@ -14,8 +14,9 @@ namespace GoogleSheets.Tests
     /// <summary>
     /// A local stand-in for the Sheets and Drive web services, reached as the provider's proxy: it accepts
     /// the CONNECT for the service's host, speaks TLS with the test certificate (localhost.pfx) and
-    /// answers each request with the JSON body the test gives for its path and query. It records
-    /// the requests it answered.
+    /// answers each request with the JSON body the test gives for its path and query. Code that is
+    /// given the service's address instead reaches it as http://127.0.0.1:Port/, and a request
+    /// without a CONNECT is answered the same way in plain HTTP. It records the requests it answered.
     /// </summary>
     internal sealed class LocalSheetsServer : IDisposable
     {
@@ -61,36 +62,46 @@ namespace GoogleSheets.Tests
 
         private void Handle(NetworkStream network)
         {
-            List<string> connect = ReadHead(network);
-            Targets.Add(connect[0]);
+            List<string> first = ReadHead(network);
+            if (!first[0].StartsWith("CONNECT ", StringComparison.Ordinal))
+            {
+                Answer(network, first);
+                return;
+            }
+            Targets.Add(first[0]);
             byte[] ok = Encoding.ASCII.GetBytes("HTTP/1.1 200 Connection established\r\n\r\n");
             network.Write(ok, 0, ok.Length);
             using (SslStream tls = new SslStream(network, false))
             {
                 tls.AuthenticateAsServer(certificate, false, SslProtocols.Tls12, false);
-                List<string> head = ReadHead(tls);
-                string target = head[0].Split(' ')[1];
-                Requests.Add(head[0].Split(' ')[0] + " " + target);
-                int length = 0;
-                foreach (string line in head)
-                {
-                    if (line.StartsWith("Authorization:", StringComparison.OrdinalIgnoreCase))
-                        Authorizations.Add(line.Substring("Authorization:".Length).Trim());
-                    if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase))
-                        length = int.Parse(line.Substring("Content-Length:".Length).Trim());
-                }
-                byte[] posted = new byte[length];
-                for (int read = 0; read < length; ) read += tls.Read(posted, read, length - read);
-                Bodies.Add(Encoding.UTF8.GetString(posted));
-                string body = respond(target);
-                byte[] bytes = Encoding.UTF8.GetBytes(body ?? "{\"error\":\"not found\"}");
-                string status = body == null ? "404 Not Found" : "200 OK";
-                string location = Location(target);
-                byte[] header = Encoding.ASCII.GetBytes("HTTP/1.1 " + status + "\r\nContent-Type: application/json; charset=UTF-8\r\nContent-Length: " + bytes.Length + (location == null ? "" : "\r\nLocation: " + location) + "\r\nConnection: close\r\n\r\n");
-                tls.Write(header, 0, header.Length);
-                tls.Write(bytes, 0, bytes.Length);
-                tls.Flush();
+                Answer(tls, ReadHead(tls));
             }
+        }
+
+        /// <summary>Reads the body of the request whose head is given and writes the answer.</summary>
+        private void Answer(Stream stream, List<string> head)
+        {
+            string target = head[0].Split(' ')[1];
+            Requests.Add(head[0].Split(' ')[0] + " " + target);
+            int length = 0;
+            foreach (string line in head)
+            {
+                if (line.StartsWith("Authorization:", StringComparison.OrdinalIgnoreCase))
+                    Authorizations.Add(line.Substring("Authorization:".Length).Trim());
+                if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase))
+                    length = int.Parse(line.Substring("Content-Length:".Length).Trim());
+            }
+            byte[] posted = new byte[length];
+            for (int read = 0; read < length; ) read += stream.Read(posted, read, length - read);
+            Bodies.Add(Encoding.UTF8.GetString(posted));
+            string body = respond(target);
+            byte[] bytes = Encoding.UTF8.GetBytes(body ?? "{\"error\":\"not found\"}");
+            string status = body == null ? "404 Not Found" : "200 OK";
+            string location = Location(target);
+            byte[] header = Encoding.ASCII.GetBytes("HTTP/1.1 " + status + "\r\nContent-Type: application/json; charset=UTF-8\r\nContent-Length: " + bytes.Length + (location == null ? "" : "\r\nLocation: " + location) + "\r\nConnection: close\r\n\r\n");
+            stream.Write(header, 0, header.Length);
+            stream.Write(bytes, 0, bytes.Length);
+            stream.Flush();
         }
 
         private static List<string> ReadHead(Stream s)

@@ -1,9 +1,4 @@
 using System;
-using System.Collections.Generic;
-using System.Net;
-using System.Net.Sockets;
-using System.Text;
-using System.Threading;
 using System.Data;
 using System.Data.CData.GoogleSheets;
 using System.Linq;
@@ -106,44 +101,22 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
-		/// <summary>A plain HTTP stand-in on a free local port, for the code that is given the service's address: it answers each path and query with respond's text and records "METHOD target Authorization".</summary>
-		internal static string Listen(HttpListener listener, List<string> requests, Func<string, string> respond) {
-			TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-			probe.Start();
-			string url = "http://127.0.0.1:" + ((IPEndPoint)probe.LocalEndpoint).Port + "/";
-			probe.Stop();
-			listener.Prefixes.Add(url);
-			listener.Start();
-			new Thread(() => {
-				try {
-					while (true) {
-						HttpListenerContext c = listener.GetContext();
-						lock (requests) requests.Add(c.Request.HttpMethod + " " + c.Request.Url.PathAndQuery + " " + c.Request.Headers["Authorization"]);
-						byte[] body = Encoding.UTF8.GetBytes(respond(c.Request.Url.PathAndQuery));
-						c.Response.OutputStream.Write(body, 0, body.Length);
-						c.Response.Close();
-					}
-				} catch (Exception) { }
-			}) { IsBackground = true }.Start();
-			return url;
-		}
-
 		/// <summary>AddRow of the feed version, given a sheet name and the feed link of its spreadsheet, finds the sheet's list feed and posts the row there, each request with the authtoken input.</summary>
 		[Fact]
 		public void AddRowFindsTheListFeedOfTheSheetNameAndSendsTheAuthToken() {
-			List<string> requests = new List<string>();
-			using (HttpListener listener = new HttpListener()) {
-				string url = null;
-				url = Listen(listener, requests, target => target.Contains("/worksheets/")
+			string url = null;
+			using (LocalSheetsServer server = new LocalSheetsServer(target => target.Contains("/worksheets/")
 					? "<?xml version='1.0'?><feed><entry><title>Sheet1</title><content src='" + url + "feeds/list/k/od6/private/full'/></entry></feed>"
-					: "<?xml version='1.0'?><entry><link rel='edit' href='" + url + "row1'/></entry>");
+					: "<?xml version='1.0'?><entry><link rel='edit' href='" + url + "row1'/></entry>")) {
+				url = "http://127.0.0.1:" + server.Port + "/";
 				Item input = new Item();
 				foreach (string[] p in new[] { new[] { "authtoken", "test-token" }, new[] { "sheetname", "Sheet1" }, new[] { "feedlink", url + "feeds/worksheets/k/private/full" }, new[] { "map:age", "Age" }, new[] { "age", "31" } })
 					input.AddEntry(p[0], p[1]);
 				RequestContext context = new RequestContext(input);
 				new AddRow().Execute(context);
 
-				Assert.Equal(new[] { "GET /feeds/worksheets/k/private/full Bearer test-token", "POST /feeds/list/k/od6/private/full Bearer test-token" }, requests);
+				Assert.Equal(new[] { "GET /feeds/worksheets/k/private/full", "POST /feeds/list/k/od6/private/full" }, server.Requests);
+				Assert.Equal(new[] { "Bearer test-token", "Bearer test-token" }, server.Authorizations);
 				Assert.Equal(url + "row1", context.GetOutputItem().GetEntry("rowlink"));
 			}
 		}
