@@ -6,9 +6,11 @@ using System.Threading;
 namespace SshTransport
 {
 	/// <summary>
-	/// Text, list and byte helpers of the SSH layer: name lists (b, f, SplitList split; Join, V, r
-	/// join), case-insensitive names (EqualsIgnoreCase), big-endian numbers (j, JV read; w, GL, Ge
-	/// write), array ranges (CopyRange), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
+	/// Text, list and byte helpers of the SSH layer: name lists (SplitNonEmpty, Split, SplitList
+	/// split; Join, V, JoinRange join), case-insensitive names (EqualsIgnoreCase), big-endian numbers
+	/// (ReadBigEndian, ReadInt32 read; WriteBigEndian, GetInt32Bytes, GetInt64Bytes write), array
+	/// ranges (CopyRange), hex (ToHex), base64 (FromBase64, ToBase64), UTF-8 (GetUtf8Bytes,
+	/// GetUtf8String), digests (Digest) and the clock (NowMillis).
 	/// </summary>
 	internal static partial class ByteUtil
 	{
