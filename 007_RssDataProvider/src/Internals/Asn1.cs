@@ -7,9 +7,9 @@ namespace RssDataProvider
     using System.Text;
 
     /// <summary>
-    /// Reads DER elements one after another (o enters a SEQUENCE, pE reads the next element's
-    /// content and h gives its tag) and, made without data, writes them (j appends, G wraps what
-    /// was written in a tag, vE gives the bytes).
+    /// Reads DER elements one after another (EnterSequence enters a SEQUENCE, ReadContent reads the
+    /// next element's content and GetTag gives its tag) and, made without data, writes them (Append
+    /// appends, Wrap wraps what was written in a tag, ToArray gives the bytes).
     /// </summary>
     internal sealed class Asn1Writer
     {
