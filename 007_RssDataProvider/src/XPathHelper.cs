@@ -236,7 +236,7 @@ namespace RssDataProvider
                                         }
                                         else
                                         {
-                                            // Probes the children "[1]", "[2]", ... until UI
+                                            // Probes the children "[1]", "[2]", ... until HasFeature
                                             // fails. Each hit goes back up with ".." so the next
                                             // sibling is probed from the same parent.
                                             ah = 1;
@@ -332,7 +332,7 @@ namespace RssDataProvider
         }
 
         /// <summary>
-        /// Builds a position string step by step and succeeds only when UI accepts the whole
+        /// Builds a position string step by step and succeeds only when HasFeature accepts the whole
         /// string. Steps with predicates are first resolved to a positional "[n]" by
         /// FindPredicateMatch, so any predicate that fails gives false right away.
         /// </summary>
@@ -427,7 +427,7 @@ namespace RssDataProvider
                 {
                     try
                     {
-                        // Counts children from 1 until UI fails, so the scan stops at the first
+                        // Counts children from 1 until HasFeature fails, so the scan stops at the first
                         // missing index.
                         for (g = 1; true; g++)
                         {
