@@ -33,15 +33,8 @@ namespace SshTransport
 			converter.SetCulture(CultureInfo.CurrentCulture.Name);
 		}
 
-		/// <summary>The culture the values are read in.</summary>
-		internal sealed class HandleContext
-		{
-			public string GetName() { return CultureInfo.CurrentCulture.Name; }
-		}
-
 		public IValueConverter GetValueConverter() { return converter; }
 		public string GetSettingValue() { return settingValue; }
-		public HandleContext GetContext() { return new HandleContext(); }
 
 		public void SetParameters(ConnectionProperties values) { properties = values.Clone(); }
 		public string GetConnectionProperty(string name) { return properties.Get(name); }
