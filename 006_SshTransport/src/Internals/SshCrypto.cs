@@ -233,7 +233,7 @@ namespace SshTransport
 
 	/// <summary>
 	/// The Poly1305 authenticator of the ChaCha20-Poly1305 packets, which this build does not offer
-	/// (see SymmetricCipher.V).
+	/// (see SymmetricCipher.Create(int)).
 	/// </summary>
 	internal class MessageAuthenticator
 	{
