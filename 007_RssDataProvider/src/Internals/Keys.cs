@@ -57,7 +57,7 @@ namespace RssDataProvider
         EcPoint GetPublicPoint();
     }
 
-    /// <summary>A big integer: c mod, f minus, G inverse modulo, E power modulo, b bit length, s bytes.</summary>
+    /// <summary>A big integer: Mod, Subtract, ModInverse, ModPow, its bit length (GetBitLength) and bytes (ToByteArray).</summary>
     internal sealed class KeyInteger
     {
         public static readonly KeyInteger dmv = new KeyInteger(Bc.Math.BigInteger.One);
