@@ -16,8 +16,8 @@ namespace SshTransport
 	/// <summary>
 	/// Arbitrary-size integer of the key exchange (the package's BigInteger), with the byte forms SSH
 	/// uses: built from a magnitude (sign 1, unsigned big-endian bytes), from two's-complement bytes
-	/// or from text in a radix; P gives the two's-complement bytes (the body of an SSH mpint), K the
-	/// bit length, tI the text in a radix, w the power modulo a number.
+	/// or from text in a radix; ToByteArray gives the two's-complement bytes (the body of an SSH
+	/// mpint), GetBitLength the bit length, tI the text in a radix, ModPow the power modulo a number.
 	/// </summary>
 	internal sealed class BigNumber
 	{
