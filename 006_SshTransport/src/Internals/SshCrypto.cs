@@ -276,8 +276,8 @@ namespace SshTransport
 
 	/// <summary>
 	/// The zlib decompressor of SSH packets (the package's inflate, raw: the SSH layer reads the
-	/// zlib header): ReadOutput takes a packet's compressed bytes, c gives the decompressed ones, w
-	/// the bytes still to give. The window is kept across packets.
+	/// zlib header): ReadOutput takes a packet's compressed bytes, Read gives the decompressed ones,
+	/// GetAvailable the bytes still to give. The window is kept across packets.
 	/// </summary>
 	internal sealed class InflateDecompressor
 	{
