@@ -60,7 +60,7 @@ namespace RssDataProvider
         }
     }
 
-    /// <summary>An attribute of the current element, or a prefix declaration of an element being written: M() its name or prefix, V() its value or namespace.</summary>
+    /// <summary>An attribute of the current element, or a prefix declaration of an element being written: GetName() its name or prefix, GetValue() its value or namespace.</summary>
     internal class NamespaceDeclaration
     {
         private readonly string name, value;
@@ -75,7 +75,7 @@ namespace RssDataProvider
         public bool HasUri(string uri) => string.Equals(value ?? "", uri ?? "");
     }
 
-    /// <summary>A child element of the current element: L() name, j() text, E() kind, c() namespace.</summary>
+    /// <summary>A child element of the current element: GetName() name, GetText() text, GetKind() kind, GetNamespace() namespace.</summary>
     internal class NativeNode
     {
         private readonly XmlNode node;
@@ -86,7 +86,7 @@ namespace RssDataProvider
         public string GetNamespace() => node.NamespaceURI;
     }
 
-    /// <summary>A namespace in scope: i() its name (xmlns:p), w() its URI, Y() its prefix, s() the element it is declared on.</summary>
+    /// <summary>A namespace in scope: GetName() its name (xmlns:p), GetValue() its URI, GetPrefix() its prefix, GetOwnerName() the element it is declared on.</summary>
     internal class NativeElement
     {
         private readonly XmlAttribute declaration;
