@@ -187,7 +187,7 @@ namespace RssDataProvider
         public ChannelHost(HttpRequestOptions options) { this.options = options; }
 
         public void AddLowLevelHttpEventListener(IContentSink listener) { sink = listener; }
-                public void SetInputSource(IAttachable value) { source = value; }
+        public void SetInputSource(IAttachable value) { source = value; }
         public void SetInputData(string value) { inputData = value; }
 
         /// <summary>The response headers by lower-case name.</summary>
