@@ -7,7 +7,8 @@ namespace SshTransport
 	/// stored-procedure call (CallStatement) whose text is the procedure name. BindParameter binds an input
 	/// value by name, AddOutputParameter registers an output parameter, SetStatementType records the statement type, ExecuteQuery runs the
 	/// statement and returns its result, ExecuteUpdate runs it and returns the affected rows, Prepare prepares it on
-	/// the server; ClearParameters and ExecuteBatch run it once per parameter set of a batch.
+	/// the server; ClearParameters clears the bound values before ExecuteBatch runs it once per
+	/// parameter set of a batch.
 	/// </summary>
 	internal class QueryContext
 	{
