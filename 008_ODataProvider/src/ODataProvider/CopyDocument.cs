@@ -27,7 +27,7 @@ namespace ODataProvider
             {
                 var siteUrl = args.GetVariable("siteurl");
                 var file_name = args.GetVariable("documentname");
-                // If newdocumentname is empty by StringHelper.GD, the copy keeps the source
+                // If newdocumentname is null or empty, the copy keeps the source
                 // document's name.
                 var new_file_name = StringHelper.IsNullOrEmpty(args.GetVariable("newdocumentname")) ? file_name : args.GetVariable("newdocumentname");
 
