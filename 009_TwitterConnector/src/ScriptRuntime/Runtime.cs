@@ -85,7 +85,7 @@ namespace Twitter.Connector
     /// <summary>
     /// The options of one request: the format asked for, the mode, the operation's name, the JSONP
     /// callback, the chunk size, the response bytes, the value resolver's source, the pipeline,
-    /// flags and the named options set through Helpers.N.
+    /// flags and the named options set through Helpers.AddOptions.
     /// </summary>
     internal sealed class RequestOptions
     {
