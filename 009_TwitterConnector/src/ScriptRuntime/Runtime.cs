@@ -329,7 +329,7 @@ namespace Twitter.Connector
         public abstract ItemList GetRows();
     }
 
-    /// <summary>The web request being served: M its session, R a path resolved against the script's address.</summary>
+    /// <summary>The web request being served: GetSession its session, ResolvePath a path resolved against the script's address.</summary>
     internal class QueryResult
     {
         internal string Address = "";
