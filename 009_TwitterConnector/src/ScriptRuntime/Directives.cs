@@ -90,7 +90,7 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>The script a definition was read from (cdl: its path).</summary>
+    /// <summary>The script a definition was read from (Path: its path).</summary>
     internal sealed class ScriptSource
     {
         internal string Path;
