@@ -273,7 +273,7 @@ namespace Twitter.Connector
     /// Base of the cache writers: a subclass gives the statement (BuildStatement, @p1 ... for the
     /// columns in order) and its own Execute; BuildCommand makes the command of that statement with a
     /// parameter a column and the table of the rows written, WriteRows writes each row of a result set
-    /// through it (committing every N rows of the request when N is above 0). SchemaManager makes
+    /// through it (committing every RowsPerTransaction rows of the request when that is above 0). SchemaManager makes
     /// and widens the tables of the cache database.
     /// </summary>
     internal abstract class WriteOperationBase
