@@ -33,7 +33,7 @@ namespace ceo190K {
 		/// <summary>The licence check, run on every open.</summary>
 		internal abstract void o();
 
-		/// <summary>Drops the data connection and the properties read from the old string, so that a new connection string takes effect.</summary>
+		/// <summary>Drops the data connection and the properties held for it (avo: those read from the old string and those set by SetConnectionProperty), so that a new connection string takes effect.</summary>
 		internal void E() {
 			if (w != null) {
 				w.Close();
