@@ -23,7 +23,7 @@ namespace ODataProvider
             context.PushKeyword(this);
             try
             {
-                throw new LoopBreakException(node);
+                throw new LoopContinueException(node);
             }
             finally
             {
