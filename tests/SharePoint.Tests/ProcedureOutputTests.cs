@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Data.CData.SharePoint;
+using ODataProvider;
 using Xunit;
 
 namespace SharePoint.Tests
@@ -31,6 +32,23 @@ namespace SharePoint.Tests
             finally
             {
                 File.Delete(file);
+            }
+        }
+
+        [Fact]
+        public void UpdateRoleSendsTheNewName()
+        {
+            using (LocalSharePointServer server = new LocalSharePointServer())
+            {
+                BuilderState input = new BuilderState();
+                input.PutValue("siteurl", server.Url);
+                input.PutValue("authscheme", "NONE");
+                input.PutValue("name", "Readers");
+                input.PutValue("newname", "Viewers");
+                // The local server has no answer for UpdateRoleDefInfo: the request it was sent is what counts.
+                Record.Exception(() => new UpdateRole().Execute(new CommandArguments(input)));
+
+                Assert.Contains(server.Requests, r => r.Body.Contains("<oldRoleName>Readers</oldRoleName>") && r.Body.Contains("<roleName>Viewers</roleName>"));
             }
         }
     }

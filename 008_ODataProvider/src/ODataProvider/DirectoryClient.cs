@@ -534,7 +534,7 @@ namespace ODataProvider
 				role.SetFirstValue(GetResultString("Description"));
 				// Hidden is true only when the comparison with "True" returns 0.
 				role.SetEnabled(((MimeContext)this).Y("True", GetResultString("Hidden"))==0);
-				role.SetFifthValue(GetResultString("Type"));
+				role.SetFourthValue(GetResultString("Type"));
 				permissions.O(GetResultString("BasePermissions"));
 				// "FullMask" is stored as -1; any other text is stored as the numeric value read
 				// from the buffer.
@@ -869,7 +869,7 @@ namespace ODataProvider
 				role.SetThirdValue(GetResultString("Name"));
 				role.SetFirstValue(GetResultString("Description"));
 				role.SetEnabled(((MimeContext)this).Y("True", GetResultString("Hidden"))==0);
-				role.SetFifthValue(GetResultString("Type"));
+				role.SetFourthValue(GetResultString("Type"));
 				permissions.O(GetResultString("BasePermissions"));
 				role.SetByteCount(permissions.X("FullMask") ? -1 : permissions.Y());
 
@@ -931,7 +931,7 @@ namespace ODataProvider
 				role.SetThirdValue(GetResultString("Name"));
 				role.SetFirstValue(GetResultString("Description"));
 				role.SetEnabled(((MimeContext)this).Y("True", GetResultString("Hidden"))==0);
-				role.SetFifthValue(GetResultString("Type"));
+				role.SetFourthValue(GetResultString("Type"));
 				permissions.O(GetResultString("BasePermissions"));
 				role.SetByteCount(permissions.X("FullMask") ? -1 : permissions.Y());
 

@@ -56,11 +56,11 @@ namespace ODataProvider
 		}
 		public void SetFourthValue(string b)
 		{
-			fifthValue.O(b);
+			fourthValue.O(b);
 		}
 		public void SetFifthValue(string b)
 		{
-			fourthValue.O(b);
+			fifthValue.O(b);
 		}
 		public void SetByteCount(long b)
 		{
