@@ -172,7 +172,7 @@ namespace ODataProvider
 							httpManager.xU(settings.ProxyUser);
 						}
 						if (!StringHelper.GD(settings.ProxyPassword)) {
-							httpManager.xU(settings.ProxyPassword);
+							httpManager.xE(settings.ProxyPassword);
 						}
 						if (!StringHelper.GD(settings.ProxySslType)) {
 							if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "auto")) {
