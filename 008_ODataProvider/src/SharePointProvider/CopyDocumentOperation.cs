@@ -39,9 +39,10 @@ public void Execute(ListQueryStatement callContext)
 		IDataNode2 request = DataRowFactory.Create();
 		
 				returnIDFlag = CamlHelpers.ParseBool(callContext.GetInput("ReturnID"), false);
-				// If metadata is to be copied, the copy must return the ID of the new document.
+				// The copy returns the ID of the new document when ReturnID asks for it, and whenever
+				// metadata is to be copied, since the update needs it.
 				int MetadataLength = callContext.GetInputCount("MetadataName");
-				if (MetadataLength > 0)
+				if (MetadataLength > 0 || returnIDFlag)
 					request.AddEntry("ReturnID", "True");
 
 				// Get required properties
