@@ -85,7 +85,7 @@ internal class ListOperationBase
 				for (int col = 0; col < item.ListChildren("*").Length; col++)
 				{
 					string columnName = item.ListChildren("*")[col].ToString();
-					ColumnMapping mapping = (ColumnMapping)columnMap.Get(columnName);
+					ColumnMapping mapping = (ColumnMapping)columnMap.Get(columnName.ToLower());
 					if (mapping == null)
 						throw new ActivityException("The '" + columnName + "' column is not found in table.");
 					if (!fieldNames.Contains(mapping.internalName.ToLower()))
