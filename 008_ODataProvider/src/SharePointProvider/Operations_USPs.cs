@@ -315,6 +315,7 @@ namespace SharePointProvider
 
         internal bool expandRecurrence = false;
 
+        [ThreadStatic]
         private static int b_rows_processed;
 
 		public void Execute(ActionContext procedure)
