@@ -56,7 +56,7 @@ internal class SchemaGenerator : IOperation, INodeSink
 			throw ErrorFactory.Create("SharePoint Exception", "The schema file for the table {0} must be written inside the schema directory.", new object[] { table });
 
 		SqlTextBuilder2 script = new SqlTextBuilder2();
-		script.Append("");
+		script.Append("<mirorel:script xmlns:mirorel=\"http://www.melmetro.com/ns/rsbscript/2\">\n\n");
 		script.Append("  <mirorel:info title=\"" + table + "\" description=\"" + description + ".\">\n\n");
 		bool wroteHeader = false;
 		for (int i = 0; i < columns.Size(); i++)
