@@ -1928,6 +1928,7 @@ namespace ODataProvider
                 if (!flag)
                 {
                     value = http.bK(index).b();
+                    FormCookies.X();
                     FormCookies.K(name);
                     FormCookies.K("=");
                     FormCookies.K(value);

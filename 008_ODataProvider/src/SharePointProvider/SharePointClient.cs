@@ -1044,6 +1044,7 @@ namespace SharePointProvider {
 			string cookieName = http.Pa(index).v();
 			if (responseText.O(cookieName)) {
 				string cookieValue = http.Pa(index).M();
+				FormBasedCookies.a();
 				FormBasedCookies.a(cookieName);
 				FormBasedCookies.a("=");
 				FormBasedCookies.a(cookieValue);
