@@ -25,7 +25,7 @@ namespace SharePointProvider {
             connection.Df("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
             connection.Df("SSLIncludeCertChain=True");
             
-            string authScheme = !CamlHelpers.kn(statement.BQ("")) ? statement.BQ("").ToLower() : "none";
+            string authScheme = !CamlHelpers.kn(statement.BQ("authscheme")) ? statement.BQ("authscheme").ToLower() : "none";
             if(authScheme.Equals("basic")){
                 connection.D(0);
             }else if(authScheme.Equals("digest")){
@@ -152,7 +152,7 @@ namespace SharePointProvider {
             }
             connection.FQ("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
             connection.FQ("SSLIncludeCertChain=True");
-            string authScheme = !CamlHelpers.kn(statement.BQ("")) ? statement.BQ("").ToLower() : "none";
+            string authScheme = !CamlHelpers.kn(statement.BQ("authscheme")) ? statement.BQ("authscheme").ToLower() : "none";
             if(authScheme.Equals("basic")){
                 connection.F(0);
             }else if(authScheme.Equals("digest")){
@@ -280,7 +280,7 @@ namespace SharePointProvider {
             }
             connection.um("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
             connection.um("SSLIncludeCertChain=True");
-            string authScheme = !CamlHelpers.kn(statement.BQ("")) ? statement.BQ("").ToLower() : "none";
+            string authScheme = !CamlHelpers.kn(statement.BQ("authscheme")) ? statement.BQ("authscheme").ToLower() : "none";
             if(authScheme.Equals("basic")){
                 connection.D(0);
             }else if(authScheme.Equals("digest")){
@@ -405,7 +405,7 @@ namespace SharePointProvider {
                 connection.NY("RecordToFile=\"" + recordToFile + "\"");
             }
             connection.NY("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
-            string authScheme = !CamlHelpers.kn(statement.BQ("")) ? statement.BQ("").ToLower() : "none";
+            string authScheme = !CamlHelpers.kn(statement.BQ("authscheme")) ? statement.BQ("authscheme").ToLower() : "none";
             if(authScheme.Equals("basic")){
                 connection.W(0);
             }else if(authScheme.Equals("digest")){
@@ -537,7 +537,7 @@ namespace SharePointProvider {
             connection.Translate("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
             connection.Translate("SSLIncludeCertChain=True");
 
-            string authScheme = !CamlHelpers.kn(statement.BQ("")) ? statement.BQ("").ToLower() : "none";
+            string authScheme = !CamlHelpers.kn(statement.BQ("authscheme")) ? statement.BQ("authscheme").ToLower() : "none";
             if(authScheme.Equals("basic")){
                 connection.SetOptionValue(0);
             }else if(authScheme.Equals("digest")){
