@@ -103,8 +103,8 @@ namespace SharePointProvider {
                 connection.k(statement.BQ("proxy_password"));
                 connection.Di(0);
                 string proxyScheme = "";
-                if(!CamlHelpers.kn(statement.BQ(""))){
-                    proxyScheme = statement.BQ("").ToLower();
+                if(!CamlHelpers.kn(statement.BQ("proxy_authscheme"))){
+                    proxyScheme = statement.BQ("proxy_authscheme").ToLower();
                 }
                 if(proxyScheme.Equals("basic")){
                     connection.L(0);
@@ -231,8 +231,8 @@ namespace SharePointProvider {
                 connection.Fi(statement.BQ("proxy_password"));
                 connection.Fk(0);
                 string proxyScheme = "";
-                if(!CamlHelpers.kn(statement.BQ(""))){
-                    proxyScheme = statement.BQ("").ToLower();
+                if(!CamlHelpers.kn(statement.BQ("proxy_authscheme"))){
+                    proxyScheme = statement.BQ("proxy_authscheme").ToLower();
                 }
                 if(proxyScheme.Equals("basic")){
                     connection.Z(0);
@@ -359,8 +359,8 @@ namespace SharePointProvider {
                 connection.a(statement.BQ("proxy_password"));
                 connection.uu(0);
                 string proxyScheme = "";
-                if(!CamlHelpers.kn(statement.BQ(""))){
-                    proxyScheme = statement.BQ("").ToLower();
+                if(!CamlHelpers.kn(statement.BQ("proxy_authscheme"))){
+                    proxyScheme = statement.BQ("proxy_authscheme").ToLower();
                 }
                 if(proxyScheme.Equals("basic")){
                     connection.P(0);
@@ -484,8 +484,8 @@ namespace SharePointProvider {
                 connection.Np(statement.BQ("proxy_password"));
                 connection.ND(0);
                 string proxyScheme = "";
-                if(!CamlHelpers.kn(statement.BQ(""))){
-                    proxyScheme = statement.BQ("").ToLower();
+                if(!CamlHelpers.kn(statement.BQ("proxy_authscheme"))){
+                    proxyScheme = statement.BQ("proxy_authscheme").ToLower();
                 }
                 if(proxyScheme.Equals("basic")){
                     connection.NS(0);
@@ -616,8 +616,8 @@ namespace SharePointProvider {
                 connection.SetDomain(statement.BQ("proxy_password"));
                 connection.SetRetryCount(0);
                 string proxyScheme = "";
-                if(!CamlHelpers.kn(statement.BQ(""))){
-                    proxyScheme = statement.BQ("").ToLower();
+                if(!CamlHelpers.kn(statement.BQ("proxy_authscheme"))){
+                    proxyScheme = statement.BQ("proxy_authscheme").ToLower();
                 }
                 if(proxyScheme.Equals("basic")){
                     connection.SetLimit(0);
