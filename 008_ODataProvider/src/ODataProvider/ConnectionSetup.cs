@@ -243,7 +243,7 @@ namespace ODataProvider {
       BuilderState request = SessionFactory.CreateSession();
       this.returnId = StringHelper.ToBool(args.GetVariable("ReturnID"),false);
       int metadataCount = args.GetVariableIndex("MetadataName");
-      if (this.returnId) {
+      if (this.returnId || metadataCount > 0) {
         request.PutValue("ReturnID", "True");
       }
       string newLibrary = args.GetVariable("NewLibrary");
