@@ -124,7 +124,7 @@ namespace ODataProvider {
             while (keys.Dn()) {
               string key = (string)keys.DS();
               string columnName = aliasMap.e(key);
-              idents.s(columnName, row.GetValue(columnName));
+              idents.s(key, row.GetValue(columnName));
             }
             batchArray.Add(idents);
           } else {
