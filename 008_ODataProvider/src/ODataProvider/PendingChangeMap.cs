@@ -71,6 +71,10 @@ internal class PendingChangeMap : StringDictionary<SqlTable,OrderedStore<ColumnO
                         FlaggedRowList w = c.Lookup(n);
                         bool x = !w.HasPendingChanges();
                         if (!x) {
+                            // The merged list is a copy, so the stored list keeps only its own conditions.
+                            r = new FlaggedRowList(true);
+                            r.AddRange(o);
+                            l.SetValue(u, r);
                             foreach (ConditionNode y in w) {
                                 r.Add(y);
                             }
