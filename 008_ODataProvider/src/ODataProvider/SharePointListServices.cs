@@ -337,9 +337,9 @@ namespace ODataProvider
 					}
 				}
 				///
-				/// Once the limit amount of rows has been returned we are done.
+				/// Once this row makes the limit amount of rows we are done.
 				///
-				if ((this.maxRows > -1) && (((RowCounter)PushedRows).GetCount() >= maxRows))
+				if ((this.maxRows > -1) && (((RowCounter)PushedRows).GetCount() + 1 >= maxRows))
 				{
 					done = true;
 				}
