@@ -506,7 +506,7 @@ namespace SharePointProvider {
             for (int rowIndex = 0; rowIndex < items.Count(); rowIndex++) {
                 batch.Append("<Method ID=\"");
                 batch.AppendNumber(rowIndex);
-                batch.Append("");
+                batch.Append("\" Cmd=\"");
                 check = (this.moderate == true);
                 if (check) {
                     batch.Append("Moderate");
