@@ -6,8 +6,8 @@ namespace SharePoint.Tests
 {
     /// <summary>
     /// The SharePoint REST reply reader (SoapResponseParser), which hands each entry of a JSON
-    /// reply to its listener, and the service document reader (TablesFeedReader), which keeps the
-    /// start of a feed as a sample.
+    /// reply to its listener, the service document reader (TablesFeedReader), which keeps the
+    /// start of a feed as a sample, and the $metadata reader (ODataMetadataParser).
     /// </summary>
     public class RestReplyReaderTests
     {
@@ -54,6 +54,20 @@ namespace SharePoint.Tests
 
             Assert.True(reader.IsDone());
             Assert.Equal("<feed><title>Tasks</title><entry><title>Write</title></entry>", reader.GetFeedMarkup());
+        }
+
+        [Fact]
+        public void MetadataReadWithoutFunctionsKeepsNoAction()
+        {
+            BuilderState input = new BuilderState();
+            input.PutValue("url", "http://127.0.0.1/sites/test/_api/");
+            ODataMetadataParser parser = new ODataMetadataParser(new CommandArguments(input));
+            char[] metadata = ("<edmx:Edmx Version=\"4.0\" xmlns:edmx=\"http://docs.oasis-open.org/odata/ns/edmx\"><edmx:DataServices><Schema Namespace=\"SP\" xmlns=\"http://docs.oasis-open.org/odata/ns/edm\">"
+                + "<Action Name=\"Recycle\" IsBound=\"true\"><Parameter Name=\"this\" Type=\"SP.List\" /></Action></Schema></edmx:DataServices></edmx:Edmx>").ToCharArray();
+            parser.HandleCharacters(metadata, 0, metadata.Length);
+            parser.FinalizeModel();
+
+            Assert.Empty(Assert.Single(parser.GetMetadata().Items).Functions);
         }
     }
 }

@@ -484,7 +484,7 @@ namespace ODataProvider
 						ColumnInfo3 entitySet=currentSchema.AssociationSets.h(currentSchema.AssociationSets.r()-1);
 						entitySet.Attributes.O(Reader.ParseValue("Path"),Reader.ParseValue("Target"));
 					}
-					else if(getFunctions&&elementName.Equals("Function")||elementName.Equals("Action"))
+					else if(getFunctions&&(elementName.Equals("Function")||elementName.Equals("Action")))
 					{
 						TableInfo2 function=new TableInfo2();
 						function.Name=Reader.ParseValue("Name");
