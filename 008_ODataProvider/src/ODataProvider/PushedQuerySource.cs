@@ -346,10 +346,10 @@ namespace ODataProvider
 			}
 		}
 		/// <summary>
-		/// Hashes of the key values already returned, shared by all slices so a row already
+		/// The key values already returned, shared by all slices so a row already
 		/// returned by an earlier slice is skipped.
 		/// </summary>
-		private HashSet<int> seenKeys = new HashSet<int>();
+		private HashSet<string> seenKeys = new HashSet<string>();
 		private Slice firstSlice;
 		private Slice currentSlice;
 		private EvdeFen.Sql.ColumnInfo[] metadata;
@@ -506,7 +506,7 @@ namespace ODataProvider
 			/// Runs every statement of the slice only while no rows are loaded and the slice is not
 			/// marked exhausted. The first statement's columns serve for all of them.
 			/// </summary>
-			private void Load(HashSet<int> seenKeys)
+			private void Load(HashSet<string> seenKeys)
 			{
 				bool flag = this.rows.G() <= 0 && !this.exhausted;
 				if (flag)
@@ -559,6 +559,7 @@ namespace ODataProvider
 									// hash, null counting as 0; for key hashes 5 and 7 it is
 									// 31*(31+5)+7 = 1123.
 									int num2 = 1;
+									string key = "";
 									for (int j = 0; j < this.columns.Length; j++)
 									{
 										object value = resultSet.GetValue(j);
@@ -567,6 +568,7 @@ namespace ODataProvider
 										if (flag)
 										{
 											num2 = 31 * num2 + ((value == null) ? 0 : value.GetHashCode());
+											key += (value == null) ? "-" : value.ToString().Length + ":" + value;
 										}
 									}
 									// A hash still at 1 is treated as having no key, and such rows
@@ -579,13 +581,12 @@ namespace ODataProvider
 									}
 									else
 									{
-										// Rows whose keys give the same hash count as repeats,
-										// even when the key values differ.
-										flag = !seenKeys.Contains(num2);
+										// Rows whose key values are the same count as repeats.
+										flag = !seenKeys.Contains(key);
 										if (flag)
 										{
 											this.rows.Add(array);
-											seenKeys.Add(num2);
+											seenKeys.Add(key);
 										}
 									}
 								}
@@ -650,7 +651,7 @@ namespace ODataProvider
 				}
 				return result;
 			}
-			public bool Open(HashSet<int> seenKeys)
+			public bool Open(HashSet<string> seenKeys)
 			{
 				// Loads the rows first, then resets the position to before the first row; always
 				// returns true, even when nothing was loaded.
