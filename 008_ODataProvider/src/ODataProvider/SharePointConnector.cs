@@ -96,7 +96,7 @@ namespace ODataProvider{
 						handler.SetRequestBody(data);
 						handler.ExecuteMethod("POST");
 					}else{
-						ErrorMessages.CreateError("SharePoint Exception", "The " + method + " method is not supported.", new object[0]);
+						throw ErrorMessages.CreateError("SharePoint Exception", "The " + method + " method is not supported.", new object[0]);
 					}
 				}
 			}catch (CompileException ex){
