@@ -150,5 +150,20 @@ namespace SharePoint.Tests
                 Assert.Contains("embedded client credentials", Assert.ThrowsAny<Exception>(() => PublicClassTests.Run(connection, "EXEC GetOAuthAccessToken")).Message);
             }
         }
+
+        [Fact]
+        public void ARefusedRequestOfAListsFieldsIsAnError()
+        {
+            using (LocalSharePointServer server = PublicClassTests.TasksServer())
+            {
+                server.BasicCredentials = "ann:p@ss";
+                BuilderState input = new BuilderState();
+                input.PutValue("siteurl", server.Url);
+                input.PutValue("user", "ann");
+                input.PutValue("password", "wrong");
+                input.PutValue("list", "Tasks");
+                Assert.Contains("401", Assert.ThrowsAny<Exception>(() => new ListFieldsActivity().Execute(new CommandArguments(input))).Message);
+            }
+        }
     }
 }

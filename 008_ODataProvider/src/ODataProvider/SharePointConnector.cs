@@ -109,6 +109,7 @@ namespace ODataProvider{
 						throw ex;
 					}
 				}
+				throw ex;
 			}finally{
 				flag = handler != null;
 				if (flag){
