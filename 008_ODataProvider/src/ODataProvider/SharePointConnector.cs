@@ -133,7 +133,7 @@ namespace ODataProvider{
 		private HttpRequest CreateRequest(CommandArguments args, string url){
 			HttpRequest result = new HttpRequest(args.GetVariables());
 			result.lQ("SSLIncludeCertChain=True");
-			string a = !StringHelper.IsNullOrEmpty(args.GetVariable("")) ? args.GetVariable("").ToLower() : "none";
+			string a = !StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
 			bool flag = a.Equals("negotiate");
 			if (flag){
 				result.lQ("AllowNTLMFallback=True");
