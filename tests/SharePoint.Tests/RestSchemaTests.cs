@@ -152,6 +152,24 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AnAttachmentOfASubsiteIsDownloadedByItsPathBelowTheSubsite()
+        {
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".txt");
+            using (LocalSharePointServer server = PublicClassTests.TasksServer())
+            using (SharePointConnection connection = new SharePointConnection("Schema=REST;URL=" + server.Url + "sub/;OAuth Access Token=tok;"))
+            {
+                server.Files["/sites/test/sub/lists/tasks/attachments/1/a.txt"] = "hello";
+                using (SharePointDataReader reader = PublicClassTests.Run(connection, "EXEC DownloadAttachment @File = '" + file + "', @RemoteFile = '/Lists/Tasks/Attachments/1/a.txt'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Success", reader["Result"]);
+                }
+                Assert.Equal("hello", System.IO.File.ReadAllText(file));
+                System.IO.File.Delete(file);
+            }
+        }
+
+        [Fact]
         public void ARefusedRequestOfAListsFieldsIsAnError()
         {
             using (LocalSharePointServer server = PublicClassTests.TasksServer())

@@ -43,8 +43,7 @@ namespace ODataProvider{
 			string result;
 			if (flag)
 			{
-				string[] array = StringHelper.je(a, true, "/");
-				string text = array[array.Length - 1];
+				string text = a.Substring(a.ToLower().IndexOf("/sites/") + "/sites/".Length);
 				result = "/sites/" + text;
 			}
 			else
