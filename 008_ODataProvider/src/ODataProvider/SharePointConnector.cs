@@ -105,8 +105,6 @@ namespace ODataProvider{
 					flag = StringHelper.IsNullOrEmpty(ex.G()) && this.pendingError != null;
 					if (flag){
 						throw this.pendingError;
-					}else{
-						throw ex;
 					}
 				}
 				throw ex;
