@@ -169,7 +169,7 @@ namespace GoogleSheets
                             continue;
                         }
                         
-                        fieldName = query.StripPrefix(query.GetNodeLocalName(nodeIndex - 1));
+                        fieldName = query.StripPrefix(nodeName);
                         
                         flag = fieldName.Equals(column);
                         if (flag)
