@@ -290,6 +290,11 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    ''' <summary>The captures of the picture file that the add-in's log shows.</summary>
+    Private Function CaptureCount(ByVal Picture As String) As Integer
+        Return _AddIn.LogText().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("CaptureWebpageThread saving as " & Picture))
+    End Function
+
     ''' <summary>
     ''' A web image refreshing every 50 ms whose capture takes longer (held here at its first log
     ''' line) is captured once, not once a tick: one picture replaces the shape.
@@ -300,8 +305,7 @@ Public Class RibbonJobTests
         Dim Picture As String = Path.Combine(Path.GetTempPath(), "RibbonJobTests.jpg")
         File.WriteAllText(Picture, "")
         Dim Web As New Runtime.WebsiteImage(False, _Pres.FullName, Pic, "http://localhost/", Picture, False, 800, 600, 30, 0, True, False, False, True, 0.05)
-        Dim Captures As Func(Of Integer) = Function() _AddIn.LogText().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("CaptureWebpageThread saving as " & Picture))
-        Dim Before As Integer = Captures()
+        Dim Before As Integer = CaptureCount(Picture)
         SyncLock PPLIB.Logging
             Web.Alive = True
             Threading.Thread.Sleep(600)
@@ -312,7 +316,7 @@ Public Class RibbonJobTests
             Threading.Thread.Sleep(50)
         Next
         Threading.Thread.Sleep(1000)
-        Assert.Equal(Before + 1, Captures())
+        Assert.Equal(Before + 1, CaptureCount(Picture))
         Assert.Equal(Pic.Id + 1, Web.Shape.Id)
         Assert.Equal(2, _Pres.Slides(1).Shapes.Count)
         _Pres.Close()
@@ -327,16 +331,15 @@ Public Class RibbonJobTests
         File.WriteAllText(Picture, "")
         Dim Pic As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddPicture(Picture, MsoTriState.msoTrue, MsoTriState.msoFalse, 10, 60, 100, 80)
         Dim Web As New Design.WebsiteImage(_Pres, Pic, "") With {.URL = "http://localhost/", .PictureFilename = Picture, .RefreshContinuously = True, .RefreshRate = 0.05}
-        Dim Captures As Func(Of Integer) = Function() _AddIn.LogText().Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("CaptureWebpageThread saving as " & Picture))
-        Dim Before As Integer = Captures()
+        Dim Before As Integer = CaptureCount(Picture)
         _Pres.SlideShowSettings.Run()
         Threading.Thread.Sleep(500)
         _Pres.SlideShowWindow.View.Exit()
         Threading.Thread.Sleep(300)
-        Dim Ended As Integer = Captures()
+        Dim Ended As Integer = CaptureCount(Picture)
         Threading.Thread.Sleep(500)
         Assert.True(Ended > Before)
-        Assert.Equal(Ended, Captures())
+        Assert.Equal(Ended, CaptureCount(Picture))
         _Pres.Close()
     End Sub
 
