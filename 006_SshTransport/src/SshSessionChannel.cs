@@ -121,7 +121,7 @@ internal sealed class SshSessionChannel : ChannelBase {
   }
   public void SendData(byte[] buffer, int index, int count) {
     if (this.transport == null) return;
-    // Picks the send path from the transport's T() value: windowed sending when it is 0 or less,
+    // Picks the send path from the transport's GetTimeout() value: windowed sending when it is 0 or less,
     // chunked sending otherwise.
     if (this.transport.GetTimeout() <= 0) {
       this.transport.SendChannelWindowed(this, buffer, index, count);

@@ -361,7 +361,7 @@ namespace Twitter.Connector {
                         }
                     }
 
-                    // vals.U() runs after the session rows have been appended, so it covers those
+                    // vals.SortByPropertyName() runs after the session rows have been appended, so it covers those
                     // rows too.
                     vals.SortByPropertyName();
 
@@ -1084,7 +1084,7 @@ namespace Twitter.Connector {
         }
 
         /// <summary>
-        /// Builds one row for each task returned by QueryStatsRegistry.B for the given connection id and task id.
+        /// Builds one row for each task returned by QueryStatsRegistry.Find for the given connection id and task id.
         /// </summary>
         private IResultSink<ExecutionContext2> GetQueryStatsRows(string connectionId, string id) {
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();

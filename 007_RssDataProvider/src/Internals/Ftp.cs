@@ -230,7 +230,7 @@ namespace RssDataProvider
         public ThrottledWriteStream(IStreamBase inner) : base(inner) { }
     }
 
-    /// <summary>A listing pattern: Q matches a line, N replaces text.</summary>
+    /// <summary>A listing pattern: Match matches a line, Replace replaces text.</summary>
     internal sealed class ListRegex
     {
         private readonly Regex regex;
