@@ -182,7 +182,7 @@ namespace GoogleCalendarProvider
                 String sensitiveParams;
                 if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(sensitiveParams = b.getValue("sensitiveurlparams")))) {
                     SetSensitiveParams(sensitiveParams);
-                    if (this.userDomain != null && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(this.userDomain, "basic")) {
+                    if (this.authType != null && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(this.authType, "basic")) {
                         sensitiveHeaders.Add("Authorization");
                     }
                 }

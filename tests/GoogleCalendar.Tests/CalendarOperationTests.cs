@@ -37,5 +37,16 @@ namespace GoogleCalendar.Tests
                 Assert.Equal(new[] { "work@example.com", "team@example.com", "home@example.com" }, context.getRows().Select(r => r.getValue("calendarid")).ToArray());
             }
         }
+
+        /// <summary>A request with Basic authentication and sensitive URL parameters counts its Authorization header among the sensitive ones.</summary>
+        [Fact]
+        public void BasicAuthenticationMarksTheAuthorizationHeaderSensitive()
+        {
+            HttpHeaderSet settings = new HttpHeaderSet();
+            settings.setValue("authentication", "basic");
+            settings.setValue("sensitiveurlparams", "password");
+
+            Assert.Contains("Authorization", new RequestConfig(settings).GetSensitiveHeaders());
+        }
     }
 }
