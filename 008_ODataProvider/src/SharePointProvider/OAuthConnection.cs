@@ -55,7 +55,6 @@ namespace SharePointProvider
 				AcquireAccessToken();
 				Connection.WriteLog("_persist_oauthaccesstoken: [*****], _persist_oauthaccesstokensecret: [*****], _persist_token_timestamp: [" + GetConnectionProperty("_persist_token_timestamp") + "], _persist_oauthexpiresin: [" + GetConnectionProperty("_persist_oauthexpiresin") + "], _persist_oauthrefreshtoken: [*****]", 5);
 			}
-			if(NextAccess!=null) NextAccess.Connect();
 		}
 
 		public void OnNextPage() {
