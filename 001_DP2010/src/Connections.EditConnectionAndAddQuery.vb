@@ -528,7 +528,7 @@ Partial Public Class Connections
                     End If
 
                     'Add new connection
-                    nc = New DP2010.DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, NewConnectionNumber, "", enumConnectionLevel.Query, CurrentDataConnection.ID)
+                    nc = New DP2010.DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, NewConnectionNumber, "", enumConnectionLevel.Query, If(CurrentDataConnection.Level = enumConnectionLevel.Connection, CurrentDataConnection.ID, CurrentDataConnection.ConnectionID))
 
                     If Not CurrentDataConnection Is Nothing Then
                         ' Type and settings come from the selected node's DataConnection, which is

@@ -105,6 +105,20 @@ Public Class ConnectionDialogTests
         f.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' A query added while a query is selected goes beside it, under the same connection.
+    ''' </summary>
+    <Fact>
+    Public Sub AQueryAddedBesideAQueryBelongsToItsConnection()
+        Dim f As New Connections
+        f.DataConnections = New List(Of DataServer.DataConnection) From {NewConnection(DataServer.enumConnectionTypes.Twitter, DataServer.enumConnectionLevel.Connection),
+            New DataServer.DataConnection(_Pres, 8, "", DataServer.enumConnectionLevel.Query, 7) With {.Type = DataServer.enumConnectionTypes.Twitter}}
+        f.TreeViewConnections.SelectedNode = f.TreeViewConnections.Nodes("Twitter").Nodes(0).Nodes(0)
+        GetType(Connections).GetMethod("AddQuery", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, Nothing)
+        Assert.Equal(7.0, CType(f.TreeViewConnections.SelectedNode.Tag, DataServer.DataConnection).ConnectionID)
+        f.Dispose()
+    End Sub
+
     <Fact>
     Public Sub TheSQLServerDialogAsksForAUserNameOnlyWithoutWindowsAuthentication()
         Dim d As New DatabaseSQLServer With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftSQLServer, DataServer.enumConnectionLevel.Connection), .Server = "127.0.0.1"}
