@@ -1,5 +1,6 @@
 using System;
 using ceo190K;
+using EvdeFen.Sql;
 using Xunit;
 
 namespace Exchange.Tests {
@@ -28,6 +29,12 @@ namespace Exchange.Tests {
 
 				Assert.Equal("POST Items(1)", Assert.Single(graph.Requests));
 			}
+		}
+
+		[Fact]
+		public void CountIsTakenOnATableWithoutATableKind() {
+			SqlColumn count = SqlParser.Parse("SELECT COUNT(*) FROM [Items]").GetStatement().GetColumns().Get(0);
+			Assert.True(new QueryCapabilityEvaluator().Ub(count));
 		}
 	}
 }

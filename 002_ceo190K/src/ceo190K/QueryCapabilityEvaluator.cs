@@ -152,7 +152,7 @@ namespace ceo190K {
 						supported = true;
 					}
 					else {
-						check = !supported || !AL.EqualsIgnoreCase(formula.GetColumnName(), "count") || !tableKind.Equals("navigation_set");
+						check = !supported || !AL.EqualsIgnoreCase(formula.GetColumnName(), "count") || !"navigation_set".Equals(tableKind);
 						if (!check) {
 							supported = false;
 						}
