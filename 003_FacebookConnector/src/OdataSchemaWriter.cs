@@ -508,28 +508,28 @@ namespace FacebookConnector
                 skip = !dataType.Equals("int") && !dataType.Equals("integer");
                 if (!skip)
                 {
-                    dataType = "System.Nullable'1[System.Int32]";
+                    dataType = "System.Nullable`1[System.Int32]";
                 }
                 else
                 {
                     skip = !dataType.Equals("boolean");
                     if (!skip)
                     {
-                        dataType = "System.Nullable'1[System.Boolean]";
+                        dataType = "System.Nullable`1[System.Boolean]";
                     }
                     else
                     {
                         skip = !dataType.Equals("double");
                         if (!skip)
                         {
-                            dataType = "System.Nullable'1[System.Double]";
+                            dataType = "System.Nullable`1[System.Double]";
                         }
                         else
                         {
                             skip = !dataType.Equals("datetime") && !dataType.Equals("data");
                             if (!skip)
                             {
-                                dataType = "System.Nullable'1[System.DateTime]";
+                                dataType = "System.Nullable`1[System.DateTime]";
                             }
                             else
                             {

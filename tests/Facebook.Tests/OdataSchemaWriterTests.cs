@@ -7,8 +7,7 @@ namespace Facebook.Tests
     /// <summary>The table's model file (an .ect) written from the table's schema item.</summary>
     public class OdataSchemaWriterTests
     {
-        [Fact]
-        public void TheEntityIsNamedAfterTheTable()
+        private static string Model(string column, string dataType)
         {
             ExecutionContext context = new ExecutionContext();
             context.aqn = new ByteStream();
@@ -16,14 +15,25 @@ namespace Facebook.Tests
             table.Set("odata:link", "http://localhost/api.rsc/Pages");
             table.Set("odata:appname", "Facebook");
             table.Set("odata:table", "Pages");
-            table.Set("odata:cprimaryKey", "ID");
-            table.Set("odata:cname", "ID");
-            table.Set("odata:cdatatype", "string");
+            table.Set("odata:cprimaryKey", column);
+            table.Set("odata:cname", column);
+            table.Set("odata:cdatatype", dataType);
             OdataSchemaWriter writer = new OdataSchemaWriter();
             writer.WriteSchema(context);
             writer.Process(context, table);
-            string model = Encoding.UTF8.GetString(context.aqn.k());
-            Assert.Contains("<Entity Name=\"Pages\" DefaultDisplayName=\"Pages\" Namespace=\"Facebook OData Schema\"", model);
+            return Encoding.UTF8.GetString(context.aqn.k());
+        }
+
+        [Fact]
+        public void TheEntityIsNamedAfterTheTable()
+        {
+            Assert.Contains("<Entity Name=\"Pages\" DefaultDisplayName=\"Pages\" Namespace=\"Facebook OData Schema\"", Model("ID", "string"));
+        }
+
+        [Fact]
+        public void AnIntColumnIsTypedAsANullableInt32()
+        {
+            Assert.Contains("TypeName=\"System.Nullable`1[System.Int32]\"", Model("Likes", "int"));
         }
     }
 }
