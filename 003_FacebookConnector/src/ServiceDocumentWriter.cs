@@ -78,6 +78,7 @@ namespace FacebookConnector
         for (int i = 0; i < keys.y(); i++)
         {
           key = (string) keys.V(i);
+          prefix = "";
 
           int pos = key.IndexOf (':');
 
@@ -96,7 +97,7 @@ namespace FacebookConnector
         }
 
         if (found)
-          WriteCollection (row.GetValue (prefix + ":" + key));
+          WriteCollection (row.GetValue (prefix.Length > 0 ? prefix + ":" + key : key));
       }
 
       this.FlushResponse(context);

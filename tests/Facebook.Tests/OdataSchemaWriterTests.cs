@@ -35,5 +35,16 @@ namespace Facebook.Tests
         {
             Assert.Contains("TypeName=\"System.Nullable`1[System.Int32]\"", Model("Likes", "int"));
         }
+
+        [Fact]
+        public void TheServiceDocumentNamesTheCollectionOfAnUnprefixedTitle()
+        {
+            ExecutionContext context = new ExecutionContext();
+            context.aqn = new ByteStream();
+            ResultRow row = new ResultRow();
+            row.Set("title", "Pages");
+            new ServiceDocumentWriter().WriteCollections(context, row);
+            Assert.Contains("<collection href=\"Pages\">", Encoding.UTF8.GetString(context.aqn.k()));
+        }
     }
 }
