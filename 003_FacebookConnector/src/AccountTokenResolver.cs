@@ -67,46 +67,57 @@ namespace FacebookConnector
             cacheExpiry = (long)TimeSpan.FromTicks(DateTime.UtcNow.AddHours(1.0).Ticks - new DateTime(1970, 1, 1).Ticks).TotalMinutes;
 
             bool hasMore = true;
-            while (hasMore)
+            try
             {
-                IParameterBag[] accounts = ((CommandRunner)model).RunOperation(new RelationSearch(), metadataFolderInfo);
-                string nextPage = "";
-                for (int i = 0; i < accounts.Length; i++)
+                while (hasMore)
                 {
-                    IParameterBag account = accounts[i];
-                    string userName = account.GetValue("username");
-                    string accessToken = account.GetValue("access_token");
-                    string id = account.GetValue("id");
-
-                    if(!Strings.IsNullOrEmpty(userName))
+                    IParameterBag[] accounts = ((CommandRunner)model).RunOperation(new RelationSearch(), metadataFolderInfo);
+                    string nextPage = "";
+                    for (int i = 0; i < accounts.Length; i++)
                     {
-                        userName = userName.ToLower();
-                        tokensByUserName.k(userName, accessToken);
+                        IParameterBag account = accounts[i];
+                        string userName = account.GetValue("username");
+                        string accessToken = account.GetValue("access_token");
+                        string id = account.GetValue("id");
+
+                        if(!Strings.IsNullOrEmpty(userName))
+                        {
+                            userName = userName.ToLower();
+                            tokensByUserName.k(userName, accessToken);
+                        }
+
+                        tokensById.k(id, accessToken);
+
+                        if(!Strings.IsNullOrEmpty(account.GetValue("Nextpage")))
+                        {
+                            nextPage = account.GetValue("Nextpage");
+                        }
                     }
 
-                    tokensById.k(id, accessToken);
-
-                    if(!Strings.IsNullOrEmpty(account.GetValue("Nextpage")))
+                    if (nextPage.Equals(""))
                     {
-                        nextPage = account.GetValue("Nextpage");
+                        hasMore = false;
                     }
-                }
+                    else
+                    {
+                        metadataFolderInfo.Set("URL", nextPage);
+                    }
 
-                if (nextPage.Equals(""))
-                {
-                    hasMore = false;
                 }
-                else
-                {
-                    metadataFolderInfo.Set("URL", nextPage);
-                }
-
             }
-            metadataFolderInfo.Set("Fields", fields);
-            metadataFolderInfo.Set("Target", target);
-            metadataFolderInfo.Set("RelationType", relationType);
-            metadataFolderInfo.Set("URL", url);
-            metadataFolderInfo.Set("Limit", limit);
+            catch
+            {
+                cacheExpiry = 0;
+                throw;
+            }
+            finally
+            {
+                metadataFolderInfo.Set("Fields", fields);
+                metadataFolderInfo.Set("Target", target);
+                metadataFolderInfo.Set("RelationType", relationType);
+                metadataFolderInfo.Set("URL", url);
+                metadataFolderInfo.Set("Limit", limit);
+            }
         }
 
         public static string GetCacheState(long minutesOffset)

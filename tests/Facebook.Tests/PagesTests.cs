@@ -236,6 +236,24 @@ namespace Facebook.Tests
             }
         }
 
+        [Fact]
+        public void AFailedAccountReadIsReadAgainAndPutsTheInputsBack()
+        {
+            int calls = 0;
+            using (LocalGraphServer server = new LocalGraphServer(r => ++calls == 1 ? "{\"error\":{\"message\":\"Try later\"}}" : "{\"data\":[{\"id\":\"42\",\"username\":\"OurPage\",\"access_token\":\"token-of-42\"}]}"))
+            {
+                ConnectionSession session = Session(server);
+                AccountTokenResolver resolver = new AccountTokenResolver();
+                ResultRow inputs = Inputs(server);
+                inputs.Set("ID", "42");
+                inputs.Set("RelationType", "posts");
+                Assert.ThrowsAny<Exception>(() => resolver.ResolveAccessToken(Context(session, null, null), inputs));
+                Assert.Equal("posts", inputs.GetValue("RelationType"));
+                resolver.ResolveAccessToken(Context(session, null, null), inputs);
+                Assert.Equal("token-of-42", inputs.GetValue("AccessToken"));
+            }
+        }
+
         /// <summary>An ad account request whose answer reports the account's usage.</summary>
         private sealed class UsageRequest : IRequestHandler
         {
