@@ -647,6 +647,8 @@ namespace FacebookConnector {
 					this.Connection.tY("Failed refreshing access token, attempting to get a new token.", 1);
 					this.RequestNewToken(false);
 				}
+				else
+					throw;
 			}
 		}
 

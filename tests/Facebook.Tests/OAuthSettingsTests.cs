@@ -37,5 +37,27 @@ namespace Facebook.Tests
             Assert.Equal("TUNNEL", settings.ProxySslType());
             Assert.Equal("NTLM", settings.ProxyHeader());
         }
+
+        [Fact]
+        public void AFailedRefreshInRefreshModeIsReported()
+        {
+            // InitiateOAuth=REFRESH with a refresh token and no access token: the refresh script refuses.
+            string folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName());
+            System.IO.Directory.CreateDirectory(folder);
+            System.IO.File.WriteAllText(System.IO.Path.Combine(folder, "GetOAuthAccessToken.mirorel"), "");
+            System.IO.File.WriteAllText(System.IO.Path.Combine(folder, "RefreshOAuthAccessToken.mirorel"), "<api:throw code=\"401\" desc=\"The refresh token has expired.\" />");
+            ConnectionProperties properties = new ConnectionProperties();
+            properties.Set("Location", folder);
+            properties.Set("InitiateOAuth", "REFRESH");
+            properties.Set("OAuthClientId", "client");
+            properties.Set("OAuthClientSecret", "secret");
+            properties.Set("OAuthRefreshToken", "refresh");
+            properties.Set("OAuthSettingsLocation", "memory://refresh-mode");
+            ConnectionSession session = new DefaultProviderConnection("test");
+            session.Configure(properties);
+            OAuthConnection oauth = new OAuthConnection(session, new ParameterBindingAccess(session, new MetadataConnection(session, null)));
+            System.Exception e = Assert.ThrowsAny<System.Exception>(() => oauth.EnsureAuthenticated());
+            Assert.Contains("The refresh token has expired.", e.Message);
+        }
     }
 }
