@@ -2045,7 +2045,7 @@ namespace GoogleSheets {
                 else {
                   ae = !(n(ac.W(), "svg") == 0);
                   if (!ae) {
-                    aa.K("");
+                    aa.K("image/svg+xml");
                   }
                   else {
                     throw new ComponentException(202, "Invalid value set for DrawingsExportFormat setting.");

@@ -229,5 +229,20 @@ namespace GoogleSheets.Tests {
 				Assert.Equal(File, System.Text.Encoding.UTF8.GetString(sink.q()));
 			}
 		}
+
+		/// <summary>A drawing downloaded with the svg export format is exported as image/svg+xml.</summary>
+		[Fact]
+		public void TheDriveClientExportsADrawingAsSvg() {
+			const string Drawing = "{\"id\":\"d1\",\"name\":\"d\",\"mimeType\":\"application/vnd.google-apps.drawing\"}";
+			using (LocalSheetsServer server = new LocalSheetsServer(target => target.StartsWith("/drive/v3/files/d1/export?") ? "<svg/>" : Drawing)) {
+				DriveFileClient client = new DriveFileClient(null, null);
+				client.Config("HostName=http://127.0.0.1:" + server.Port);
+				client.Config("DrawingsExportFormat=svg");
+				client.SetDownloadStream(new MemoryOutputSink());
+				client.DownloadFile("d1", "");
+
+				Assert.Contains(server.Requests, r => r.StartsWith("GET /drive/v3/files/d1/export?") && r.Contains("image%2Fsvg%2Bxml"));
+			}
+		}
 	}
 }
