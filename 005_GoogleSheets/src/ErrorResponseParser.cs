@@ -54,7 +54,7 @@ namespace GoogleSheets
         TextBuilder builder = new TextBuilder();
         if(null != errorCodes){
 			code = errorCodes.K(0);
-			int count = (errorMessages.m() > errorCodes.m()) ? errorMessages.m() : errorCodes.m();
+			int count = errorMessages.m();
 			for (int i = 0; i < count; i++) {
 				string errorCode = errorCodes.K(i);
 				string message = errorMessages.K(i);

@@ -27,6 +27,13 @@ namespace GoogleSheets.Tests {
 			Assert.Contains("NOT_FOUND.", error.Message);
 		}
 
+		/// <summary>A response with more codes than messages gives each message with its code.</summary>
+		[Fact]
+		public void MoreCodesThanMessagesGiveTheMessages() {
+			ApiException error = Read("/json/error/code", "400", "/json/error/message", "Bad range", "/json/error/code", "400");
+			Assert.Equal("[400] Bad range. ", error.Message);
+		}
+
 		[Fact]
 		public void RateLimitIsTheErrorThatIsRetried() {
 			ApiException error = Read("/json/error/code", "429", "/json/error/message", "Quota exceeded", "/json/error/status", "RESOURCE_EXHAUSTED");
