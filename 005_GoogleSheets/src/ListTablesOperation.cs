@@ -63,7 +63,7 @@ namespace GoogleSheets {
 			// through Drive searches that this mode cannot use.
 			if (!ErrorContext.fY(InputItem.GetEntry("APIKey")))
 			{
-				if (ErrorContext.fY(spreadsheetSetting))
+				if (ErrorContext.fY(spreadsheetSetting) && ErrorContext.fY(u.GetConnectionProperty("SpreadsheetId")))
 				{
 					throw ErrorMessages.CreateException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
 				}

@@ -47,6 +47,16 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>With an API key, the spreadsheet ids given in the SpreadsheetId property list the tables of those spreadsheets.</summary>
+		[Fact]
+		public void TablesOfTheSpreadsheetIdPropertyAreListedWithAnApiKey() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target => target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				TableInfo[] tables = Connect(server, "APIKey", "test-key", "SpreadsheetId", Id).GetTables(null, null, null);
+
+				Assert.Contains("Budget_Sheet1", tables.Select(t => t.GetTableName()));
+			}
+		}
+
 		/// <summary>Connections of the same settings share the metadata cache: the second lists its tables without asking the service again.</summary>
 		[Fact]
 		public void ASecondConnectionOfTheSameSettingsListsTablesFromTheMetadataCache() {
