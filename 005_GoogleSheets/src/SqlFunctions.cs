@@ -765,7 +765,7 @@ internal class DateTime2FromPartsFunction : FunctionBase, IFunction // DateTime2
         {
             int i = P - fs.Length;
             while (i-- > 0)
-                fs += "0";
+                fs = "0" + fs;
         }
         else
         {

@@ -78,5 +78,11 @@ namespace GoogleSheets.Tests {
 			NotSupportedException refused = Assert.Throws<NotSupportedException>(() => Select("SELECT Name FROM [Budget_Sheet1] WHERE City = 'Rome' UNION SELECT Name FROM [Budget_Sheet1] WHERE Age > 50", null));
 			Assert.Equal("The UNION is not evaluated in memory.", refused.Message);
 		}
+
+		/// <summary>DATETIME2FROMPARTS puts a fraction of fewer digits than the precision after leading zeros.</summary>
+		[Fact]
+		public void DateTime2FromPartsPadsAShortFractionOnTheLeft() {
+			Assert.Equal("2020-01-02 03:04:05.0000005", new DateTime2FromPartsFunction().Evaluate(new[] { "2020", "1", "2", "3", "4", "5", "5", "7" }));
+		}
 	}
 }
