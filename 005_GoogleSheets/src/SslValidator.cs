@@ -287,7 +287,7 @@ namespace GoogleSheets
 				  writer.WriteFormat(5, "[SSLStatus]: {1}", new string[] { this.Config.GetInput("connectionid"), status });
 			  }
 		  }
-	  } catch (ApiException) {
+	  } catch (Exception) {
 	  }
 	}
 

@@ -240,6 +240,18 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>The SSL status holder (the Drive connection's base) keeps a status when its log file cannot be opened, and leaves the log out.</summary>
+		[Fact]
+		public void AnSslStatusIsKeptWhenTheLogFileCannotBeOpened() {
+			Item settings = new Item();
+			settings.AddEntry("logfile", System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"), "ssl.log"));
+			SslValidator validator = new SslValidator();
+			validator.Config = new RequestContext(settings);
+			validator.AddStatus("OK");
+
+			Assert.Equal(1, validator.StatusCodes.R());
+		}
+
 		/// <summary>A drawing downloaded with the svg export format is exported as image/svg+xml.</summary>
 		[Fact]
 		public void TheDriveClientExportsADrawingAsSvg() {
