@@ -85,13 +85,13 @@ namespace GoogleSheets
             // Parts are not zero-padded; hour 9, minute 5, second 3 gives "9:5:3".
             string result = hour + ":" + minute + ":" + seconds;
             string fractionText = fractions + "";
-            // Shorter fraction digits are padded on the right to the precision; fractions 5 with
-            // precision 3 gives "500".
+            // Shorter fraction digits are padded on the left to the precision; fractions 5 with
+            // precision 3 gives "005".
             if (precision > fractionText.Length)
             {
                 for (int i = precision - fractionText.Length; i > 0; i--)
                 {
-                    fractionText += "0";
+                    fractionText = "0" + fractionText;
                 }
             }
             else if (precision <= 0)

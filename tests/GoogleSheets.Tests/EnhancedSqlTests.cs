@@ -84,5 +84,11 @@ namespace GoogleSheets.Tests {
 		public void DateTime2FromPartsPadsAShortFractionOnTheLeft() {
 			Assert.Equal("2020-01-02 03:04:05.0000005", new DateTime2FromPartsFunction().Evaluate(new[] { "2020", "1", "2", "3", "4", "5", "5", "7" }));
 		}
+
+		/// <summary>TIMEFROMPARTS puts a fraction of fewer digits than the precision after leading zeros.</summary>
+		[Fact]
+		public void TimeFromPartsPadsAShortFractionOnTheLeft() {
+			Assert.Equal("9:5:3.005", new TimeFromPartsFunction().Evaluate(new[] { "9", "5", "3", "5", "3" }));
+		}
 	}
 }
