@@ -3489,12 +3489,14 @@ namespace SshTransport
 		}
 
 		/// <summary>
-		/// Processes queued packets until the queue is empty or a packet is not handled.
+		/// Processes queued packets until the queue is empty or a packet is not handled; that
+		/// packet stays queued for the caller waiting for it.
 		/// </summary>
 		private void ProcessQueuedPackets()
 		{
 			SshPacket packet;
 			object monitor;
+			bool unhandled = false;
 			System.Threading.Monitor.Enter(monitor = dnx);
 			try
 			{
@@ -3505,12 +3507,16 @@ namespace SshTransport
 						packet = (SshPacket) pendingPackets.GetAt(0);
 						if (!ProcessMessage(packet))
 						{
+							unhandled = true;
 							return;
 						}
 					}
 					finally
 					{
-						pendingPackets.RemoveAt(0);
+						if (!unhandled)
+						{
+							pendingPackets.RemoveAt(0);
+						}
 					}
 				}
 			}

@@ -114,6 +114,20 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AReplyQueuedDuringKeyExchangeStaysQueuedForItsReaderAfterNewKeys()
+        {
+            // A channel open confirmation that arrived during a key exchange is replayed after
+            // SSH_MSG_NEWKEYS; the transport does not handle it itself, so its reader must still find it.
+            SshClientSession session = new SshClientSession(null, null);
+            session.KeyExchangeState = 4;
+            SshPacket reply = new SshPacket(new byte[] { 91, 0, 0, 0, 0, 0, 0, 0, 0 });
+            System.Collections.IList queue = (System.Collections.IList)typeof(SshTransportBase).GetField("pendingPackets", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(session);
+            queue.Add(reply);
+            typeof(SshTransportBase).GetMethod("ProcessQueuedPackets", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(session, null);
+            Assert.Same(reply, Assert.Single(queue));
+        }
+
+        [Fact]
         public void AReceivedAesGcmPacketLongerThanTheTransportTakesIsRefusedBeforeItsBufferIsMade()
         {
             // A 16 MB length field: the transport takes packets of at most 1 MB plus 64 KB.
