@@ -219,6 +219,10 @@ internal sealed class FtpSession : FtpClientBase {
 				userPassword = credentialParts.Length > 1 ? credentialParts[1] : "";
 			}
 
+			// A host (and port) without a path names the root folder.
+			if (!url.Contains("/"))
+				url += "/";
+
 			if (url.Contains("/"))
 			{
 				index = url.IndexOf("/");

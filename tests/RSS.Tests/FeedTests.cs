@@ -91,6 +91,15 @@ namespace RSS.Tests
         }
 
         [Fact]
+        public void AnFtpServerUrlWithoutAPathSetsItsHostAndPort()
+        {
+            RssDataProvider.FtpSession session = new RssDataProvider.FtpSession(null, null);
+            session.SetServer("ftp://127.0.0.1:2121");
+            Assert.Equal("127.0.0.1", session.GetRemoteHost());
+            Assert.Equal(2121, session.GetRemotePort());
+        }
+
+        [Fact]
         public void AtomFeedIsOneViewWhoseEntriesAreRows()
         {
             using (LocalFeedServer server = new LocalFeedServer())
