@@ -502,10 +502,10 @@ namespace RssDataProvider
 
 		 protected internal virtual void AddAttributes()
 		 {
-			 int as1 = reader.GetChildCount(); //attributes size
+			 int as1 = reader.GetAttributeCount(); //attributes size
 			 for (int i = 0;i < as1;i++)
 			 {
-				 string path_value = xpath_dsn.ToString() + "@" + reader.GetChildName(i);
+				 string path_value = xpath_dsn.ToString() + "@" + reader.GetAttributeName(i);
 			 	if (checkAttributes && m_AttributesToFlatten.ContainsKey(path_value))
 				{
 					for (int k = 0;k < as1;k++)
@@ -515,15 +515,15 @@ namespace RssDataProvider
 						{
 							continue;
 						}
-						size_appended = "[@" + reader.GetChildName(k) + "=" + reader.GetChildNamespace(k) + "]";
+						size_appended = "[@" + reader.GetAttributeName(k) + "=" + reader.GetAttributeValue(k) + "]";
 						string path_s_a = path_value + size_appended;
 						if (jsdn.ContainsKey(path_s_a))
 						{
-							StoreAttribute(path_s_a, reader.GetChildName(i), reader.GetChildNamespace(i), true);
+							StoreAttribute(path_s_a, reader.GetAttributeName(i), reader.GetAttributeValue(i), true);
 						}
 					}
 				}
-				this.StoreAttribute(path_value, reader.GetChildName(i), reader.GetChildNamespace(i));
+				this.StoreAttribute(path_value, reader.GetAttributeName(i), reader.GetAttributeValue(i));
 			 }
 		 }
 		 protected internal virtual void StoreValue(string keyname)

@@ -150,19 +150,19 @@ namespace RssDataProvider
 			{
 				return;
 			}
-			 int as1 = reader.GetChildCount(); //attribute size
+			 int as1 = reader.GetAttributeCount(); //attribute size
 			for (int i = 0;i < as1;i++)
 			{
 				 string path_value;
 				if (stackOfOuterNodes.CurrentIndex() > 0 && xpath_dsn.Length() > xml.o().Length && fek_ftsr.ContainsKey(xpath_dsn.ToString()))
 				{
-					path_value = swrp.ToString() + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + reader.GetChildName(i);
+					path_value = swrp.ToString() + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + reader.GetAttributeName(i);
 				}
 				else
 				{
-					path_value = swrp.ToString() + "@" + reader.GetChildName(i);
+					path_value = swrp.ToString() + "@" + reader.GetAttributeName(i);
 				}
-				StoreAttribute(path_value, reader.GetChildName(i), reader.GetChildNamespace(i));
+				StoreAttribute(path_value, reader.GetAttributeName(i), reader.GetAttributeValue(i));
 			}
 		}
 		protected  internal override void StoreValue(string keyname)
