@@ -350,7 +350,7 @@ namespace Twitter.Connector
 		}
 		public Item PeekOutput()
 		{
-			Item item = (Item)metas.GetAt(0);
+			Item item = (Item)outputs.GetAt(0);
 			return item;
 		}
 		public ItemBag GetItems()

@@ -26,5 +26,14 @@ namespace Twitter.Tests
                 Assert.Empty(server.Requests);
             }
         }
+
+        [Fact]
+        public void ServiceDocumentContentTypeFollowsTheFormatOfTheOutputItem()
+        {
+            // The writer reads odata:format from the context's output item, where the request's options are.
+            ExecutionContext context = new ExecutionContext(new Engine(), null, null, null, null, 8);
+            context.GetOutputItem().SetAttribute("odata:format", "xml");
+            Assert.Equal("application/xml;charset=utf-8", new AtomServiceDocumentWriter().GetContentType(context));
+        }
     }
 }
