@@ -32,8 +32,8 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
 
       }
     /// <summary>
-    /// Sends a direct message as a message_create event. It needs text and recipient_id, and can
-    /// attach media.
+    /// Sends a direct message as a message_create event. It needs text and recipient_id (or
+    /// recipient_screen_name, whose id users/show gives), and can attach media.
     /// </summary>
     private void SendMessage(ExecutionContext2 input)
       {
@@ -41,13 +41,21 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       this.ConfigureAuthentication();
       string url = "https://api.twitter.com/1.1/direct_messages/events/new.json";
       ItemBag parameters = new ItemBag();
-      if(StringHelper.IsNullOrEmpty(Connection.GetInput("recipient_id")))
+      if(StringHelper.IsNullOrEmpty(Connection.GetInput("recipient_id")) && StringHelper.IsNullOrEmpty(Connection.GetInput("recipient_screen_name")))
         {
         throw ErrorMessages.CreateException("Direct Message Send","Either a recipient_id or recipient_screen_name must be specified when sending a direct message.", new object[0]);
         }
       else if(!StringHelper.IsNullOrEmpty(Connection.GetInput("recipient_id")))
         {
         parameters.Add("user_id",Connection.GetInput("recipient_id"));
+        }
+      else
+        {
+        ItemBag lookup = new ItemBag();
+        lookup.Add("screen_name",Connection.GetInput("recipient_screen_name"));
+        RequestInfo lookupRequest = new RequestInfo(input);
+        string user = ExecuteRequest(new RequestBuilder(lookupRequest),lookupRequest,input,"GET","https://api.twitter.com/1.1/users/show.json",lookup,null);
+        parameters.Add("user_id",JsonReader.ValueAt(JsonReader.Parse(user),"/json/id_str"));
         }
       parameters.Add("text",Connection.GetInput("text"));
       string mediaId = "";

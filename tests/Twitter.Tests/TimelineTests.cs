@@ -93,5 +93,24 @@ namespace Twitter.Tests
                 Assert.Contains("Rate limit exceeded", ex.Message);
             }
         }
+
+        [Fact]
+        public void DirectMessageToAScreenNameIsSentToThatUsersId()
+        {
+            using (LocalTwitterServer server = new LocalTwitterServer(r => r.Target.StartsWith("/1.1/users/show.json")
+                ? "{\"id\":42,\"id_str\":\"42\",\"screen_name\":\"alice\"}" : "{\"event\":{\"id\":\"9\",\"type\":\"message_create\"}}"))
+            {
+                Rows rows = new Rows();
+                ContextWrapper context = Context(server, rows);
+                context.GetExecutionContext().SetValue("recipient_screen_name", "alice");
+                context.GetExecutionContext().SetValue("text", "hi");
+                new SendDirectMessageCommand().Execute(context);
+
+                Assert.Equal("/1.1/users/show.json?screen_name=alice", server.Requests[0].Target);
+                Assert.StartsWith("/1.1/direct_messages/events/new.json", server.Requests[1].Target);
+                Assert.Contains("\"recipient_id\":\"42\"", server.Requests[1].Body);
+                Assert.Equal("9", rows.All.Single().GetValue("id"));
+            }
+        }
     }
 }
