@@ -81,6 +81,8 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
       
 #line 97 "StreamInput.10"
       StreamResults();
+      if (savedException != null)
+        throw savedException;
     }
     catch(Exception e) 
     { 

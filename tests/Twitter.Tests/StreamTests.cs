@@ -13,6 +13,20 @@ namespace Twitter.Tests
             public void ReceiveRow(ExecutionContext2 row) { All.Add(row); }
         }
 
+        private static RecordAdapter PublicStream(LocalTwitterServer server)
+        {
+            RecordAdapter input = new RecordAdapter();
+            input.SetValue("oauth_client_id", "consumer-key");
+            input.SetValue("oauth_client_secret", "consumer-secret");
+            input.SetValue("token", "access-token");
+            input.SetValue("secret_key", "access-secret");
+            input.SetValue("proxy_server", "127.0.0.1");
+            input.SetValue("proxy_port", server.Port.ToString());
+            input.SetValue("sslcert", server.Thumbprint);
+            input.SetValue("streamtype", "public");
+            return input;
+        }
+
         [Fact]
         public void FilteredStreamTurnsEachLineIntoARow()
         {
@@ -20,15 +34,7 @@ namespace Twitter.Tests
                           "{\"id\":8,\"text\":\"second\",\"user\":{\"screen_name\":\"bob\"}}\r\n";
             using (LocalTwitterServer server = new LocalTwitterServer(r => body))
             {
-                RecordAdapter input = new RecordAdapter();
-                input.SetValue("oauth_client_id", "consumer-key");
-                input.SetValue("oauth_client_secret", "consumer-secret");
-                input.SetValue("token", "access-token");
-                input.SetValue("secret_key", "access-secret");
-                input.SetValue("proxy_server", "127.0.0.1");
-                input.SetValue("proxy_port", server.Port.ToString());
-                input.SetValue("sslcert", server.Thumbprint);
-                input.SetValue("streamtype", "public");
+                RecordAdapter input = PublicStream(server);
                 input.SetValue("parameter:name#", "track");
                 input.SetValue("parameter:value#", "news");
                 Rows rows = new Rows();
@@ -43,6 +49,16 @@ namespace Twitter.Tests
                 Assert.StartsWith("OAuth ", request.Headers["Authorization"]);
                 Assert.Equal(new[] { "7", "8" }, rows.All.Select(r => r.GetValue("id")).ToArray());
                 Assert.Equal("bob", rows.All[1].GetValue("user_screen_name"));
+            }
+        }
+
+        [Fact]
+        public void ABrokenLineInTheStreamFailsTheOperation()
+        {
+            using (LocalTwitterServer server = new LocalTwitterServer(r => "{\"id\":7,\"text\":}\r\n"))
+            {
+                ApiException ex = Assert.Throws<ApiException>(() => new FilterStreamOperation().Execute(new ContextWrapper(PublicStream(server), new Rows())));
+                Assert.Contains("Invalid JSON", ex.Message);
             }
         }
     }
