@@ -162,7 +162,7 @@ namespace ODataProvider{
 				}
 				else
 				{
-					bool flag5 = flag && StringHelper.EqualsIgnoreCase(sqlFormulaColumn.GetColumnName(), "count") && tableKind.Equals("navigation_set");
+					bool flag5 = flag && StringHelper.EqualsIgnoreCase(sqlFormulaColumn.GetColumnName(), "count") && "navigation_set".Equals(tableKind);
 					if (flag5)
 					{
 						flag = false;
