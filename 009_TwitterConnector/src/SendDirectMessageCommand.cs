@@ -51,11 +51,9 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
         }
       else
         {
-        ItemBag lookup = new ItemBag();
-        lookup.Add("screen_name",Connection.GetInput("recipient_screen_name"));
-        RequestInfo lookupRequest = new RequestInfo(input);
-        string user = ExecuteRequest(new RequestBuilder(lookupRequest),lookupRequest,input,"GET","https://api.twitter.com/1.1/users/show.json",lookup,null);
-        parameters.Add("user_id",JsonReader.ValueAt(JsonReader.Parse(user),"/json/id_str"));
+        input.SetValue("screen_name",Connection.GetInput("recipient_screen_name"));
+        ExecutionContext2[] users = Connection.RunForRows(new UserShow(),input);
+        parameters.Add("user_id",users[0].GetValue("id"));
         }
       parameters.Add("text",Connection.GetInput("text"));
       string mediaId = "";
